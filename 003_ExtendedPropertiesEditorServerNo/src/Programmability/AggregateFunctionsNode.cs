@@ -1,0 +1,57 @@
+using System.Linq;
+using System.Threading;
+using System.Windows.Forms;
+using Microsoft.SqlServer.Management.Smo;
+
+namespace ExtendedPropertiesEditor.ServerNodes.Databases.Programmability
+{
+    /// <summary>
+    /// Folder listing user-defined functions that are neither table-valued nor scalar, under the
+    /// heading "Aggregate Functions".
+    /// </summary>
+    public class AggregateFunctionsNode : SmoTreeNode, IExpandable
+    {
+        private readonly Database database;
+
+        public AggregateFunctionsNode(Database database)
+            : base(true, false, null, "Aggregate Functions")
+        {
+            this.database = database;
+        }
+
+        public void DynamicExpand()
+        {
+            new Thread(Expand).Start();
+        }
+
+        private void Expand()
+        {
+            // This expand has no try/catch, so an SMO error here ends the thread and leaves the
+            // tree disabled.
+            lock (ExtendedProperties.Sync)
+            {
+                ExtendedProperties.mainForm.Invoke(new MethodInvoker(() => ((EditorForm)ExtendedProperties.mainForm).DisableTree()));
+                ExtendedProperties.mainForm.Invoke(new MethodInvoker(() => Nodes.Clear()));
+                ExtendedProperties.mainForm.Invoke(new MethodInvoker(() => ((EditorForm)ExtendedProperties.mainForm).EnableTree()));
+
+                if (database == null)
+                    return;
+
+                ExtendedProperties.mainForm.Invoke(new MethodInvoker(() => ((EditorForm)ExtendedProperties.mainForm).DisableTree()));
+
+                // System functions are excluded; every type other than Table and Scalar passes the
+                // filter.
+                foreach (var function in database.UserDefinedFunctions.Cast<UserDefinedFunction>().Where(udf => !udf.IsSystemObject && udf.FunctionType != UserDefinedFunctionType.Table
+                                                                                                                                && udf.FunctionType != UserDefinedFunctionType.Scalar))
+                {
+                    // Local copy so each Invoke adds the function from its own iteration.
+                    var currentFunction = function;
+                    ExtendedProperties.mainForm.Invoke(new MethodInvoker(() => Nodes.Add(new FunctionNode(currentFunction))));
+                }
+
+                ExtendedProperties.mainForm.Invoke(new MethodInvoker(() => ((EditorForm)ExtendedProperties.mainForm).EnableTree()));
+
+            }
+        }
+    }
+}

@@ -1,0 +1,10 @@
+namespace SqlDocQueries.Query
+{
+    public enum QueryDependencyEnum
+    {
+        DatabaseName ,
+        DatabaseNames,
+        Query, 
+        Nothing
+    }
+}
