@@ -3,13 +3,13 @@ using System.Data.SqlClient;
 
 namespace SqlTools
 {
-    public class DataReaderExtensions
+    public static class DataReaderExtensions
     {
         /// <summary>
         /// Scans the reader's columns in order and compares names with the invariant culture,
         /// ignoring case. A reader with no columns returns false.
         /// </summary>
-        public static bool HasColumn(SqlDataReader dataReader, string columnName)
+        public static bool HasColumn(this SqlDataReader dataReader, string columnName)
         {
             for (int i = 0; i < dataReader.FieldCount; i++)
             {

@@ -1,0 +1,8 @@
+namespace SqlTools
+{
+    public enum SqlAuthentication
+    {
+        Windows,
+        Sql
+    }
+}
