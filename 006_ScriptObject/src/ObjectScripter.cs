@@ -254,7 +254,7 @@ namespace ScriptObject
                         scriptable = exUserDefinedFunction;
                         if (exUserDefinedFunction != null && exUserDefinedFunction.IsEncrypted) isScriptable = false;
                         break;
-                    case DatabaseObjectTypes.UserDefinedTableType:
+                    case DatabaseObjectTypes.UserDefinedTableTypes:
                         scriptable = database.UserDefinedTableTypes.ItemById(objectId);
                         break;
                     case DatabaseObjectTypes.UserDefinedType:

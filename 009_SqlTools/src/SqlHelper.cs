@@ -18,6 +18,12 @@ namespace SqlTools
         private const string MasterDatabaseName = "master";
 
         /// <summary>
+        /// The name under which the selection keeps the server's own objects, and the program
+        /// runs the server queries; it connects to master.
+        /// </summary>
+        public const string ServerObjectsDatabaseName = "SqlDocMaster";
+
+        /// <summary>
         /// The settings shown in the connection properties grid. A fresh one is used until a
         /// panel installs its own.
         /// </summary>
@@ -49,7 +55,7 @@ namespace SqlTools
             ConnectionProperties properties = ConnectionPropertiesElement;
             SqlConnectionInformation information = SqlConnectionInformation.Instance;
             properties.DataSource1 = information.ServerInstance == null ? null : information.ServerInstance.ToString();
-            properties.InitialCatalog = databaseName;
+            properties.InitialCatalog = databaseName == ServerObjectsDatabaseName ? MasterDatabaseName : databaseName;
             properties._integratedSecurity = information.AuthenticationMode == SqlAuthentication.Windows;
             if (!properties._integratedSecurity && information.Credentials != null)
             {

@@ -5,6 +5,7 @@ using ErrorLibrary;
 using ObjectSelectorComponent.Project;
 using ObjectSelectorComponent.SqlObjects;
 using SqlTools;
+using SqlDocQueries.Extensions;
 using System.Linq;
 
 namespace ObjectSelectorComponent.TreeView
