@@ -14,6 +14,11 @@ namespace SqlDoc.Tests
     {
         public const string SampleDatabase = "SqlDocSample";
 
+        /// <summary>
+        /// The sample database's tables as the object tree names them (schema.name).
+        /// </summary>
+        public static readonly string[] SampleTables = { "dbo.Customers", "dbo.Products", "Sales.Orders", "Sales.OrderLines" };
+
         public static string RepositoryRoot
         {
             get
@@ -25,6 +30,11 @@ namespace SqlDoc.Tests
                 }
                 return directory.FullName;
             }
+        }
+
+        public static string DataDirectory
+        {
+            get { return Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Data"); }
         }
 
         public static string ServerName

@@ -104,7 +104,25 @@ namespace ObjectSelectorComponent.SqlObjects
 
         public string object_type { get; private set; }
 
-        public string object_id { get; private set; }
+        private string objectName;
+        private string objectSchema;
+        private string objectId;
+
+        /// <summary>
+        /// The object's id in the catalog, looked up once the node stands in its database; an
+        /// object the catalog does not number keeps its name as id.
+        /// </summary>
+        public string object_id
+        {
+            get
+            {
+                if (objectId == null && objectName != null)
+                {
+                    objectId = FindId(objectName, objectSchema) ?? objectName;
+                }
+                return objectId;
+            }
+        }
 
         /// <summary>
         /// The database the node belongs to: the text of its database node.
@@ -126,18 +144,16 @@ namespace ObjectSelectorComponent.SqlObjects
         }
 
         /// <summary>
-        /// Takes the name (with its schema) from a row of the object list, and the id from the
-        /// catalog; an object the catalog does not number keeps its name as id.
+        /// Takes the name (with its schema) from a row of the object list.
         /// </summary>
         public void UpdateObject(DataRow row)
         {
             string schemaColumn = SchemaColumns.FirstOrDefault(row.Table.Columns.Contains);
             string nameColumn = NameColumns.FirstOrDefault(row.Table.Columns.Contains) ?? row.Table.Columns[row.Table.Columns.Count - 1].ColumnName;
-            string schema = schemaColumn == null || row.IsNull(schemaColumn) ? null : row[schemaColumn].ToString();
-            string name = row[nameColumn].ToString();
-            Text = schema == null ? name : schema + "." + name;
+            objectSchema = schemaColumn == null || row.IsNull(schemaColumn) ? null : row[schemaColumn].ToString();
+            objectName = row[nameColumn].ToString();
+            Text = objectSchema == null ? objectName : objectSchema + "." + objectName;
             object_type = Root.StorageKey(Type);
-            object_id = FindId(name, schema) ?? name;
         }
 
         private string FindId(string name, string schema)
