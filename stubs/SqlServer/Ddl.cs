@@ -78,7 +78,11 @@ public sealed partial class Engine
                     var owner = cs.Owner != null ? db.Principal(cs.Owner.Value) ?? throw new SqlError(15151, $"Cannot find the user '{cs.Owner.Value}', because it does not exist or you do not have permission.") : db.Principal(1);
                     db.Schemas.Add(new Schema { Id = db.NewSchemaId(), Name = cs.Name.Value, PrincipalId = owner.Id });
                     db.Touch();
-                    if (cs.StatementList != null) ExecList(c, cs.StatementList);
+                    if (cs.StatementList != null)
+                    {
+                        c.SchemaOverride = cs.Name.Value;   // schema elements are created in the new schema
+                        try { ExecList(c, cs.StatementList); } finally { c.SchemaOverride = null; }
+                    }
                     return true;
                 }
             case DropSchemaStatement ds:

@@ -29,6 +29,48 @@ public sealed partial class Engine
         throw SqlError.NotSupported("DML target " + tr.GetType().Name);
     }
 
+    // ---------------- DML triggers ----------------
+    List<DbObject> Triggers(Database db, DbObject t, string ev)
+    {
+        if (t.Local != null) return new();
+        var l = db.Objects.Where(o => o.Type == "TR" && o.ParentId == t.Id && !o.Disabled && o.Events.Contains(ev)).ToList();
+        if (l.Any(o => o.InsteadOf)) throw SqlError.NotSupported("INSTEAD OF triggers (on " + db.QualifiedName(t) + ")");
+        return l;
+    }
+    QueryResult RowsById(ExecContext c, string sqlite, List<long> ids) =>
+        RunQuery(c, $"SELECT * FROM {sqlite} WHERE rowid IN ({string.Join(",", ids)})", new());
+
+    /// <summary>Runs AFTER triggers with the inserted and deleted rows as the tables of those names.</summary>
+    void FireTriggers(ExecContext c, Database db, DbObject t, List<DbObject> trigs, QueryResult inserted, QueryResult deleted)
+    {
+        if (trigs.Count == 0) return;
+        var names = new Dictionary<string, string>(StringComparer.OrdinalIgnoreCase);
+        foreach (var (n, rows) in new[] { ("inserted", inserted), ("deleted", deleted) })
+        {
+            var rs = new ResultSet();
+            foreach (var col in t.Columns) rs.Columns.Add(new Column(col.Name, col.Type));
+            if (rows != null) rs.Rows = rows.Rows;
+            names[n] = Materialize(c, rs);
+        }
+        foreach (var trg in trigs)
+        {
+            var body = (TriggerStatementBody)ParseModule(db, trg);
+            var child = c.Child(db, trg.Name);
+            child.TriggerTables = names; child.Capture = c.Capture; child.InTrigger = true;
+            try { ExecList(child, body.StatementList); }
+            catch (ReturnSignal) { }
+            finally { EndScope(child); }
+        }
+    }
+    /// <summary>Runs one DML statement (with its triggers) atomically: on an error its changes are undone.</summary>
+    T Atomic<T>(Func<T> f)
+    {
+        string sp = "dml" + (++tempCounter);
+        Server.Store.Exec("SAVEPOINT " + sp);
+        try { var r = f(); Server.Store.Exec("RELEASE " + sp); return r; }
+        catch { Server.Store.TryExec("ROLLBACK TO " + sp); Server.Store.TryExec("RELEASE " + sp); throw; }
+    }
+
     public static long NextIdentity(ColumnDef col)
     {
         long v = col.LastIdentity == null ? col.Seed : col.LastIdentity.Value + col.Increment;
@@ -138,10 +180,12 @@ public sealed partial class Engine
                 }
             default: throw SqlError.NotSupported("INSERT source " + spec.InsertSource.GetType().Name);
         }
+        var trigs = Triggers(db, t, "INSERT");
+        var ids = new List<long>();
         var writeCols = t.Columns.Where(x => x.Computed == null).ToList();
         string sql = $"INSERT INTO {sqlite} ({string.Join(", ", writeCols.Select(x => Q(x.Name)))}) VALUES ({string.Join(", ", writeCols.Select((_, i) => "?" + (i + 1)))})";
         long count = 0;
-        foreach (var row in rows)
+        Atomic(() => { foreach (var row in rows)
         {
             var values = new object[writeCols.Count];
             for (int i = 0; i < writeCols.Count; i++)
@@ -149,7 +193,7 @@ public sealed partial class Engine
                 var col = writeCols[i];
                 int k = targetCols.IndexOf(col);
                 object v;
-                if (k >= 0 && !ReferenceEquals(row[k], DefaultMarker) && !(row[k] is string s && s == (string)DefaultMarker)) v = col.Type.Convert(row[k]);
+                if (k >= 0 && !ReferenceEquals(row[k], DefaultMarker) && !(row[k] is string s && s == (string)DefaultMarker)) v = col.Type.Assign(row[k]);
                 else if (col.Identity) { v = NextIdentity(col); c.Session.Identity = (long)v; }
                 else if (col.DefaultObjectId != 0)
                 {
@@ -162,8 +206,11 @@ public sealed partial class Engine
                 values[i] = v;
             }
             RunExec(c, sql, values.ToList(), m => MapConstraintError(db, t, m, "INSERT"));
+            if (trigs.Count > 0) ids.Add((long)Server.Store.Query("SELECT last_insert_rowid()").Rows[0][0]);
             count++;
         }
+        if (trigs.Count > 0) FireTriggers(c, db, t, trigs, RowsById(c, sqlite, ids), null);
+        return 0; });
         if (t.Local == null) db.Touch();
         DoneCount(c, 0xC3, count);
     }
@@ -244,7 +291,7 @@ public sealed partial class Engine
                 string op = a.AssignmentKind switch { AssignmentKind.AddEquals => "tsql_add", AssignmentKind.SubtractEquals => "tsql_sub", AssignmentKind.DivideEquals => "tsql_div", AssignmentKind.ModEquals => "tsql_mod", _ => null };
                 val = op != null ? $"{op}({Q(cn)}, {val})" : $"({Q(cn)} * {val})";
             }
-            sets.Add($"{Q(col.Name)} = tsql_convert({Lit(col.Type.Decl)}, {val})");
+            sets.Add($"{Q(col.Name)} = tsql_assign({Lit(col.Type.Decl)}, {val})");
         }
         string sql;
         if (spec.FromClause == null)
@@ -252,6 +299,23 @@ public sealed partial class Engine
             string where = spec.TopRowFilter != null ? RowFilter(c, tr, spec.Target, t, sqlite, null, spec.WhereClause, spec.TopRowFilter)
                 : spec.WhereClause != null ? " WHERE " + tr.Where(spec.WhereClause) : "";
             sql = $"UPDATE {sqlite} AS {Q(alias)} SET {string.Join(", ", sets)}{where}";
+            var utr = Triggers(db, t, "UPDATE");
+            if (utr.Count > 0)
+            {
+                var tw = new Translator(c);
+                string w2 = spec.TopRowFilter != null ? RowFilter(c, tw, spec.Target, t, sqlite, null, spec.WhereClause, spec.TopRowFilter)
+                    : spec.WhereClause != null ? " WHERE " + tw.Where(spec.WhereClause) : "";
+                var uids = RunQuery(c, $"SELECT {Q(alias)}.rowid FROM {sqlite} AS {Q(alias)}{w2}", tw.Args).Rows.Select(r => (long)r[0]).ToList();
+                int uc = Atomic(() =>
+                {
+                    var before = RowsById(c, sqlite, uids);
+                    int n = RunExec(c, sql, tr.Args, m => MapConstraintError(db, t, m, "UPDATE"));
+                    FireTriggers(c, db, t, utr, RowsById(c, sqlite, uids), before);
+                    return n;
+                });
+                db.Touch(); DoneCount(c, 0xC5, uc);
+                return;
+            }
         }
         else
         {
@@ -267,6 +331,10 @@ public sealed partial class Engine
             var rowsQ = RunQuery(c, src, tr3.Args);
             long n = 0;
             var seen = new HashSet<long>();
+            var ftr = Triggers(db, t, "UPDATE");
+            var fids = rowsQ.Rows.Select(r => (long)r[0]).Distinct().ToList();
+            Atomic(() => {
+            var before = ftr.Count > 0 ? RowsById(c, sqlite, fids) : null;
             foreach (var row in rowsQ.Rows)
             {
                 if (!seen.Add((long)row[0])) continue;
@@ -277,18 +345,20 @@ public sealed partial class Engine
                 {
                     var col = t.Col(a.Column.MultiPartIdentifier.Identifiers[^1].Value);
                     object v = row[1 + i++];
-                    args.Add(col.Type.Convert(v));
+                    args.Add(col.Type.Assign(v));
                     parts.Add($"{Q(col.Name)} = ?{args.Count}");
                 }
                 args.Add(row[0]);
                 RunExec(c, $"UPDATE {sqlite} SET {string.Join(", ", parts)} WHERE rowid = ?{args.Count}", args, m => MapConstraintError(db, t, m, "UPDATE"));
                 n++;
             }
+            if (ftr.Count > 0) FireTriggers(c, db, t, ftr, RowsById(c, sqlite, fids), before);
+            return 0; });
             if (t.Local == null) db.Touch();
             DoneCount(c, 0xC5, n);
             return;
         }
-        int count = RunExec(c, sql, tr.Args, m => MapConstraintError(db, t, m, "UPDATE"));
+        int count = Atomic(() => RunExec(c, sql, tr.Args, m => MapConstraintError(db, t, m, "UPDATE")));
         if (t.Local == null) db.Touch();
         DoneCount(c, 0xC5, count);
     }
@@ -318,7 +388,18 @@ public sealed partial class Engine
             sql = $"DELETE FROM {sqlite} AS {Q(alias)}" + (spec.WhereClause != null ? " WHERE " + tr.Where(spec.WhereClause) : "");
         }
         else sql = $"DELETE FROM {sqlite}" + RowFilter(c, tr, spec.Target, t, sqlite, spec.FromClause, spec.WhereClause, spec.TopRowFilter);
-        int count = RunExec(c, sql, tr.Args, m => MapConstraintError(db, t, m, "DELETE"));
+        var dtr = Triggers(db, t, "DELETE");
+        int count = Atomic(() =>
+        {
+            if (dtr.Count == 0) return RunExec(c, sql, tr.Args, m => MapConstraintError(db, t, m, "DELETE"));
+            // The rows to delete, found with the same filter, are kept for the triggers' deleted table.
+            string sel = "SELECT rowid FROM " + sql.Substring("DELETE FROM ".Length);
+            var dids = RunQuery(c, sel, tr.Args).Rows.Select(r => (long)r[0]).ToList();
+            var before = RowsById(c, sqlite, dids);
+            int n = RunExec(c, $"DELETE FROM {sqlite} WHERE rowid IN ({string.Join(",", dids)})", new(), m => MapConstraintError(db, t, m, "DELETE"));
+            FireTriggers(c, db, t, dtr, null, before);
+            return n;
+        });
         if (t.Local == null) db.Touch();
         DoneCount(c, 0xC4, count);
     }

@@ -16,6 +16,7 @@ public sealed class ExecContext
     public int Depth; public string ProcName; public SqlError CaughtError; public string BatchText;
     public List<string> TempNames = new(); public List<DbObject> TableVars = new();
     public List<ResultSet> Capture;   // INSERT ... EXEC collects results here
+    public Dictionary<string, string> TriggerTables; public bool InTrigger; public string SchemaOverride;   // inserted/deleted inside a DML trigger
     public Variable Var(string name) => Vars.TryGetValue(name, out var v) ? v : null;
     public ExecContext Child(Database db, string proc) => new()
     {
@@ -277,7 +278,10 @@ public sealed partial class Engine
             case BeginTransactionStatement: c.Session.TranCount++; return;
             case CommitTransactionStatement: if (c.Session.TranCount > 0) c.Session.TranCount--; return;
             case SaveTransactionStatement: return;
-            case RollbackTransactionStatement: throw SqlError.NotSupported("ROLLBACK TRANSACTION (changes are kept as they are made)");
+            case RollbackTransactionStatement:
+                // Inside a trigger the statement's changes are undone (each DML statement runs in a savepoint).
+                if (c.InTrigger) throw new SqlError(3609, "The transaction ended in the trigger. The batch has been aborted.");
+                throw SqlError.NotSupported("ROLLBACK TRANSACTION outside a trigger (changes are kept as they are made)");
             case InsertStatement ins: Insert(c, ins); return;
             case UpdateStatement upd: Update(c, upd); return;
             case DeleteStatement del: Delete(c, del); return;
@@ -411,6 +415,7 @@ public sealed partial class Engine
     }
     public string DefaultSchema(ExecContext c, Database db)
     {
+        if (c.SchemaOverride != null) return c.SchemaOverride;
         var p = db.Principal(UserName(c, db));
         return p?.DefaultSchema ?? "dbo";
     }
@@ -744,6 +749,9 @@ public sealed partial class Engine
     List<Variable> BindParams(ExecContext c, DbObject obj, IList<ProcedureParameter> decl, List<ProcArg> args, bool function)
     {
         var vars = new List<Variable>();
+        foreach (var a in args.Where(a => a.Name != null))
+            if (!decl.Any(p => p.VariableName.Value.Equals(a.Name, StringComparison.OrdinalIgnoreCase)))
+                throw new SqlError(8145, $"{a.Name} is not a parameter for procedure {obj.Name}.");
         for (int i = 0; i < decl.Count; i++)
         {
             var p = decl[i];
@@ -757,9 +765,6 @@ public sealed partial class Engine
             vars.Add(v);
         }
         if (function && args.Count > decl.Count) throw new SqlError(8144, $"Procedure or function {obj.Name} has too many arguments specified.");
-        foreach (var a in args.Where(a => a.Name != null))
-            if (!decl.Any(p => p.VariableName.Value.Equals(a.Name, StringComparison.OrdinalIgnoreCase)))
-                throw new SqlError(8145, $"{a.Name} is not a parameter for procedure {obj.Name}.");
         if (!function && args.Count(a => a.Name == null) > decl.Count) throw new SqlError(8144, $"Procedure or function {obj.Name} has too many arguments specified.");
         return vars;
     }

@@ -56,7 +56,9 @@ public static class Functions
         Reg("tsql_div", a => Arith(a[0], a[1], '/'));
         Reg("tsql_mod", a => Arith(a[0], a[1], '%'));
         Reg("tsql_like", a => a[0] == null || a[1] == null ? null : Like(S(a[0]), S(a[1]), a.Length > 2 ? S(a[2]) : null) ? 1L : 0L);
-        Reg("tsql_convert", a => Convert(S(a[0]), a[1], a.Length > 2 ? L(a[2]) : null));
+        Reg("tsql_convert", a => Convert(S(a[0]), a[1], a.Length > 2 ? L(a[2]) : null, a.Length > 3 ? SqlType.Parse(S(a[3])) : null));
+        Reg("tsql_xmlescape", a => S(a[0])?.Replace("&", "&amp;").Replace("<", "&lt;").Replace(">", "&gt;").Replace("\r", "&#x0D;"));
+        Reg("tsql_assign", a => SqlType.Parse(S(a[0])).Assign(a[1]));
         Reg("tsql_avg", a => a[1] is long && a[0] is double d ? (long)Math.Truncate(d) : a[0]);
         Reg("tsql_udf", a => Eng.CallScalarFunction(Ctx, (int)(long)a[0], (int)(long)a[1], a.Skip(2).ToArray()), false);
         foreach (var (name, def) in builtins)
@@ -163,10 +165,19 @@ public static class Functions
             _ => throw new SqlError(281, $"{style} is not a valid style number when converting from datetime to a character string.")
         };
     }
-    static object Convert(string decl, object v, long? style)
+    static object Convert(string decl, object v, long? style, SqlType src = null)
     {
         var t = SqlType.Parse(decl);
         if (v == null) return null;
+        if (t.IsString && src != null && v is long or double && src.Name is "decimal" or "numeric" or "money" or "smallmoney")
+        {
+            // Exact numerics keep their scale (money: 2 decimals in style 0).
+            int scale = src.Name is "money" or "smallmoney" ? (style is 2 ? 4 : 2) : src.Scale;
+            string r = System.Convert.ToDecimal(v, CultureInfo.InvariantCulture).ToString("F" + scale, CultureInfo.InvariantCulture);
+            if (src.Name is "money" or "smallmoney" && style == 1) r = System.Convert.ToDecimal(v, CultureInfo.InvariantCulture).ToString("#,0.00", CultureInfo.InvariantCulture);
+            return t.Length > 0 && r.Length > t.Length ? throw new SqlError(8115, $"Arithmetic overflow error converting {src.Name} to data type {t.Name}.") : r;
+        }
+        if (t.IsString && src != null && src.Name is "datetime" or "smalldatetime" && v is string sd && LooksLikeDate(sd) && style == null) style = 0;
         if (t.IsString && v is string s && style != null && LooksLikeDate(s))
         {
             var r = DateStyle(Dt(s).Value, style.Value);
@@ -345,6 +356,12 @@ public static class Functions
             if (role.Name == null) return null;
             var login = a.Length > 1 && a[1] != null ? Eng.Server.FindLogin(S(a[1])) : Ctx.Session.Login;
             return login == null ? null : Eng.Server.ServerRoleMembers.Contains((role.Id, login.Id)) ? 1L : 0L;
+        });
+        Def("SQL_VARIANT_PROPERTY", 2, 2, a => a[0] == null ? null : S(a[1])?.ToLowerInvariant() switch
+        {
+            "basetype" => a[0] switch { long l => l > int.MaxValue || l < int.MinValue ? "bigint" : "int", double => "float", byte[] => "varbinary", _ => "nvarchar" },
+            "maxlength" => a[0] switch { long => 8L, double => 8L, byte[] b => (long)b.Length, var v => (long)(S(v).Length * 2) },
+            _ => null
         });
         // Catalog functions: the first argument is the id of the database the query runs in.
         Def("SCHEMA_NAME", 0, 1, a => Eng.Catalog.SchemaName(Ctx, Db(a), a.Length > 1 ? a[1] : null, a.Length > 1));

@@ -24,7 +24,8 @@ public sealed class Store
 
     public Store()
     {
-        Conn = new SqliteConnection("Data Source=:memory:");
+        // A URI data source makes SQLite accept the URI names (in-memory, shared cache) that ATTACH uses.
+        Conn = new SqliteConnection($"Data Source=file:{prefix}main?mode=memory");
         Conn.Open();
         db = Conn.Handle;
     }

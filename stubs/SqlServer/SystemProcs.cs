@@ -156,8 +156,8 @@ public static class SystemProcs
                     }
                 }
                 break;
-            case "USER": case "ROLE":
-                if (t1 == null) foreach (var p in db.Principals.Where(p => Match(n0, p.Name) && (t0 == "ROLE" ? p.Type == "R" : p.Type != "R"))) r.Add((4, p.Id, 0, t0, p.Name));
+            case "USER": // database users and roles
+                if (t1 == null) foreach (var p in db.Principals.Where(p => Match(n0, p.Name))) r.Add((4, p.Id, 0, "USER", p.Name));
                 break;
             case "TRIGGER":
                 if (t1 == null) foreach (var tr in db.Objects.Where(o => o.Type == "TR" && o.ParentClass == 0 && Match(n0, o.Name))) r.Add((1, tr.Id, 0, "TRIGGER", tr.Name));

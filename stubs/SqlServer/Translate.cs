@@ -15,6 +15,26 @@ public sealed class Translator
     readonly Dictionary<string, string> cteNames = new(StringComparer.OrdinalIgnoreCase);
     int noname;
     public const string NoName = "__noname_";
+    // Column types of the table sources seen so far (by alias), for the types of expressions.
+    readonly List<(string Alias, Dictionary<string, SqlType> Cols)> scopes = new();
+    IEnumerable<(string, SqlType)> lastCols;
+    void Register(string alias, IEnumerable<(string, SqlType)> cols)
+    {
+        if (cols == null) return;
+        var d = new Dictionary<string, SqlType>(StringComparer.OrdinalIgnoreCase);
+        foreach (var (n, t) in cols) d.TryAdd(n, t);
+        scopes.Add((alias, d));
+    }
+    static IEnumerable<(string, SqlType)> ColsOf(IEnumerable<ColumnDef> cols) => cols.Select(c => (c.Name, c.Type));
+    SqlType ColType(ColumnReferenceExpression c)
+    {
+        if (c.ColumnType != ColumnType.Regular) return null;
+        var ids = c.MultiPartIdentifier.Identifiers; string col = ids[^1].Value;
+        if (ids.Count > 1)
+            return scopes.LastOrDefault(s => s.Alias.Equals(ids[^2].Value, StringComparison.OrdinalIgnoreCase)).Cols?.GetValueOrDefault(col);
+        var found = scopes.Select(s => s.Cols.GetValueOrDefault(col)).Where(t => t != null).ToList();
+        return found.Count > 0 && found.All(t => t.Decl == found[0].Decl) ? found[0] : null;
+    }
 
     public Translator(ExecContext c, Database database = null, List<object> args = null)
     { ctx = c; eng = c.Engine; db = database ?? c.Db; Args = args ?? new List<object>(); }
@@ -41,7 +61,15 @@ public sealed class Translator
 
     public string Query(QueryExpression q, bool top)
     {
-        if (q.ForClause != null) throw SqlError.NotSupported("FOR XML / FOR BROWSE");
+        if (q.ForClause is XmlForClause x && x.Options.Count == 1 && x.Options[0].OptionKind == XmlForClauseOptions.Path && (x.Options[0].Value?.Value ?? "") == ""
+            && q is QuerySpecification xs && xs.SelectElements.Count == 1 && xs.SelectElements[0] is SelectScalarExpression { ColumnName: null })
+        {
+            // The string-concatenation idiom (SELECT ',' + name FROM ... FOR XML PATH('')).
+            int k = noname; q.ForClause = null;
+            try { return $"SELECT group_concat(tsql_xmlescape({Q(NoName + k)}), '') FROM ({Spec(xs)})"; }
+            finally { q.ForClause = x; }
+        }
+        if (q.ForClause != null) throw SqlError.NotSupported("FOR XML / FOR BROWSE (other than FOR XML PATH('') string concatenation)");
         if (q.OffsetClause != null) throw SqlError.NotSupported("OFFSET/FETCH");
         switch (q)
         {
@@ -92,9 +120,10 @@ public sealed class Translator
         sb.Append(OrderBy(q.OrderByClause));
         if (q.TopRowFilter != null)
         {
-            if (q.TopRowFilter.Percent) throw SqlError.NotSupported("TOP ... PERCENT");
+            var te = q.TopRowFilter.Expression; while (te is ParenthesisExpression pe) te = pe.Expression;
             if (q.TopRowFilter.WithTies) throw SqlError.NotSupported("TOP ... WITH TIES");
-            sb.Append(" LIMIT ").Append(E(q.TopRowFilter.Expression));
+            if (!q.TopRowFilter.Percent) sb.Append(" LIMIT ").Append(E(q.TopRowFilter.Expression));
+            else if (!(te is IntegerLiteral il && il.Value == "100")) throw SqlError.NotSupported("TOP ... PERCENT other than 100 PERCENT");
         }
         return sb.ToString();
     }
@@ -144,7 +173,10 @@ public sealed class Translator
                     var so = n.SchemaObject;
                     string alias = n.Alias?.Value ?? so.BaseIdentifier.Value;
                     if (n.TableSampleClause != null) throw SqlError.NotSupported("TABLESAMPLE");
-                    return Source(so) + " AS " + Q(alias);
+                    lastCols = null;
+                    string src = Source(so);
+                    Register(alias, lastCols);
+                    return src + " AS " + Q(alias);
                 }
             case QualifiedJoin j:
                 {
@@ -177,6 +209,7 @@ public sealed class Translator
                 {
                     var v = ctx.Var(vt.Variable.Name);
                     if (v?.Table == null) throw new SqlError(1087, $"Must declare the table variable \"{vt.Variable.Name}\".");
+                    Register(vt.Alias?.Value ?? vt.Variable.Name, ColsOf(v.Table.Columns));
                     return "temp." + Q(v.Table.SqliteName) + " AS " + Q(vt.Alias?.Value ?? vt.Variable.Name);
                 }
             case SchemaObjectFunctionTableReference f:
@@ -195,9 +228,10 @@ public sealed class Translator
         if (so.ServerIdentifier != null) throw SqlError.NotSupported("four-part names (linked servers)");
         string name = so.BaseIdentifier.Value, schema = so.SchemaIdentifier?.Value, dbName = so.DatabaseIdentifier?.Value;
         if (dbName == null && schema == null && cteNames.ContainsKey(name)) return Q(name);
+        if (dbName == null && schema == null && ctx.TriggerTables != null && ctx.TriggerTables.TryGetValue(name, out var tt0)) return "temp." + Q(tt0);
         if (name.StartsWith('#'))
         {
-            if (ctx.Session.TempTables.TryGetValue(name, out var tt)) return "temp." + Q(tt.SqliteName);
+            if (ctx.Session.TempTables.TryGetValue(name, out var tt)) { lastCols = ColsOf(tt.Columns); return "temp." + Q(tt.SqliteName); }
             throw SqlError.InvalidObject(name);
         }
         var target = db;
@@ -207,6 +241,7 @@ public sealed class Translator
         {
             var vdb = view.ServerScope ? eng.Server.FindDatabase("master") : target;
             eng.Views.Ensure(vdb, view);
+            lastCols = view.Shape.Columns.Select(c => (c.Name, c.Type));
             return Alias(vdb) + "." + Q(view.SqliteName);
         }
         var obj = eng.Resolve(target, schema, name, ctx);
@@ -216,6 +251,7 @@ public sealed class Translator
 
     string ObjectSource(Database target, DbObject obj, string display)
     {
+        if (obj.Type is "U" or "V") lastCols = ColsOf(obj.Columns);
         switch (obj.Type)
         {
             case "U":
@@ -258,6 +294,7 @@ public sealed class Translator
             if (obj == null || obj.Type is not ("IF" or "TF")) throw SqlError.InvalidObject(Display(so));
             rs = eng.RunTableFunction(ctx, target, obj, args);
         }
+        Register(alias, rs.Columns.Select(c => (c.Name, c.Type)));
         return "temp." + Q(eng.Materialize(ctx, rs)) + " AS " + Q(alias);
     }
 
@@ -388,7 +425,8 @@ public sealed class Translator
     {
         var t = SqlType.From(dt, n => eng.AliasType(db, n));
         if (dt is SqlDataTypeReference sd && sd.Parameters.Count == 0 && t.TI.HasLength) t.Length = 30;
-        string s = "tsql_convert(" + Lit(t.Decl) + ", " + E(value) + (style != null ? ", " + E(style) : "") + ")";
+        var src = TypeOf(value);
+        string s = "tsql_convert(" + Lit(t.Decl) + ", " + E(value) + ", " + (style != null ? E(style) : "NULL") + (src != null ? ", " + Lit(src.Decl) : "") + ")";
         if (collation != null) s += " COLLATE " + Collation(collation.Value);
         return s;
     }
@@ -468,6 +506,9 @@ public sealed class Translator
                     return new SqlType("numeric", 0, Math.Max(prec, scale), scale);
                 }
             case VariableReference v: return ctx.Var(v.Name)?.Type;
+            case ColumnReferenceExpression cr: return ColType(cr);
+            case ScalarSubquery sq when sq.QueryExpression is QuerySpecification sqs && sqs.SelectElements.Count == 1 && sqs.SelectElements[0] is SelectScalarExpression sse:
+                return TypeOf(sse.Expression);
             case ParenthesisExpression p: return TypeOf(p.Expression);
             case GlobalVariableExpression g:
                 return g.Name.ToUpperInvariant() switch
@@ -485,6 +526,15 @@ public sealed class Translator
                 {
                     var l = TypeOf(b.FirstExpression); var r = TypeOf(b.SecondExpression);
                     if (l != null && r != null && l.IsString && r.IsString) return l.Length == -1 || r.Length == -1 || l.Length + r.Length > 4000 ? SqlType.NVarCharMax : SqlType.NVarChar(l.Length + r.Length);
+                    if (l != null && r != null && l.IsNumeric && r.IsNumeric)
+                    {
+                        if (l.Name is "float" or "real" || r.Name is "float" or "real") return SqlType.Float;
+                        if (l.Name is "decimal" or "numeric" or "money" || r.Name is "decimal" or "numeric" or "money")
+                            return new SqlType("decimal", 0, 38, Math.Max(l.IsInteger ? (byte)0 : l.CatalogScale, r.IsInteger ? (byte)0 : r.CatalogScale));
+                        return l.Name == "bigint" || r.Name == "bigint" ? SqlType.BigInt : SqlType.Int;
+                    }
+                    if (l != null && r == null && b.SecondExpression is NullLiteral) return l;
+                    if (r != null && l == null && b.FirstExpression is NullLiteral) return r;
                     return null;
                 }
             case FunctionCall f:
@@ -519,6 +569,13 @@ public sealed class Translator
                             }
                         case "ISNULL": case "COALESCE": case "MIN": case "MAX": case "ABS": case "ROUND": case "FLOOR": case "CEILING":
                             return f.Parameters.Count > 0 ? TypeOf(f.Parameters[0]) : null;
+                        case "SUM": case "AVG":
+                            {
+                                var at = f.Parameters.Count > 0 ? TypeOf(f.Parameters[0]) : null;
+                                if (at == null) return null;
+                                if (at.Name is "decimal" or "numeric") return new SqlType("decimal", 0, 38, at.Scale);
+                                return at.Name is "tinyint" or "smallint" or "bit" ? SqlType.Int : at;
+                            }
                     }
                     return null;
                 }

@@ -228,6 +228,17 @@ public sealed class SqlType
         _ => System.Convert.ToString(v, CultureInfo.InvariantCulture)
     };
 
+    /// <summary>Assignment to a column (INSERT/UPDATE): like CAST, but a value too long for the column is an error.</summary>
+    public object Assign(object v)
+    {
+        if (v != null && !IsMax && Length > 0)
+        {
+            int len = v is byte[] b ? b.Length : IsString ? (Str(v) ?? "").TrimEnd(' ').Length : 0;
+            if (len > Length) throw new SqlError(8152, "String or binary data would be truncated.");
+        }
+        return Convert(v);
+    }
+
     /// <summary>CAST(v AS t): returns the storage value, or throws SQL Server's conversion error.</summary>
     public object Convert(object v, int style = -1)
     {
