@@ -171,6 +171,11 @@ namespace Microsoft.SqlServer.Management.Smo
     {
     }
 
+    public class ExtendedStoredProcedure : ScriptSchemaObjectBase
+    {
+        internal override string LevelType { get { return "PROCEDURE"; } }
+    }
+
     public class UserDefinedAggregate : ModuleObject
     {
         internal override string LevelType { get { return "AGGREGATE"; } }
@@ -179,6 +184,16 @@ namespace Microsoft.SqlServer.Management.Smo
     public class Rule : ModuleObject
     {
         internal override string LevelType { get { return "RULE"; } }
+    }
+
+    /// <summary>
+    /// The name SMO gives a database's collection of rules (the editor names it in an alias).
+    /// </summary>
+    public class RuleCollection : SmoCollection<Rule>
+    {
+        internal RuleCollection(SqlSmoObject parent, DataTable rows) : base(parent, rows)
+        {
+        }
     }
 
     public class Default : ModuleObject

@@ -248,6 +248,11 @@ namespace ExtendedPropertiesEditor
         /// </summary>
         internal static object Sync = new object();
 
+        /// <summary>
+        /// The names under which the node classes take that same lock.
+        /// </summary>
+        internal static readonly object Lock = Sync, lockObj = Sync, threadLock = Sync, gg = Sync, DbLock = Sync, globalObject = Sync, objectDynamicExpand = Sync;
+
         public SqlConnection Connection { get { return sqlConnection; } set { sqlConnection = value; } }
 
         private void SetConnection()

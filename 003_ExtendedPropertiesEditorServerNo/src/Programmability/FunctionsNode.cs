@@ -1,9 +1,6 @@
 using System;
 using System.Threading;
 using System.Windows.Forms;
-using ExtendedPropertiesEditor.ServerNodes.Databases.Programmability.Functions.AggregateFunctions;
-using ExtendedPropertiesEditor.ServerNodes.Databases.Programmability.Functions.ScalarValuedFunctions;
-using ExtendedPropertiesEditor.ServerNodes.Databases.Programmability.Functions.TableValuedFunctions;
 using Microsoft.SqlServer.Management.Smo;
 
 namespace ExtendedPropertiesEditor.ServerNodes.Databases.Programmability

@@ -1,6 +1,7 @@
 using System.Threading;
 using System;
 using System.Windows.Forms;
+using ErrorLibrary;
 using Microsoft.SqlServer.Management.Smo;
 
 namespace ExtendedPropertiesEditor.ServerNodes.Databases.Tables

@@ -2,6 +2,7 @@ using System;
 using System.Linq;
 using System.Threading;
 using System.Windows.Forms;
+using ErrorLibrary;
 using Microsoft.SqlServer.Management.Smo;
 
 namespace ExtendedPropertiesEditor.ServerNodes.Databases.Tables

@@ -1,6 +1,7 @@
 using System;
 using System.Threading;
 using System.Windows.Forms;
+using ErrorLibrary;
 using ExtendedPropertiesEditor.ServerNodes.Databases.Tables;
 using Microsoft.SqlServer.Management.Smo;
 

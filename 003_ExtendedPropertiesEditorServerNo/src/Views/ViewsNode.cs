@@ -68,9 +68,9 @@ namespace ExtendedPropertiesEditor.ServerNodes.Databases.Views {
 
                                   ExtendedProperties.mainForm.Invoke(new MethodInvoker(EnableForm));
                               } catch (Exception ex) {
-                                  // Any exception, including one from the server query, is shown
+                                  // Any exception, including one from the server query, is logged
                                   // here; the tree is not re-enabled on this path.
-                                  ErrorLibrary.ShowError(ex);
+                                  ErrorLibrary.Error.dj(ex);
                               }
                           }
                       }).Start();

@@ -39,7 +39,7 @@ namespace ExtendedPropertiesEditor.ServerNodes {
                                           Nodes.Add(
                                               new DatabasesNode())));
                               } catch (Exception ex) {
-                                  ErrorLibrary.ShowError(ex);
+                                  ErrorLibrary.Error.dj(ex);
                               }
                           }
                       }).Start();

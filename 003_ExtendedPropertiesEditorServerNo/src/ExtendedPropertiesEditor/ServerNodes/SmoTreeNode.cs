@@ -8,20 +8,20 @@ namespace ExtendedPropertiesEditor.ServerNodes {
         /// <summary>
         /// Инициализирует новый экземпляр класса SmoTreeNode.
         /// </summary>
-        /// <param name="expandable">Является ли узлом с динамическим расширением.</param>
-        /// <param name="editable">Является ли узлом, для которого можно задавать свойства и комментарии.</param>
+        /// <param name="isParent">Является ли узлом с динамическим расширением.</param>
+        /// <param name="isExtendedPropertiesHost">Является ли узлом, для которого можно задавать свойства и комментарии.</param>
         /// <param name="name">Ключ узла.</param>
         /// <param name="text">Текст узла, который отображается пользователю.</param>
-        public SmoTreeNode(bool expandable, bool editable, string name, string text) {
+        public SmoTreeNode(bool isParent, bool isExtendedPropertiesHost, string name, string text) {
             // An empty child makes the tree show an expand marker before any children are loaded;
             // expansion later clears it. Invoke is used because nodes are constructed on worker
             // threads.
-            if (expandable) {
+            if (isParent) {
                 ExtendedProperties.mainForm.Invoke(
                     new MethodInvoker(() => Nodes.Add(string.Empty)));
             }
 
-            IsEditable = editable;
+            IsEditable = isExtendedPropertiesHost;
 
             // Name is set only for editable nodes, so non-editable nodes keep an empty key and
             // GetSmoName returns it.
