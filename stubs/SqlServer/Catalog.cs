@@ -45,7 +45,7 @@ public sealed class DbObject
         "U" => "USER_TABLE", "V" => "VIEW", "P" => "SQL_STORED_PROCEDURE", "FN" => "SQL_SCALAR_FUNCTION", "IF" => "SQL_INLINE_TABLE_VALUED_FUNCTION",
         "TF" => "SQL_TABLE_VALUED_FUNCTION", "TR" => "SQL_TRIGGER", "SN" => "SYNONYM", "PK" => "PRIMARY_KEY_CONSTRAINT", "UQ" => "UNIQUE_CONSTRAINT",
         "F" => "FOREIGN_KEY_CONSTRAINT", "C" => "CHECK_CONSTRAINT", "D" => "DEFAULT_CONSTRAINT", "S" => "SYSTEM_TABLE", "IT" => "INTERNAL_TABLE",
-        "SQ" => "SERVICE_QUEUE", "X" => "EXTENDED_STORED_PROCEDURE", "R" => "RULE", "AF" => "AGGREGATE_FUNCTION", _ => t
+        "SQ" => "SERVICE_QUEUE", "TT" => "TYPE_TABLE", "X" => "EXTENDED_STORED_PROCEDURE", "R" => "RULE", "AF" => "AGGREGATE_FUNCTION", _ => t
     };
     public bool IsModule => Type is "V" or "P" or "FN" or "IF" or "TF" or "TR";
     public bool IsTableLike => Type is "U" or "V" or "IF" or "TF";
@@ -63,13 +63,16 @@ public sealed class Principal
 
 public sealed class ExtProp { public byte Class; public int Major, Minor; public string Name; public object Value; }
 
+/// <summary>A user-defined type: an alias type (Base) or a table type (Table, its TT object that holds the columns).</summary>
+public sealed class UserType { public int Id; public string Name; public int SchemaId; public SqlType Base; public bool Nullable = true; public DbObject Table; }
+
 public sealed class Database
 {
     public int Id; public string Name; public DateTime Created = DateTime.Now; public bool System;
     public List<Schema> Schemas = new(); public List<DbObject> Objects = new(); public List<Principal> Principals = new();
-    public List<(int Role, int Member)> RoleMembers = new(); public List<ExtProp> ExtProps = new();
+    public List<(int Role, int Member)> RoleMembers = new(); public List<ExtProp> ExtProps = new(); public List<UserType> Types = new();
     public int Version; public bool GuestEnabled;
-    int nextSchema = 5, nextPrincipal = 5, nextObject;
+    int nextSchema = 5, nextPrincipal = 5, nextType = 257, nextObject;
     public Database(int id, string name)
     {
         Id = id; Name = name; nextObject = 245575913 + id * 1000003;
@@ -96,6 +99,7 @@ public sealed class Database
     }
     public int NewSchemaId() => nextSchema++;
     public int NewPrincipalId() => nextPrincipal++;
+    public int NewTypeId() => nextType++;
     public void Touch() => Version++;
 
     public Schema Schema(string name) => Schemas.FirstOrDefault(s => s.Name.Equals(name, StringComparison.OrdinalIgnoreCase));

@@ -60,6 +60,10 @@ public sealed class CatalogViews
     static object[] ObjRow(DbObject o) => R(o.Name, o.Id, null, o.SchemaId, o.ParentId, o.Type.PadRight(2), o.TypeDesc, o.Created, o.Modified, o.MsShipped, false, false);
     static object[] Cat(object[] a, params object[] b) => a.Concat(b).ToArray();
     const string COL = "object_id:int name:sysname column_id:int system_type_id:tinyint user_type_id:int max_length:smallint precision:tinyint scale:tinyint collation_name:sysname is_nullable:bit is_ansi_padded:bit is_rowguidcol:bit is_identity:bit is_computed:bit is_filestream:bit is_replicated:bit is_non_sql_subscribed:bit is_merge_published:bit is_dts_replicated:bit is_xml_document:bit xml_collection_id:int default_object_id:int rule_object_id:int is_sparse:bit is_column_set:bit";
+    const string TYPE = "name:sysname system_type_id:tinyint user_type_id:int schema_id:int principal_id:int max_length:smallint precision:tinyint scale:tinyint collation_name:sysname is_nullable:bit is_user_defined:bit is_assembly_type:bit default_object_id:int rule_object_id:int is_table_type:bit";
+    static object[] TypeRow(TypeInfo t) => R(t.Name, t.SystemTypeId, t.UserTypeId, 4, null, t.MaxLength, t.Precision, t.Scale, t.IsChar && t.Name != "xml" ? "SQL_Latin1_General_CP1_CI_AS" : null, t.Name != "sysname", false, t.UserTypeId is 128 or 129 or 130, 0, 0, false);
+    static object[] TypeRow(UserType u) => u.Table != null ? R(u.Name, 243, u.Id, u.SchemaId, null, -1, 0, 0, null, false, true, false, 0, 0, true)
+        : R(u.Name, u.Base.TI.SystemTypeId, u.Id, u.SchemaId, null, u.Base.MaxLength, u.Base.CatalogPrecision, u.Base.CatalogScale, u.Base.IsString && u.Base.Name != "xml" ? "SQL_Latin1_General_CP1_CI_AS" : null, u.Nullable, true, false, 0, 0, false);
     static object[] ColRow(int objId, ColumnDef c) => R(objId, c.Name, c.Id, c.Type.TI.SystemTypeId, c.Type.UserTypeId, c.Type.MaxLength, c.Type.CatalogPrecision, c.Type.CatalogScale, c.Collation,
         c.Nullable, c.Type.IsString || c.Type.IsBinary, c.RowGuid, c.Identity, c.Computed != null, false, false, false, false, false, false, 0, c.DefaultObjectId, 0, false, false);
 
@@ -68,21 +72,28 @@ public sealed class CatalogViews
     static int QueueId(int i) => 1003150619 + i * 32000114;
     static IEnumerable<DbObject> SystemObjects(Database d) => queues.Select((q, i) => new DbObject { Id = QueueId(i), Name = q, SchemaId = 1, Type = "SQ", MsShipped = true, Created = d.Created, Modified = d.Created });
     static IEnumerable<DbObject> Objects(Database d) => d.Objects.Where(o => o.ParentClass != 0).Concat(SystemObjects(d)).OrderBy(o => o.Id);
-    static readonly string[] contracts = { "DEFAULT", "http://schemas.microsoft.com/SQL/Notifications/PostEventNotification", "http://schemas.microsoft.com/SQL/Notifications/PostQueryNotification",
+    // Catalog rows that every database has; the extended-property procedures look their targets up here too.
+    internal static readonly string[] contracts = { "DEFAULT", "http://schemas.microsoft.com/SQL/Notifications/PostEventNotification", "http://schemas.microsoft.com/SQL/Notifications/PostQueryNotification",
         "http://schemas.microsoft.com/SQL/ServiceBroker/BrokerConfigurationNotice", "http://schemas.microsoft.com/SQL/ServiceBroker/ServiceDiagnostic", "http://schemas.microsoft.com/SQL/ServiceBroker/ServiceEcho" };
-    static readonly (string, string)[] messageTypes = {
+    internal static readonly (string, string)[] messageTypes = {
         ("DEFAULT", "N"), ("http://schemas.microsoft.com/SQL/Notifications/EventNotification", "X"), ("http://schemas.microsoft.com/SQL/Notifications/QueryNotification", "X"),
         ("http://schemas.microsoft.com/SQL/ServiceBroker/BrokerConfigurationNotice/MissingRemoteServiceBinding", "E"), ("http://schemas.microsoft.com/SQL/ServiceBroker/BrokerConfigurationNotice/MissingRoute", "E"),
         ("http://schemas.microsoft.com/SQL/ServiceBroker/DialogTimer", "E"), ("http://schemas.microsoft.com/SQL/ServiceBroker/EndDialog", "E"), ("http://schemas.microsoft.com/SQL/ServiceBroker/Error", "X"),
         ("http://schemas.microsoft.com/SQL/ServiceBroker/ServiceDiagnostic/Description", "X"), ("http://schemas.microsoft.com/SQL/ServiceBroker/ServiceDiagnostic/Query", "X"),
         ("http://schemas.microsoft.com/SQL/ServiceBroker/ServiceDiagnostic/Status", "X"), ("http://schemas.microsoft.com/SQL/ServiceBroker/ServiceEcho/Echo", "N") };
-    static readonly string[] services = { "http://schemas.microsoft.com/SQL/Notifications/EventNotificationService", "http://schemas.microsoft.com/SQL/Notifications/QueryNotificationService", "http://schemas.microsoft.com/SQL/ServiceBroker/ServiceBroker" };
+    internal static readonly (string name, int id)[] routes = { ("AutoCreatedLocal", 65536) };
+    internal static readonly (int id, int schema, string name)[] xmlCollections = { (1, 4, "sys") };
+    internal static readonly (string name, int id, string fullName)[] assemblies = { ("Microsoft.SqlServer.Types", 1, "Microsoft.SqlServer.Types, Version=10.0.0.0, Culture=neutral, PublicKeyToken=89845dcd8080cc91") };
+    /// <summary>The CLR types of the system assembly: type name, class, is_binary_ordered.</summary>
+    static readonly (string type, string cls, bool ordered)[] assemblyTypes = {
+        ("hierarchyid", "Microsoft.SqlServer.Types.SqlHierarchyId", true), ("geometry", "Microsoft.SqlServer.Types.SqlGeometry", false), ("geography", "Microsoft.SqlServer.Types.SqlGeography", false) };
+    internal static readonly string[] services = { "http://schemas.microsoft.com/SQL/Notifications/EventNotificationService", "http://schemas.microsoft.com/SQL/Notifications/QueryNotificationService", "http://schemas.microsoft.com/SQL/ServiceBroker/ServiceBroker" };
 
     static string ClassDesc(byte c) => c switch
     {
         0 => "DATABASE", 1 => "OBJECT_OR_COLUMN", 2 => "PARAMETER", 3 => "SCHEMA", 4 => "DATABASE_PRINCIPAL", 5 => "ASSEMBLY", 6 => "TYPE", 7 => "INDEX",
         10 => "XML_SCHEMA_COLLECTION", 15 => "MESSAGE_TYPE", 16 => "SERVICE_CONTRACT", 17 => "SERVICE", 18 => "REMOTE_SERVICE_BINDING", 19 => "ROUTE",
-        20 => "DATASPACE", 21 => "PARTITION_FUNCTION", 22 => "DATABASE_FILE", _ => "UNKNOWN"
+        20 => "DATASPACE", 21 => "PARTITION_FUNCTION", 22 => "DATABASE_FILE", 27 => "PLAN_GUIDE", _ => "UNKNOWN"
     };
     static string RefAction(byte a) => a switch { 1 => "CASCADE", 2 => "SET_NULL", 3 => "SET_DEFAULT", _ => "NO_ACTION" };
     static string RefRule(byte a) => a switch { 1 => "CASCADE", 2 => "SET NULL", 3 => "SET DEFAULT", _ => "NO ACTION" };
@@ -117,15 +128,17 @@ public sealed class CatalogViews
             d => d.Objects.Where(o => o.Type == "V").Select(o => Cat(ObjRow(o), false, false, false, false, false, false, false)));
         V("sys.procedures", OBJ + " is_auto_executed:bit is_execution_replicated:bit is_repl_serializable_subscription:bit skips_repl_constraints:bit",
             d => d.Objects.Where(o => o.Type == "P").Select(o => Cat(ObjRow(o), false, false, false, false)));
-        V("sys.columns", COL, d => d.Objects.Where(o => o.Type is "U" or "V" or "IF" or "TF").OrderBy(o => o.Id).SelectMany(o => o.Columns.Select(c => ColRow(o.Id, c))));
-        V("sys.all_columns", COL, d => d.Objects.Where(o => o.Type is "U" or "V" or "IF" or "TF").OrderBy(o => o.Id).SelectMany(o => o.Columns.Select(c => ColRow(o.Id, c)))
+        V("sys.columns", COL, d => d.Objects.Where(o => o.Type is "U" or "V" or "IF" or "TF" or "TT").OrderBy(o => o.Id).SelectMany(o => o.Columns.Select(c => ColRow(o.Id, c))));
+        V("sys.all_columns", COL, d => d.Objects.Where(o => o.Type is "U" or "V" or "IF" or "TF" or "TT").OrderBy(o => o.Id).SelectMany(o => o.Columns.Select(c => ColRow(o.Id, c)))
             .Concat(views.Values.SelectMany(v => v.Shape.Columns.Select((c, i) => ColRow(v.Id, new ColumnDef { Id = i + 1, Name = c.Name, Type = c.Type }))))) ;
         V("sys.identity_columns", COL + " seed_value:sql_variant increment_value:sql_variant last_value:sql_variant is_not_for_replication:bit",
             d => d.Objects.Where(o => o.Type == "U").SelectMany(o => o.Columns.Where(c => c.Identity).Select(c => Cat(ColRow(o.Id, c), c.Seed, c.Increment, c.LastIdentity, false))));
         V("sys.computed_columns", COL + " definition:nvarchar(max) uses_database_collation:bit is_persisted:bit",
             d => d.Objects.Where(o => o.Type == "U").SelectMany(o => o.Columns.Where(c => c.Computed != null).Select(c => Cat(ColRow(o.Id, c), c.Computed, true, c.Persisted))));
-        V("sys.types", "name:sysname system_type_id:tinyint user_type_id:int schema_id:int principal_id:int max_length:smallint precision:tinyint scale:tinyint collation_name:sysname is_nullable:bit is_user_defined:bit is_assembly_type:bit default_object_id:int rule_object_id:int is_table_type:bit",
-            d => SqlType.All.Select(t => R(t.Name, t.SystemTypeId, t.UserTypeId, 4, null, t.MaxLength, t.Precision, t.Scale, t.IsChar && t.Name != "xml" ? "SQL_Latin1_General_CP1_CI_AS" : null, t.Name != "sysname", false, t.UserTypeId is 128 or 129 or 130, 0, 0, false)));
+        V("sys.types", TYPE, d => SqlType.All.Select(TypeRow).Concat(d.Types.Select(TypeRow)));
+        V("sys.table_types", TYPE + " type_table_object_id:int", d => d.Types.Where(u => u.Table != null).Select(u => Cat(TypeRow(u), u.Table.Id)));
+        V("sys.assembly_types", TYPE + " assembly_id:int assembly_class:sysname is_binary_ordered:bit is_fixed_length:bit prog_id:nvarchar(40) assembly_qualified_name:nvarchar(4000)",
+            d => assemblyTypes.Select(a => Cat(TypeRow(SqlType.Info(a.type)), assemblies[0].id, a.cls, a.ordered, false, null, a.cls + ", " + assemblies[0].fullName)));
         V("sys.schemas", "name:sysname schema_id:int principal_id:int", d => d.Schemas.OrderBy(s => s.Id).Select(s => R(s.Name, s.Id, s.PrincipalId)));
         V("sys.indexes", "object_id:int name:sysname index_id:int type:tinyint type_desc:nvarchar(60) is_unique:bit data_space_id:int ignore_dup_key:bit is_primary_key:bit is_unique_constraint:bit fill_factor:tinyint is_padded:bit is_disabled:bit is_hypothetical:bit allow_row_locks:bit allow_page_locks:bit has_filter:bit filter_definition:nvarchar(max)",
             d => d.Objects.Where(o => o.Type == "U").OrderBy(o => o.Id).SelectMany(o =>
@@ -177,9 +190,9 @@ public sealed class CatalogViews
                 R(2, Guid(d, 2), 1, "LOG", 0, LogFile(d), @"C:\Program Files\Microsoft SQL Server\MSSQL10.MSSQLSERVER\MSSQL\DATA\" + LogFile(d) + ".ldf", 0, "ONLINE", 128, 268435456, 10, false, false, false, true, false) });
         V("sys.data_spaces", "name:sysname data_space_id:int type:char(2) type_desc:nvarchar(60) is_default:bit", d => new[] { R("PRIMARY", 1, "FG", "ROWS_FILEGROUP", true) });
         V("sys.filegroups", "name:sysname data_space_id:int type:char(2) type_desc:nvarchar(60) is_default:bit filegroup_guid:uniqueidentifier log_filegroup_id:int is_read_only:bit", d => new[] { R("PRIMARY", 1, "FG", "ROWS_FILEGROUP", true, null, null, false) });
-        V("sys.xml_schema_collections", "xml_collection_id:int schema_id:int principal_id:int name:sysname create_date:datetime modify_date:datetime", d => new[] { R(1, 4, null, "sys", d.Created, d.Created) });
+        V("sys.xml_schema_collections", "xml_collection_id:int schema_id:int principal_id:int name:sysname create_date:datetime modify_date:datetime", d => xmlCollections.Select(x => R(x.id, x.schema, null, x.name, d.Created, d.Created)));
         V("sys.assemblies", "name:sysname principal_id:int assembly_id:int clr_name:nvarchar(4000) permission_set:tinyint permission_set_desc:nvarchar(60) is_visible:bit create_date:datetime modify_date:datetime is_user_defined:bit",
-            d => new[] { R("Microsoft.SqlServer.Types", 4, 1, "microsoft.sqlserver.types, version=10.0.0.0, culture=neutral, publickeytoken=89845dcd8080cc91, processorarchitecture=msil", 3, "UNSAFE_ACCESS", true, d.Created, d.Created, false) });
+            d => assemblies.Select(a => R(a.name, 4, a.id, (a.fullName + ", processorArchitecture=MSIL").ToLowerInvariant(), 3, "UNSAFE_ACCESS", true, d.Created, d.Created, false)));
         V("sys.asymmetric_keys", "name:sysname principal_id:int asymmetric_key_id:int pvt_key_encryption_type:char(2) pvt_key_encryption_type_desc:nvarchar(60) thumbprint:varbinary(32) algorithm:char(2) algorithm_desc:nvarchar(60) key_length:int sid:varbinary(85) string_sid:nvarchar(128) public_key:varbinary(max) attested_by:nvarchar(260) provider_type:nvarchar(120) cryptographic_provider_guid:uniqueidentifier cryptographic_provider_algid:sql_variant", None);
         V("sys.certificates", "name:sysname certificate_id:int principal_id:int pvt_key_encryption_type:char(2) pvt_key_encryption_type_desc:nvarchar(60) is_active_for_begin_dialog:bit issuer_name:nvarchar(442) cert_serial_number:nvarchar(64) sid:varbinary(85) string_sid:nvarchar(128) subject:nvarchar(4000) expiry_date:datetime start_date:datetime thumbprint:varbinary(32) attested_by:nvarchar(260) pvt_key_last_backup_date:datetime", None);
         V("sys.symmetric_keys", "name:sysname principal_id:int symmetric_key_id:int key_length:int key_algorithm:char(2) algorithm_desc:nvarchar(60) create_date:datetime modify_date:datetime key_guid:uniqueidentifier key_thumbprint:varbinary(32) provider_type:nvarchar(60) cryptographic_provider_guid:uniqueidentifier cryptographic_provider_algid:sql_variant",
@@ -191,7 +204,8 @@ public sealed class CatalogViews
         V("sys.service_queues", OBJ + " max_readers:smallint activation_procedure:nvarchar(776) execute_as_principal_id:int is_activation_enabled:bit is_receive_enabled:bit is_enqueue_enabled:bit is_retention_enabled:bit",
             d => SystemObjects(d).Select(o => Cat(ObjRow(o), 0, null, null, false, true, true, false)));
         V("sys.routes", "name:sysname route_id:int principal_id:int remote_service_name:nvarchar(256) broker_instance:nvarchar(128) lifetime:datetime address:nvarchar(256) mirror_address:nvarchar(256)",
-            d => new[] { R("AutoCreatedLocal", 65536, 1, null, null, null, "LOCAL", null) });
+            d => routes.Select(r => R(r.name, r.id, 1, null, null, null, "LOCAL", null)));
+        V("sys.conversation_priorities", "priority_id:int name:sysname service_contract_id:int local_service_id:int remote_service_name:nvarchar(256) priority:tinyint", None);
         V("sys.remote_service_bindings", "name:sysname remote_service_binding_id:int principal_id:int remote_service_name:nvarchar(256) service_contract_id:int remote_principal_id:int is_anonymous_on:bit", None);
         V("sys.fulltext_catalogs", "fulltext_catalog_id:int name:sysname path:nvarchar(260) is_default:bit is_accent_sensitivity_on:bit data_space_id:int file_id:int principal_id:int is_importing:bit", None);
         V("sys.fulltext_stoplists", "stoplist_id:int name:sysname create_date:datetime modify_date:datetime principal_id:int", None);
@@ -237,7 +251,8 @@ public sealed class CatalogViews
             d => d.Objects.Where(o => o.Type == "V").OrderBy(o => o.Id).Select(o => R(d.Name, d.SchemaName(o.SchemaId), o.Name, o.Encrypted ? null : Trunc4000(o.Definition), "NONE", "NO")));
         V("INFORMATION_SCHEMA.COLUMNS", "TABLE_CATALOG:sysname TABLE_SCHEMA:sysname TABLE_NAME:sysname COLUMN_NAME:sysname ORDINAL_POSITION:int COLUMN_DEFAULT:nvarchar(4000) IS_NULLABLE:varchar(3) DATA_TYPE:nvarchar(128) CHARACTER_MAXIMUM_LENGTH:int CHARACTER_OCTET_LENGTH:int NUMERIC_PRECISION:tinyint NUMERIC_PRECISION_RADIX:smallint NUMERIC_SCALE:int DATETIME_PRECISION:smallint CHARACTER_SET_CATALOG:sysname CHARACTER_SET_SCHEMA:sysname CHARACTER_SET_NAME:sysname COLLATION_CATALOG:sysname COLLATION_SCHEMA:sysname COLLATION_NAME:sysname DOMAIN_CATALOG:sysname DOMAIN_SCHEMA:sysname DOMAIN_NAME:sysname",
             d => d.Objects.Where(o => o.Type is "U" or "V").OrderBy(o => o.Id).SelectMany(o => o.Columns.Select(c => R(d.Name, d.SchemaName(o.SchemaId), o.Name, c.Name, c.Id,
-                c.DefaultObjectId != 0 ? d.Obj(c.DefaultObjectId)?.Definition : null, c.Nullable ? "YES" : "NO").Concat(TypeInfoCols(c.Type)).Concat(new object[3]).ToArray())));
+                c.DefaultObjectId != 0 ? d.Obj(c.DefaultObjectId)?.Definition : null, c.Nullable ? "YES" : "NO").Concat(TypeInfoCols(c.Type))
+                .Concat(c.Type.Alias == null ? new object[3] : new object[] { d.Name, d.SchemaName(c.Type.Alias.SchemaId), c.Type.Alias.Name }).ToArray())));
         V("INFORMATION_SCHEMA.ROUTINES", "SPECIFIC_CATALOG:nvarchar(128) SPECIFIC_SCHEMA:nvarchar(128) SPECIFIC_NAME:sysname ROUTINE_CATALOG:nvarchar(128) ROUTINE_SCHEMA:nvarchar(128) ROUTINE_NAME:sysname ROUTINE_TYPE:nvarchar(20) MODULE_CATALOG:sysname MODULE_SCHEMA:sysname MODULE_NAME:sysname UDT_CATALOG:sysname UDT_SCHEMA:sysname UDT_NAME:sysname DATA_TYPE:sysname CHARACTER_MAXIMUM_LENGTH:int CHARACTER_OCTET_LENGTH:int COLLATION_CATALOG:sysname COLLATION_SCHEMA:sysname COLLATION_NAME:sysname CHARACTER_SET_CATALOG:sysname CHARACTER_SET_SCHEMA:sysname CHARACTER_SET_NAME:sysname NUMERIC_PRECISION:smallint NUMERIC_PRECISION_RADIX:smallint NUMERIC_SCALE:smallint DATETIME_PRECISION:smallint INTERVAL_TYPE:nvarchar(30) INTERVAL_PRECISION:smallint TYPE_UDT_CATALOG:sysname TYPE_UDT_SCHEMA:sysname TYPE_UDT_NAME:sysname SCOPE_CATALOG:sysname SCOPE_SCHEMA:sysname SCOPE_NAME:sysname MAXIMUM_CARDINALITY:bigint DTD_IDENTIFIER:sysname ROUTINE_BODY:nvarchar(30) ROUTINE_DEFINITION:nvarchar(4000) EXTERNAL_NAME:sysname EXTERNAL_LANGUAGE:nvarchar(30) PARAMETER_STYLE:nvarchar(30) IS_DETERMINISTIC:nvarchar(10) SQL_DATA_ACCESS:nvarchar(30) IS_NULL_CALL:nvarchar(10) SQL_PATH:sysname SCHEMA_LEVEL_ROUTINE:nvarchar(10) MAX_DYNAMIC_RESULT_SETS:smallint IS_USER_DEFINED_CAST:nvarchar(10) IS_IMPLICITLY_INVOCABLE:nvarchar(10) CREATED:datetime LAST_ALTERED:datetime",
             d => d.Objects.Where(o => o.Type is "P" or "FN" or "IF" or "TF").OrderBy(o => o.Id).Select(o =>
             {
@@ -274,7 +289,7 @@ public sealed class CatalogViews
             d => d.Objects.Where(o => o.Type == "C").OrderBy(o => o.Id).Select(o => R(d.Name, d.SchemaName(o.SchemaId), o.Name, o.Definition)));
     }
     static string Trunc4000(string s) => s == null || s.Length <= 4000 ? s : s.Substring(0, 4000);
-    static string DataFile(Database d) => d.Name switch { "master" => "master", "tempdb" => "tempdev", "model" => "modeldev", "msdb" => "MSDBData", _ => d.Name };
+    internal static string DataFile(Database d) => d.Name switch { "master" => "master", "tempdb" => "tempdev", "model" => "modeldev", "msdb" => "MSDBData", _ => d.Name };
     static string LogFile(Database d) => d.Name switch { "master" => "mastlog", "tempdb" => "templog", "model" => "modellog", "msdb" => "MSDBLog", _ => d.Name + "_log" };
     static Guid Guid(Database d, int n) => new(d.Id, (short)n, 0x4e1d, new byte[] { 0x9a, 0x3c, 0x11, 0x22, 0x33, 0x44, 0x55, (byte)d.Id });
     static int EventType(string e) => e switch { "INSERT" => 1, "UPDATE" => 2, "DELETE" => 3, "CREATE_TABLE" => 21, "ALTER_TABLE" => 22, "DROP_TABLE" => 23, _ => 0 };
@@ -474,9 +489,16 @@ public sealed class CatalogFunctions
     {
         if (id == null) return null;
         if (id == 256) return "sysname";
-        return SqlType.All.FirstOrDefault(t => t.UserTypeId == id)?.Name;
+        return SqlType.All.FirstOrDefault(t => t.UserTypeId == id)?.Name ?? db?.Types.FirstOrDefault(t => t.Id == id)?.Name;
     }
-    public object TypeId(Database db, string name) => name == null ? null : (long?)SqlType.Info(name)?.UserTypeId;
+    public object TypeId(Database db, string name)
+    {
+        if (name == null) return null;
+        var parts = Engine.SplitName(name);
+        if ((parts.Count == 1 || parts[^2].Equals("sys", StringComparison.OrdinalIgnoreCase)) && SqlType.Info(parts[^1]) is TypeInfo ti) return (long)ti.UserTypeId;
+        var s = parts.Count > 1 ? db?.Schema(parts[^2]) : null;
+        return (long?)db?.Types.FirstOrDefault(t => (parts.Count == 1 || t.SchemaId == s?.Id) && t.Name.Equals(parts[^1], StringComparison.OrdinalIgnoreCase))?.Id;
+    }
     public object IsMember(ExecContext c, Database db, string role)
     {
         if (role == null) return null;

@@ -89,7 +89,8 @@ public sealed partial class Engine
                 {
                     var db = c.Db; var sc = db.Schema(ds.Schema.BaseIdentifier.Value) ?? throw new SqlError(3701, $"Cannot drop the schema '{ds.Schema.BaseIdentifier.Value}', because it does not exist or you do not have permission.");
                     if (sc.Id < 5 || sc.Id >= 16384) throw new SqlError(15150, $"Cannot drop the schema '{sc.Name}'.");
-                    if (db.Objects.Any(o => o.SchemaId == sc.Id)) throw new SqlError(3729, $"Cannot drop schema '{sc.Name}' because it is being referenced by object '{db.Objects.First(o => o.SchemaId == sc.Id).Name}'.");
+                    string user = db.Objects.FirstOrDefault(o => o.SchemaId == sc.Id)?.Name ?? db.Types.FirstOrDefault(t => t.SchemaId == sc.Id)?.Name;
+                    if (user != null) throw new SqlError(3729, $"Cannot drop schema '{sc.Name}' because it is being referenced by object '{user}'.");
                     db.Schemas.Remove(sc); db.ExtProps.RemoveAll(p => p.Class == 3 && p.Major == sc.Id); db.Touch();
                     return true;
                 }
@@ -171,6 +172,8 @@ public sealed partial class Engine
                     return true;
                 }
             case DropObjectsStatement dos: DropObjects(c, dos); return true;
+            case CreateTypeUddtStatement or CreateTypeTableStatement: CreateType(c, (CreateTypeStatement)s); return true;
+            case DropTypeStatement dt: DropType(c, dt); return true;
             case CreateUserStatement cu:
                 {
                     var db = c.Db; string name = cu.Name.Value;
@@ -239,6 +242,43 @@ public sealed partial class Engine
         db.Touch();
     }
 
+    // ---------------- user-defined types ----------------
+    void CreateType(ExecContext c, CreateTypeStatement s)
+    {
+        var db = DbFor(c, s.Name); var sc = SchemaFor(c, db, s.Name); string name = s.Name.BaseIdentifier.Value;
+        if (db.Types.Any(t => t.SchemaId == sc.Id && t.Name.Equals(name, StringComparison.OrdinalIgnoreCase)))
+            throw new SqlError(219, $"The type '{sc.Name}.{name}' already exists, or you do not have permission to create it.");
+        var ut = new UserType { Name = name, SchemaId = sc.Id };
+        if (s is CreateTypeUddtStatement u) { ut.Base = SqlType.From(u.DataType); ut.Nullable = u.NullableConstraint?.Nullable ?? true; }
+        else
+        {
+            var def = ((CreateTypeTableStatement)s).Definition;
+            if (def.TableConstraints.Count > 0 || def.ColumnDefinitions.Any(cd => cd.DefaultConstraint != null || cd.Constraints.Any(k => k is not NullableConstraintDefinition)))
+                throw SqlError.NotSupported("constraints and defaults in table types");
+            var tt = new DbObject { SchemaId = sc.Id, Type = "TT", MsShipped = Booting };
+            tt.Id = db.NewObjectId(); tt.Name = $"TT_{name}_{Hex(tt.Id)}";
+            BuildColumns(c, db, tt, def, new List<DbObject>());
+            ut.Table = tt;
+            db.Objects.Add(tt);
+        }
+        ut.Id = db.NewTypeId();
+        db.Types.Add(ut);
+        db.Touch();
+    }
+
+    void DropType(ExecContext c, DropTypeStatement dt)
+    {
+        var db = DbFor(c, dt.Name); var sc = db.Schema(dt.Name.SchemaIdentifier?.Value ?? DefaultSchema(c, db)); string name = dt.Name.BaseIdentifier.Value;
+        var ut = db.Types.FirstOrDefault(t => t.SchemaId == sc?.Id && t.Name.Equals(name, StringComparison.OrdinalIgnoreCase))
+            ?? throw new SqlError(218, $"Could not find the type '{name}'. Either it does not exist or you do not have the necessary permission.");
+        var user = db.Objects.FirstOrDefault(o => o.Columns.Any(x => x.Type.Alias == ut) || o.Params.Any(p => p.Type.Alias == ut));
+        if (user != null) throw new SqlError(3732, $"Cannot drop type '{name}' because it is being referenced by object '{user.Name}'. There may be other objects that reference this type.");
+        db.Types.Remove(ut);
+        if (ut.Table != null) db.Objects.Remove(ut.Table);
+        db.ExtProps.RemoveAll(p => p.Class == 6 && p.Major == ut.Id);
+        db.Touch();
+    }
+
     // ---------------- tables ----------------
     public IEnumerable<DbObject> ConstraintsOf(Database db, DbObject t) =>
         t.Local ?? db.Objects.Where(o => o.ParentId == t.Id && o.Type is "PK" or "UQ" or "F" or "C" or "D");
@@ -298,6 +338,7 @@ public sealed partial class Engine
             col.Type = tr.TypeOf(cd.ComputedColumnExpression) ?? SqlType.Int;
         }
         else col.Type = SqlType.From(cd.DataType, n => AliasType(db, n));
+        if (col.Type.Alias != null) col.Nullable = col.Type.Alias.Nullable;
         if (cd.IdentityOptions != null)
         {
             if (!col.Type.IsInteger && col.Type.Name is not ("decimal" or "numeric")) throw new SqlError(2749, $"Identity column '{col.Name}' must be of data type int, bigint, smallint, tinyint, or decimal or numeric with a scale of 0, and constrained to be nonnullable.");

@@ -420,7 +420,15 @@ public sealed partial class Engine
         return p?.DefaultSchema ?? "dbo";
     }
 
-    public SqlType AliasType(Database db, string name) => null;
+    /// <summary>A user-defined alias type by name, as its base type marked with the alias; null when there is none.</summary>
+    public SqlType AliasType(Database db, string name)
+    {
+        var ut = db.Types.FirstOrDefault(t => t.Name.Equals(name, StringComparison.OrdinalIgnoreCase));
+        if (ut == null) return null;
+        if (ut.Table != null) throw SqlError.NotSupported($"the table type {name} as the type of a column, variable or parameter");
+        var b = ut.Base;
+        return new SqlType(b.Name, b.Length, b.Precision, b.Scale) { IsSysname = b.IsSysname, Alias = ut };
+    }
 
     public object ServerProperty(ExecContext c, string p) => p?.ToLowerInvariant() switch
     {

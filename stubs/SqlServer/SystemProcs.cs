@@ -120,6 +120,10 @@ public static class SystemProcs
     }
 
     // ---------------- extended properties ----------------
+    // The level types SQL Server 2008 documents for sp_addextendedproperty (PLAN GUIDE: class 27 of sys.extended_properties).
+    static readonly string[] level0Types = { "ASSEMBLY", "CONTRACT", "EVENT NOTIFICATION", "FILEGROUP", "MESSAGE TYPE", "PARTITION FUNCTION", "PARTITION SCHEME", "PLAN GUIDE", "REMOTE SERVICE BINDING", "ROUTE", "SCHEMA", "SERVICE", "USER", "TRIGGER", "TYPE" };
+    static readonly string[] level1Types = { "AGGREGATE", "DEFAULT", "FUNCTION", "LOGICAL FILE NAME", "PROCEDURE", "QUEUE", "RULE", "SYNONYM", "TABLE", "TYPE", "VIEW", "XML SCHEMA COLLECTION" };
+    static readonly string[] level2Types = { "COLUMN", "CONSTRAINT", "EVENT NOTIFICATION", "INDEX", "PARAMETER", "TRIGGER" };
     static readonly string[] level1Object = { "TABLE", "VIEW", "PROCEDURE", "FUNCTION", "SYNONYM", "DEFAULT", "RULE", "QUEUE", "AGGREGATE" };
     static bool TypeMatches(string level1, DbObject o) => level1 switch
     {
@@ -128,6 +132,25 @@ public static class SystemProcs
     };
     static string U(string s) => s?.Trim().ToUpperInvariant();
     static bool Match(string want, string have) => want == null || want.Equals(have, StringComparison.OrdinalIgnoreCase);
+    static readonly (int, string)[] none = Array.Empty<(int, string)>();
+
+    /// <summary>The class and the catalog's (id, name) rows of a level-0 type; none for kinds the database holds none of
+    /// (sys.event_notifications, sys.partition_functions, sys.partition_schemes, sys.plan_guides, sys.remote_service_bindings).</summary>
+    static (byte cls, IEnumerable<(int id, string name)> items) Level0(Database db, string t0) => t0 switch
+    {
+        "SCHEMA" => (3, db.Schemas.Select(s => (s.Id, s.Name))),
+        "USER" => (4, db.Principals.Select(p => (p.Id, p.Name))),
+        "TYPE" => (6, db.Types.Select(t => (t.Id, t.Name))),
+        "TRIGGER" => (1, db.Objects.Where(o => o.Type == "TR" && o.ParentClass == 0).Select(o => (o.Id, o.Name))),
+        "ASSEMBLY" => (5, CatalogViews.assemblies.Select(a => (a.id, a.name))),
+        "MESSAGE TYPE" => (15, CatalogViews.messageTypes.Select((m, i) => (i + 1, m.Item1))),
+        "CONTRACT" => (16, CatalogViews.contracts.Select((n, i) => (i + 1, n))),
+        "SERVICE" => (17, CatalogViews.services.Select((n, i) => (i + 1, n))),
+        "ROUTE" => (19, CatalogViews.routes.Select(r => (r.id, r.name))),
+        "FILEGROUP" => (20, new[] { (1, "PRIMARY") }),
+        "EVENT NOTIFICATION" => (1, none), "REMOTE SERVICE BINDING" => (18, none), "PARTITION SCHEME" => (20, none), "PARTITION FUNCTION" => (21, none), "PLAN GUIDE" => (27, none),
+        _ => (0, none)
+    };
 
     /// <summary>The objects a level specification names: (class, major, minor, objtype, objname). Null names match all.</summary>
     static List<(byte cls, int major, int minor, string type, string name)> Targets(Database db, string t0, string n0, string t1, string n1, string t2, string n2)
@@ -135,47 +158,43 @@ public static class SystemProcs
         var r = new List<(byte, int, int, string, string)>();
         t0 = U(t0); t1 = U(t1); t2 = U(t2);
         if (t0 == null) { if (t1 == null && t2 == null) r.Add((0, 0, 0, null, null)); return r; }
-        switch (t0)
+        var (cls, items) = Level0(db, t0);
+        foreach (var (id, name) in items.Where(x => Match(n0, x.name)).ToList())
         {
-            case "SCHEMA":
-                foreach (var s in db.Schemas.Where(s => Match(n0, s.Name)))
+            if (t1 == null) { if (t2 == null) r.Add((cls, id, 0, t0, name)); continue; }
+            if (t0 == "FILEGROUP")
+            {
+                string data = CatalogViews.DataFile(db);
+                if (t1 == "LOGICAL FILE NAME" && t2 == null && Match(n1, data)) r.Add((22, 1, 0, "LOGICAL FILE NAME", data));
+                continue;
+            }
+            // Level 1 lives in a schema; USER as level 0 (deprecated) names the schema of the user's name.
+            var s = t0 == "SCHEMA" ? db.Schema(id) : t0 == "USER" ? db.Schema(name) : null;
+            if (s == null) continue;
+            if (t1 == "TYPE")
+            {
+                if (t2 == null) foreach (var ut in db.Types.Where(x => x.SchemaId == s.Id && Match(n1, x.Name))) r.Add((6, ut.Id, 0, "TYPE", ut.Name));
+                continue;
+            }
+            if (t1 == "XML SCHEMA COLLECTION")
+            {
+                if (t2 == null) foreach (var x in CatalogViews.xmlCollections.Where(x => x.schema == s.Id && Match(n1, x.name))) r.Add((10, x.id, 0, t1, x.name));
+                continue;
+            }
+            if (!level1Object.Contains(t1)) continue;
+            foreach (var o in db.Objects.Where(o => o.SchemaId == s.Id && o.ParentClass != 0 && TypeMatches(t1, o) && Match(n1, o.Name)))
+            {
+                if (t2 == null) { r.Add((1, o.Id, 0, t1, o.Name)); continue; }
+                switch (t2)
                 {
-                    if (t1 == null) { if (t2 == null) r.Add((3, s.Id, 0, "SCHEMA", s.Name)); continue; }
-                    if (!level1Object.Contains(t1)) continue;
-                    foreach (var o in db.Objects.Where(o => o.SchemaId == s.Id && o.ParentClass != 0 && TypeMatches(t1, o) && Match(n1, o.Name)))
-                    {
-                        if (t2 == null) { r.Add((1, o.Id, 0, t1, o.Name)); continue; }
-                        switch (t2)
-                        {
-                            case "COLUMN": foreach (var c in o.Columns.Where(c => Match(n2, c.Name))) r.Add((1, o.Id, c.Id, "COLUMN", c.Name)); break;
-                            case "CONSTRAINT": foreach (var k in db.Objects.Where(k => k.ParentId == o.Id && k.Type is "PK" or "UQ" or "F" or "C" or "D" && Match(n2, k.Name))) r.Add((1, k.Id, 0, "CONSTRAINT", k.Name)); break;
-                            case "INDEX": foreach (var ix in o.Indexes.Where(i => i.Name != null && Match(n2, i.Name))) r.Add((7, o.Id, ix.Id, "INDEX", ix.Name)); break;
-                            case "TRIGGER": foreach (var tr in db.Objects.Where(k => k.ParentId == o.Id && k.Type == "TR" && Match(n2, k.Name))) r.Add((1, tr.Id, 0, "TRIGGER", tr.Name)); break;
-                            case "PARAMETER": foreach (var p in o.Params.Where(p => p.Id > 0 && Match(n2, p.Name))) r.Add((2, o.Id, p.Id, "PARAMETER", p.Name)); break;
-                        }
-                    }
+                    case "COLUMN": foreach (var c in o.Columns.Where(c => Match(n2, c.Name))) r.Add((1, o.Id, c.Id, "COLUMN", c.Name)); break;
+                    case "CONSTRAINT": foreach (var k in db.Objects.Where(k => k.ParentId == o.Id && k.Type is "PK" or "UQ" or "F" or "C" or "D" && Match(n2, k.Name))) r.Add((1, k.Id, 0, "CONSTRAINT", k.Name)); break;
+                    case "INDEX": foreach (var ix in o.Indexes.Where(i => i.Name != null && Match(n2, i.Name))) r.Add((7, o.Id, ix.Id, "INDEX", ix.Name)); break;
+                    case "TRIGGER": foreach (var tr in db.Objects.Where(k => k.ParentId == o.Id && k.Type == "TR" && Match(n2, k.Name))) r.Add((1, tr.Id, 0, "TRIGGER", tr.Name)); break;
+                    case "PARAMETER": foreach (var p in o.Params.Where(p => p.Id > 0 && Match(n2, p.Name))) r.Add((2, o.Id, p.Id, "PARAMETER", p.Name)); break;
+                    // EVENT NOTIFICATION (on a queue): the database holds none.
                 }
-                break;
-            case "USER": // database users and roles
-                if (t1 == null) foreach (var p in db.Principals.Where(p => Match(n0, p.Name))) r.Add((4, p.Id, 0, "USER", p.Name));
-                break;
-            case "TRIGGER":
-                if (t1 == null) foreach (var tr in db.Objects.Where(o => o.Type == "TR" && o.ParentClass == 0 && Match(n0, o.Name))) r.Add((1, tr.Id, 0, "TRIGGER", tr.Name));
-                break;
-            case "FILEGROUP":
-                if (Match(n0, "PRIMARY"))
-                {
-                    if (t1 == null) r.Add((20, 1, 0, "FILEGROUP", "PRIMARY"));
-                    else if (t1 == "LOGICAL FILE NAME" && t2 == null)
-                    {
-                        string data = db.Name switch { "master" => "master", "tempdb" => "tempdev", "model" => "modeldev", "msdb" => "MSDBData", _ => db.Name };
-                        if (Match(n1, data)) r.Add((22, 1, 0, "LOGICAL FILE NAME", data));
-                    }
-                }
-                break;
-            case "ASSEMBLY":
-                if (t1 == null && Match(n0, "Microsoft.SqlServer.Types")) r.Add((5, 1, 0, "ASSEMBLY", "Microsoft.SqlServer.Types"));
-                break;
+            }
         }
         return r;
     }
@@ -194,6 +213,8 @@ public static class SystemProcs
         bool badLevels = (t0 != null && n0 == null) || (t1 != null && (t0 == null || n1 == null)) || (t2 != null && (t1 == null || n2 == null));
         string display = string.Join(".", new[] { n0, n1, n2 }.Where(x => x != null));
         if (display.Length == 0) display = db.Name;
+        bool Known(string t, string[] list) => t == null || list.Contains(U(t));
+        if (!Known(t0, level0Types) || !Known(t1, level1Types) || !Known(t2, level2Types)) throw new SqlError(15600, $"An invalid parameter or option was specified for procedure '{proc}'.");
         var targets = badLevels ? new() : Targets(db, t0, n0, t1, n1, t2, n2);
         if (targets.Count != 1) throw new SqlError(15135, $"Object is invalid. Extended properties are not permitted on '{display}', or the object does not exist.");
         var (cls, major, minor, _, _) = targets[0];

@@ -74,6 +74,7 @@ public sealed class SqlType
         if (Name is "datetime2" or "time" && length == 0 && scale == 0) Scale = 7;
     }
     public bool IsSysname;
+    public UserType Alias;   // declared with a user-defined alias type
     public static readonly SqlType Int = new("int"), BigInt = new("bigint"), Bit = new("bit"), Float = new("float"), DateTime = new("datetime"),
         NVarChar4000 = new("nvarchar", 4000), NVarCharMax = new("nvarchar", -1), SysName = new("sysname"), Variant = new("sql_variant"),
         VarBinaryMax = new("varbinary", -1), SmallInt = new("smallint"), TinyInt = new("tinyint");
@@ -101,7 +102,7 @@ public sealed class SqlType
     }
     public byte CatalogPrecision => Name is "decimal" or "numeric" ? Precision : TI.Precision;
     public byte CatalogScale => Name is "decimal" or "numeric" or "datetime2" or "time" or "datetimeoffset" ? Scale : TI.Scale;
-    public int UserTypeId => IsSysname ? 256 : TI.UserTypeId;
+    public int UserTypeId => Alias?.Id ?? (IsSysname ? 256 : TI.UserTypeId);
     public string TypeName => IsSysname ? "sysname" : Name;
 
     /// <summary>Declaration text, as SQL Server prints it (nvarchar(50), decimal(18,2), varchar(max)).</summary>
