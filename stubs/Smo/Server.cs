@@ -170,7 +170,7 @@ namespace Microsoft.SqlServer.Management.Smo
 
         public SmoCollection<UserDefinedType> UserDefinedTypes
         {
-            get { return Collect<UserDefinedType>("SELECT user_type_id AS id, name, SCHEMA_NAME(schema_id) AS [schema] FROM sys.assembly_types"); }
+            get { return Collect<UserDefinedType>("SELECT user_type_id AS id, name, SCHEMA_NAME(schema_id) AS [schema] FROM sys.assembly_types WHERE is_user_defined = 1"); }
         }
 
         public SmoCollection<XmlSchemaCollection> XmlSchemaCollections
