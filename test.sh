@@ -18,3 +18,4 @@ done
 
 runner="$HOME/.nuget/packages/xunit.runner.console/2.9.3/tools/net48/xunit.console.exe"
 xvfb-run -a mono "$runner" tests/SqlDoc.Tests/bin/Debug/net48/SqlDoc.Tests.dll -noshadow
+mono "$runner" tests/DocumenterHtml.Tests/bin/Debug/net48/DocumenterHtml.Tests.dll -noshadow

@@ -224,7 +224,7 @@ Partial Public Class DatabaseQueries
 
             ' The document is stored under abo.DbName in the store directory, and the result of
             ' PathConcat is returned.
-            Return DocumenterHelper.PathConcat(abo.DbName, xe_Database, abo.StoreDirectory.FullName)
+            Return DocumenterHelper.PathConcat(abo.DbName, xe_Database, abo.StoreDirectory.FullName, "Database.xml")
 
         Catch ex As Exception
             ' Sets the shared error flag before logging, so callers can tell the page failed even
@@ -233,7 +233,7 @@ Partial Public Class DatabaseQueries
             ErrorLogger.Log(New SqlDocException("todo:what data was being accessed when the error happened", "todo: issue searching for the recent data to build the Table.xml page.", ex))
             ' The error page is saved under the same database name, so this database still gets an
             ' output page.
-            Return DocumenterHelper.PathConcat(abo.DbName, DocumenterHelper.ReturnErrorPage("Database.xml"), abo.StoreDirectory.FullName)
+            Return DocumenterHelper.PathConcat(abo.DbName, DocumenterHelper.ReturnErrorPage("Database.xml"), abo.StoreDirectory.FullName, "Database.xml")
 
         End Try
 

@@ -42,9 +42,7 @@ Partial Public Class DatabaseQueries
 			If _firstNode Is Nothing Then Return Nothing
 			
 			Dim nShorNo As String = EncodedStrings.Decode(-421631809)
-			' The third argument is left out, so this call uses ProcessQuery's default query type.
-			' The later calls pass SimpleQuery explicitly.
-			Dim _resultSet As Dictionary(Of Integer, ResultSet) = ProcessQuery(nShorNo, _firstNode, , Documenter.DbName)
+			Dim _resultSet As Dictionary(Of Integer, ResultSet) = ProcessQuery(nShorNo, _firstNode, QueryType.SimpleQuery, Documenter.DbName)
 			' First throws if the query returned no result sets. The outer Catch then turns that
 			' into the error page.
 			Dim pair As KeyValuePair(Of Integer, ResultSet) = _resultSet.First
@@ -52,8 +50,8 @@ Partial Public Class DatabaseQueries
 			
 			' The result is a dictionary held through an IEnumerable variable. Enumerating it
 			' again in each table below reuses the same rows and does not run the query again.
-			Dim _file As IEnumerable(Of KeyValuePair(Of Integer, ResultSet)) = ProcessQuery(EncodedStrings.Decode(-421631835), _firstNode, , Documenter.DbName)
-			Dim _filegroupQuery As Dictionary(Of Integer, ResultSet) = ProcessQuery(EncodedStrings.Decode(-421631927), _firstNode, , Documenter.DbName)
+			Dim _file As IEnumerable(Of KeyValuePair(Of Integer, ResultSet)) = ProcessQuery(EncodedStrings.Decode(-421631835), _firstNode, QueryType.SimpleQuery, Documenter.DbName)
+			Dim _filegroupQuery As Dictionary(Of Integer, ResultSet) = ProcessQuery(EncodedStrings.Decode(-421631927), _firstNode, QueryType.SimpleQuery, Documenter.DbName)
 			Dim fileGroupType As String = String.Empty
 			' A filegroup query with no result sets is allowed and leaves the type empty, rather
 			' than throwing on First.

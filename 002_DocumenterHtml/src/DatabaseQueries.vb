@@ -4,13 +4,15 @@ Partial Public Class DatabaseQueries
 
     Public Sub New(ByRef doc As DocumenterHtml)
         newdoc = doc
+        documenter = doc
+        abo = doc
     End Sub
 
     Public Function General() As String
         If newdoc.FormattedServerVersion() = SqlTools.SqlServerVersion.v2000 Then
-            Return GetGeneralAndPerformance_2000()
+            Return buildDatabaseXml()
         ElseIf newdoc.FormattedServerVersion() = SqlTools.SqlServerVersion.v2005 Then
-            Return GetGeneralAndPerformance_2005()
+            Return GetDatabasesByFileSize()
         End If
         ' Any version other than 2000 or 2005 yields Nothing, so callers must check before using
         ' it.

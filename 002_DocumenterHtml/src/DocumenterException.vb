@@ -4,7 +4,7 @@
 Public Class DocumenterException
     Inherits Exception
 
-    Public Sub New(ByVal caption As String, ByVal message As String, ByRef innerexception As Exception)
+    Public Sub New(ByVal caption As String, ByVal message As String, Optional ByRef innerexception As Exception = Nothing)
         MyBase.New(message, innerexception)
 
         Me.Caption = caption

@@ -100,7 +100,7 @@ Partial Public Class DocumenterHtml
             Dim ids_To_Process As List(Of String) = QueriesProxy.GetSelectedObjectIds(DocumentedTypes.Assembly.ToString())
             ' The selection lookup and the query receive the same type string; their keys are
             ' matched by the join below.
-            Dim result = dbAssembly.ProcessQuery(DocumentedTypes.Assembly.ToString(), qs, QueryType.DdlDetails, DbName)
+            Dim result = dbAssembly.ProcessQuery(DocumentedTypes.Assembly.ToString(), qs, QueryType.DdlDetails, DbName, Nothing)
             ' Same inner join as in AsymmetricKeys; only selected assemblies are documented,
             ' in result order.
             Dim sorted = From row In result Join id As String In ids_To_Process On row.Key Equals id _
@@ -202,7 +202,7 @@ Partial Public Class DocumenterHtml
             End If
             ' Runs the query before reading the selection; the join below is still deferred
             ' until AddResult2 enumerates it.
-            Dim resultD = d.ProcessQuery(Strings.databaseDDLTrigger, qsD, QueryType.DdlDetails, DbName)
+            Dim resultD = d.ProcessQuery(Strings.databaseDDLTrigger, qsD, QueryType.DdlDetails, DbName, Nothing)
 
             ' make the output header
 
@@ -252,7 +252,7 @@ Partial Public Class DocumenterHtml
             End If
             ' make the output header
             Dim ids_To_Process As List(Of String) = QueriesProxy.GetSelectedObjectIds(Strings.Rule)
-            Dim result = d.ProcessQuery(Strings.Rule, qs, QueryType.DdlDetails, DbName)
+            Dim result = d.ProcessQuery(Strings.Rule, qs, QueryType.DdlDetails, DbName, Nothing)
             ' Same inner join as in AsymmetricKeys; only selected rules are kept.
             Dim sorted = From row In result Join id In ids_To_Process On row.Key Equals id _
                      Select row

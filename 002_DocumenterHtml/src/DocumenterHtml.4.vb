@@ -50,7 +50,7 @@ Partial Public Class DocumenterHtml
             output.Add(description)
             ' dbusers is a deferred query, so passing it twice runs the join again each time it is
             ' enumerated.
-            output.Add(ProcessItems(dbusers.Select(AddressOf AddUsers), dbusers))
+            output.Add(ProcessItems(dbusers.Select(AddressOf AddResultSet), dbusers))
             Return output
 
         Catch ex As Exception
@@ -90,7 +90,7 @@ Partial Public Class DocumenterHtml
                 XmlCollectionDocumentation)
             description.Add(documentation)
             output.Add(description)
-            output.Add(ProcessItems(dbitems.Select(AddressOf AddXmlCollection), dbitems))
+            output.Add(ProcessItems(dbitems.Select(AddressOf AddResultSet), dbitems))
             Return output
 
         Catch ex As Exception
@@ -131,7 +131,7 @@ Partial Public Class DocumenterHtml
                     ProcessItems(dbitems.Select(
                     Function(x) New XElement(entry,
                     New XElement(headline, x.Key),
-                    ProcessItems(views.ProcessItem(x.Value, docQueries).Select(AddressOf AddView), views.ProcessItem(x.Value, docQueries)))), dbitems))
+                    ProcessItems(views.ProcessItem(x.Value, docQueries).Select(AddressOf AddResultSet), views.ProcessItem(x.Value, docQueries)))), dbitems))
             Return output
 
         Catch ex As Exception
@@ -166,7 +166,7 @@ Partial Public Class DocumenterHtml
                 CertificateDocumentation)
             description.Add(documentation)
             output.Add(description)
-            output.Add(ProcessItems(dbitems.Select(AddressOf AddCertificate), dbitems))
+            output.Add(ProcessItems(dbitems.Select(AddressOf AddResultSet), dbitems))
             Return output
 
         Catch ex As Exception

@@ -275,7 +275,7 @@ Partial Public Class DocumenterHtml
                                   </Object>
                               </Objects>
                           </Schemas>
-            Dim SchemaPath As String = Path.Combine(CacheSchemaPath.FullName, XSchemaFileName)
+            Dim SchemaPath As String = Path.Combine(StoreDirectory.FullName, XSchemaFileName)
             If Not System.IO.Directory.Exists(System.IO.Path.GetDirectoryName(SchemaPath)) Then
                 System.IO.Directory.CreateDirectory(System.IO.Path.GetDirectoryName(SchemaPath))
             End If

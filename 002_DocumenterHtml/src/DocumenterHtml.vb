@@ -105,7 +105,7 @@ Partial Public Class DocumenterHtml
             ItemGroupEl.Add(
                 New XElement(IgElname,
                               New XAttribute(DirectoryAttrname, ""),
-                              New XAttribute(RelativeAttrName, GetMainPagePath()),
+                              New XAttribute(RelativeAttrName, CreateDocSchema()),
                               String.Empty
                                  )
             )
@@ -157,8 +157,8 @@ Partial Public Class DocumenterHtml
             ' Document relies on this assignment before it creates the directory and saves
             ' Index.xml.
             StoreDirectory = New DirectoryInfo(MainDirInfoGetter().FullName)
-            Dim serverDetails As XElement = GetServerDetails()
-            ' Stays Nothing when GetServerDetails returns Nothing. Adding Nothing to an
+            Dim serverDetails As XElement = GetServerInstanceElement()
+            ' Stays Nothing when GetServerInstanceElement returns Nothing. Adding Nothing to an
             ' XElement is ignored, so the server section is simply left out.
             Dim serverSection As XElement = Nothing
             If serverDetails IsNot Nothing Then
@@ -265,35 +265,35 @@ Partial Public Class DocumenterHtml
         dbEl.Add(childEl)
         childEl = New XElement(ItemsElname)
         childEl.Add(DocumentDatabaseGeneral())
-        childEl.Add(DocumentSection02())
-        childEl.Add(DocumentSection03())
-        childEl.Add(DocumentSection04())
-        childEl.Add(DocumentSection05())
+        childEl.Add(Assembly())
+        childEl.Add(AsymmetricKeys())
+        childEl.Add(ProcessCrtCert())
+        childEl.Add(ServiceBrokerContracts())
         childEl.Add(DocumentDatatypes())
-        childEl.Add(DocumentSection07())
+        childEl.Add(Triggers())
         childEl.Add(DocumentDefaults())
-        childEl.Add(DocumentSection09())
-        childEl.Add(DocumentSection10())
-        childEl.Add(DocumentSection11())
-        childEl.Add(DocumentSection12())
-        childEl.Add(DocumentSection13())
-        childEl.Add(DocumentSection14())
-        childEl.Add(DocumentSection15())
-        childEl.Add(DocumentSection16())
-        childEl.Add(DocumentSection17())
-        childEl.Add(DocumentSection18())
-        childEl.Add(DocumentSection19())
-        childEl.Add(DocumentSection20())
-        childEl.Add(DocumentSection21())
-        childEl.Add(DocumentSection22())
-        childEl.Add(DocumentSection23())
-        childEl.Add(DocumentSection24())
-        childEl.Add(DocumentSection25())
-        childEl.Add(DocumentSection26())
-        childEl.Add(DocumentSection27())
-        childEl.Add(DocumentSection28())
-        childEl.Add(DocumentSection29())
-        childEl.Add(DocumentSection30())
+        childEl.Add(CreateDocHost_EventNotifications())
+        childEl.Add(DatabaseOptionsFullText())
+        childEl.Add(DatabaseOptionsStoplists())
+        childEl.Add(Functions())
+        childEl.Add(CreateDocHost_MessageTypes())
+        childEl.Add(PartitionFunctions())
+        childEl.Add(PartitionSchemes())
+        childEl.Add(Procedures())
+        childEl.Add(Queues())
+        childEl.Add(CreateDocHost_Services())
+        childEl.Add(DatabaseRoles())
+        childEl.Add(CreateDocHost_Routes())
+        childEl.Add(Rules())
+        childEl.Add(XmlSchemas())
+        childEl.Add(CreateDocHost_Services_BrokerServices())
+        childEl.Add(SymmetricKeys())
+        childEl.Add(Synonyms())
+        childEl.Add(RenderTables())
+        childEl.Add(CreateDocHost_Triggers())
+        childEl.Add(ProcessCrtUser())
+        childEl.Add(ProcessCrtView())
+        childEl.Add(ProcessCrtXmlColl())
         dbEl.Add(childEl)
         Return dbEl
     End Function

@@ -195,7 +195,7 @@ Public Class MessageTypes
             ' check is quadratic, which only matters for many languages per message.
             For Each lan In l
                 Dim t As New List(Of String)
-                For Each a In lan
+                For Each a As String In lan
                     t.Add(a)
                 Next
 

@@ -271,7 +271,7 @@ Public Class PartitionSchemes
                                                                ' Details writes the detail file as a side effect
                                                                ' and returns the relative link used as this
                                                                ' anchor's target.
-                                                               anchor.Add(t.oi(href, Details(p, Queries)))
+                                                               anchor.Add(New XAttribute(href, Details(p, Queries)))
                                                                anchor.Add(ProcessColumn(n.nk(-421641816), p).GetValue())
                                                                .Add(anchor)
                                                            End With

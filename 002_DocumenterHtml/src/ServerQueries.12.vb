@@ -20,8 +20,8 @@ Partial Public Class ServerQueries
 			trNames = New XElement("tr")
 			' The header order must match the cell order below, or values land under the wrong
 			' heading.
-			creatorHeader = New XElement("th", ProcessHeader("Operators", "JobCreator", Queries))
-			operatorHeader = New XElement("th", ProcessHeader("Operators", "JobOperator", Queries))
+			creatorHeader = New XElement("th", GetHeaderStringFromXML("Operators", "JobCreator", Queries))
+			operatorHeader = New XElement("th", GetHeaderStringFromXML("Operators", "JobOperator", Queries))
 			trNames.Add(creatorHeader)
 			trNames.Add(operatorHeader)
 			table.Add(trNames)

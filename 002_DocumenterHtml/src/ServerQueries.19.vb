@@ -39,7 +39,7 @@ Partial Public Class ServerQueries
         name = String.Empty
         name = ResultSetColumn.GetValue(ProcessColumn("parentName", result))
         linkObject = ResultSetColumn.GetValue(ProcessColumn("parentName", result))
-        isObject = _Documenter.QueriesProxy.ObjectSelector.CheckIfDocumentObject(linkObject, 0)
+        isObject = _Documenter.QueriesProxy.ObjectSelector.CheckIfDocumentObject(linkObject, 0, String.Empty)
         count = _Documenter.QueriesProxy.ObjectSelector.GetObjectIdCount(linkObject, ObjectSelectorComponent.DocumentedTypes.Server,
                                                                          ResultSetColumn.GetValue(ProcessColumn("parentId", result)))
         ' The name becomes a link only when the selector recognizes it as a documented object and

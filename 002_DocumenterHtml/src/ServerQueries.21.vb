@@ -86,7 +86,7 @@ Partial Public Class ServerQueries
         Dim _width As XName = ns.GetName(Resources.Html.Attributes.Width_150)
         Dim _details As XName = ns.GetName(Resources.Html.Attributes.Width_75)
         Try
-            Dim results As Dictionary(Of Integer, ResultSet) = ProcessQuery(Resources.Sql.sb, r, QueryType.ActionOne)
+            Dim results As Dictionary(Of Integer, ResultSet) = ProcessQuery(Resources.Sql.sb, r, QueryType.ActionOne, _Documenter.DbName, Nothing)
             Dim table As New XElement(_table)
             With table
                 .Add(New XElement(_colgroup, _
@@ -167,7 +167,7 @@ Partial Public Class ServerQueries
             Dim ids As List(Of String) = _Documenter.QueriesProxy. _
                                             GetSelectedObjectIds(Resources.Sql.aa)
             Dim _Rs As IEnumerable(Of KeyValuePair(Of Integer, ResultSet)) = _
-                                                ProcessQuery(Resources.Sql.aa, q)
+                                                ProcessQuery(Resources.Sql.aa, q, QueryType.SimpleQuery, _Documenter.DbName, Nothing)
             ' Only result sets whose p value appears in the selected ids are kept. A duplicate id
             ' repeats the matching result set once per duplicate.
             _Rs = From res In _Rs Join objectId In ids On GetValue(ProcessColumn(Resources.Sql.p, res)) _

@@ -192,7 +192,7 @@ Partial Public Class ServerQueries
             queryout = ProcessQuery("sp_fncns", queries, QueryType.NormalDocumentation, "fncns", Nothing)
 
             'Filter out selected results
-            queryout = (From query In queryout Join selected In selectedfiles On CType(query.Value.GetValue("Name").Value, String) Equals selected Select query).AsEnumerable
+            queryout = (From query In queryout Join selected In selectedfiles On CType(query.Value.GetColumnByName("Name").Value, String) Equals selected Select query).AsEnumerable
 
             ' Only the selected functions reach the summary table. When none match, the table is
             ' replaced by a NoFunctions element.

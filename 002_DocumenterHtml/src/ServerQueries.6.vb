@@ -13,8 +13,8 @@ Partial Public Class ServerQueries
         Dim res As String
         Try
             ' Both queries run again on every call, so they run once for each role documented.
-            Dim dbUsers As Dictionary(Of Integer, ResultSet) = ProcessQuery(KEY_SERVER_PRINCIPLES, r)
-            Dim dbLevelRoles As Dictionary(Of Integer, ResultSet) = ProcessQuery(KEY_SERVER_PERMISSIONS, r)
+            Dim dbUsers As Dictionary(Of Integer, ResultSet) = ProcessQuery(KEY_SERVER_PRINCIPLES, r, QueryType.SimpleQuery, _Documenter.DbName, Nothing)
+            Dim dbLevelRoles As Dictionary(Of Integer, ResultSet) = ProcessQuery(KEY_SERVER_PERMISSIONS, r, QueryType.SimpleQuery, _Documenter.DbName, Nothing)
 
             ' The stylesheet, image and script paths start with "..\" because this page sits one
             ' folder below LevelsBase.
@@ -105,12 +105,12 @@ Partial Public Class ServerQueries
 
             Dim selects As List(Of String) = _Documenter.QueriesProxy.GetSelectedObjectIds(KEY_LINKED_SERVERS)
 
-            Dim dbLinkedServers As IEnumerable(Of KeyValuePair(Of Integer, ResultSet)) = ProcessQuery("LinkedServers", q)
+            Dim dbLinkedServers As IEnumerable(Of KeyValuePair(Of Integer, ResultSet)) = ProcessQuery("LinkedServers", q, QueryType.SimpleQuery, _Documenter.DbName, Nothing)
 
             ' Keeps only rows whose first column, prefixed with KEY_LINKED_SERVERS and Delimiter,
             ' equals a selected id. An empty selection still writes a page with no servers. A
             ' duplicate id in selects repeats its row.
-            dbLinkedServers = From de As KeyValuePair(Of Integer, ResultSet) In dbLinkedServers Join key As String In selects On KEY_LINKED_SERVERS & Delimiter & ResultSetColumn.GetValue(de.Value(0)) Equals key Select de
+            dbLinkedServers = From de As KeyValuePair(Of Integer, ResultSet) In dbLinkedServers Join key As String In selects On KEY_LINKED_SERVERS & Delimiter & ResultSetColumn.GetValue(de.Value.ResultSetColumns(0)) Equals key Select de
 
             ' The stylesheet path has no "..\" because this page sits directly in LevelsBase.
             r = <Results>

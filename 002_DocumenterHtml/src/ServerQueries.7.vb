@@ -20,10 +20,10 @@ Partial Public Class ServerQueries
             metaList.Add(agent_jobs_delete_level) : metaList.Add(agent_jobs_owner_sid) : metaList.Add(agent_jobs_description)
             metaList.Add(agent_jobs_category_id)
             'Construct Properties Here
-            Dim properties As List(Of XElement) = BuildMetaData((From m In agent_jobs_header Where m.Value.Columns(1).Value = ProcessColumn(agent_jobs_job_id, a) Select m).ToList,
+            Dim properties As List(Of XElement) = BuildMetaData((From m In agent_jobs_header Where m.Value.ResultSetColumns(1).Value = ProcessColumn(agent_jobs_job_id, a).GetValue Select m).ToList,
                                                                 metaList, agent_jobs_properties_title)
             'Construct Revision Table
-            Dim rTable As List(Of XElement) = BuildRevisionTable((From m In agent_jobs Where m.Value.Columns(1).Value = ProcessColumn(agent_jobs_job_id, a) Select m).ToList,
+            Dim rTable As List(Of XElement) = BuildRevisionTable((From m In agent_jobs Where m.Value.ResultSetColumns(1).Value = ProcessColumn(agent_jobs_job_id, a).GetValue Select m).ToList,
                                                                  agent_jobs_steps_title, ResultSetColumn.GetValue(ProcessColumn(agent_jobs_name, a)))
 
 

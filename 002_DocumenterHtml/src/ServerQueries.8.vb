@@ -418,7 +418,7 @@ Partial Public Class ServerQueries
             element = New XElement(linkName)
             ' VB string concatenation treats a Nothing linkText as empty, so this attribute is
             ' still created when linkText is Nothing.
-            element.Add(AttributeBuilder.Create(fourthAttrName, "" + linkText + ""))
+            element.Add(New XAttribute(fourthAttrName, "" + linkText + ""))
             element.Add("")
             ' XContainer.Add ignores Nothing, so a Nothing linkText adds no text here.
             element.Add(linkText)

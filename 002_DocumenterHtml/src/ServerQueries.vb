@@ -49,14 +49,14 @@ Partial Public Class ServerQueries
             If results Is Nothing Then
                 ' The flag is set through the class, so it marks the whole run as failed.
                 DocumenterHtml.HasErrors = True
-                ErrorLogger.Log(New DocumenterException(System.Messages.NullQueryResult, _Messages.NullQueryResult2 _
+                ErrorLogger.Log(New DocumenterException(_Messages.NullQueryResult, _Messages.NullQueryResult2 _
                 ))
             End If
             Return results
 
         Catch ex As Exception
             DocumenterHtml.HasErrors = True
-            ErrorLogger.Log(New DocumenterException(System.Messages.NullQueryResult, String.Format(_Messages.NullQueryResult4, query, _Documenter.ServerVersion), ex _
+            ErrorLogger.Log(New DocumenterException(_Messages.NullQueryResult, String.Format(_Messages.NullQueryResult4, query, _Documenter.ServerVersion), ex _
             ))
         End Try
         Return Nothing
@@ -87,7 +87,7 @@ Partial Public Class ServerQueries
             End If
         Catch expt As Exception
             DocumenterHtml.HasErrors = True
-            ErrorLogger.Log(New DocumenterException(System.Messages.QueryResultKeyMissing, String.Format(_Messages.KeyMissing3, query), expt _
+            ErrorLogger.Log(New DocumenterException(_Messages.QueryResultKeyMissing, String.Format(_Messages.KeyMissing3, query), expt _
             ))
         End Try
         Return False
@@ -104,7 +104,7 @@ Partial Public Class ServerQueries
             End If
             If c Is Nothing Then
                 DocumenterHtml.HasErrors = True
-                ErrorLogger.Log(New DocumenterException(System.Messages.FieldsColumnNotInResultSet, String.Format(_Messages.AttemptingToAccessColumnNotInRS, column, queryName, _Documenter.ServerVersion) _
+                ErrorLogger.Log(New DocumenterException(_Messages.FieldsColumnNotInResultSet, String.Format(_Messages.AttemptingToAccessColumnNotInRS, column, queryName, _Documenter.ServerVersion) _
                 ))
             End If
             ' A missing column is logged above and still returned as Nothing, so callers must
@@ -112,7 +112,7 @@ Partial Public Class ServerQueries
             Return CType(c, ResultSetColumn)
         Catch expt As Exception
             DocumenterHtml.HasErrors = True
-            ErrorLogger.Log(New DocumenterException(System.Messages.FieldsColumnNotInResultSet, String.Format(_Messages.AttemptingToAccessColumnNotInRS, column, queryName, _Documenter.ServerVersion), expt _
+            ErrorLogger.Log(New DocumenterException(_Messages.FieldsColumnNotInResultSet, String.Format(_Messages.AttemptingToAccessColumnNotInRS, column, queryName, _Documenter.ServerVersion), expt _
             ))
         End Try
         Return Nothing
@@ -132,7 +132,7 @@ Partial Public Class ServerQueries
             Return str
         Catch ex As Exception
             DocumenterHtml.HasErrors = True
-            ErrorLogger.Log(New DocumenterException(System.Messages.XMLColumnAccessErr, String.Format(_Messages.XMLColumnAccessErr4, query, column, _Documenter.ServerVersion), ex))
+            ErrorLogger.Log(New DocumenterException(_Messages.XMLColumnAccessErr, String.Format(_Messages.XMLColumnAccessErr4, query, column, _Documenter.ServerVersion), ex))
         End Try
         Return Nothing
     End Function

@@ -165,7 +165,7 @@ Partial Public Class TableQueries
             ' object type and column name, so an object type "T" and a column "Price" give
             ' "File-T-Price.xml". Two columns with the same object type and name produce the same
             ' file name, even in different tables.
-            DocumenterHelper.PathConcat(GlobalValues.DbName, f, GlobalValues.StoreDirectory.FullName, "\File-" & ResultSetColumn.GetValue(ProcessColumn("Object Type", col, "4")) & "-" & ResultSetColumn.GetValue(ProcessColumn("Column Name", col, "4")) & ".xml", False)
+            DocumenterHelper.PathConcat(documenter.DbName, f, documenter.StoreDirectory.FullName, "\File-" & ResultSetColumn.GetValue(ProcessColumn("Object Type", col, "4")) & "-" & ResultSetColumn.GetValue(ProcessColumn("Column Name", col, "4")) & ".xml", False)
             ' This must match the name saved above without the backslash, because callers use it
             ' as a relative link. The error path below builds the same name, so all three places
             ' must change together.
@@ -179,7 +179,7 @@ Partial Public Class TableQueries
             ' more if they caused the first failure, and the inner Catch handles that case.
             Try
                 'Create a new file for this column and populate its properties.
-                DocumenterHelper.PathConcat(GlobalValues.DbName, DocumenterHelper.ReturnErrorPage("Column"), GlobalValues.StoreDirectory.FullName, "\File-" & ResultSetColumn.GetValue(ProcessColumn("Object Type", col, "4")) & "-" & ResultSetColumn.GetValue(ProcessColumn("Column Name", col, "4")) & ".xml", False)
+                DocumenterHelper.PathConcat(documenter.DbName, DocumenterHelper.ReturnErrorPage("Column"), documenter.StoreDirectory.FullName, "\File-" & ResultSetColumn.GetValue(ProcessColumn("Object Type", col, "4")) & "-" & ResultSetColumn.GetValue(ProcessColumn("Column Name", col, "4")) & ".xml", False)
                 'Return its path to the main page to be used as a link.
                 Return "File-" & ResultSetColumn.GetValue(ProcessColumn("Object Type", col, "4")) & "-" & ResultSetColumn.GetValue(ProcessColumn("Column Name", col, "4")) & ".xml"
             Catch ex2 As Exception

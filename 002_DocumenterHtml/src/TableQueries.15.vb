@@ -49,7 +49,7 @@ Partial Public Class TableQueries
             Dim parentTableCell As XElement = New XElement("td", ResultSetColumn.GetValue(Me.ProcessColumn("Parent Table", rs, "Name")))
             ' This value goes through ReturnTrueFalseImage, so the cell shows a yes/no image
             ' rather than text.
-            Dim parentColumnsCell As XElement = New XElement("td", DocumenterHelper.ReturnTrueFalseImage(ResultSetColumn.GetValue(Me.ProcessColumn("Parent Columns", rs, "Name"))))
+            Dim parentColumnsCell As XElement = New XElement("td", DocumenterHelper.ReturnTrueFalseImage(ResultSetColumn.GetValue(Me.ProcessColumn("Parent Columns", rs, "Name")), 2))
             Dim parentSchemaCell As XElement = New XElement("td", ResultSetColumn.GetValue(Me.ProcessColumn("Parent Schema", rs, "Name")))
             Dim definitionCell As XElement = New XElement("td", ResultSetColumn.GetValue(Me.ProcessColumn("Definition", rs, "Name")))
             row.Add(fromColumnCell)

@@ -79,7 +79,7 @@ Partial Public Class TableQueries
             Dim ConstraintName = ResultSetColumn.GetValue(ProcessColumn("Constraint Name", x, "Constraint Details"))
             Dim ConstraintID = ResultSetColumn.GetValue(ProcessColumn("Constraint ID", x, "Constraint Details"))
             ' The linked name fills the last cell, which sits under the "Constraint ID" header.
-            Dim ConstraintName1 = DocumenterHelper.LinkByObjectIdAndTypeWithoutSchema(ConstraintName, "Constraint", ConstraintID, ckt.QueriesProxy, DocumenterHtml.HasErrors)
+            Dim ConstraintName1 = DocumenterHelper.LinkByObjectIdAndTypeWithoutSchema(ConstraintName, "Constraint", ConstraintID, ckt.QueriesProxy, DocumenterHtml.HasErrors, "Constraint", "The constraint link could not be built.")
             Dim x1 As New XElement("tr")
             Dim ConstraintDef = ResultSetColumn.GetValue(ProcessColumn("Constraint Definition", x, "Constraint Details"))
             Dim Field = ResultSetColumn.GetValue(ProcessColumn("Field Name", x, "Constraint Details"))

@@ -36,7 +36,7 @@ Partial Public Class TableQueries
             Dim rl As Dictionary(Of Integer, ResultSet) = _
                 ProcessQuery(QueryName.SequenceDefinition, _
                                          r, _
-                                         QueryProcessor.QueryType.Content, _
+                                         QueryType.Content, _
                                          ckt.DbName, _
                                          Nothing)
 

@@ -11,7 +11,7 @@ Partial Public Class TableQueries
         ' Result sets are matched by exact name. ToList fixes the matches so the count check and
         ' the loop see the same set.
         Dim tableUses = (From recordset In rsColumn
-                         Where recordset.Value.Name = "Table Data Uses"
+                         Where recordset.Value.QueryName = "Table Data Uses"
                          Select recordset).ToList()
 
         ' With no matching result sets, a paragraph is returned instead of a Results element, so
@@ -68,7 +68,7 @@ Partial Public Class TableQueries
     ''' </summary>
     Private Function GetTableDataDependencies(ByVal queryList As QueryList, ByVal rsColumn As Dictionary(Of Integer, ResultSet), ByVal rs As KeyValuePair(Of Integer, ResultSet))
         Dim tableDependencies = (From recordset In rsColumn
-                                 Where recordset.Value.Name = "Table Data Dependencies"
+                                 Where recordset.Value.QueryName = "Table Data Dependencies"
                                  Select recordset).ToList()
 
         If tableDependencies.Count > 0 Then

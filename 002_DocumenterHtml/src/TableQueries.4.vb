@@ -382,13 +382,13 @@ Partial Public Class TableQueries
             ' ColumnFilePrefix & "Orders" & FileNameSeparator & "Id" & HtmlExtension. The
             ' return below builds the same name with ColumnLinkPrefix, so the two must change
             ' together or the returned link will not match the written file.
-            PathConcat(DocumentationDatabase.DbName, source, DocumentationDatabase.StoreDirectory.FullName, ColumnFilePrefix & ResultSetColumn.GetValue(ProcessColumn(ColumnTableName, data, PrimarySet)) & FileNameSeparator & ResultSetColumn.GetValue(ProcessColumn(ColumnFileName, data, PrimarySet)) & HtmlExtension, False)
+            PathConcat(documenter.DbName, source, documenter.StoreDirectory.FullName, ColumnFilePrefix & ResultSetColumn.GetValue(ProcessColumn(ColumnTableName, data, PrimarySet)) & FileNameSeparator & ResultSetColumn.GetValue(ProcessColumn(ColumnFileName, data, PrimarySet)) & HtmlExtension, False)
 
             Return ColumnLinkPrefix & ResultSetColumn.GetValue(ProcessColumn(ColumnTableName, data, PrimarySet)) & FileNameSeparator & ResultSetColumn.GetValue(ProcessColumn(ColumnFileName, data, PrimarySet)) & HtmlExtension
         Catch ex As Exception
             ' HasErrors is set even though the method still returns a link, so callers can
             ' tell a failure happened without an exception reaching them.
-            HasErrors = True
+            DocumenterHtml.HasErrors = True
             ErrorLogger.Log(New SqlDocException(methodName, GenericTableError, ex))
             ' The file name is read from data again here. If reading data caused the first
             ' failure, this also fails and control falls to the main error page below.
@@ -396,7 +396,7 @@ Partial Public Class TableQueries
                 ' The error page is written under the same file name the normal page would
                 ' use, so any link to this column still finds a page. The returned link uses
                 ' ColumnErrorLinkPrefix instead.
-                PathConcat(DocumentationDatabase.DbName, ReturnErrorPage(ColumnErrorPage), DocumentationDatabase.StoreDirectory.FullName, ColumnFilePrefix & ResultSetColumn.GetValue(ProcessColumn(ColumnTableName, data, PrimarySet)) & FileNameSeparator & ResultSetColumn.GetValue(ProcessColumn(ColumnFileName, data, PrimarySet)) & HtmlExtension, False)
+                PathConcat(documenter.DbName, ReturnErrorPage(ColumnErrorPage), documenter.StoreDirectory.FullName, ColumnFilePrefix & ResultSetColumn.GetValue(ProcessColumn(ColumnTableName, data, PrimarySet)) & FileNameSeparator & ResultSetColumn.GetValue(ProcessColumn(ColumnFileName, data, PrimarySet)) & HtmlExtension, False)
                 Return ColumnErrorLinkPrefix & ResultSetColumn.GetValue(ProcessColumn(ColumnTableName, data, PrimarySet)) & FileNameSeparator & ResultSetColumn.GetValue(ProcessColumn(ColumnFileName, data, PrimarySet)) & HtmlExtension
             Catch ext As Exception
                 Return ReturnMainErrorPage(3)

@@ -20,6 +20,8 @@ Partial Public Class TableQueries
 
 	Public Sub New(ByRef doc As DocumenterHtml)
 		documenter = doc
+		ckt = doc
+		_documenter = doc
 	End Sub
 
 #End Region
@@ -132,7 +134,7 @@ Partial Public Class TableQueries
 	''' </summary>
 	Public Function General() As String
 		If documenter.FormattedServerVersion = SqlServerVersion.Sql2000 Then
-			Return Sql2000()
+			Return Sql2005Up()
 		ElseIf documenter.FormattedServerVersion = SqlServerVersion.Sql2005Up Then
 			Return Sql2005Up()
 		End If
@@ -268,7 +270,7 @@ Partial Public Class TableQueries
 			' selected ids are kept, and an id repeated in the selection yields the same row
 			' twice. The query is deferred and runs again when the rows are added below.
 			result = (From r In result
-					  Join q In qList On r.Value.QueryDetails.Key Equals q
+					  Join q In qList On r.Value.ID Equals q
 					  Select r).AsEnumerable()
 
 			If result.Count > 0 Then

@@ -221,7 +221,7 @@ Partial Public Class Views
         Catch ex As Exception
             ' The flag is set before logging, so it is set even if the error page cannot be
             ' written afterwards.
-            HasErrors = True
+            DocumenterHtml.HasErrors = True
             ' The inner exception is wrapped, so the logged entry carries the original failure as
             ' well as this page's context.
             ErrorLogger.Log(New SqlDocException("View Truncated Page Error", "While retrieving Truncated elements", ex))

@@ -129,8 +129,8 @@ Partial Public Class Views
                             New XElement(HeaderCellName, n.nk(-421611488))), _
                         From ColumnRow In ColumnSets _
                             Select New XElement(RowName, _
-                                From Cell In ColumnRow.Value.ResultSetCells _
-                                    Select New XElement(CellName, Cell.CellText))), _
+                                From Cell In ColumnRow.Value.ResultSetColumns _
+                                    Select New XElement(CellName, Cell.Value))), _
                     New XElement(NoteName, New XAttribute(NoteAttributeName, n.nk(-421639736)), n.nk(-421639682)), _
                     New XElement(AnchorName, _
                         New XAttribute(HrefName, n.nk(-421627270) & ResultSetColumn.GetValue(ProcessColumn(n.nk(-421634344), parentItem)) & n.nk(-421639756)), _

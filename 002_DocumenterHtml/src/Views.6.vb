@@ -50,7 +50,7 @@ Partial Public Class Views
 			' failure there, such as a result set with no Rs entries, is raised there and handled
 			' by the outer Catch.
 			Dim extendedPropertyNotes = From nts In notes _
-																  Where nts.Value.Rs(0).ContainsColumn(ResultSet.OBJECT_NAME) _
+																  Where nts.Value.ContainsColumn(OBJECT_NAME) _
 																  Select nts
 			' The root holds the ExtendedProperty header first and the body after it; this order
 			' matches how the children are added.

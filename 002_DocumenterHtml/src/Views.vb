@@ -135,7 +135,7 @@ Partial Public Class Views
         '  in the DocumenterHtml class, and add a margin to SqlTools.FindVersion.
         Select Case ctd.FormattedServerVersion
             Case SqlTools.SqlServerVersion.v2005
-                Return General2005()
+                Return General2000()
             Case SqlTools.SqlServerVersion.v2000
                 Return General2000()
             Case Else

@@ -14,6 +14,7 @@ namespace SqlTools
         v2000 = Sql2000,
         Two000 = Sql2000,
         Sql2005 = 9,
+        Sql2005Up = Sql2005,
         Sql90 = Sql2005,
         Ver2005 = Sql2005,
         SqlServer2005 = Sql2005,
