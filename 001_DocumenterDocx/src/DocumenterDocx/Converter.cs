@@ -7,6 +7,7 @@ using DocumentFormat.OpenXml.Wordprocessing;
 using DocumentFormat.OpenXml;
 using System.IO;
 using ErrorLibrary;
+using DocumenterDocx.Properties;
 
 namespace DocumenterDocx
 {
@@ -244,7 +245,7 @@ namespace DocumenterDocx
             try
             {
                 Drawing drawing = null;
-                var filePath = descriptor.GetAttributes().GetValue("src");
+                var filePath = descriptor.GetAttributes().GetAttribute("src");
                 // Leading slashes and dots are trimmed and only the file name is kept, so every
                 // image resolves against BaseImageUri whatever folder the page used.
                 filePath = filePath.TrimStart(new char[] { '/', '.' });
@@ -254,7 +255,7 @@ namespace DocumenterDocx
                     Uri fileUri = null;
                     if (Uri.TryCreate(filePath, UriKind.RelativeOrAbsolute, out fileUri))
                     {
-                        var altAttr = descriptor.GetAttributes().GetValue("alt");
+                        var altAttr = descriptor.GetAttributes().GetAttribute("alt");
                         if (!fileUri.IsAbsoluteUri && BaseImageUri != null)
                             fileUri = new Uri(baseImageUri, fileUri);
                         // BaseImageUri must be set; when it is null, this constructor throws and
@@ -352,7 +353,7 @@ namespace DocumenterDocx
         {
             try
             {
-                var zeUrl = descriptor.GetAttributes().GetValue("href");
+                var zeUrl = descriptor.GetAttributes().GetAttribute("href");
                 Parse(descriptor, "a");
                 zeUrl = ReplacePath(this.currentFile, zeUrl, this, null);
                 // The hash of the resolved path is used as the bookmark anchor, so the link points

@@ -13,7 +13,7 @@ using DocumenterHtml;
 
 namespace DocumenterDocx
 {
-    public sealed class DocumentTag
+    public sealed partial class DocumentTag
     {
 
         /// <summary>

@@ -186,7 +186,7 @@ namespace DocumenterDocx
             var webSettingsPart = mainDocumentPart.AddNewPart<WebSettingsPart>("rId6");
             WriteWebSettings(webSettingsPart);
 
-            SetPackageProperties(wordprocessingDocument);
+            ApplyPackageProperties(wordprocessingDocument);
         }
 
         #region Parts Constructors
@@ -196,7 +196,7 @@ namespace DocumenterDocx
         /// </summary>
         private void FillExtendedProperties(ExtendedFilePropertiesPart part)
         {
-            var properties1 = new Properties();
+            var properties1 = new DocumentFormat.OpenXml.ExtendedProperties.Properties();
             // The vt namespace is declared on the root element so that variant-typed children
             // serialize under that prefix.
             properties1.AddNamespaceDeclaration("vt", "http://schemas.openxmlformats.org/officeDocument/2006/docPropsVTypes");

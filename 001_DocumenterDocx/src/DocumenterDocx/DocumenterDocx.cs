@@ -24,7 +24,7 @@ namespace DocumenterDocx
     using SqlDocQueries.Query.Executors;
 
     /// <summary>
-    ///     Inserts all html files found in the .menu file into a *.docx file.
+    ///     Inserts all pages listed in the HTML documenter's Index.xml into a *.docx file.
     /// </summary>
     public class DocumenterDocx
     {
@@ -50,7 +50,7 @@ namespace DocumenterDocx
         bool _hasErrors;
 
         /// <summary>
-        /// The directory holding the generated html files and the .menu file.
+        /// The directory holding the generated html files and their Index.xml.
         /// </summary>
         DirectoryInfo _tempDirectory;
 
@@ -193,7 +193,7 @@ namespace DocumenterDocx
 
                         MenuParser hashesAndFilesParser = new MenuParser();
                         hashesAndFilesParser.BasePath = TempDirectory.FullName;
-                        hashesAndFilesParser.MenuFilePath = TempDirectory.FullName + "\\.NET.Dts.Tasks.SendMailTask.menu";
+                        hashesAndFilesParser.MenuFilePath = Path.Combine(TempDirectory.FullName, "Index.xml");
                         MenuParser hashesAndFiles = hashesAndFilesParser;
 
                         hashesAndFiles.Parse();
@@ -313,7 +313,7 @@ namespace DocumenterDocx
 
                         // The table of contents is placed at the first paragraph of the document.
                         // This is null when the body has no paragraph.
-                        XElement tocParagraph = xTocDoc.Descendants(TocInserter.p).FirstOrDefault();
+                        XElement tocParagraph = xTocDoc.Descendants(TocInserter.ParagraphElement).FirstOrDefault();
 
                         TocInserter.InsertToc(wordDocument, tocParagraph);
                     }

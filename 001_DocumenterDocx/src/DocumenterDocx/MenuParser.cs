@@ -75,14 +75,14 @@ namespace DocumenterDocx
             }
 
             // Find the Container
-            var items = from c in menu.Descendants("item")
+            var items = from c in menu.Descendants(menu.Root.Name.Namespace + "Item")
                         select c;
 
             // build the index that contains the hash and the original filename
             foreach (XElement y in items)
             {
                 // Get the file path
-                XAttribute filepath = y.Attribute("file");
+                XAttribute filepath = y.Attribute("RelativePath");
 
                 // Only track pages
                 if (filepath != null)
