@@ -85,7 +85,7 @@ public sealed partial class MainForm
     private void backgroundWorkerSQLTools_DoWork(object sender, DoWorkEventArgs e)
     {
         string masterDbName = Settings.Default.MasterDbName;
-        Dictionary<string, List<string>> projectData = _objectSelectorStorage.GetQueriesToExecute(false);
+        Dictionary<string, List<string>> projectData = _objectSelectorStorage.GetQueriesToExecute(true);
         // Keys equal to the default project name are left out of the list of documented objects.
         var documentedObjects = projectData.Keys.Select(item => item).Where(item => item != Resources.DefaultProjectName).ToList();
         // Query results are filled here, before any documenter reads Queries. RunWorkerCompleted

@@ -139,6 +139,12 @@ internal static class Program2
         string _TOOL_xmltemplatemaker = string.Empty;
         string _TOOL_xmltemplateupdater = string.Empty;
 
+        string authMode = string.Empty;
+        string user = string.Empty;
+        string password = string.Empty;
+        string documentType = string.Empty;
+        string packageName = string.Empty;
+
         bool showMessage = false;
 
         SetupCli();
@@ -153,7 +159,8 @@ internal static class Program2
         showMessage = false;
 
         // Each "name=" option needs a value. Options that are not given stay as empty strings and
-        // are passed to Generate as they are.
+        // are passed to Generate as they are; the file-search and tool options are read but not
+        // passed on.
         var options = new OptionSet() 
             {
                 { "input-project=", (string v) => _FILESEARCH_sqlprj = v },
@@ -163,6 +170,11 @@ internal static class Program2
                 { "export-pref=", (string v) => _FILESEARCH_prefspath = v },
                 { "tools-main-template=", (string v) => _TOOL_xmltemplatemaker = v },
                 { "tools-update-template=", (string v) => _TOOL_xmltemplateupdater = v },
+                { "auth-mode=", (string v) => authMode = v },
+                { "user=", (string v) => user = v },
+                { "password=", (string v) => password = v },
+                { "doc-type=", (string v) => documentType = v },
+                { "package-name=", (string v) => packageName = v },
                 { "h|help", string.Empty, (string v) => showMessage = v != null }
             };
 
@@ -177,9 +189,8 @@ internal static class Program2
                 ShowHelp(options);
                 return;
             }
-            SqlDocBuilder.Generate(_FILESEARCH_sqlprj, _FILESEARCH_outpath, 
-                _FILESEARCH_extproppath, _FILESEARCH_columnpath, _FILESEARCH_prefspath,
-                _TOOL_xmltemplatemaker, _TOOL_xmltemplateupdater);
+            SqlDocBuilder.Generate(_FILESEARCH_sqlprj, authMode, user, password, documentType,
+                _FILESEARCH_outpath, packageName);
         }
         catch (OptionException e)
         {

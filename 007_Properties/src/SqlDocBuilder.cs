@@ -160,8 +160,8 @@ public sealed class SqlDocBuilder
         Extensions.CopyDirectory(themeFolder, folder);
         string serverVersion = SqlHelper.GetServerVersionFull();
 
-        // The SystemDatabases entry is excluded from the documented keys.
-        var keys = ids.Keys.Where(x => x != "SystemDatabases").ToList();
+        // The server-objects entry is excluded from the documented keys.
+        var keys = ids.Keys.Where(x => x != Settings.Default.MasterDbName).ToList();
 
         QueryList documentedQueries = queries;
         h.Document(folder, keys, serverVersion, ref documentedQueries

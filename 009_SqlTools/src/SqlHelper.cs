@@ -1,3 +1,4 @@
+using System;
 using System.Collections.Generic;
 using System.Data;
 using System.Data.Sql;
@@ -135,12 +136,22 @@ namespace SqlTools
         }
 
         /// <summary>
-        /// The instances the framework's network enumerator finds; finding none is not an error.
+        /// The instances the framework's network enumerator finds; finding none is not an error,
+        /// nor is a framework (such as Mono's) that has no enumerator.
         /// </summary>
         public static List<SqlServerInstance> GetAvailableNetworkInstances()
         {
             List<SqlServerInstance> instances = new List<SqlServerInstance>();
-            foreach (DataRow row in SqlDataSourceEnumerator.Instance.GetDataSources().Rows)
+            DataTable sources;
+            try
+            {
+                sources = SqlDataSourceEnumerator.Instance.GetDataSources();
+            }
+            catch (NotImplementedException)
+            {
+                return instances;
+            }
+            foreach (DataRow row in sources.Rows)
             {
                 instances.Add(new SqlServerInstance(row["ServerName"].ToString(), row["InstanceName"].ToString()));
             }

@@ -19,7 +19,7 @@ namespace SqlDoc.Tests
             get { return ObjectSelectorStorage.Instance; }
         }
 
-        private static ObjectTreeView OpenTree(ProjectEventArgs project)
+        internal static ObjectTreeView OpenTree(ProjectEventArgs project)
         {
             TestServer.UseSampleLogin();
             ObjectTreeView.ProjectData = project;
@@ -41,7 +41,7 @@ namespace SqlDoc.Tests
             return tables;
         }
 
-        private static List<SqlObjectNode> TickTwoSampleTables(ObjectTreeView tree)
+        internal static List<SqlObjectNode> TickTwoSampleTables(ObjectTreeView tree)
         {
             List<SqlObjectNode> two = SampleTables(tree).Nodes.Cast<SqlObjectNode>()
                 .Where(node => TestServer.SampleTables.Contains(node.Text)).Take(2).ToList();

@@ -32,5 +32,28 @@ namespace SqlDoc.Properties {
                 return ((string)(this["ThemeFolder"]));
             }
         }
+
+        [global::System.Configuration.UserScopedSettingAttribute()]
+        [global::System.Diagnostics.DebuggerNonUserCodeAttribute()]
+        public global::System.Collections.Specialized.StringCollection LastUsedServers {
+            get {
+                return ((global::System.Collections.Specialized.StringCollection)(this["LastUsedServers"]));
+            }
+            set {
+                this["LastUsedServers"] = value;
+            }
+        }
+        
+        [global::System.Configuration.UserScopedSettingAttribute()]
+        [global::System.Diagnostics.DebuggerNonUserCodeAttribute()]
+        [global::System.Configuration.DefaultSettingValueAttribute("")]
+        public string DocumentationDirectory {
+            get {
+                return ((string)(this["DocumentationDirectory"]));
+            }
+            set {
+                this["DocumentationDirectory"] = value;
+            }
+        }
     }
 }

@@ -1,0 +1,55 @@
+using System;
+using System.IO;
+using System.Linq;
+using System.Reflection;
+using System.Windows.Forms;
+using ObjectSelectorComponent;
+using Xunit;
+
+namespace SqlDoc.Tests
+{
+    /// <summary>
+    /// The program's start ends at its licence gate, which the stand-in licence runtime always
+    /// refuses; these tests begin behind it, as the gate would hand on.
+    /// </summary>
+    [Collection("Server")]
+    public class ProgramTests
+    {
+        private static string RunCommandLine(params string[] args)
+        {
+            MethodInfo cli = typeof(MainForm).Assembly.GetType("Program2").GetMethod("RunProgramCli", BindingFlags.NonPublic | BindingFlags.Static);
+            TextWriter console = Console.Out;
+            StringWriter output = new StringWriter();
+            Console.SetOut(output);
+            try
+            {
+                cli.Invoke(null, new object[] { args });
+            }
+            finally
+            {
+                Console.SetOut(console);
+            }
+            return output.ToString();
+        }
+
+        private static string SaveSampleProject()
+        {
+            string project = Path.GetTempFileName();
+            SelectorTests.TickTwoSampleTables(SelectorTests.OpenTree(null));
+            ObjectSelectorStorage.Instance.SaveProject(project);
+            return project;
+        }
+
+        [Fact]
+        public void InvalidAuthenticationModePrintsItsMessageAndWritesNothing()
+        {
+            string project = SaveSampleProject();
+            string folder = Path.Combine(Path.GetTempPath(), Path.GetRandomFileName());
+
+            string output = RunCommandLine("--input-project=" + project, "--output-path=" + folder, "--auth-mode=kerberos");
+
+            Assert.Contains("Invalid authentication mode", output);
+            Assert.False(Directory.Exists(folder) && Directory.EnumerateFileSystemEntries(folder).Any());
+        }
+    }
+}
