@@ -21,10 +21,10 @@ Public Class Assemblies
     End Sub
 
     Public Function General() As String
-        ' FormattedServerVersion 1 goes through g1v90, which lists every assembly returned.
+        ' SQL Server 2005 and later go through g1v90, which lists every assembly returned.
         ' FormattedServerVersion 2 goes through General1v80, which lists only the selected
         ' assemblies.
-        If documenter.FormattedServerVersion = 1 Then
+        If documenter.FormattedServerVersion >= SqlServerVersion.Sql2005 Then
             Return g1v90()
         ElseIf documenter.FormattedServerVersion = 2 Then
             Return General1v80()
@@ -44,7 +44,7 @@ Public Class Assemblies
                 Return Nothing
             End If
             'General assembly info
-            Dim qr As Dictionary(Of Integer, ResultSet) = ProcessQuery("sys.assemblies", queries, QueryType.SimpleQuery, documenter.DbName, Nothing)
+            Dim qr As Dictionary(Of Integer, ResultSet) = ProcessQuery("Assemblies_Documentation", queries, QueryType.SimpleQuery, documenter.DbName, Nothing)
             Dim tableel As XElement
             ' If ProcessQuery returned Nothing, Count throws here, and the Catch block writes
             ' the error page in place of the index.
@@ -77,11 +77,11 @@ Public Class Assemblies
                                   <table id="sys.assemblies">
                                       <tr>
                                           <th></th>
-                                          <th><%= ProcessQueryHeader("sys.assemblies", "name", queries) %></th>
-                                          <th><%= ProcessQueryHeader("sys.assemblies", "owner", queries) %></th>
-                                          <th><%= ProcessQueryHeader("sys.assemblies", "permission_set_desc", queries) %></th>
-                                          <th><%= ProcessQueryHeader("sys.assemblies", "is_visible", queries) %></th>
-                                          <th><%= ProcessQueryHeader("sys.assemblies", "modify_date", queries) %></th>
+                                          <th><%= ProcessQueryHeader("Assemblies_Documentation", "name", queries) %></th>
+                                          <th><%= ProcessQueryHeader("Assemblies_Documentation", "owner", queries) %></th>
+                                          <th><%= ProcessQueryHeader("Assemblies_Documentation", "permission_set_desc", queries) %></th>
+                                          <th><%= ProcessQueryHeader("Assemblies_Documentation", "is_visible", queries) %></th>
+                                          <th><%= ProcessQueryHeader("Assemblies_Documentation", "modify_date", queries) %></th>
                                       </tr>
                                       <%= From Result In qr Select <tr>
                                                                        <td><img src="images/assembly.png" alt="assembly"/></td>
@@ -122,8 +122,8 @@ Public Class Assemblies
             Dim assemblyId As String = ResultSetColumn.GetValue(ProcessColumn("assembly_id", sr))
             ' Files and permissions are read whole for every assembly page and narrowed to
             ' this assembly further down.
-            Dim files As Dictionary(Of Integer, ResultSet) = ProcessQuery("sys.assembly_files", queries, QueryType.SimpleQuery, documenter.DbName, Nothing)
-            Dim permissions As Dictionary(Of Integer, ResultSet) = ProcessQuery("sys.database_permissions", queries, QueryType.SimpleQuery, documenter.DbName, Nothing)
+            Dim files As Dictionary(Of Integer, ResultSet) = ProcessQuery("Assemblies_FilesFromClr", queries, QueryType.SimpleQuery, documenter.DbName, Nothing)
+            Dim permissions As Dictionary(Of Integer, ResultSet) = ProcessQuery("Assemblies_Permissions", queries, QueryType.SimpleQuery, documenter.DbName, Nothing)
             ' Only permission rows whose major_id equals this assembly_id are kept, sorted by
             ' grantee. Distinct compares the String() arrays by reference, so equal rows pass
             ' through it. The loop below is what removes them.
@@ -173,11 +173,11 @@ Public Class Assemblies
                 ' These are complex queries, keyed first by database name and then by the
                 ' assembly name in objectKey.
                 dependsOn = ProcessQuery("assembly dependencies", queries, QueryType.ComplexQuery, documenter.DbName, objectKey)
-                dependedOnBy = ProcessQuery("assembly dependents", queries, QueryType.ComplexQuery, documenter.DbName, objectKey)
+                dependedOnBy = ProcessQuery("Assemblies_DependantObjects", queries, QueryType.ComplexQuery, documenter.DbName, objectKey)
             End If
             ' ProcessQuery reads the key only for complex queries, so objectKey has no effect
             ' here. The major_id filter below does the per-assembly selection.
-            Dim modules As Dictionary(Of Integer, ResultSet) = ProcessQuery("sys.assembly_modules", queries, QueryType.SimpleQuery, documenter.DbName, objectKey)
+            Dim modules As Dictionary(Of Integer, ResultSet) = ProcessQuery("Assemblies_LocalFilesLooq", queries, QueryType.SimpleQuery, documenter.DbName, objectKey)
             ' ToList runs the filter once, before the page literal is built. The builder then
             ' gets a list that is never Nothing, which may be empty.
             Dim moduleRows As List(Of KeyValuePair(Of Integer, ResultSet)) = (From m In modules
@@ -185,13 +185,13 @@ Public Class Assemblies
                                                                               Select m).ToList
             ' As with modules, the key is ignored for a simple query. Matching on assembly_id
             ' is what narrows the types.
-            Dim types As Dictionary(Of Integer, ResultSet) = ProcessQuery("sys.assembly_types", queries, QueryType.SimpleQuery, documenter.DbName, objectKey)
+            Dim types As Dictionary(Of Integer, ResultSet) = ProcessQuery("Assemblies_Properties", queries, QueryType.SimpleQuery, documenter.DbName, objectKey)
             Dim typeRows As List(Of KeyValuePair(Of Integer, ResultSet)) = (From t In types
                                                                             Where ResultSetColumn.GetValue(ProcessColumn("assembly_id", t)) = ResultSetColumn.GetValue(ProcessColumn("assembly_id", sr))
                                                                             Select t).ToList
             ' Read whole and filtered by this assembly's assembly_id. Each matching row names
             ' one referenced assembly.
-            Dim references As Dictionary(Of Integer, ResultSet) = ProcessQuery("sys.assembly_references", queries, QueryType.SimpleQuery, documenter.DbName, Nothing)
+            Dim references As Dictionary(Of Integer, ResultSet) = ProcessQuery("Assemblies_FilesFromComputer", queries, QueryType.SimpleQuery, documenter.DbName, Nothing)
             Dim referenceRows As List(Of KeyValuePair(Of Integer, ResultSet)) = (From rf In references
                                                                                  Where ResultSetColumn.Equals(ProcessColumn("assembly_id", sr), ProcessColumn("assembly_id", rf))
                                                                                  Select rf).ToList
@@ -255,8 +255,8 @@ Public Class Assemblies
                                                   <h2>files for assembly</h2>
                                                   <table id="sys.assembly_files">
                                                       <tr>
-                                                          <th><%= ProcessQueryHeader("sys.assembly_files", "file_id", queries) %></th>
-                                                          <th><%= ProcessQueryHeader("sys.assembly_files", "name", queries) %></th>
+                                                          <th><%= ProcessQueryHeader("Assemblies_FilesFromClr", "file_id", queries) %></th>
+                                                          <th><%= ProcessQueryHeader("Assemblies_FilesFromClr", "name", queries) %></th>
                                                       </tr>
                                                       <%= From f In files Where ResultSetColumn.Equals(ProcessColumn("assembly_id", sr), ProcessColumn("assembly_id", f)) Select <tr>
                                                                                                                                                                              <td><%= ResultSetColumn.GetValue(ProcessColumn("file_id", f)) %></td>
@@ -273,7 +273,7 @@ Public Class Assemblies
                                                   <%= DocumenterHelper.BuildATree(dependsOn, assemblyId, queries, documenter, "dependson") %>
                                                   <h2>Objects that depend on <%= ResultSetColumn.GetValue(ProcessColumn("name", sr)) %>:</h2>
                                                   <%= DocumenterHelper.BuildATree(dependedOnBy, assemblyId, queries, documenter, "dependedonby") %>
-                                                  <%= DocumenterHelper.ReturnSql(ResultSetColumn.GetValue(ProcessColumn("definition", sr))) %>
+                                                  <%= DocumenterHelper.ReturnSql(ResultSetColumn.GetValue(ProcessColumn("Script", sr))) %>
                                                   <div class="footer">Generated by the documenter.</div>
                                                   <a href="../assembliesindex.xml">Assemblies</a>
                                               </body>
@@ -399,7 +399,7 @@ Public Class Assemblies
             ' Compared as strings with assembly_id values in the join below.
             Dim selectedIds As List(Of String) = documenter.QueriesProxy.GetSelectedObjectIds("Assemblies")
             'General assembly info
-            Dim qr As IEnumerable(Of KeyValuePair(Of Integer, ResultSet)) = ProcessQuery("sys.assemblies", queries, QueryType.SimpleQuery, documenter.DbName, Nothing)
+            Dim qr As IEnumerable(Of KeyValuePair(Of Integer, ResultSet)) = ProcessQuery("Assemblies_Documentation", queries, QueryType.SimpleQuery, documenter.DbName, Nothing)
             ' Rows are matched on assembly_id against the selected ids. An assembly that is
             ' not selected gets neither an index row nor a detail page. An id listed twice
             ' yields its row twice. If either input is Nothing, the join throws into the Catch
@@ -436,11 +436,11 @@ Public Class Assemblies
                                   <table id="sys.assemblies">
                                       <tr>
                                           <th></th>
-                                          <th><%= ProcessQueryHeader("sys.assemblies", "name", queries) %></th>
-                                          <th><%= ProcessQueryHeader("sys.assemblies", "owner", queries) %></th>
-                                          <th><%= ProcessQueryHeader("sys.assemblies", "permission_set_desc", queries) %></th>
-                                          <th><%= ProcessQueryHeader("sys.assemblies", "is_visible", queries) %></th>
-                                          <th><%= ProcessQueryHeader("sys.assemblies", "modify_date", queries) %></th>
+                                          <th><%= ProcessQueryHeader("Assemblies_Documentation", "name", queries) %></th>
+                                          <th><%= ProcessQueryHeader("Assemblies_Documentation", "owner", queries) %></th>
+                                          <th><%= ProcessQueryHeader("Assemblies_Documentation", "permission_set_desc", queries) %></th>
+                                          <th><%= ProcessQueryHeader("Assemblies_Documentation", "is_visible", queries) %></th>
+                                          <th><%= ProcessQueryHeader("Assemblies_Documentation", "modify_date", queries) %></th>
                                       </tr>
                                       <%= From Result In qr Select <tr>
                                                                        <td><img src="images/assembly.png" alt="assembly"/></td>
@@ -477,8 +477,8 @@ Public Class Assemblies
             ' g1v90Layer2.
             Dim objectKey As String = String.Concat(New String() {ResultSetColumn.GetValue(ProcessColumn("name", sr))})
             Dim assemblyId As String = ResultSetColumn.GetValue(ProcessColumn("assembly_id", sr))
-            Dim files As Dictionary(Of Integer, ResultSet) = ProcessQuery("sys.assembly_files", queries, QueryType.SimpleQuery, documenter.DbName, Nothing)
-            Dim permissions As Dictionary(Of Integer, ResultSet) = ProcessQuery("sys.database_permissions", queries, QueryType.SimpleQuery, documenter.DbName, Nothing)
+            Dim files As Dictionary(Of Integer, ResultSet) = ProcessQuery("Assemblies_FilesFromClr", queries, QueryType.SimpleQuery, documenter.DbName, Nothing)
+            Dim permissions As Dictionary(Of Integer, ResultSet) = ProcessQuery("Assemblies_Permissions", queries, QueryType.SimpleQuery, documenter.DbName, Nothing)
             ' As in g1v90Layer2, Distinct does not merge equal arrays. The loop below keeps
             ' each triple once.
             Dim permissionRows As IEnumerable(Of String()) = From p In permissions
@@ -518,21 +518,21 @@ Public Class Assemblies
             'develop the trees for dependency documentation
             If TestSwiches.ExecutorSwitches.DocumentDependencies Then
                 dependsOn = ProcessQuery("assembly dependencies", queries, QueryType.ComplexQuery, documenter.DbName, objectKey)
-                dependedOnBy = ProcessQuery("assembly dependents", queries, QueryType.ComplexQuery, documenter.DbName, objectKey)
+                dependedOnBy = ProcessQuery("Assemblies_DependantObjects", queries, QueryType.ComplexQuery, documenter.DbName, objectKey)
             End If
             ' The key has no effect for a simple query. The major_id filter below narrows the
             ' modules.
-            Dim modules As Dictionary(Of Integer, ResultSet) = ProcessQuery("sys.assembly_modules", queries, QueryType.SimpleQuery, documenter.DbName, objectKey)
+            Dim modules As Dictionary(Of Integer, ResultSet) = ProcessQuery("Assemblies_LocalFilesLooq", queries, QueryType.SimpleQuery, documenter.DbName, objectKey)
             Dim moduleRows As List(Of KeyValuePair(Of Integer, ResultSet)) = (From m In modules
                                                                               Where ResultSetColumn.GetValue(ProcessColumn("major_id", m)) = ResultSetColumn.GetValue(ProcessColumn("assembly_id", sr))
                                                                               Select m).ToList
             ' Types are narrowed by assembly_id in the filter below, not by the key.
-            Dim types As Dictionary(Of Integer, ResultSet) = ProcessQuery("sys.assembly_types", queries, QueryType.SimpleQuery, documenter.DbName, objectKey)
+            Dim types As Dictionary(Of Integer, ResultSet) = ProcessQuery("Assemblies_Properties", queries, QueryType.SimpleQuery, documenter.DbName, objectKey)
             Dim typeRows As List(Of KeyValuePair(Of Integer, ResultSet)) = (From t In types
                                                                             Where ResultSetColumn.GetValue(ProcessColumn("assembly_id", t)) = ResultSetColumn.GetValue(ProcessColumn("assembly_id", sr))
                                                                             Select t).ToList
             ' Filtered by this assembly's assembly_id through current.
-            Dim references As Dictionary(Of Integer, ResultSet) = ProcessQuery("sys.assembly_references", queries, QueryType.SimpleQuery, documenter.DbName, Nothing)
+            Dim references As Dictionary(Of Integer, ResultSet) = ProcessQuery("Assemblies_FilesFromComputer", queries, QueryType.SimpleQuery, documenter.DbName, Nothing)
             Dim referenceRows As List(Of KeyValuePair(Of Integer, ResultSet)) = (From rf In references
                                                                                  Where ResultSetColumn.Equals(ProcessColumn("assembly_id", current), ProcessColumn("assembly_id", rf))
                                                                                  Select rf).ToList
@@ -600,8 +600,8 @@ Public Class Assemblies
                                                   <!--generated section-->
                                                   <table id="sys.assembly_files">
                                                       <tr>
-                                                          <th><%= ProcessQueryHeader("sys.assembly_files", "file_id", queries) %></th>
-                                                          <th><%= ProcessQueryHeader("sys.assembly_files", "name", queries) %></th>
+                                                          <th><%= ProcessQueryHeader("Assemblies_FilesFromClr", "file_id", queries) %></th>
+                                                          <th><%= ProcessQueryHeader("Assemblies_FilesFromClr", "name", queries) %></th>
                                                       </tr>
                                                       <%= From f In files Where ResultSetColumn.Equals(ProcessColumn("assembly_id", current), ProcessColumn("assembly_id", f)) Select <tr>
                                                                                                                                                                                   <td><%= ResultSetColumn.GetValue(ProcessColumn("file_id", f)) %></td>
@@ -619,7 +619,7 @@ Public Class Assemblies
                                                   <%= DocumenterHelper.BuildATree(dependsOn, assemblyId, queries, documenter, "dependson") %>
                                                   <h2>Objects that depend on <%= ResultSetColumn.GetValue(ProcessColumn("name", sr)) %>:</h2>
                                                   <%= DocumenterHelper.BuildATree(dependedOnBy, assemblyId, queries, documenter, "dependedonby") %>
-                                                  <%= DocumenterHelper.ReturnSql(ResultSetColumn.GetValue(ProcessColumn("definition", sr))) %>
+                                                  <%= DocumenterHelper.ReturnSql(ResultSetColumn.GetValue(ProcessColumn("Script", sr))) %>
                                                   <div class="footer">Generated by the documenter.</div>
                                                   <a href="../assembliesindex.xml">Assemblies</a>
                                               </body>
@@ -670,7 +670,7 @@ Public Class Assemblies
     Private Function BuildReferencesTable(ByRef rows As List(Of KeyValuePair(Of Integer, ResultSet)), ByRef queries As QueryList) As XElement
         If Not (rows Is Nothing) And rows.Count > 0 Then
             Dim table As XElement = New XElement(XmlXNames.Table,
-                                                 New XElement(XmlXNames.Tr, New XElement(XmlXNames.Th), New XElement(XmlXNames.Th, ProcessQueryHeader("sys.assembly_references", "referenced_assembly_name", queries))),
+                                                 New XElement(XmlXNames.Tr, New XElement(XmlXNames.Th), New XElement(XmlXNames.Th, ProcessQueryHeader("Assemblies_FilesFromComputer", "referenced_assembly_name", queries))),
                                                  From row In rows
                                                  Let objectCount = documenter.QueriesProxy.GetObjectIdCount(ObjectSelectorComponent.DocumentedTypes.Assemblies, ResultSetColumn.GetValue(ProcessColumn("referenced_assembly_id", row)))
                                                  Select New XElement(XmlXNames.Tr,
@@ -694,10 +694,10 @@ Public Class Assemblies
             Dim headerRow As New XElement("tr")
             ' The four header lookups and the four cells below must stay in the same column
             ' order.
-            Dim header1 As New XElement("th", ProcessQueryHeader("sys.assembly_types", "type_name", queries))
-            Dim header2 As New XElement("th", ProcessQueryHeader("sys.assembly_types", "assembly_class", queries))
-            Dim header3 As New XElement("th", ProcessQueryHeader("sys.assembly_types", "schema_name", queries))
-            Dim header4 As New XElement("th", ProcessQueryHeader("sys.assembly_types", "max_length", queries))
+            Dim header1 As New XElement("th", ProcessQueryHeader("Assemblies_Properties", "type_name", queries))
+            Dim header2 As New XElement("th", ProcessQueryHeader("Assemblies_Properties", "assembly_class", queries))
+            Dim header3 As New XElement("th", ProcessQueryHeader("Assemblies_Properties", "schema_name", queries))
+            Dim header4 As New XElement("th", ProcessQueryHeader("Assemblies_Properties", "max_length", queries))
             headerRow.Add(header1)
             headerRow.Add(header2)
             headerRow.Add(header3)

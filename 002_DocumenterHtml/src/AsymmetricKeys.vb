@@ -37,8 +37,8 @@ Public Class AsymmetricKeys
             ' With no query list, the method returns Nothing without writing a page and
             ' without setting HasErrors.
             If queries Is Nothing Then Return Nothing
-            Dim selected As List(Of String) = vo.QueriesProxy.GetSelectedObjectIds("Asymmetric_Keys")
-            Dim results As IEnumerable(Of KeyValuePair(Of Integer, SqlDocQueries.ResultSet)) = ProcessQuery("Asymmetric_keys_Asymmetric_Keys_Query", queries, QueryType.SimpleQuery, vo.DbName)
+            Dim selected As List(Of String) = vo.QueriesProxy.GetSelectedObjectIds("[Asymmetric Keys]")
+            Dim results As IEnumerable(Of KeyValuePair(Of Integer, SqlDocQueries.ResultSet)) = ProcessQuery("AsymmetricKeys_Documentation", queries, QueryType.SimpleQuery, vo.DbName)
             ' Only keys whose Asymmetric_Key_Id matches an entry in the selection survive. A
             ' key that is not selected is dropped. An id that appears twice in the selection
             ' yields two list rows, and the detail page for that key is built and written
@@ -70,10 +70,10 @@ Public Class AsymmetricKeys
                                                                             New XAttribute("query", "Asymmetric_keys_Asymmetric_Keys_Query"), _
                                                                             New XElement("row", _
                                                                                          New XElement("column", String.Empty), _
-                                                                                         New XElement("column", GetColumnHeader("Asymmetric_keys_Asymmetric_Keys_Query", "Name", queries)), _
-                                                                                         New XElement("column", GetColumnHeader("Asymmetric_keys_Asymmetric_Keys_Query", "Owner", queries)), _
-                                                                                         New XElement("column", GetColumnHeader("Asymmetric_keys_Asymmetric_Keys_Query", "Algorithm", queries)), _
-                                                                                         New XElement("column", GetColumnHeader("Asymmetric_keys_Asymmetric_Keys_Query", "Key_Length", queries))), _
+                                                                                         New XElement("column", GetColumnHeader("AsymmetricKeys_Documentation", "Name", queries)), _
+                                                                                         New XElement("column", GetColumnHeader("AsymmetricKeys_Documentation", "Owner", queries)), _
+                                                                                         New XElement("column", GetColumnHeader("AsymmetricKeys_Documentation", "Algorithm", queries)), _
+                                                                                         New XElement("column", GetColumnHeader("AsymmetricKeys_Documentation", "Key_Length", queries))), _
                                                                             results.Select(Function(row) New XElement("row", _
                                                                                                                       New XElement("value", _
                                                                                                                                    New XElement("icon", _
@@ -288,8 +288,8 @@ Public Class AsymmetricKeys
             ' With no query list, the method returns Nothing without writing a page and
             ' without setting HasErrors.
             If queries Is Nothing Then Return Nothing
-            Dim selected As List(Of String) = vo.QueriesProxy.GetSelectedObjectIds("Asymmetric_Keys")
-            Dim results As IEnumerable(Of KeyValuePair(Of Integer, SqlDocQueries.ResultSet)) = ProcessQuery("Asymmetric_keys_Asymmetric_Keys_Query", queries, QueryType.SimpleQuery, vo.DbName)
+            Dim selected As List(Of String) = vo.QueriesProxy.GetSelectedObjectIds("[Asymmetric Keys]")
+            Dim results As IEnumerable(Of KeyValuePair(Of Integer, SqlDocQueries.ResultSet)) = ProcessQuery("AsymmetricKeys_Documentation", queries, QueryType.SimpleQuery, vo.DbName)
             ' Only keys whose Asymmetric_Key_Id matches an entry in the selection survive. An
             ' id that appears twice in the selection yields two rows and two writes of the
             ' same detail page. A Nothing result from ProcessQuery makes this join throw into
@@ -319,10 +319,10 @@ Public Class AsymmetricKeys
                                                                             New XAttribute("query", "Asymmetric_keys_Asymmetric_Keys_Query"), _
                                                                             New XElement("row", _
                                                                                          New XElement("column", String.Empty), _
-                                                                                         New XElement("column", GetColumnHeader("Asymmetric_keys_Asymmetric_Keys_Query", "Name", queries)), _
-                                                                                         New XElement("column", GetColumnHeader("Asymmetric_keys_Asymmetric_Keys_Query", "Owner", queries)), _
-                                                                                         New XElement("column", GetColumnHeader("Asymmetric_keys_Asymmetric_Keys_Query", "Algorithm", queries)), _
-                                                                                         New XElement("column", GetColumnHeader("Asymmetric_keys_Asymmetric_Keys_Query", "Key_Length", queries))), _
+                                                                                         New XElement("column", GetColumnHeader("AsymmetricKeys_Documentation", "Name", queries)), _
+                                                                                         New XElement("column", GetColumnHeader("AsymmetricKeys_Documentation", "Owner", queries)), _
+                                                                                         New XElement("column", GetColumnHeader("AsymmetricKeys_Documentation", "Algorithm", queries)), _
+                                                                                         New XElement("column", GetColumnHeader("AsymmetricKeys_Documentation", "Key_Length", queries))), _
                                                                             results.Select(Function(row) New XElement("row", _
                                                                                                                       New XElement("value", _
                                                                                                                                    New XElement("icon", _

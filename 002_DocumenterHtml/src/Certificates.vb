@@ -127,9 +127,9 @@ Public Class Certificates
                 Return Nothing
             End If
 
-            Dim certificateIds As List(Of String) = doc.QueriesProxy.GetSelectedObjectIds("GetCertificates")
+            Dim certificateIds As List(Of String) = doc.QueriesProxy.GetSelectedObjectIds("[Certificates]")
 
-            Dim rs As IEnumerable(Of KeyValuePair(Of Integer, ResultSet)) = ProcessQuery("GetCertificates", queries, QueryType.SimpleQuery, doc.DbName)
+            Dim rs As IEnumerable(Of KeyValuePair(Of Integer, ResultSet)) = ProcessQuery("Certificates_Documentation", queries, QueryType.SimpleQuery, doc.DbName)
 
             ' This join keeps only the rows whose crt_name is among the selected ids, in result
             ' order. An id listed twice in certificateIds yields that certificate's row twice, and
@@ -154,9 +154,9 @@ Public Class Certificates
                                                  <Messages Permission_Name="GetCertificates">
                                                      <Message>
                                                          <text></text>
-                                                         <text><%= ReturnObjectLevelPermissionHeader("GetCertificates", "-421641816", queries) %></text>
-                                                         <text><%= ReturnObjectLevelPermissionHeader("GetCertificates", "-421637197", queries) %></text>
-                                                         <text><%= ReturnObjectLevelPermissionHeader("GetCertificates", "-421638430", queries) %></text>
+                                                         <text><%= ReturnObjectLevelPermissionHeader("Certificates_Documentation", "-421641816", queries) %></text>
+                                                         <text><%= ReturnObjectLevelPermissionHeader("Certificates_Documentation", "-421637197", queries) %></text>
+                                                         <text><%= ReturnObjectLevelPermissionHeader("Certificates_Documentation", "-421638430", queries) %></text>
                                                      </Message>
                                                      <%= From r In rs Select <Message>
                                                                                  <value><NestedComplianceChecks Permission_State="-421637133" Count="-421637238"/></value>
@@ -323,11 +323,11 @@ Public Class Certificates
                 Return Nothing
             End If
 
-            ' Only certificates the user selected under "GetCertificates" are documented. An empty
+            ' Only certificates the user selected under "[Certificates]" are documented. An empty
             ' selection leads to the empty page below.
-            Dim certificateIds As List(Of String) = doc.QueriesProxy.GetSelectedObjectIds("GetCertificates")
+            Dim certificateIds As List(Of String) = doc.QueriesProxy.GetSelectedObjectIds("[Certificates]")
 
-            Dim rs As IEnumerable(Of KeyValuePair(Of Integer, ResultSet)) = ProcessQuery("GetCertificates", queries, QueryType.SimpleQuery, doc.DbName)
+            Dim rs As IEnumerable(Of KeyValuePair(Of Integer, ResultSet)) = ProcessQuery("Certificates_Documentation", queries, QueryType.SimpleQuery, doc.DbName)
 
             ' This is a deferred join on crt_name against the selected ids. A duplicate id
             ' produces a duplicate overview row and rewrites that certificate's detail page.
@@ -347,9 +347,9 @@ Public Class Certificates
                                                  <Messages Permission_Name="GetCertificates">
                                                      <Message>
                                                          <text></text>
-                                                         <text><%= ReturnObjectLevelPermissionHeader("GetCertificates", "-421641816", queries) %></text>
-                                                         <text><%= ReturnObjectLevelPermissionHeader("GetCertificates", "-421637197", queries) %></text>
-                                                         <text><%= ReturnObjectLevelPermissionHeader("GetCertificates", "-421638430", queries) %></text>
+                                                         <text><%= ReturnObjectLevelPermissionHeader("Certificates_Documentation", "-421641816", queries) %></text>
+                                                         <text><%= ReturnObjectLevelPermissionHeader("Certificates_Documentation", "-421637197", queries) %></text>
+                                                         <text><%= ReturnObjectLevelPermissionHeader("Certificates_Documentation", "-421638430", queries) %></text>
                                                      </Message>
                                                      <%= From r In rs Select <Message>
                                                                                  <value><NestedComplianceChecks Permission_State="-421637133" Count="-421637238"/></value>

@@ -226,12 +226,12 @@ Public Class DatabaseDdlTriggers
             If queries Is Nothing Then Return Nothing
 
             ' Selected ids are matched against the TriggerName column, not KeyName.
-            Dim l As List(Of String) = zx.QueriesProxy.GetSelectedObjectIds("DatabaseDdlTriggers")
+            Dim l As List(Of String) = zx.QueriesProxy.GetSelectedObjectIds("[DDL Triggers]")
 
             ' If ProcessQuery returns Nothing, the Join below throws, and the Catch writes the
             ' error page in place of the summary.
             Dim rs As IEnumerable(Of KeyValuePair(Of Integer, ResultSet)) =
-                ProcessQuery("DatabaseDdlTriggers", queries, QueryType.SimpleQuery, zx.DbName, Nothing)
+                ProcessQuery("DDLTriggers_Main", queries, QueryType.SimpleQuery, zx.DbName, Nothing)
             ' This inner join keeps only triggers whose TriggerName value appears in the selected
             ' id list, and unselected triggers are dropped. An id listed twice yields the row
             ' twice. The join is deferred, so rs.Count and the later Select each re-run it,
@@ -257,10 +257,10 @@ Public Class DatabaseDdlTriggers
                         New XElement(table, New XAttribute(id, "DatabaseDdlTriggers"),
                             New XElement(tr,
                                 New XElement(th, String.Empty),
-                                New XElement(th, returnHeader("DatabaseDdlTriggers", zx.pcc.KeyName, queries)),
-                                New XElement(th, returnHeader("DatabaseDdlTriggers", zx.pcc.Description, queries)),
-                                New XElement(th, returnHeader("DatabaseDdlTriggers", zx.pcc.IsEnabled, queries)),
-                                New XElement(th, returnHeader("DatabaseDdlTriggers", zx.pcc.TypeDesc, queries))),
+                                New XElement(th, returnHeader("DDLTriggers_Main", zx.pcc.KeyName, queries)),
+                                New XElement(th, returnHeader("DDLTriggers_Main", zx.pcc.Description, queries)),
+                                New XElement(th, returnHeader("DDLTriggers_Main", zx.pcc.IsEnabled, queries)),
+                                New XElement(th, returnHeader("DDLTriggers_Main", zx.pcc.TypeDesc, queries))),
                             rs.Select(Function(x) New XElement(tr,
                                 New XElement(td, New XElement(img, New XAttribute(src, ""), New XAttribute(alt, ""))),
                                 New XElement(td, New XElement(a, New XAttribute(href, Details2005(x, queries)),
@@ -346,13 +346,13 @@ Public Class DatabaseDdlTriggers
                 refs =
                     ProcessQuery("ReferencedBy", Queries, QueryType.ComplexQuery, zx.DbName, keyName)
                 dependsOn =
-                    ProcessQuery("DependsOn", Queries, QueryType.ComplexQuery, zx.DbName, keyName)
+                    ProcessQuery("DDLTriggers_References", Queries, QueryType.ComplexQuery, zx.DbName, keyName)
             End If
             ' Event rows come from the same DatabaseDdlTriggers result set, filtered to rows whose
             ' EventTriggerName equals this trigger's TriggerName. The filter is deferred and runs
             ' only when BuildTriggerEvents2005 enumerates it.
             Dim mainQueryResults As Dictionary(Of Integer, ResultSet) =
-                ProcessQuery("DatabaseDdlTriggers", Queries, QueryType.SimpleQuery, zx.DbName, Nothing)
+                ProcessQuery("DDLTriggers_Main", Queries, QueryType.SimpleQuery, zx.DbName, Nothing)
             Dim queryResults As IEnumerable(Of KeyValuePair(Of Integer, ResultSet)) =
                 mainQueryResults.Where(Function(x) ResultSetColumn.Equals(ProcessColumn(zx.pcc.TriggerName, row),
                                                                           ProcessColumn(zx.pcc.EventTriggerName, x))).
@@ -458,7 +458,7 @@ Public Class DatabaseDdlTriggers
             ' used by the page builders.
             Dim eventTable As New XElement(PageXml.PageElements.table)
             Dim headerRow As New XElement(PageXml.PageElements.tr)
-            Dim eventHeader As New XElement(PageXml.PageElements.th, returnHeader("DatabaseDdlTriggers", zx.pcc.EventType, queries))
+            Dim eventHeader As New XElement(PageXml.PageElements.th, returnHeader("DDLTriggers_Main", zx.pcc.EventType, queries))
             headerRow.Add(eventHeader)
             eventTable.Add(headerRow)
             For Each eventRow As KeyValuePair(Of Integer, ResultSet) In rows
@@ -509,10 +509,10 @@ Public Class DatabaseDdlTriggers
             Dim queries As QueryList = zx.QueriesProxy.GetQueries(ObjectSelectorComponent.DocumentedTypes.DatabaseTriggers)
             If queries Is Nothing Then Return Nothing
 
-            Dim l As List(Of String) = zx.QueriesProxy.GetSelectedObjectIds("DatabaseDdlTriggers")
+            Dim l As List(Of String) = zx.QueriesProxy.GetSelectedObjectIds("[DDL Triggers]")
 
             Dim rs As IEnumerable(Of KeyValuePair(Of Integer, ResultSet)) =
-                ProcessQuery("DatabaseDdlTriggers", queries, QueryType.SimpleQuery, zx.DbName, Nothing)
+                ProcessQuery("DDLTriggers_Main", queries, QueryType.SimpleQuery, zx.DbName, Nothing)
             ' Same join as the 2005 summary: only selected TriggerName values survive, duplicates
             ' in the list repeat rows, and the query is re-evaluated on each enumeration.
             rs =
@@ -533,10 +533,10 @@ Public Class DatabaseDdlTriggers
                         New XElement(table, New XAttribute(id, "DatabaseDdlTriggers"),
                             New XElement(tr,
                                 New XElement(th, String.Empty),
-                                New XElement(th, returnHeader("DatabaseDdlTriggers", zx.pcc.KeyName, queries)),
-                                New XElement(th, returnHeader("DatabaseDdlTriggers", zx.pcc.Description, queries)),
-                                New XElement(th, returnHeader("DatabaseDdlTriggers", zx.pcc.IsEnabled, queries)),
-                                New XElement(th, returnHeader("DatabaseDdlTriggers", zx.pcc.TypeDesc, queries))),
+                                New XElement(th, returnHeader("DDLTriggers_Main", zx.pcc.KeyName, queries)),
+                                New XElement(th, returnHeader("DDLTriggers_Main", zx.pcc.Description, queries)),
+                                New XElement(th, returnHeader("DDLTriggers_Main", zx.pcc.IsEnabled, queries)),
+                                New XElement(th, returnHeader("DDLTriggers_Main", zx.pcc.TypeDesc, queries))),
                             rs.Select(Function(x) New XElement(tr,
                                 New XElement(td, New XElement(img, New XAttribute(src, ""), New XAttribute(alt, ""))),
                                 New XElement(td, New XElement(a, New XAttribute(href, Details2008(x, queries)),
@@ -620,10 +620,10 @@ Public Class DatabaseDdlTriggers
                 refs =
                     ProcessQuery("ReferencedBy", Queries, QueryType.ComplexQuery, zx.DbName, keyName)
                 dependsOn =
-                    ProcessQuery("DependsOn", Queries, QueryType.ComplexQuery, zx.DbName, keyName)
+                    ProcessQuery("DDLTriggers_References", Queries, QueryType.ComplexQuery, zx.DbName, keyName)
             End If
             Dim mainQueryResults As Dictionary(Of Integer, ResultSet) =
-                ProcessQuery("DatabaseDdlTriggers", Queries, QueryType.SimpleQuery, zx.DbName, Nothing)
+                ProcessQuery("DDLTriggers_Main", Queries, QueryType.SimpleQuery, zx.DbName, Nothing)
             ' Event rows are filtered from the main result set by EventTriggerName matching this
             ' trigger's TriggerName. Evaluation is deferred until BuildTriggerEvents2008
             ' enumerates it.
@@ -727,8 +727,8 @@ Public Class DatabaseDdlTriggers
         If rows.Count > 0 Then
             Dim eventTable As New XElement(PageXml.PageElements.table)
             Dim headerRow As New XElement(PageXml.PageElements.tr)
-            Dim eventHeader As New XElement(PageXml.PageElements.th, returnHeader("DatabaseDdlTriggers", zx.pcc.EventType, queries))
-            Dim groupHeader As New XElement(PageXml.PageElements.th, returnHeader("DatabaseDdlTriggers", zx.pcc.EventGroup, queries))
+            Dim eventHeader As New XElement(PageXml.PageElements.th, returnHeader("DDLTriggers_Main", zx.pcc.EventType, queries))
+            Dim groupHeader As New XElement(PageXml.PageElements.th, returnHeader("DDLTriggers_Main", zx.pcc.EventGroup, queries))
             headerRow.Add(eventHeader)
             headerRow.Add(groupHeader)
             eventTable.Add(headerRow)

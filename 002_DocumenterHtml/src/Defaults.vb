@@ -166,11 +166,11 @@ Public Class Defaults
 
 
     ''' <summary>
-    ''' Picks the builder for the server version. Any version other than 2000 or 2005 returns
-    ''' Nothing and writes no page.
+    ''' Picks the builder for the server version; 2008 and later take the 2005 builder. Any other
+    ''' version returns Nothing and writes no page.
     ''' </summary>
     Public Function General() As String
-        If documenter.FormattedServerVersion = SqlServerVersion.Sql2005 Then
+        If documenter.FormattedServerVersion >= SqlServerVersion.Sql2005 Then
             Return General2005()
         End If
         If documenter.FormattedServerVersion = SqlServerVersion.Sql2000 Then

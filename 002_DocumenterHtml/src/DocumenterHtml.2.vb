@@ -151,7 +151,7 @@ Partial Public Class DocumenterHtml
                 Return Nothing
             End If
             ' make the output header
-            Dim ids_To_Process As List(Of String) = QueriesProxy.GetSelectedObjectIds(Strings.Synonym)
+            Dim ids_To_Process As List(Of String) = QueriesProxy.GetSelectedObjectIds("[Synonyms]")
 
             Dim result = d.ProcessQuery(Strings.Synonym, qs, QueryType.DdlDetails, DbName)
             ' Same inner join as in AsymmetricKeys; unselected synonyms are dropped.

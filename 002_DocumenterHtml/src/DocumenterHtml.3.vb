@@ -146,10 +146,11 @@ Partial Public Class DocumenterHtml
             ' is joined, and listed, only once.
             Dim allSelected = selectedScalar.Union(selectedInline).Union(selectedTable).Union(selectedTable).Union(selectedClrScalar).Union(selectedClrTable).Union(selectedAggregates)
             Dim results As IEnumerable(Of KeyValuePair(Of Integer, ResultSet)) = functionInfo.ProcessQuery(DocumenterConfig.Queries.Functions, queries, QueryType.Query, DbName, Nothing)
-            ' The join runs against the merged ids, so one pass covers every function type.
+            ' The join runs against the merged ids, so one pass covers every function type. Each
+            ' row's ReferenceObject (the function's id) is compared with them.
             results = (From expandCollapse In results
                        Join objectId In allSelected
-                       On CStr(expandCollapse.Key) Equals objectId
+                       On expandCollapse.Value.ReferenceObject Equals objectId
                        Select expandCollapse).AsEnumerable
             Return New XElement(div,
                        New XElement(p,
@@ -260,11 +261,11 @@ Partial Public Class DocumenterHtml
             ' header with no entries.
             Dim selectedObjects = QueriesProxy.GetSelectedObjectIds(DocumenterConfig.Queries.ProceduresXPerObject)
             Dim results As IEnumerable(Of KeyValuePair(Of Integer, ResultSet)) = procedureInfo.ProcessQuery(DocumenterConfig.Queries.Procedures, queries, QueryType.Query, DbName, Nothing)
-            ' The Integer key is compared as text with the selected ids, and the join is deferred
-            ' until the tree is built.
+            ' Each row's ReferenceObject (the procedure's id) is compared with the selected ids,
+            ' and the join is deferred until the tree is built.
             results = (From expandCollapse In results
                        Join objectId In selectedObjects
-                       On CStr(expandCollapse.Key) Equals objectId
+                       On expandCollapse.Value.ReferenceObject Equals objectId
                        Select expandCollapse).AsEnumerable
             Return New XElement(div,
                        New XElement(p,

@@ -21,17 +21,17 @@ Partial Public Class DocumenterHtml
             If title Is Nothing Then
                 Return Nothing
             End If
-            Dim selectedIds = QueriesProxy.GetSelectedObjectIds("Table")
-            ' Each pair is a table id and its result set; result1 of that set becomes the
+            Dim selectedIds = QueriesProxy.GetSelectedObjectIds("[Tables]")
+            ' Each pair is a row number and a table's result set; result1 of that set becomes the
             ' description.
-            Dim tableQuery As IEnumerable(Of KeyValuePair(Of Integer, ResultSet)) = t.ProcessQuery("Table", q, QueryType.Description, DbName, Nothing)
-            ' Inner join on the key as text, because the selected ids are strings. Key 1045
-            ' matches only "1045", so "01045" or " 1045" would drop the table. Unselected
-            ' tables drop out, an empty selection leaves no rows, and an id listed twice gives
-            ' the table twice. Rows keep the query's order, not the selection's.
+            Dim tableQuery As IEnumerable(Of KeyValuePair(Of Integer, ResultSet)) = t.ProcessQuery("Tables_Documentation", q, QueryType.Description, DbName, Nothing)
+            ' Inner join on the table id (the row's ID column) as text, because the selected ids
+            ' are strings. Id 1045 matches only "1045", so "01045" or " 1045" would drop the
+            ' table. Unselected tables drop out, an empty selection leaves no rows, and an id
+            ' listed twice gives the table twice. Rows keep the query's order, not the selection's.
             tableQuery = (From tq In tableQuery
                           Join tsel In selectedIds
-                          On CStr(tq.Key) Equals tsel
+                          On tq.Value.ID Equals tsel
                           Select tq).AsEnumerable()
             ' The same deferred sequence is passed as the rows and as the second argument, so
             ' each pass over it runs the join again.
@@ -76,8 +76,8 @@ Partial Public Class DocumenterHtml
             If title Is Nothing Then
                 Return Nothing
             End If
-            Dim selectedIds = QueriesProxy.GetSelectedObjectIds("ServiceBrokerContracts")
-            Dim contract As IEnumerable(Of KeyValuePair(Of Integer, ResultSet)) = t.ProcessQuery("ServiceBrokerContracts", q, QueryType.Description, DbName)
+            Dim selectedIds = QueriesProxy.GetSelectedObjectIds("[Contracts]")
+            Dim contract As IEnumerable(Of KeyValuePair(Of Integer, ResultSet)) = t.ProcessQuery("Contracts_Documentation", q, QueryType.Description, DbName)
             ' Same string-keyed inner join as for tables: keeps only selected ids, in query
             ' order, and repeats duplicates.
             contract = (From c In contract
@@ -191,8 +191,8 @@ Partial Public Class DocumenterHtml
             If title Is Nothing Then
                 Return Nothing
             End If
-            Dim selectedIds = QueriesProxy.GetSelectedObjectIds("Queues")
-            Dim queue As IEnumerable(Of KeyValuePair(Of Integer, ResultSet)) = t.ProcessQuery("Queues", q, QueryType.Description, DbName)
+            Dim selectedIds = QueriesProxy.GetSelectedObjectIds("[Queues]")
+            Dim queue As IEnumerable(Of KeyValuePair(Of Integer, ResultSet)) = t.ProcessQuery("Queues_Documentation", q, QueryType.Description, DbName)
             ' Same string-keyed inner join as for tables.
             queue = (From qu In queue
                      Join s In selectedIds

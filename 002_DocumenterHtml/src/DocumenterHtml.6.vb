@@ -28,7 +28,7 @@ Partial Public Class DocumenterHtml
                 Return Nothing
             End If
 
-            Dim SelectedIds As List(Of String) = QueriesProxy.GetSelectedObjectIds("RemoteServiceBindings")
+            Dim SelectedIds As List(Of String) = QueriesProxy.GetSelectedObjectIds("[Remote Service Bindings]")
             Dim RSet As IEnumerable(Of KeyValuePair(Of Integer, ResultSet)) = VarRemoteServiceBindings.ProcessQuery(DocQueries_QueryPathName_dbo_DocSelectServices, Queries, QueryType.ExcludeColumn, DbName)
             'add join
             Dim Joinedrset = (From query In RSet
@@ -70,7 +70,7 @@ Partial Public Class DocumenterHtml
                 Return Nothing
             End If
 
-            Dim SelectedIds As List(Of String) = QueriesProxy.GetSelectedObjectIds("Routes")
+            Dim SelectedIds As List(Of String) = QueriesProxy.GetSelectedObjectIds("[Routes]")
             Dim RSet As IEnumerable(Of KeyValuePair(Of Integer, ResultSet)) = VarRemoteServiceBindings.ProcessQuery(DocQueries_QueryPathName_dbo_DocSelectRoutes, Queries, QueryType.ExcludeColumn, DbName)
             'add join
             Dim Joinedrset = (From query In RSet
@@ -109,7 +109,7 @@ Partial Public Class DocumenterHtml
             If LinkName Is Nothing Then
                 Return Nothing
             End If
-            Dim SelectedIds As List(Of String) = QueriesProxy.GetSelectedObjectIds("Triggers")
+            Dim SelectedIds As List(Of String) = QueriesProxy.GetSelectedObjectIds("[Triggers]")
             Dim RSet As IEnumerable(Of KeyValuePair(Of Integer, ResultSet)) = VarRemoteTriggerBindings.ProcessQuery(DocQueries_QueryPathName_dbo_DocSelectTriggers, Queries, QueryType.ExcludeColumn, DbName, Nothing)
             'add join
             Dim Joinedrset = (From query In RSet
@@ -150,7 +150,7 @@ Partial Public Class DocumenterHtml
                 Return Nothing
             End If
 
-            Dim SelectedIds As List(Of String) = QueriesProxy.GetSelectedObjectIds("Services")
+            Dim SelectedIds As List(Of String) = QueriesProxy.GetSelectedObjectIds("[Services]")
             Dim RSet As IEnumerable(Of KeyValuePair(Of Integer, ResultSet)) = VarLocks.ProcessQuery(DocQueries_QueryPathName_dbo_DocSelectBrokerServices, Queries, QueryType.ExcludeColumn, DbName)
             'add join
             Dim Joinedrset = (From query In RSet
@@ -192,7 +192,7 @@ Partial Public Class DocumenterHtml
                 Return Nothing
             End If
 
-            Dim SelectedIds As List(Of String) = QueriesProxy.GetSelectedObjectIds("MessageTypes")
+            Dim SelectedIds As List(Of String) = QueriesProxy.GetSelectedObjectIds("[Message Types]")
             Dim RSet As IEnumerable(Of KeyValuePair(Of Integer, ResultSet)) = VarMessageTypes.ProcessQuery(DocQueries_QueryPathName_dbo_DocSelectMessageTypes, Queries, QueryType.ExcludeColumn, DbName)
             'add join
             Dim Joinedrset = (From query In RSet
@@ -234,7 +234,7 @@ Partial Public Class DocumenterHtml
                 Return Nothing
             End If
 
-            Dim SelectedIds As List(Of String) = QueriesProxy.GetSelectedObjectIds("EventNotifications")
+            Dim SelectedIds As List(Of String) = QueriesProxy.GetSelectedObjectIds("[Event Notifications]")
             Dim RSet As IEnumerable(Of KeyValuePair(Of Integer, ResultSet)) = VarEventNotifications.ProcessQuery(DocQueries_QueryPathName_dbo_DocSelectEventNotifications, Queries, QueryType.ExcludeColumn, DbName)
             'add join
             Dim Joinedrset = (From query In RSet

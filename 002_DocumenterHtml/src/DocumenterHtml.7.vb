@@ -74,12 +74,12 @@ Partial Public Class DocumenterHtml
                 ' although its key is already in dictionary.
                 Dim documentedObjectResultSetArray = sQLQueries._Documenter.QueriesProxy.GetQueries(DocumentedTypes.Alert)
                 If documentedObjectResultSetArray IsNot Nothing Then
-                    Dim selectedObjectIds = QueriesProxy.GetSelectedObjectIds("Alert")
+                    Dim selectedObjectIds = QueriesProxy.GetSelectedObjectIds("[Alerts]")
                     ' Join keeps only rows whose ID appears in the selected IDs, and keeps
                     ' them in row order. A selected ID with no matching row adds nothing, and
                     ' an ID selected twice yields its row twice. Join is deferred, so every
                     ' enumeration of this sequence repeats the matching.
-                    Dim enumerable = sQLQueries.ProcessQuery("Alert", documentedObjectResultSetArray, 0,
+                    Dim enumerable = sQLQueries.ProcessQuery("Alerts", documentedObjectResultSetArray, 0,
                         "InstancePropertySet", Nothing).Join(selectedObjectIds, Function(o) o.Value.ID,
                         Function(i) i, Function(o, i) o).AsEnumerable()
                     Dim newX As XElement
@@ -116,13 +116,13 @@ Partial Public Class DocumenterHtml
                 dictionary.Add("BackupDevice", element5)
                 Dim documentedObjectResultSetArray2 = sQLQueries._Documenter.QueriesProxy.GetQueries(DocumentedTypes.BackupDevice)
                 If documentedObjectResultSetArray2 IsNot Nothing Then
-                    Dim selectedObjectIds2 = QueriesProxy.GetSelectedObjectIds("BackupDevice")
-                    Dim enumerable2 = sQLQueries.ProcessQuery("BackupDevice", documentedObjectResultSetArray2, 0,
+                    Dim selectedObjectIds2 = QueriesProxy.GetSelectedObjectIds("[Backup Devices]")
+                    Dim enumerable2 = sQLQueries.ProcessQuery("BackupDevices_Documentation", documentedObjectResultSetArray2, 0,
                         "InstancePropertySet", Nothing).Join(selectedObjectIds2, Function(o) o.Value.ID,
                         Function(i) i, Function(o, i) o).AsEnumerable()
                     ' Holds the property rows for all backup devices, not only the selected
                     ' ones. Each device picks out its own rows by ID in the loop below.
-                    Dim dictionary2 = sQLQueries.ProcessQuery("BackupDevice_Property", documentedObjectResultSetArray2,
+                    Dim dictionary2 = sQLQueries.ProcessQuery("BackupDevices_FilePaths", documentedObjectResultSetArray2,
                         0, "InstancePropertySet", Nothing)
                     ' The section element is attached to the result only at the end of this
                     ' block, so an exception during the loop leaves no partial BackupDevice
@@ -203,8 +203,8 @@ Partial Public Class DocumenterHtml
                 dictionary.Add("Credential", element8)
                 Dim documentedObjectResultSetArray3 = sQLQueries._Documenter.QueriesProxy.GetQueries(DocumentedTypes.Credential)
                 If documentedObjectResultSetArray3 IsNot Nothing Then
-                    Dim selectedObjectIds3 = QueriesProxy.GetSelectedObjectIds("Credential")
-                    Dim enumerable3 = sQLQueries.ProcessQuery("Credential", documentedObjectResultSetArray3, 0,
+                    Dim selectedObjectIds3 = QueriesProxy.GetSelectedObjectIds("[Credentials]")
+                    Dim enumerable3 = sQLQueries.ProcessQuery("Credentials_Documentation", documentedObjectResultSetArray3, 0,
                         "InstancePropertySet", Nothing).Join(selectedObjectIds3, Function(o) o.Value.ID,
                         Function(i) i, Function(o, i) o).AsEnumerable()
                     Dim x2 = New XElement(serverPropertyElementName,
@@ -235,8 +235,8 @@ Partial Public Class DocumenterHtml
                 dictionary.Add("Job", element9)
                 Dim documentedObjectResultSetArray4 = sQLQueries._Documenter.QueriesProxy.GetQueries(DocumentedTypes.Job)
                 If documentedObjectResultSetArray4 IsNot Nothing Then
-                    Dim selectedObjectIds4 = QueriesProxy.GetSelectedObjectIds("Job")
-                    Dim source = sQLQueries.ProcessQuery("Job", documentedObjectResultSetArray4, 0,
+                    Dim selectedObjectIds4 = QueriesProxy.GetSelectedObjectIds("[Jobs]")
+                    Dim source = sQLQueries.ProcessQuery("Jobs_Documentation", documentedObjectResultSetArray4, 0,
                         "InstancePropertySet", Nothing).Join(selectedObjectIds4, Function(o) o.Value.ID,
                         Function(i) i, Function(o, i) o).AsEnumerable()
 
@@ -249,13 +249,13 @@ Partial Public Class DocumenterHtml
                                 New XAttribute(documentedBySelectorAttributeName, "true"),
                                 "Job")))
 
-                    ' ProcessQuery for JobStep and JobStep_Property runs again for every job
+                    ' ProcessQuery for Jobs_Steps and JobStep_Property runs again for every job
                     ' inside Let, and each result is scanned for that job's ID. With 5
                     ' selected jobs that is 10 extra ProcessQuery calls. The query is
                     ' deferred, so those calls happen when jobElements is enumerated, not
                     ' here.
                     Dim jobElements = From job In source
-                                      Let jobSteps = sQLQueries.ProcessQuery("JobStep", documentedObjectResultSetArray4, 0,
+                                      Let jobSteps = sQLQueries.ProcessQuery("Jobs_Steps", documentedObjectResultSetArray4, 0,
                                           "InstancePropertySet", Nothing).Where(Function(s) s.Value.ID = job.Value.ID)
                                       Let jobStepProperties = sQLQueries.ProcessQuery("JobStep_Property",
                                           documentedObjectResultSetArray4, 0, "InstancePropertySet",
@@ -286,8 +286,8 @@ Partial Public Class DocumenterHtml
                 Dim documentedObjectResultSetArray5 =
                         sQLQueries._Documenter.QueriesProxy.GetQueries(DocumentedTypes.LinkedServer)
                 If documentedObjectResultSetArray5 IsNot Nothing Then
-                    Dim selectedObjectIds5 = QueriesProxy.GetSelectedObjectIds("LinkedServer")
-                    Dim enumerable4 = sQLQueries.ProcessQuery("LinkedServer", documentedObjectResultSetArray5, 0,
+                    Dim selectedObjectIds5 = QueriesProxy.GetSelectedObjectIds("[Linked Servers]")
+                    Dim enumerable4 = sQLQueries.ProcessQuery("LinkedServers_Documentation", documentedObjectResultSetArray5, 0,
                         "InstancePropertySet", Nothing).Join(selectedObjectIds5, Function(o) o.Value.ID,
                         Function(i) i, Function(o, i) o).AsEnumerable()
                     Dim x3 = New XElement(serverPropertyElementName,
@@ -318,8 +318,8 @@ Partial Public Class DocumenterHtml
                 dictionary.Add("Login", element11)
                 Dim documentedObjectResultSetArray6 = sQLQueries._Documenter.QueriesProxy.GetQueries(DocumentedTypes.Login)
                 If documentedObjectResultSetArray6 IsNot Nothing Then
-                    Dim selectedObjectIds6 = QueriesProxy.GetSelectedObjectIds("Login")
-                    Dim enumerable5 = sQLQueries.ProcessQuery("Login", documentedObjectResultSetArray6, 0,
+                    Dim selectedObjectIds6 = QueriesProxy.GetSelectedObjectIds("[Logins]")
+                    Dim enumerable5 = sQLQueries.ProcessQuery("Logins_Documentation", documentedObjectResultSetArray6, 0,
                         "InstancePropertySet", Nothing).Join(selectedObjectIds6, Function(o) o.Value.ID,
                         Function(i) i, Function(o, i) o).AsEnumerable()
                     Dim x4 = New XElement(serverPropertyElementName,
@@ -351,8 +351,8 @@ Partial Public Class DocumenterHtml
                 Dim documentedObjectResultSetArray7 =
                         sQLQueries._Documenter.QueriesProxy.GetQueries(DocumentedTypes.Operator)
                 If documentedObjectResultSetArray7 IsNot Nothing Then
-                    Dim selectedObjectIds7 = QueriesProxy.GetSelectedObjectIds("Operator")
-                    Dim enumerable6 = sQLQueries.ProcessQuery("Operator", documentedObjectResultSetArray7, 0,
+                    Dim selectedObjectIds7 = QueriesProxy.GetSelectedObjectIds("[Operators]")
+                    Dim enumerable6 = sQLQueries.ProcessQuery("Operators_Documnetation", documentedObjectResultSetArray7, 0,
                         "InstancePropertySet", Nothing).Join(selectedObjectIds7, Function(o) o.Value.ID,
                         Function(i) i, Function(o, i) o).AsEnumerable()
                     Dim x5 = New XElement(serverPropertyElementName,
@@ -384,8 +384,8 @@ Partial Public Class DocumenterHtml
                 Dim documentedObjectResultSetArray8 =
                         sQLQueries._Documenter.QueriesProxy.GetQueries(DocumentedTypes.ServerRole)
                 If documentedObjectResultSetArray8 IsNot Nothing Then
-                    Dim selectedObjectIds8 = QueriesProxy.GetSelectedObjectIds("ServerRole")
-                    Dim enumerable7 = sQLQueries.ProcessQuery("ServerRole", documentedObjectResultSetArray8, 0,
+                    Dim selectedObjectIds8 = QueriesProxy.GetSelectedObjectIds("[Server Roles]")
+                    Dim enumerable7 = sQLQueries.ProcessQuery("ServerRoles_Documentation", documentedObjectResultSetArray8, 0,
                         "InstancePropertySet", Nothing).Join(selectedObjectIds8, Function(o) o.Value.ID,
                         Function(i) i, Function(o, i) o).AsEnumerable()
                     Dim x6 = New XElement(serverPropertyElementName,
@@ -415,10 +415,10 @@ Partial Public Class DocumenterHtml
             If element14 IsNot Nothing Then
                 dictionary.Add("Trigger", element14)
                 Dim documentedObjectResultSetArray9 =
-                        sQLQueries._Documenter.QueriesProxy.GetQueries(DocumentedTypes.[Trigger])
+                        sQLQueries._Documenter.QueriesProxy.GetQueries(DocumentedTypes.ServerTriggers)
                 If documentedObjectResultSetArray9 IsNot Nothing Then
-                    Dim selectedObjectIds9 = QueriesProxy.GetSelectedObjectIds("Trigger")
-                    Dim enumerable8 = sQLQueries.ProcessQuery("Trigger", documentedObjectResultSetArray9, 0,
+                    Dim selectedObjectIds9 = QueriesProxy.GetSelectedObjectIds("[Server Triggers]")
+                    Dim enumerable8 = sQLQueries.ProcessQuery("ServerTriggers_Main", documentedObjectResultSetArray9, 0,
                         "InstancePropertySet", Nothing).Join(selectedObjectIds9, Function(o) o.Value.ID,
                         Function(i) i, Function(o, i) o).AsEnumerable()
                     Dim x7 = New XElement(serverPropertyElementName,

@@ -78,9 +78,9 @@ Partial Public Class DocumenterHtml
             Me.FormattedServerVersion = SqlHelper.GetServerVersionFromString(serverVersion)
             MainDirInfoSetter(storedir)
             ' Queries issued before any database is selected, such as the server details, run
-            ' while DbName is "All". DocumentDatabase later overwrites it with each database
-            ' name.
-            DbName = "All"
+            ' while DbName is the server-objects name, under which the server results are stored.
+            ' DocumentDatabase later overwrites it with each database name.
+            DbName = SqlHelper.ServerObjectsDatabaseName
             If QueriesProxy Is Nothing Then Throw New Exception("The query proxy was nothing", Nothing)
             ErrorPage = DocumenterHelper.GetErrorPage(MainDirInfoGetter().FullName)
             Dim XmlIndex As New XElement(DatabasesElname)

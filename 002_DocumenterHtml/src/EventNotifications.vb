@@ -103,11 +103,11 @@ Public Class EventNotifications
 #Region " Public Methods "
 
     ''' <summary>
-    ''' Only SQL 2005 and SQL 2000 are handled. Any other formatted version returns Nothing and
-    ''' writes no files.
+    ''' Only SQL 2005 and later, and SQL 2000, are handled. Any other formatted version returns
+    ''' Nothing and writes no files.
     ''' </summary>
     Public Function General() As String
-        If bam.FormattedServerVersion = SqlServerVersion.SQL2005 Then
+        If bam.FormattedServerVersion >= SqlServerVersion.SQL2005 Then
             Return Summary_05()
         ElseIf bam.FormattedServerVersion = SqlServerVersion.SQL2000 Then
             Return Summary_00()

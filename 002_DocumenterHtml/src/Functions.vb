@@ -185,8 +185,8 @@ Public Class Functions
 	End Function
 	
 	''' <summary>
-	''' Dispatches on FormattedServerVersion, and only Ver2000 and Ver2005 write pages. Any other
-	''' value returns Nothing and writes no file.
+	''' Dispatches on FormattedServerVersion, and only Ver2000 and Ver2005 write pages; 2008 and
+	''' later take the Ver2005 page. Any other value returns Nothing and writes no file.
 	''' </summary>
 	Public Function General () As String
 	
@@ -196,7 +196,7 @@ Public Class Functions
 			
 				Return Build2000DatabaseList()
 			
-			Case SqlTools.SqlServerVersion.Ver2005
+			Case Is >= SqlTools.SqlServerVersion.Ver2005
 			
 				Return Build2005DatabaseList()
 			

@@ -92,7 +92,7 @@ Public Class Synonyms
             ' No query list means no page at all, not an error page.
             If queries Is Nothing Then Return Nothing
 
-            Dim selectedObjectIds As List(Of String) = m_owner.QueriesProxy.GetSelectedObjectIds(My.Resources.Resource.SynonymsQueryID)
+            Dim selectedObjectIds As List(Of String) = m_owner.QueriesProxy.GetSelectedObjectIds("[Synonyms]")
             queryResult = ProcessQuery(My.Resources.Resource.SynonymsQueryID, queries, QueryType.SimpleQuery, m_owner.DbName)
 
             ' This is an inner join on the Id column, so only selected synonyms are kept, in

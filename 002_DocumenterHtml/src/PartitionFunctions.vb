@@ -103,14 +103,14 @@ Public Class PartitionFunctions
     End Function
 
     ''' <summary>
-    ''' Chooses the page builder by server version. Only Two000 and Two005 are handled; any
-    ''' other value returns Nothing and no page is written.
+    ''' Chooses the page builder by server version. Only Two000 and Two005 are handled, 2008 and
+    ''' later by the Two005 builder; any other value returns Nothing and no page is written.
     ''' </summary>
     Public Function General() As String
         If (dh.FormattedServerVersion = SqlTools.SqlServerVersion.Two000) Then
             Return ProcessGeneral2000()
         End If
-        If (dh.FormattedServerVersion = SqlTools.SqlServerVersion.Two005) Then
+        If (dh.FormattedServerVersion >= SqlTools.SqlServerVersion.Two005) Then
             Return ProcessGeneralPost2005()
         End If
         Return Nothing
@@ -250,8 +250,8 @@ Public Class PartitionFunctions
             Dim objectId As String = ResultSetColumn.GetValue(ProcessColumn(OBJECT_ID, keyValuePair))
             ' These are the stored result sets for the whole database, not for this function.
             ' They are fetched again for every function and narrowed by OBJECT_ID below.
-            Dim parameters As Dictionary(Of Integer, ResultSet) = ProcessQuery("PartitionFunctionParameters", queries, QueryType.SimpleQuery, dh.DbName)
-            Dim rangeValues As Dictionary(Of Integer, ResultSet) = ProcessQuery("PartitionFunctionRangeValues", queries, QueryType.SimpleQuery, dh.DbName)
+            Dim parameters As Dictionary(Of Integer, ResultSet) = ProcessQuery("PartitionFunctions_PartitionColumns", queries, QueryType.SimpleQuery, dh.DbName)
+            Dim rangeValues As Dictionary(Of Integer, ResultSet) = ProcessQuery("PartitionFunctions_Range", queries, QueryType.SimpleQuery, dh.DbName)
             Dim functionName As String = ResultSetColumn.GetValue(ProcessColumn("name", keyValuePair))
             Dim dependsOn As Dictionary(Of Integer, ResultSet) = Nothing
             Dim dependents As Dictionary(Of Integer, ResultSet) = Nothing
@@ -261,7 +261,7 @@ Public Class PartitionFunctions
                 ' Dependency results are the ComplexQuery kind, keyed under the database by
                 ' function name rather than by object id.
                 dependsOn = ProcessQuery("PartitionFunctionDependsOn", queries, QueryType.ComplexQuery, dh.DbName, functionName)
-                dependents = ProcessQuery("PartitionFunctionDependents", queries, QueryType.ComplexQuery, dh.DbName, functionName)
+                dependents = ProcessQuery("PartitionFunctions_DependentObjects", queries, QueryType.ComplexQuery, dh.DbName, functionName)
             End If
             ' Rows are matched with ResultSetColumn.Equals on the OBJECT_ID columns. A Nothing
             ' from ProcessQuery above makes this query throw, and the Catch then writes an
@@ -332,7 +332,7 @@ Public Class PartitionFunctions
                                                <%= DocumenterHelper.BuildATree(dependsOn, objectId, queries, dh, "dependsOnTree") %>
                                                <h2>Objects that depend on <%= ResultSetColumn.GetValue(ProcessColumn("name", keyValuePair)) %></h2>
                                                <%= DocumenterHelper.BuildATree(dependents, objectId, queries, dh, "dependentsTree") %>
-                                               <%= DocumenterHelper.ReturnSql(ResultSetColumn.GetValue(ProcessColumn("script", keyValuePair))) %>
+                                               <%= DocumenterHelper.ReturnSql(ResultSetColumn.GetValue(ProcessColumn("Script", keyValuePair))) %>
                                                <div id="footer">Documentation generated automatically.</div>
                                                <a href="../Index.xml">Database Documentation</a>
                                            </body>
@@ -476,14 +476,14 @@ Public Class PartitionFunctions
         Try
             Dim current As KeyValuePair(Of Integer, ResultSet) = keyValuePair
             Dim objectId As String = ResultSetColumn.GetValue(ProcessColumn(OBJECT_ID, keyValuePair))
-            Dim parameters As Dictionary(Of Integer, ResultSet) = ProcessQuery("PartitionFunctionParameters", queries, QueryType.SimpleQuery, dh.DbName)
-            Dim rangeValues As Dictionary(Of Integer, ResultSet) = ProcessQuery("PartitionFunctionRangeValues", queries, QueryType.SimpleQuery, dh.DbName)
+            Dim parameters As Dictionary(Of Integer, ResultSet) = ProcessQuery("PartitionFunctions_PartitionColumns", queries, QueryType.SimpleQuery, dh.DbName)
+            Dim rangeValues As Dictionary(Of Integer, ResultSet) = ProcessQuery("PartitionFunctions_Range", queries, QueryType.SimpleQuery, dh.DbName)
             Dim functionName As String = ResultSetColumn.GetValue(ProcessColumn("name", keyValuePair))
             Dim dependsOn As Dictionary(Of Integer, ResultSet) = Nothing
             Dim dependents As Dictionary(Of Integer, ResultSet) = Nothing
             If ExecutorSwitches.DocumentDependencies Then
                 dependsOn = ProcessQuery("PartitionFunctionDependsOn", queries, QueryType.ComplexQuery, dh.DbName, functionName)
-                dependents = ProcessQuery("PartitionFunctionDependents", queries, QueryType.ComplexQuery, dh.DbName, functionName)
+                dependents = ProcessQuery("PartitionFunctions_DependentObjects", queries, QueryType.ComplexQuery, dh.DbName, functionName)
             End If
             Dim parameterList As List(Of KeyValuePair(Of Integer, ResultSet)) = (From p In parameters _
                                                                                  Where ResultSetColumn.Equals(ProcessColumn(OBJECT_ID, current), ProcessColumn(OBJECT_ID, p)) _
@@ -549,7 +549,7 @@ Public Class PartitionFunctions
                                                <%= DocumenterHelper.BuildATree(dependsOn, objectId, queries, dh, "dependsOnTree") %>
                                                <h2>Objects that depend on <%= ResultSetColumn.GetValue(ProcessColumn("name", keyValuePair)) %></h2>
                                                <%= DocumenterHelper.BuildATree(dependents, objectId, queries, dh, "dependentsTree") %>
-                                               <%= DocumenterHelper.ReturnSql(ResultSetColumn.GetValue(ProcessColumn("script", keyValuePair))) %>
+                                               <%= DocumenterHelper.ReturnSql(ResultSetColumn.GetValue(ProcessColumn("Script", keyValuePair))) %>
                                                <div id="footer">Documentation generated automatically.</div>
                                                <a href="../Index.xml">Database Documentation</a>
                                            </body>

@@ -90,11 +90,11 @@ Public Class Procedures
     End Function
 
     ''' <summary>
-    ''' Only SQL Server 2000 and 2005 have layouts. Any other version writes nothing and returns
-    ''' Nothing.
+    ''' Only SQL Server 2000 and 2005 have layouts; 2008 and later take the 2005 one. Any other
+    ''' version writes nothing and returns Nothing.
     ''' </summary>
     Public Function General() As String
-        If psht.FormattedServerVersion = SqlTools.SqlServerVersion.Sql2005 Then Return Generalsql2005()
+        If psht.FormattedServerVersion >= SqlTools.SqlServerVersion.Sql2005 Then Return Generalsql2005()
         If psht.FormattedServerVersion = SqlTools.SqlServerVersion.Sql2000 Then Return Generalsql2000()
         Return Nothing
     End Function

@@ -104,11 +104,11 @@ Public Class Rules
     End Function
 
     ''' <summary>
-    ''' Only the two catalog versions tested here produce output. For any other version nothing
-    ''' is written and Nothing is returned.
+    ''' Only the two catalog versions tested here produce output; 2008 and later take the 2005 one.
+    ''' For any other version nothing is written and Nothing is returned.
     ''' </summary>
     Public Function General() As String
-        If brd.FormattedServerVersion = SqlTools.SqlServerVersion.sql2005 Then
+        If brd.FormattedServerVersion >= SqlTools.SqlServerVersion.sql2005 Then
             Return Sql2005()
         End If
         If brd.FormattedServerVersion = SqlTools.SqlServerVersion.sql2000 Then

@@ -54,7 +54,7 @@ Partial Public Class ServerQueries
 
 			selectedOperators = _Documenter.QueriesProxy.GetSelectedObjectIds(ID_NAME)
 
-			Dim result As IEnumerable(Of KeyValuePair(Of Integer, SqlDocQueries.ResultSet)) = ProcessQuery("domain", Queries, QueryType.GeneralInfo, "name", Nothing)
+			Dim result As IEnumerable(Of KeyValuePair(Of Integer, SqlDocQueries.ResultSet)) = ProcessQuery("Operators_Documnetation", Queries, QueryType.GeneralInfo, "name", Nothing)
 
 			' The join keeps only operators whose ID was selected. A duplicated ID yields a
 			' duplicate row. The query is deferred, so it runs while the page is built, inside

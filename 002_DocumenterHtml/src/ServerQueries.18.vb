@@ -185,7 +185,7 @@ Partial Public Class ServerQueries
 		serverQueryList = _Documenter.QueriesProxy.GetQueries(DocumentedTypes.ServerUsers)
 		If serverQueryList IsNot Nothing Then
 			ProcessServerXML = True
-			membersServerObject = CType(ProcessQuery("sp_helpsrvrolemember", serverQueryList, QueryType.NormalQuery_SimpleResult, String.Empty, Nothing), Query.SimpleResult)
+			membersServerObject = CType(ProcessQuery("Logins_ServerRolesUsers", serverQueryList, QueryType.NormalQuery_SimpleResult, String.Empty, Nothing), Query.SimpleResult)
 		End If
 		' Members are ordered by UserName, so the table order does not depend on dictionary order.
 		Dim orderedResult = roleMembersResult.Where(Function(row) (SqlDocQueries.ResultSetColumn.GetValue(ProcessColumn("RoleName", row)) = roleName)).Select(Function(row) (row)).OrderBy(Function(results) (SqlDocQueries.ResultSetColumn.GetValue(ProcessColumn("UserName", results))))

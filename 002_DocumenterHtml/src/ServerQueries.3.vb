@@ -36,8 +36,8 @@ Partial Public Class ServerQueries
             If loginSprocs Is Nothing Then
                 Return Nothing
             End If
-            loginLprops = _Documenter.QueriesProxy.GetSelectedObjectIds("AllLogins")
-            qrySet = ProcessQuery("LoginQuery", loginSprocs, QueryType.Root, "LoginList", Nothing)
+            loginLprops = _Documenter.QueriesProxy.GetSelectedObjectIds("[Logins]")
+            qrySet = ProcessQuery("Logins_Documentation", loginSprocs, QueryType.Root, "LoginList", Nothing)
             ' The join keeps only result sets whose key matches a selected login id. With no
             ' selection, the file is still written but lists no logins, and an id listed twice
             ' yields that login twice.

@@ -25,7 +25,7 @@ Partial Public Class ServerQueries
                 objDef = XElement.Parse("<Definitions/>")
             End If
 
-            Dim results = ProcessQuery("prm_Query_1", qryList, QueryType.GetData, "Server", Nothing)
+            Dim results = ProcessQuery("ServerParameters_Documentation", qryList, QueryType.GetData, "Server", Nothing)
             ' The Select runs while the literal is built, so a failing CreateProcessedQuery ends
             ' in the error page rather than a partial page.
             Dim xml As XElement = <ServerProperties>
@@ -77,13 +77,13 @@ Partial Public Class ServerQueries
 
             If qryList Is Nothing Then Return Nothing
 
-            Dim selbackups = _Documenter.QueriesProxy.GetSelectedObjectIds("bkd_Select_1")
+            Dim selbackups = _Documenter.QueriesProxy.GetSelectedObjectIds("[Backup Devices]")
 
             ' The join keeps only rows whose Key matches a selected id. A duplicate id yields a
             ' duplicate row, and with no selection the page has no entries. The join runs lazily
             ' inside ModeCheck, so failures there are still caught below.
             Dim results = From
-                      x In ProcessQuery("bkd_Query_1", qryList, QueryType.GetData, "Server", Nothing)
+                      x In ProcessQuery("BackupDevices_Documentation", qryList, QueryType.GetData, "Server", Nothing)
                       Join t In selbackups On x.Key Equals t
                       Select x
 
@@ -123,10 +123,10 @@ Partial Public Class ServerQueries
             qryList = _Documenter.QueriesProxy.GetQueries(ObjectSelectorComponent.DocumentedTypes.ServerRoles)
 
             If qryList Is Nothing Then Return Nothing
-            Dim selusers = _Documenter.QueriesProxy.GetSelectedObjectIds("uma_Select_1")
+            Dim selusers = _Documenter.QueriesProxy.GetSelectedObjectIds("[Server Roles]")
 
             Dim results = From
-                      x In ProcessQuery("srl_Query_1", qryList, QueryType.GetData, "Server", Nothing)
+                      x In ProcessQuery("ServerRoles_Documentation", qryList, QueryType.GetData, "Server", Nothing)
                       Join t In selusers On x.Key Equals t
                       Select x
 

@@ -105,7 +105,7 @@ Partial Public Class ServerQueries
 
             Dim selects As List(Of String) = _Documenter.QueriesProxy.GetSelectedObjectIds(KEY_LINKED_SERVERS)
 
-            Dim dbLinkedServers As IEnumerable(Of KeyValuePair(Of Integer, ResultSet)) = ProcessQuery("LinkedServers", q, QueryType.SimpleQuery, _Documenter.DbName, Nothing)
+            Dim dbLinkedServers As IEnumerable(Of KeyValuePair(Of Integer, ResultSet)) = ProcessQuery("LinkedServers_Documentation", q, QueryType.SimpleQuery, _Documenter.DbName, Nothing)
 
             ' Keeps only rows whose first column, prefixed with KEY_LINKED_SERVERS and Delimiter,
             ' equals a selected id. An empty selection still writes a page with no servers. A
@@ -125,14 +125,14 @@ Partial Public Class ServerQueries
                     </Data>
                 </Results>
 
-            res = DocumenterHelper.PathConcat(String.Empty, r, _Documenter.StoreDirectory.FullName, "\LevelsBase\LinkedServers.xml", True)
+            res = DocumenterHelper.PathConcat(String.Empty, r, _Documenter.StoreDirectory.FullName, "LevelsBase\LinkedServers.xml", True)
 
         Catch ex As Exception
             DocumenterHtml.HasErrors = True
             ErrorLogger.Log(New SqlDocException(FAILURE_CREATING, STR_LVL_LNKD_SERVERS, ex))
             ' This has no inner handler, so a failure while writing the error page leaves this
             ' method as an exception.
-            res = DocumenterHelper.PathConcat(_Documenter.DbName, DocumenterHelper.ReturnErrorPage(ERROR_LEVEL_3), _Documenter.StoreDirectory.FullName, "\LevelsBase\LinkedServers.xml", True)
+            res = DocumenterHelper.PathConcat(_Documenter.DbName, DocumenterHelper.ReturnErrorPage(ERROR_LEVEL_3), _Documenter.StoreDirectory.FullName, "LevelsBase\LinkedServers.xml", True)
         End Try
 
 

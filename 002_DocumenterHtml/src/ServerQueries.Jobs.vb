@@ -126,12 +126,12 @@ Partial Public Class ServerQueries
 #Region " Server Level Credentials "
 
         ''' <summary>
-        ''' Only the 2005 and 2000 versions have a report. Any other version returns Nothing, so
+        ''' Only 2005 and later, and 2000, have a report. Any other version returns Nothing, so
         ''' callers must handle Nothing.
         ''' </summary>
         Public Function Credentials() As String
 
-            If _Documenter.FormattedServerVersion = SqlServerVersion.SqlServer2005 Then
+            If _Documenter.FormattedServerVersion >= SqlServerVersion.SqlServer2005 Then
                 Return CredentialsSql2005()
             ElseIf _Documenter.FormattedServerVersion = SqlServerVersion.SqlServer2000 Then
                 Return CredentialsSql2000()
@@ -146,11 +146,11 @@ Partial Public Class ServerQueries
 #Region " Server Level Triggers "
 
         ''' <summary>
-        ''' As with Credentials, any version other than 2005 or 2000 gives Nothing.
+        ''' As with Credentials, any version other than 2005 and later or 2000 gives Nothing.
         ''' </summary>
         Public Function ServerTriggers() As String
 
-            If _Documenter.FormattedServerVersion = SqlServerVersion.SqlServer2005 Then
+            If _Documenter.FormattedServerVersion >= SqlServerVersion.SqlServer2005 Then
                 Return ServerTriggersSql2005()
             ElseIf _Documenter.FormattedServerVersion = SqlServerVersion.SqlServer2000 Then
                 Return ServerTriggersSql2000()

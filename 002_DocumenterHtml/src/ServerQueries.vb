@@ -37,14 +37,15 @@ Partial Public Class ServerQueries
         Try
             Dim results As Dictionary(Of Integer, SqlDocQueries.ResultSet) = Nothing
             ' A query type other than these two leaves results as Nothing, which is then
-            ' logged as a null result.
+            ' logged as a null result. The results are read under the documenter's DbName, the
+            ' server-objects name the server queries store them under, whatever DbName is passed.
             If qt = QueryType.SimpleQuery Then
-                results = queries.QueryDictionary(query).QueryAs(Of SimpleResultQuery)().Results(DbName)
+                results = queries.QueryDictionary(query).QueryAs(Of SimpleResultQuery)().Results(_Documenter.DbName)
             End If
             If qt = QueryType.ComplexQuery Then
                 ' Complex results are nested by database name, then by key. A missing key
                 ' throws, so the catch below logs it and the method returns Nothing.
-                results = CType(queries.QueryDictionary(query).QueryAs(Of ComplexResultQuery)().Results(DbName), Dictionary(Of String, Dictionary(Of Integer, SqlDocQueries.ResultSet)))(key)
+                results = CType(queries.QueryDictionary(query).QueryAs(Of ComplexResultQuery)().Results(_Documenter.DbName), Dictionary(Of String, Dictionary(Of Integer, SqlDocQueries.ResultSet)))(key)
             End If
             If results Is Nothing Then
                 ' The flag is set through the class, so it marks the whole run as failed.

@@ -78,17 +78,17 @@ Public Class Services
 #Region "General List"
     Public Function General() As String
         Try
-            Dim queries As SqlDocQueries.QueryList = chh.QueriesProxy.GetQueries(DocumentedTypes.Table)
+            Dim queries As SqlDocQueries.QueryList = chh.QueriesProxy.GetQueries(DocumentedTypes.Services)
             ' No query list means no list page is written, and Nothing is returned instead of a
             ' path.
             If queries Is Nothing Then
                 Return Nothing
             End If
-            Dim prc = chh.QueriesProxy.GetSelectedObjectIds("Service")
+            Dim prc = chh.QueriesProxy.GetSelectedObjectIds("[Services]")
             ' The join keeps only query rows whose ServiceId is among the selected object ids, and
             ' returns the query row itself. Rows stay in query order, and an id selected twice
             ' yields the row twice.
-            Dim tbl = Me.ProcessQuery("GetServices", queries, QueryType.SimpleQuery, chh.DbName).Join(prc, Function(a) Me.ProcessColumn("ServiceId", a).GetValue, Function(b) b, Function(b, x) b)
+            Dim tbl = Me.ProcessQuery("Services_Documentation", queries, QueryType.SimpleQuery, chh.DbName).Join(prc, Function(a) Me.ProcessColumn("ServiceId", a).GetValue, Function(b) b, Function(b, x) b)
             Dim l As XElement = Nothing
             ' With no matching rows the same Services.html is still written, with a reindex hint
             ' in place of the table. Links to it stay valid either way.
@@ -104,10 +104,10 @@ Public Class Services
                             <table>
                                 <tr>
                                     <th></th>
-                                    <th><%= Me.ProcessHeader("GetServices", "Name", queries) %></th>
-                                    <th><%= Me.ProcessHeader("GetServices", "OwnerName", queries) %></th>
-                                    <th><%= Me.ProcessHeader("GetServices", "Description", queries) %></th>
-                                    <th><%= Me.ProcessHeader("GetServices", "QueueName", queries) %></th>
+                                    <th><%= Me.ProcessHeader("Services_Documentation", "Name", queries) %></th>
+                                    <th><%= Me.ProcessHeader("Services_Documentation", "OwnerName", queries) %></th>
+                                    <th><%= Me.ProcessHeader("Services_Documentation", "Description", queries) %></th>
+                                    <th><%= Me.ProcessHeader("Services_Documentation", "QueueName", queries) %></th>
                                 </tr>
                                 <%= From x In tbl
                                     Select <tr>
@@ -188,7 +188,7 @@ Public Class Services
             Dim hdrs As List(Of String) = New List(Of String) From {"Column", "Description", "Constraint name", "Constraint Type", "Constraint description"}
             ' Keeps only reference rows for this service. ToList runs the query once before the
             ' page is built.
-            Dim q As List(Of KeyValuePair(Of Integer, ResultSet)) = (From x In Me.ProcessQuery("GetServiceReferences", Queries, QueryType.SimpleQuery, chh.DbName)
+            Dim q As List(Of KeyValuePair(Of Integer, ResultSet)) = (From x In Me.ProcessQuery("Services_ObjectReferences", Queries, QueryType.SimpleQuery, chh.DbName)
                                                                      Where ResultSetColumn.Equals(Me.ProcessColumn("ServiceId", serviceRow), Me.ProcessColumn("ServiceId", x))
                                                                      Select x).ToList
             l = <html>
@@ -232,7 +232,7 @@ Public Class Services
                         <%= DocumenterHelper.ReturnObjectLevelPermissions(columns, row, permissions, hdrs, chh.QueriesProxy, DocumenterHtml.HasErrors, "Service", chh.DbName, chh.ServerVersion, "ServiceId") %>
                         <h2>References</h2>
                         <%= Me.ReturnReferenceList(q) %>
-                        <%= DocumenterHelper.ReturnSql(Me.ProcessColumn("Definition", row).GetValue) %>
+                        <%= DocumenterHelper.ReturnSql(Me.ProcessColumn("Script", row).GetValue) %>
                         <script src="../Scripts/Details.js"><%= " " %></script>
                         <a href="../Services.html">Service Broker Services</a>
                     </body>

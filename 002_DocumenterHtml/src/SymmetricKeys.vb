@@ -102,7 +102,7 @@ End Function
 ''' </summary>
 Public Function General() As String
     Select Case cif.FormattedServerVersion
-        Case SqlServerVersion.SqlServer2005
+        Case Is >= SqlServerVersion.SqlServer2005
             Return processSQL2005()
         Case SqlServerVersion.SqlServer2000
             Return processSQL2000()
@@ -182,9 +182,9 @@ Private Function processSQL2005() As String
         End If
 
         ' Only keys whose "name" value appears in this list are documented.
-        Dim SymmetricKeyTable As List(Of String) = cif.QueriesProxy.GetSelectedObjectIds("SymmetricKey")
+        Dim SymmetricKeyTable As List(Of String) = cif.QueriesProxy.GetSelectedObjectIds("[Symmetric Keys]")
 
-        Dim sql2005 As IEnumerable(Of KeyValuePair(Of Integer, ResultSet)) = ProcessQuery("getSymmetricKeyInfoSQL2005", qu, QueryType.SimpleQuery, cif.DbName)
+        Dim sql2005 As IEnumerable(Of KeyValuePair(Of Integer, ResultSet)) = ProcessQuery("SymmetricKey_Documentation", qu, QueryType.SimpleQuery, cif.DbName)
 
         ' Inner join on the "name" column. Rows whose name is not selected are dropped, and a name
         ' listed twice in the selection yields its row twice. If ProcessQuery returned Nothing,
@@ -251,11 +251,11 @@ Private Function processSQL2005() As String
                     New XElement(schemaColumnHeader, New XAttribute(schemaColumnContent, "getSymmetricKeyInfoSQL2005"),
                         New XElement(viewColumnHeader,
                             New XElement(viewColumnContent, String.Empty),
-                            New XElement(viewColumnContent, GetHeaderForColumn("getSymmetricKeyInfoSQL2005", "name", qu)),
-                            New XElement(viewColumnContent, GetHeaderForColumn("getSymmetricKeyInfoSQL2005", "key_length", qu)),
+                            New XElement(viewColumnContent, GetHeaderForColumn("SymmetricKey_Documentation", "name", qu)),
+                            New XElement(viewColumnContent, GetHeaderForColumn("SymmetricKey_Documentation", "key_length", qu)),
                             New XComment("Detailed Information"),
-                            New XElement(viewColumnContent, GetHeaderForColumn("getSymmetricKeyInfoSQL2005", "provider_name", qu)),
-                            New XElement(viewColumnContent, GetHeaderForColumn("getSymmetricKeyInfoSQL2005", "algorithm_desc", qu))),
+                            New XElement(viewColumnContent, GetHeaderForColumn("SymmetricKey_Documentation", "provider_name", qu)),
+                            New XElement(viewColumnContent, GetHeaderForColumn("SymmetricKey_Documentation", "algorithm_desc", qu))),
                         k)))
 
             ' The list page is always written under "SymmetricKeyKeys", and the value PathConcat
@@ -528,11 +528,11 @@ End Function
                 Return Nothing
             End If
 
-            Dim SymmetricKeyTable As List(Of String) = cif.QueriesProxy.GetSelectedObjectIds("SymmetricKey")
+            Dim SymmetricKeyTable As List(Of String) = cif.QueriesProxy.GetSelectedObjectIds("[Symmetric Keys]")
 
             ' Reads the same query as processSQL2005, so both versions work on the same rows and
             ' columns.
-            Dim sql2000 As IEnumerable(Of KeyValuePair(Of Integer, ResultSet)) = ProcessQuery("getSymmetricKeyInfoSQL2005", qu, QueryType.SimpleQuery, cif.DbName)
+            Dim sql2000 As IEnumerable(Of KeyValuePair(Of Integer, ResultSet)) = ProcessQuery("SymmetricKey_Documentation", qu, QueryType.SimpleQuery, cif.DbName)
 
             sql2000 = sql2000.Join(SymmetricKeyTable, Function(d) ResultSetColumn.GetValue(ProcessColumn("name", d)),
                                    Function(str) str, Function(d, str) d).AsEnumerable()
@@ -583,11 +583,11 @@ End Function
                         New XElement(schemaColumnHeader, New XAttribute(schemaColumnContent, "getSymmetricKeyInfoSQL2005"),
                             New XElement(viewColumnHeader,
                                 New XElement(viewColumnContent, String.Empty),
-                                New XElement(viewColumnContent, GetHeaderForColumn("getSymmetricKeyInfoSQL2005", "name", qu)),
-                                New XElement(viewColumnContent, GetHeaderForColumn("getSymmetricKeyInfoSQL2005", "key_length", qu)),
+                                New XElement(viewColumnContent, GetHeaderForColumn("SymmetricKey_Documentation", "name", qu)),
+                                New XElement(viewColumnContent, GetHeaderForColumn("SymmetricKey_Documentation", "key_length", qu)),
                                 New XComment("Detailed Information"),
-                                New XElement(viewColumnContent, GetHeaderForColumn("getSymmetricKeyInfoSQL2005", "provider_name", qu)),
-                                New XElement(viewColumnContent, GetHeaderForColumn("getSymmetricKeyInfoSQL2005", "algorithm_desc", qu))),
+                                New XElement(viewColumnContent, GetHeaderForColumn("SymmetricKey_Documentation", "provider_name", qu)),
+                                New XElement(viewColumnContent, GetHeaderForColumn("SymmetricKey_Documentation", "algorithm_desc", qu))),
                             SymmetricKey)))
 
                 Dim objectName As String = DocumenterHelper.PathConcat(cif.DbName, Doc, cif.StoreDirectory.FullName,

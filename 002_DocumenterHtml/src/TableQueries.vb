@@ -130,12 +130,12 @@ Partial Public Class TableQueries
 #Region " General Tables "
 
 	''' <summary>
-	''' Server versions other than these two produce no page and return Nothing.
+	''' SQL Server 2000, and 2005 or later, write the page; any other version returns Nothing.
 	''' </summary>
 	Public Function General() As String
 		If documenter.FormattedServerVersion = SqlServerVersion.Sql2000 Then
 			Return Sql2005Up()
-		ElseIf documenter.FormattedServerVersion = SqlServerVersion.Sql2005Up Then
+		ElseIf documenter.FormattedServerVersion >= SqlServerVersion.Sql2005Up Then
 			Return Sql2005Up()
 		End If
 

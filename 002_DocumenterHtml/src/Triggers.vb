@@ -125,7 +125,7 @@ Public Class Triggers
             If queries Is Nothing Then
                 Return Nothing
             Else
-                Dim triggerIds As List(Of String) = crc.QueriesProxy.GetSelectedObjectIds(My.Resources.LookupSchema)
+                Dim triggerIds As List(Of String) = crc.QueriesProxy.GetSelectedObjectIds("[Triggers]")
                 ' The inner join keeps only rows whose id column matches a selected id. A
                 ' duplicate id in triggerIds yields the same trigger row twice in the list. If
                 ' ProcessQuery returns Nothing, the query over a null source throws, and the

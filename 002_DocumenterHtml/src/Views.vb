@@ -125,8 +125,8 @@ Partial Public Class Views
 
 #Region " General Storage Page "
     ''' <summary>
-    ''' Versions other than 2005 and 2000 return Nothing, so callers must handle a page that was
-    ''' not produced.
+    ''' Versions other than 2000, and 2005 or later, return Nothing, so callers must handle a page
+    ''' that was not produced.
     ''' </summary>
     Public Function General() As String
         '/*: Exports xml for any SQL Server version. Adding a new formatting
@@ -134,7 +134,7 @@ Partial Public Class Views
         '  of that version number, set the new FormattedServerVerion option 
         '  in the DocumenterHtml class, and add a margin to SqlTools.FindVersion.
         Select Case ctd.FormattedServerVersion
-            Case SqlTools.SqlServerVersion.v2005
+            Case Is >= SqlTools.SqlServerVersion.v2005
                 Return General2000()
             Case SqlTools.SqlServerVersion.v2000
                 Return General2000()

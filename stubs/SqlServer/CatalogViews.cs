@@ -88,6 +88,14 @@ public sealed class CatalogViews
     static readonly (string type, string cls, bool ordered)[] assemblyTypes = {
         ("hierarchyid", "Microsoft.SqlServer.Types.SqlHierarchyId", true), ("geometry", "Microsoft.SqlServer.Types.SqlGeometry", false), ("geography", "Microsoft.SqlServer.Types.SqlGeography", false) };
     internal static readonly string[] services = { "http://schemas.microsoft.com/SQL/Notifications/EventNotificationService", "http://schemas.microsoft.com/SQL/Notifications/QueryNotificationService", "http://schemas.microsoft.com/SQL/ServiceBroker/ServiceBroker" };
+    /// <summary>The message types of the system contracts (contract id, message type id, sent by initiator, sent by target), and the contracts of the system services (service id, contract id).</summary>
+    static readonly (int contract, int message, bool initiator, bool target)[] contractMessages = {
+        (1, 1, true, true), (2, 2, true, false), (3, 3, true, false), (4, 4, true, false), (4, 5, true, false), (5, 9, false, true), (5, 10, true, false), (5, 11, false, true), (6, 12, true, true) };
+    static readonly (int service, int contract)[] serviceContracts = { (1, 2), (2, 3), (3, 5), (3, 6) };
+    /// <summary>The endpoints every instance has: name, id, protocol, protocol_desc, state, state_desc, is_admin_endpoint.</summary>
+    static readonly (string name, int id, byte protocol, string protocolDesc, byte state, string stateDesc, bool admin)[] endpoints = {
+        ("Dedicated Admin Connection", 1, 2, "TCP", 0, "STARTED", true), ("TSQL Local Machine", 2, 4, "SHARED_MEMORY", 0, "STARTED", false),
+        ("TSQL Named Pipes", 3, 3, "NAMED_PIPES", 0, "STARTED", false), ("TSQL Default TCP", 4, 2, "TCP", 0, "STARTED", false), ("TSQL Default VIA", 5, 5, "VIA", 1, "STOPPED", false) };
 
     static string ClassDesc(byte c) => c switch
     {
@@ -168,6 +176,9 @@ public sealed class CatalogViews
         V("sys.database_principals", "name:sysname principal_id:int type:char(1) type_desc:nvarchar(60) default_schema_name:sysname create_date:datetime modify_date:datetime owning_principal_id:int sid:varbinary(85) is_fixed_role:bit",
             d => d.Principals.OrderBy(p => p.Id).Select(p => R(p.Name, p.Id, p.Type, p.TypeDesc, p.Type == "R" ? null : p.DefaultSchema, p.Created, p.Created, p.Type == "R" ? p.OwnerId : null, p.Sid, p.Fixed)));
         V("sys.database_role_members", "role_principal_id:int member_principal_id:int", d => d.RoleMembers.Select(m => R(m.Role, m.Member)));
+        // No GRANT statement is run here; the only permissions are the CONNECT that each user with database access holds, granted by dbo.
+        V("sys.database_permissions", "class:tinyint class_desc:nvarchar(60) major_id:int minor_id:int grantee_principal_id:int grantor_principal_id:int type:char(4) permission_name:nvarchar(128) state:char(1) state_desc:nvarchar(60)",
+            d => d.Principals.Where(p => p.Type is "S" or "U" or "G" && p.Id is not (3 or 4) && (p.Id != 2 || d.GuestEnabled)).OrderBy(p => p.Id).Select(p => R(0, "DATABASE", 0, 0, p.Id, 1, "CO  ", "CONNECT", "G", "GRANT")));
         V("sys.extended_properties", "class:tinyint class_desc:nvarchar(60) major_id:int minor_id:int name:sysname value:sql_variant",
             d => d.ExtProps.Select(p => R(p.Class, ClassDesc(p.Class), p.Major, p.Minor, p.Name, p.Value)));
         V("sys.sql_expression_dependencies", "referencing_id:int referencing_minor_id:int referencing_class:tinyint referencing_class_desc:nvarchar(60) is_schema_bound_reference:bit referenced_class:tinyint referenced_class_desc:nvarchar(60) referenced_server_name:sysname referenced_database_name:sysname referenced_schema_name:sysname referenced_entity_name:sysname referenced_id:int referenced_minor_id:int is_caller_dependent:bit is_ambiguous:bit",
@@ -191,8 +202,14 @@ public sealed class CatalogViews
         V("sys.data_spaces", "name:sysname data_space_id:int type:char(2) type_desc:nvarchar(60) is_default:bit", d => new[] { R("PRIMARY", 1, "FG", "ROWS_FILEGROUP", true) });
         V("sys.filegroups", "name:sysname data_space_id:int type:char(2) type_desc:nvarchar(60) is_default:bit filegroup_guid:uniqueidentifier log_filegroup_id:int is_read_only:bit", d => new[] { R("PRIMARY", 1, "FG", "ROWS_FILEGROUP", true, null, null, false) });
         V("sys.xml_schema_collections", "xml_collection_id:int schema_id:int principal_id:int name:sysname create_date:datetime modify_date:datetime", d => xmlCollections.Select(x => R(x.id, x.schema, null, x.name, d.Created, d.Created)));
+        // No CREATE XML SCHEMA COLLECTION is run here; the namespaces of the system collection sys are not held.
+        V("sys.xml_schema_namespaces", "xml_collection_id:int name:nvarchar(4000) xml_namespace_id:int", None);
         V("sys.assemblies", "name:sysname principal_id:int assembly_id:int clr_name:nvarchar(4000) permission_set:tinyint permission_set_desc:nvarchar(60) is_visible:bit create_date:datetime modify_date:datetime is_user_defined:bit",
             d => assemblies.Select(a => R(a.name, 4, a.id, (a.fullName + ", processorArchitecture=MSIL").ToLowerInvariant(), 3, "UNSAFE_ACCESS", true, d.Created, d.Created, false)));
+        // No CREATE ASSEMBLY is run here: no assembly files, CLR modules or assembly references; the file of the system assembly is not held.
+        V("sys.assembly_files", "assembly_id:int name:nvarchar(260) file_id:int content:varbinary(max)", None);
+        V("sys.assembly_modules", "object_id:int assembly_id:int assembly_class:sysname assembly_method:sysname null_on_null_input:bit execute_as_principal_id:int", None);
+        V("sys.assembly_references", "assembly_id:int referenced_assembly_id:int", None);
         V("sys.asymmetric_keys", "name:sysname principal_id:int asymmetric_key_id:int pvt_key_encryption_type:char(2) pvt_key_encryption_type_desc:nvarchar(60) thumbprint:varbinary(32) algorithm:char(2) algorithm_desc:nvarchar(60) key_length:int sid:varbinary(85) string_sid:nvarchar(128) public_key:varbinary(max) attested_by:nvarchar(260) provider_type:nvarchar(120) cryptographic_provider_guid:uniqueidentifier cryptographic_provider_algid:sql_variant", None);
         V("sys.certificates", "name:sysname certificate_id:int principal_id:int pvt_key_encryption_type:char(2) pvt_key_encryption_type_desc:nvarchar(60) is_active_for_begin_dialog:bit issuer_name:nvarchar(442) cert_serial_number:nvarchar(64) sid:varbinary(85) string_sid:nvarchar(128) subject:nvarchar(4000) expiry_date:datetime start_date:datetime thumbprint:varbinary(32) attested_by:nvarchar(260) pvt_key_last_backup_date:datetime", None);
         V("sys.symmetric_keys", "name:sysname principal_id:int symmetric_key_id:int key_length:int key_algorithm:char(2) algorithm_desc:nvarchar(60) create_date:datetime modify_date:datetime key_guid:uniqueidentifier key_thumbprint:varbinary(32) provider_type:nvarchar(60) cryptographic_provider_guid:uniqueidentifier cryptographic_provider_algid:sql_variant",
@@ -207,11 +224,25 @@ public sealed class CatalogViews
             d => routes.Select(r => R(r.name, r.id, 1, null, null, null, "LOCAL", null)));
         V("sys.conversation_priorities", "priority_id:int name:sysname service_contract_id:int local_service_id:int remote_service_name:nvarchar(256) priority:tinyint", None);
         V("sys.remote_service_bindings", "name:sysname remote_service_binding_id:int principal_id:int remote_service_name:nvarchar(256) service_contract_id:int remote_principal_id:int is_anonymous_on:bit", None);
+        V("sys.service_contract_message_usages", "service_contract_id:int message_type_id:int is_sent_by_initiator:bit is_sent_by_target:bit", d => contractMessages.Select(u => R(u.contract, u.message, u.initiator, u.target)));
+        V("sys.service_contract_usages", "service_id:int service_contract_id:int", d => serviceContracts.Select(u => R(u.service, u.contract)));
+        // No signature, certificate or key is created here, so nothing is signed or encrypted by one.
+        V("sys.crypt_properties", "class:tinyint class_desc:nvarchar(60) major_id:int thumbprint:varbinary(32) crypt_type:char(4) crypt_type_desc:nvarchar(60) crypt_property:varbinary(max)", None);
+        V("sys.key_encryptions", "key_id:int thumbprint:varbinary(32) crypt_type:char(4) crypt_type_desc:nvarchar(60) crypt_property:varbinary(max)", None);
         V("sys.fulltext_catalogs", "fulltext_catalog_id:int name:sysname path:nvarchar(260) is_default:bit is_accent_sensitivity_on:bit data_space_id:int file_id:int principal_id:int is_importing:bit", None);
         V("sys.fulltext_stoplists", "stoplist_id:int name:sysname create_date:datetime modify_date:datetime principal_id:int", None);
+        V("sys.fulltext_stopwords", "stoplist_id:int stopword:nvarchar(64) language:sysname language_id:int", None);
+        V("sys.fulltext_indexes", "object_id:int unique_index_id:int fulltext_catalog_id:int is_enabled:bit change_tracking_state:char(1) change_tracking_state_desc:nvarchar(60) has_crawl_completed:bit crawl_type:char(1) crawl_type_desc:nvarchar(60) crawl_start_date:datetime crawl_end_date:datetime incremental_timestamp:binary(8) stoplist_id:int data_space_id:int", None);
+        V("sys.fulltext_index_columns", "object_id:int column_id:int type_column_id:int language_id:int", None);
         V("sys.partition_functions", "name:sysname function_id:int type:char(2) type_desc:nvarchar(60) fanout:int boundary_value_on_right:bit create_date:datetime modify_date:datetime", None);
         V("sys.partition_schemes", "name:sysname data_space_id:int type:char(2) type_desc:nvarchar(60) is_default:bit function_id:int", None);
+        V("sys.partition_parameters", "function_id:int parameter_id:int system_type_id:tinyint max_length:smallint precision:tinyint scale:tinyint collation_name:sysname user_type_id:int", None);
+        V("sys.partition_range_values", "function_id:int boundary_id:int parameter_id:int value:sql_variant", None);
+        V("sys.destination_data_spaces", "partition_scheme_id:int destination_id:int data_space_id:int", None);
         V("sys.event_notifications", "name:sysname object_id:int parent_class:tinyint parent_class_desc:nvarchar(60) parent_id:int create_date:datetime modify_date:datetime service_name:nvarchar(256) broker_instance:nvarchar(128) creator_sid:varbinary(85) principal_id:int", None);
+        // The events that the database's triggers fire on (there are no event notifications).
+        V("sys.events", "object_id:int type:int type_desc:nvarchar(60) is_trigger_event:bit event_group_type:int event_group_type_desc:nvarchar(60)",
+            d => d.Objects.Where(o => o.Type == "TR").OrderBy(o => o.Id).SelectMany(o => o.Events.Select(e => R(o.Id, EventType(e), e, true, null, null))));
         V("sys.plan_guides", "plan_guide_id:int name:sysname create_date:datetime modify_date:datetime is_disabled:bit query_text:nvarchar(max) scope_type:tinyint scope_type_desc:nvarchar(60) scope_object_id:int scope_batch:nvarchar(max) parameters:nvarchar(max) hints:nvarchar(max)", None);
 
         // ---- server-wide (served from master) ----
@@ -227,7 +258,16 @@ public sealed class CatalogViews
         V("sys.server_role_members", "role_principal_id:int member_principal_id:int", d => srv.ServerRoleMembers.Select(m => R(m.Role, m.Member)), true);
         V("sys.server_triggers", "name:sysname object_id:int parent_class:tinyint parent_class_desc:nvarchar(60) parent_id:int type:char(2) type_desc:nvarchar(60) create_date:datetime modify_date:datetime is_ms_shipped:bit is_disabled:bit",
             d => srv.ServerTriggers.Select(t => R(t.Name, t.Id, 100, "SERVER", 0, "TR", "SQL_TRIGGER", t.Created, t.Modified, false, t.Disabled)), true);
+        V("sys.server_sql_modules", "object_id:int definition:nvarchar(max) uses_ansi_nulls:bit uses_quoted_identifier:bit execute_as_principal_id:int",
+            d => srv.ServerTriggers.Select(t => R(t.Id, t.Encrypted ? null : t.Definition, true, true, null)), true);
         V("sys.credentials", "credential_id:int name:sysname credential_identity:nvarchar(4000) create_date:datetime modify_date:datetime target_type:nvarchar(100) target_id:int", None, true);
+        V("sys.endpoints", "name:sysname endpoint_id:int principal_id:int protocol:tinyint protocol_desc:nvarchar(60) type:tinyint type_desc:nvarchar(60) state:tinyint state_desc:nvarchar(60) is_admin_endpoint:bit",
+            d => endpoints.Select(e => R(e.name, e.id, 1, e.protocol, e.protocolDesc, 2, "TSQL", e.state, e.stateDesc, e.admin)), true);
+        // No GRANT statement is run here: each login holds CONNECT SQL, and public holds VIEW ANY DATABASE and CONNECT on the TSQL endpoints, all granted by sa.
+        V("sys.server_permissions", "class:tinyint class_desc:nvarchar(60) major_id:int minor_id:int grantee_principal_id:int grantor_principal_id:int type:char(4) permission_name:nvarchar(128) state:char(1) state_desc:nvarchar(60)",
+            d => new[] { R(100, "SERVER", 0, 0, 2, 1, "VWDB", "VIEW ANY DATABASE", "G", "GRANT") }
+                .Concat(endpoints.Where(e => !e.admin).Select(e => R(105, "ENDPOINT", e.id, 0, 2, 1, "CO  ", "CONNECT", "G", "GRANT")))
+                .Concat(srv.Logins.OrderBy(l => l.Id).Select(l => R(100, "SERVER", 0, 0, l.Id, 1, "COSQ", "CONNECT SQL", "G", "GRANT"))), true);
         V("sys.backup_devices", "name:sysname type:tinyint type_desc:nvarchar(60) physical_name:nvarchar(260)", None, true);
         V("sys.servers", "server_id:int name:sysname product:sysname provider:sysname data_source:nvarchar(4000) location:nvarchar(4000) provider_string:nvarchar(4000) catalog:sysname connect_timeout:int query_timeout:int is_linked:bit is_remote_login_enabled:bit is_rpc_out_enabled:bit is_data_access_enabled:bit is_collation_compatible:bit uses_remote_collation:bit collation_name:sysname lazy_schema_validation:bit is_system:bit is_publisher:bit is_subscriber:bit is_distributor:bit is_nonsql_subscriber:bit is_remote_proc_transaction_promotion_enabled:bit modify_date:datetime",
             d => new[] { R(0, srv.Name, "SQL Server", "SQLNCLI", srv.Name, null, null, null, 0, 0, false, true, true, false, false, true, null, false, false, false, false, false, false, true, d.Created) }, true);

@@ -438,6 +438,9 @@ CREATE TABLE dbo.backupset (backup_set_id int IDENTITY NOT NULL, backup_set_uuid
   backup_start_date datetime NULL, backup_finish_date datetime NULL, type char(1) NULL, compatibility_level tinyint NULL, database_version int NULL,
   backup_size numeric(20,0) NULL, database_name nvarchar(128) NULL, server_name nvarchar(128) NULL, machine_name nvarchar(128) NULL, collation_name nvarchar(128) NULL,
   recovery_model nvarchar(60) NULL, is_copy_only bit NULL, database_guid uniqueidentifier NULL, compressed_backup_size numeric(20,0) NULL)
+CREATE TABLE dbo.backupmediafamily (media_set_id int NOT NULL, family_sequence_number tinyint NOT NULL, media_family_id uniqueidentifier NULL,
+  media_count int NULL, logical_device_name nvarchar(128) NULL, physical_device_name nvarchar(260) NULL, device_type tinyint NULL,
+  physical_block_size int NULL, mirror tinyint NOT NULL)
 SET IDENTITY_INSERT dbo.syscategories ON
 INSERT INTO dbo.syscategories (category_id, category_class, category_type, name) VALUES
   (0, 1, 1, '[Uncategorized (Local)]'), (1, 1, 1, 'Jobs from MSX'), (2, 1, 2, '[Uncategorized (Multi-Server)]'), (3, 1, 1, 'Database Maintenance'),

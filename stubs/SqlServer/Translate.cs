@@ -54,7 +54,7 @@ public sealed class Translator
         {
             cteNames[cte.ExpressionName.Value] = cte.ExpressionName.Value;
             string cols = cte.Columns.Count > 0 ? "(" + string.Join(", ", cte.Columns.Select(c => Q(c.Value))) + ")" : "";
-            parts.Add(Q(cte.ExpressionName.Value) + cols + " AS (" + Query(cte.QueryExpression, false) + ")");
+            parts.Add(Q(cte.ExpressionName.Value) + cols + " AS (" + Nested(() => Query(cte.QueryExpression, false)) + ")");
         }
         return "WITH RECURSIVE " + string.Join(", ", parts) + " ";
     }
@@ -141,6 +141,14 @@ public sealed class Translator
 
     public List<SqlType> StaticTypes = new();
     public bool HasStar;
+    /// <summary>Translates a nested query (CTE, derived table, subquery) without adding its select list to the statement's column types.</summary>
+    string Nested(Func<string> translate)
+    {
+        var types = StaticTypes; bool star = HasStar;
+        StaticTypes = new(); HasStar = false;
+        try { return translate(); }
+        finally { StaticTypes = types; HasStar = star; }
+    }
     string SelectElement(SelectElement se)
     {
         switch (se)
@@ -194,7 +202,7 @@ public sealed class Translator
                 return "(" + Table(jp.Join) + ")";
             case QueryDerivedTable d:
                 {
-                    string q = Query(d.QueryExpression, false);
+                    string q = Nested(() => Query(d.QueryExpression, false));
                     if (d.Columns.Count > 0)
                         q = "WITH " + Q("__dt") + "(" + string.Join(", ", d.Columns.Select(c => Q(c.Value))) + ") AS (" + q + ") SELECT * FROM " + Q("__dt");
                     return "(" + q + ") AS " + Q(d.Alias?.Value ?? "__derived");
@@ -326,16 +334,16 @@ public sealed class Translator
                 }
             case InPredicate i:
                 {
-                    string rhs = i.Subquery != null ? Query(i.Subquery.QueryExpression, false) : string.Join(", ", i.Values.Select(E));
+                    string rhs = i.Subquery != null ? Nested(() => Query(i.Subquery.QueryExpression, false)) : string.Join(", ", i.Values.Select(E));
                     return "((" + E(i.Expression) + ") COLLATE TSQL_CI" + (i.NotDefined ? " NOT IN (" : " IN (") + rhs + "))";
                 }
-            case ExistsPredicate ex: return "EXISTS (" + Query(ex.Subquery.QueryExpression, false) + ")";
+            case ExistsPredicate ex: return "EXISTS (" + Nested(() => Query(ex.Subquery.QueryExpression, false)) + ")";
             case BooleanTernaryExpression t:
                 return "((" + E(t.FirstExpression) + ") COLLATE TSQL_CI" + (t.TernaryExpressionType == BooleanTernaryExpressionType.NotBetween ? " NOT BETWEEN " : " BETWEEN ")
                     + E(t.SecondExpression) + " AND " + E(t.ThirdExpression) + ")";
             case SubqueryComparisonPredicate sq:
                 {
-                    string q = Query(sq.Subquery.QueryExpression, false), e = E(sq.Expression);
+                    string q = Nested(() => Query(sq.Subquery.QueryExpression, false)), e = E(sq.Expression);
                     if (sq.ComparisonType == BooleanComparisonType.Equals && sq.SubqueryComparisonPredicateType != SubqueryComparisonPredicateType.All)
                         return "((" + e + ") COLLATE TSQL_CI IN (" + q + "))";
                     if (sq.ComparisonType is BooleanComparisonType.NotEqualToBrackets or BooleanComparisonType.NotEqualToExclamation && sq.SubqueryComparisonPredicateType == SubqueryComparisonPredicateType.All)
@@ -406,7 +414,7 @@ public sealed class Translator
             case SimpleCaseExpression sc:
                 return "CASE (" + E(sc.InputExpression) + ") COLLATE TSQL_CI " + string.Join(" ", sc.WhenClauses.Select(w => "WHEN " + E(w.WhenExpression) + " THEN " + E(w.ThenExpression)))
                     + (sc.ElseExpression != null ? " ELSE " + E(sc.ElseExpression) : "") + " END";
-            case ScalarSubquery sq: return "(" + Query(sq.QueryExpression, false) + ")";
+            case ScalarSubquery sq: return "(" + Nested(() => Query(sq.QueryExpression, false)) + ")";
             case ParameterlessCall pc:
                 return pc.ParameterlessCallType switch
                 {

@@ -15,7 +15,7 @@ namespace SqlDoc.Tests
     [Collection("Server")]
     public class ProgramTests
     {
-        private static string RunCommandLine(params string[] args)
+        internal static string RunCommandLine(params string[] args)
         {
             MethodInfo cli = typeof(MainForm).Assembly.GetType("Program2").GetMethod("RunProgramCli", BindingFlags.NonPublic | BindingFlags.Static);
             TextWriter console = Console.Out;
@@ -38,6 +38,33 @@ namespace SqlDoc.Tests
             SelectorTests.TickTwoSampleTables(SelectorTests.OpenTree(null));
             ObjectSelectorStorage.Instance.SaveProject(project);
             return project;
+        }
+
+        [Fact]
+        public void MainWindowOpensAndLoadsItsQueryDefinitions()
+        {
+            Environment.CurrentDirectory = AppDomain.CurrentDomain.BaseDirectory;
+            using (MainForm form = new MainForm("SqlDoc"))
+            {
+                form.Show();
+                Application.DoEvents();
+
+                Assert.Contains("Tables_Documentation", form.Queries.QueryDictionary.Keys);
+                Assert.Contains("ServerProperties_Main", form.Queries.QueryDictionary.Keys);
+            }
+        }
+
+        [Fact]
+        public void CommandLineWritesTheDocumentationOfASavedProject()
+        {
+            Environment.CurrentDirectory = AppDomain.CurrentDomain.BaseDirectory;
+            string project = SaveSampleProject();
+            string folder = Path.Combine(Path.GetTempPath(), Path.GetRandomFileName());
+
+            string output = RunCommandLine("--input-project=" + project, "--output-path=" + folder, "--auth-mode=sql", "--user=sqldoc", "--password=sqldoc");
+
+            Assert.Contains("done", output);
+            Assert.Contains(Directory.GetFiles(folder, "*", SearchOption.AllDirectories), page => File.ReadAllText(page).Contains("Customers"));
         }
 
         [Fact]

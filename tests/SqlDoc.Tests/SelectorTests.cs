@@ -28,7 +28,7 @@ namespace SqlDoc.Tests
             return control.Controls.OfType<ObjectTreeView>().Single();
         }
 
-        private static SqlObjectNode Child(TreeNode parent, string text)
+        internal static SqlObjectNode Child(TreeNode parent, string text)
         {
             parent.Expand();
             return parent.Nodes.Cast<SqlObjectNode>().Single(node => node.Text == text);

@@ -43,7 +43,7 @@ Friend NotInheritable Class ColumnNames
     Public Const SchemaId As String = "schema_id"
     Public Const SchemaName As String = "schema_name"
     Public Const Sid As String = "sid"
-    Public Const SqlDefinition As String = "sql_definition"
+    Public Const SqlDefinition As String = "Script"
     Public Const State As String = "state"
     Public Const SYSTEM_FUNCTION As String = "system_function"
     Public Const [Type] As String = "type"

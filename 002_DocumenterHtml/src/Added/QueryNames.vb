@@ -8,9 +8,9 @@ Friend NotInheritable Class QueryNames
     Public Const GetClassColumnReferences As String = "Roles_ColumnPermissions"
     Public Const GetClassDescriptionsByClassForPrincipal As String = "Roles_ClassDescriptions"
     Public Const GetColumnLevelPermissionsByClassForPrincipal As String = "Roles_ColumnPermissions"
-    Public Const GetColumnLevelPermissionsForPrincipal As String = "Roles_Permissions"
+    Public Const GetColumnLevelPermissionsForPrincipal As String = "Roles_Prest"
     Public Const GetExtendedProperties As String = "Roles_ExtendedProperties"
-    Public Const GetRolePrincipals As String = "Roles_Permissions"
+    Public Const GetRolePrincipals As String = "Roles_Prest"
     Public Const GetRoles As String = "Roles_Documentation"
     Public Const USER_VIEW_FUNCTIONS As String = "Tables_UsedByUserDefinedFunctions"
 

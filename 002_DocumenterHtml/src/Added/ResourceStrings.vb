@@ -20,7 +20,7 @@ Friend NotInheritable Class ResourceStrings
     Public Const Queue_mainHtml As String = "Queues.html"
     Public Const QueueActivation As String = "activation"
     Public Const QueueCreateDate As String = "create_date"
-    Public Const QueueDefinition As String = "definition"
+    Public Const QueueDefinition As String = "Script"
     Public Const QueueDescriptionHeader As String = "Queue Description"
     Public Const QueueDetailHeader As String = "Queue "
     Public Const QueueDetailRowsLink As String = "Queue_"

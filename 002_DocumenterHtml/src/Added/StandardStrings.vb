@@ -54,7 +54,7 @@ Friend NotInheritable Class StandardStrings
     Public Const IndexType As String = "index_type"
     Public Const LastModifiedDate As String = "last_modified_date"
     Public Const Link As String = "link"
-    Public Const MainDefinition As String = "main_definition"
+    Public Const MainDefinition As String = "Script"
     Public Const Meta As String = "meta"
     Public Const MetaContent As String = "text/html; charset=utf-8"
     Public Const MetaHttpEquiv As String = "Content-Type"

@@ -245,9 +245,14 @@ Partial Public Class TableQueries
     ''' <summary>
     ''' The link of one documented table in the tables section: an anchor into the tables page
     ''' that General writes, for the table's row key; relative links leave out the database folder.
+    ''' The link text is the table's name from its Tables_Documentation row, or the key when
+    ''' that row cannot be read.
     ''' </summary>
     Public Function GetHref(key As Integer, dbName As String, relative As Boolean) As XElement
-        Return <a href=<%= If(relative, String.Empty, dbName & "/") & ChapterTitles.USER_VIEW_FUNCTIONS & "#" & key %>><%= key %></a>
+        Dim tables As Dictionary(Of Integer, SqlDocQueries.ResultSet) = ProcessQuery(Strings.TABLE_NAME, documenter.QueriesProxy.GetQueries(ObjectSelectorComponent.DocumentedTypes.Tables), QueryType.SimpleQuery, dbName, Nothing)
+        Dim text As String = CStr(key)
+        If tables IsNot Nothing AndAlso tables.ContainsKey(key) Then text = SqlDocQueries.ResultSetColumn.GetValue(tables(key).GetColumnByName(Strings.OBJECT_NAME))
+        Return <a href=<%= If(relative, String.Empty, dbName & "/") & ChapterTitles.USER_VIEW_FUNCTIONS & "#" & key %>><%= text %></a>
     End Function
 
 End Class
