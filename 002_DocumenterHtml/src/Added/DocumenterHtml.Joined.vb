@@ -109,25 +109,21 @@ Partial Public Class DocumenterHtml
     ''' database's general page.
     ''' </summary>
     Private Function DocumentDatatypes() As XElement
-        Try
-            Dim general As String = New Datatypes(Me).General()
-            If general Is Nothing Then Return Nothing
-            Return New XElement("Group", New XElement("Header", New XElement("Entry", New XAttribute("Reference", general), New XAttribute("Category", ""), "")))
-        Catch ex As Exception
-            HasErrors = True
-            ErrorLibrary.ErrorLogger.Log(ex)
-        End Try
-        Return Nothing
+        Return GeneralPageGroup(Function() New Datatypes(Me).General())
     End Function
 
     ''' <summary>
     ''' Defaults section, in the same form as DocumentDatatypes.
     ''' </summary>
     Private Function DocumentDefaults() As XElement
+        Return GeneralPageGroup(Function() New Defaults(Me).General())
+    End Function
+
+    Private Function GeneralPageGroup(general As Func(Of String)) As XElement
         Try
-            Dim general As String = New Defaults(Me).General()
-            If general Is Nothing Then Return Nothing
-            Return New XElement("Group", New XElement("Header", New XElement("Entry", New XAttribute("Reference", general), New XAttribute("Category", ""), "")))
+            Dim page As String = general()
+            If page Is Nothing Then Return Nothing
+            Return New XElement("Group", New XElement("Header", New XElement("Entry", New XAttribute("Reference", page), New XAttribute("Category", ""), "")))
         Catch ex As Exception
             HasErrors = True
             ErrorLibrary.ErrorLogger.Log(ex)
