@@ -24,6 +24,8 @@ namespace SqlTools
         /// </summary>
         public const string ServerObjectsDatabaseName = "SqlDocMaster";
 
+        private static readonly object ConnectionStringLock = new object();
+
         /// <summary>
         /// The settings shown in the connection properties grid. A fresh one is used until a
         /// panel installs its own.
@@ -47,23 +49,30 @@ namespace SqlTools
             return GetConnectionStringForDatabase(MasterDatabaseName);
         }
 
+        /// <summary>
+        /// The string is built on the one shared ConnectionProperties, so concurrent callers (the
+        /// tree's and the editor's worker threads) take turns: each gets its own database.
+        /// </summary>
         public static string GetConnectionStringForDatabase(string databaseName)
         {
-            if (ConnectionPropertiesElement == null)
+            lock (ConnectionStringLock)
             {
-                ConnectionPropertiesElement = new ConnectionProperties();
+                if (ConnectionPropertiesElement == null)
+                {
+                    ConnectionPropertiesElement = new ConnectionProperties();
+                }
+                ConnectionProperties properties = ConnectionPropertiesElement;
+                SqlConnectionInformation information = SqlConnectionInformation.Instance;
+                properties.DataSource1 = information.ServerInstance == null ? null : information.ServerInstance.ToString();
+                properties.InitialCatalog = databaseName == ServerObjectsDatabaseName ? MasterDatabaseName : databaseName;
+                properties._integratedSecurity = information.AuthenticationMode == SqlAuthentication.Windows;
+                if (!properties._integratedSecurity && information.Credentials != null)
+                {
+                    properties._userId = information.Credentials.UserName;
+                    properties._password = information.Credentials.Password;
+                }
+                return properties.GetConnectionString();
             }
-            ConnectionProperties properties = ConnectionPropertiesElement;
-            SqlConnectionInformation information = SqlConnectionInformation.Instance;
-            properties.DataSource1 = information.ServerInstance == null ? null : information.ServerInstance.ToString();
-            properties.InitialCatalog = databaseName == ServerObjectsDatabaseName ? MasterDatabaseName : databaseName;
-            properties._integratedSecurity = information.AuthenticationMode == SqlAuthentication.Windows;
-            if (!properties._integratedSecurity && information.Credentials != null)
-            {
-                properties._userId = information.Credentials.UserName;
-                properties._password = information.Credentials.Password;
-            }
-            return properties.GetConnectionString();
         }
 
         /// <summary>
