@@ -38,13 +38,14 @@ Partial Public Class DocumenterHtml
                 Return Nothing
             End If
             ' make the output header
-            Dim ids_To_Process As List(Of String) = QueriesProxy.GetSelectedObjectIds(Strings.AsymmetricKey)
+            Dim ids_To_Process As List(Of String) = QueriesProxy.GetSelectedObjectIds("[Asymmetric Keys]")
             Dim result = dbAsymmetricKeys.ProcessQuery(Strings.AsymmetricKey, qs, QueryType.DdlDetails, DbName)
-            ' Inner join against the user's selection: rows whose Key is not selected are
-            ' dropped, and rows come out in the order of result, not the selection order. A
-            ' duplicate id in ids_To_Process yields the same row twice. With nothing selected,
-            ' the section still has its header but no result tables.
-            Dim sorted = From row In result Join idd In ids_To_Process On row.Key Equals idd _
+            ' Inner join against the user's selection on each row's ReferenceObject (the key's
+            ' id): rows whose id is not selected are dropped, and rows come out in the order of
+            ' result, not the selection order. A duplicate id in ids_To_Process yields the same
+            ' row twice. With nothing selected, the section still has its header but no result
+            ' tables.
+            Dim sorted = From row In result Join idd In ids_To_Process On row.Value.ReferenceObject Equals idd _
              Select row
             Dim AKDetailsOnly = New XElement(rs)
             Dim rst = New XElement(rssp)
@@ -97,13 +98,11 @@ Partial Public Class DocumenterHtml
                 Return Nothing
             End If
             ' make the output header
-            Dim ids_To_Process As List(Of String) = QueriesProxy.GetSelectedObjectIds(DocumentedTypes.Assembly.ToString())
-            ' The selection lookup and the query receive the same type string; their keys are
-            ' matched by the join below.
-            Dim result = dbAssembly.ProcessQuery(DocumentedTypes.Assembly.ToString(), qs, QueryType.DdlDetails, DbName, Nothing)
+            Dim ids_To_Process As List(Of String) = QueriesProxy.GetSelectedObjectIds("[Assemblies]")
+            Dim result = dbAssembly.ProcessQuery("Assemblies_Documentation", qs, QueryType.DdlDetails, DbName, Nothing)
             ' Same inner join as in AsymmetricKeys; only selected assemblies are documented,
             ' in result order.
-            Dim sorted = From row In result Join id As String In ids_To_Process On row.Key Equals id _
+            Dim sorted = From row In result Join id As String In ids_To_Process On row.Value.ReferenceObject Equals id _
                      Select row
 
             Dim AssemblyDetailsOnly = New XElement(rs)
@@ -154,8 +153,9 @@ Partial Public Class DocumenterHtml
             Dim ids_To_Process As List(Of String) = QueriesProxy.GetSelectedObjectIds("[Synonyms]")
 
             Dim result = d.ProcessQuery(Strings.Synonym, qs, QueryType.DdlDetails, DbName)
-            ' Same inner join as in AsymmetricKeys; unselected synonyms are dropped.
-            Dim sorted = From row In result Join id In ids_To_Process On row.Key Equals id _
+            ' Same inner join as in AsymmetricKeys, on the synonym's object_id; unselected
+            ' synonyms are dropped.
+            Dim sorted = From row In result Join id In ids_To_Process On row.Value("object_id") Equals id _
                 Select row
             Dim RulesDetail = New XElement(rs)
             Dim rst = New XElement(rssp)
@@ -206,11 +206,11 @@ Partial Public Class DocumenterHtml
 
             ' make the output header
 
-            Dim ids_To_Process As List(Of String) = QueriesProxy.GetSelectedObjectIds(Strings.databaseDDLTrigger)
+            Dim ids_To_Process As List(Of String) = QueriesProxy.GetSelectedObjectIds("[DDL Triggers]")
 
-            ' Same inner join as in AsymmetricKeys; only selected database-level triggers are
-            ' kept.
-            Dim sorted = From row In resultD Join id In ids_To_Process On row.Key Equals id _
+            ' Same inner join as in AsymmetricKeys, on the trigger's object_id; only selected
+            ' database-level triggers are kept.
+            Dim sorted = From row In resultD Join id In ids_To_Process On row.Value("object_id") Equals id _
                 Select row
             Dim TriggerDetails = New XElement(rs)
             Dim rst = New XElement(rssp)
@@ -251,10 +251,10 @@ Partial Public Class DocumenterHtml
                 Return Nothing
             End If
             ' make the output header
-            Dim ids_To_Process As List(Of String) = QueriesProxy.GetSelectedObjectIds(Strings.Rule)
+            Dim ids_To_Process As List(Of String) = QueriesProxy.GetSelectedObjectIds("[Rules]")
             Dim result = d.ProcessQuery(Strings.Rule, qs, QueryType.DdlDetails, DbName, Nothing)
             ' Same inner join as in AsymmetricKeys; only selected rules are kept.
-            Dim sorted = From row In result Join id In ids_To_Process On row.Key Equals id _
+            Dim sorted = From row In result Join id In ids_To_Process On row.Value.ReferenceObject Equals id _
                      Select row
             Dim detailsOnly = New XElement(rs)
 
@@ -300,11 +300,11 @@ Partial Public Class DocumenterHtml
                 Return Nothing
             End If
             ' make the output header
-            Dim ids_To_Process As List(Of String) = QueriesProxy.GetSelectedObjectIds(Strings.XmlSchemaCollection)
+            Dim ids_To_Process As List(Of String) = QueriesProxy.GetSelectedObjectIds("[Xml Schema Collections]")
             Dim result = d.ProcessQuery(Strings.XmlSchemaCollection, qs, QueryType.DdlDetails, DbName)
             ' Same inner join as in AsymmetricKeys; only selected XML schema collections are
             ' kept.
-            Dim sorted = From row In result Join id In ids_To_Process On row.Key Equals id _
+            Dim sorted = From row In result Join id In ids_To_Process On row.Value.ReferenceObject Equals id _
                      Select row
             Dim detailsOnly = New XElement(rs)
 

@@ -42,16 +42,15 @@ Partial Public Class DocumenterHtml
             ' Only catalogs whose ids are returned here appear in the output. An empty selection
             ' yields a header with an empty list.
             Dim selectedObjects = QueriesProxy.GetSelectedObjectIds(DocumenterConfig.Queries.FullTextXPerObject)
-            ' Object ids come back as Integer keys, while the selected ids are strings, hence the
-            ' CStr in the join below.
+            ' Each row's table column (the catalog's id) is text, like the selected ids.
             Dim results As IEnumerable(Of KeyValuePair(Of Integer, ResultSet)) = fullTextInfo.ProcessQuery(DocumenterConfig.Queries.FullText, queries, QueryType.Query, DbName, Nothing)
             ' The join is lazy and only runs while the XElement tree below is built, which happens
-            ' inside the Try, so a failure while reading results is still logged. The Integer key
-            ' is matched as text: key 42 matches the id "42" but not "042". An id listed twice
-            ' yields the object twice. Result order is kept and unselected objects are dropped.
+            ' inside the Try, so a failure while reading results is still logged. The id is
+            ' matched as text: id 42 matches "42" but not "042". An id listed twice yields the
+            ' object twice. Result order is kept and unselected objects are dropped.
             results = (From expandCollapse In results
                        Join objectId In selectedObjects
-                       On CStr(expandCollapse.Key) Equals objectId
+                       On expandCollapse.Value("table") Equals objectId
                        Select expandCollapse).AsEnumerable
             ' results is passed both to the Select and to ObjectList, so the join may be evaluated
             ' more than once.
@@ -101,11 +100,11 @@ Partial Public Class DocumenterHtml
             ' the list empty.
             Dim selectedObjects = QueriesProxy.GetSelectedObjectIds(DocumenterConfig.Queries.StoplistsXPerObject)
             Dim results As IEnumerable(Of KeyValuePair(Of Integer, ResultSet)) = stoplistInfo.ProcessQuery(DocumenterConfig.Queries.Stoplists, queries, QueryType.Query, DbName, Nothing)
-            ' This is the same lazy join on text ids as in the full-text section, so duplicate
-            ' selected ids repeat an entry.
+            ' This is the same lazy join on text ids as in the full-text section, on the row's
+            ' stop_list_name column (the stoplist's id), so duplicate selected ids repeat an entry.
             results = (From expandCollapse In results
                        Join objectId In selectedObjects
-                       On CStr(expandCollapse.Key) Equals objectId
+                       On expandCollapse.Value("stop_list_name") Equals objectId
                        Select expandCollapse).AsEnumerable
             Return New XElement(div,
                        New XElement(p,
@@ -186,10 +185,11 @@ Partial Public Class DocumenterHtml
             ' itself. Union keeps each id once, so the role is not listed twice.
             Dim allSelected = selectedCodes.Union(selectedRoles)
             Dim results As IEnumerable(Of KeyValuePair(Of Integer, ResultSet)) = roleInfo.ProcessQuery(DocumenterConfig.Queries.DatabaseRoles, queries, QueryType.Query, DbName)
-            ' The join is lazy and is evaluated while the tree is built inside the Try.
+            ' The join is lazy and is evaluated while the tree is built inside the Try. Each
+            ' row's ID (the role's principal_id) is compared with the selected ids.
             results = (From expandCollapse In results
                        Join objectId In allSelected
-                       On CStr(expandCollapse.Key) Equals objectId
+                       On expandCollapse.Value.ID Equals objectId
                        Select expandCollapse).AsEnumerable
             Return New XElement(div,
                        New XElement(p,
@@ -219,14 +219,15 @@ Partial Public Class DocumenterHtml
               If queries Is Nothing Then Return Nothing
               Dim keyNames = keys.General
               If keyNames Is Nothing Then Return Nothing
-              ' Only the keys selected here are documented, matched by their text id.
+              ' Only the keys selected here are documented, matched on each row's ReferenceObject
+              ' (the key's id).
               Dim selectedObjects = QueriesProxy.GetSelectedObjectIds(DocumenterConfig.Queries.SymmetricKeysXPerObject)
               Dim results As IEnumerable(Of KeyValuePair(Of Integer, ResultSet)) = keys.ProcessQuery(DocumenterConfig.Queries.SymmetricKeys, queries, QueryType.Query, DbName)
               ' The join is lazy, so enumeration errors surface while the XElement is built and
               ' are caught below.
               results = (From expandCollapse In results
                          Join objectId In selectedObjects
-                         On CStr(expandCollapse.Key) Equals objectId
+                         On expandCollapse.Value.ReferenceObject Equals objectId
                          Select expandCollapse).AsEnumerable
               Return New XElement(div,
                          New XElement(p,

@@ -78,11 +78,11 @@ Partial Public Class DocumenterHtml
             End If
             Dim selectedIds = QueriesProxy.GetSelectedObjectIds("[Contracts]")
             Dim contract As IEnumerable(Of KeyValuePair(Of Integer, ResultSet)) = t.ProcessQuery("Contracts_Documentation", q, QueryType.Description, DbName)
-            ' Same string-keyed inner join as for tables: keeps only selected ids, in query
-            ' order, and repeats duplicates.
+            ' Same string-keyed inner join on the row's ID as for tables: keeps only selected
+            ' ids, in query order, and repeats duplicates.
             contract = (From c In contract
                         Join s In selectedIds
-                        On CStr(c.Key) Equals s
+                        On c.Value.ID Equals s
                         Select c).AsEnumerable()
             Return <element>
                            <Value>
@@ -115,12 +115,12 @@ Partial Public Class DocumenterHtml
             If title Is Nothing Then
                 Return Nothing
             End If
-            Dim selectedIds = QueriesProxy.GetSelectedObjectIds("Extensions")
-            Dim ext As IEnumerable(Of KeyValuePair(Of Integer, ResultSet)) = ps.ProcessQuery("Extensions", q, QueryType.Description, DbName, Nothing)
-            ' Same string-keyed inner join as for tables.
+            Dim selectedIds = QueriesProxy.GetSelectedObjectIds("[Partition Functions]")
+            Dim ext As IEnumerable(Of KeyValuePair(Of Integer, ResultSet)) = ps.ProcessQuery("PartitionFunctions_Documentation", q, QueryType.Description, DbName, Nothing)
+            ' Same string-keyed inner join as for tables, on the row's ReferenceObject.
             ext = (From e In ext
                    Join t In selectedIds
-                   On CStr(e.Key) Equals t
+                   On e.Value.ReferenceObject Equals t
                    Select e).AsEnumerable()
             Return <element>
                            <Value>
@@ -153,12 +153,12 @@ Partial Public Class DocumenterHtml
             If title Is Nothing Then
                 Return Nothing
             End If
-            Dim selectedIds = QueriesProxy.GetSelectedObjectIds("PartitionSchemas")
-            Dim ext As IEnumerable(Of KeyValuePair(Of Integer, ResultSet)) = ps.ProcessQuery("PartitionSchemas", q, QueryType.Description, DbName, Nothing)
-            ' Same string-keyed inner join as for tables.
+            Dim selectedIds = QueriesProxy.GetSelectedObjectIds("[Partition Schemes]")
+            Dim ext As IEnumerable(Of KeyValuePair(Of Integer, ResultSet)) = ps.ProcessQuery("PartitionSchemes_Documentation", q, QueryType.Description, DbName, Nothing)
+            ' Same string-keyed inner join as for tables, on the row's ReferenceObject.
             ext = (From e In ext
                    Join t In selectedIds
-                   On CStr(e.Key) Equals t
+                   On e.Value.ReferenceObject Equals t
                    Select e).AsEnumerable()
             Return <element>
                            <Value>
@@ -193,10 +193,10 @@ Partial Public Class DocumenterHtml
             End If
             Dim selectedIds = QueriesProxy.GetSelectedObjectIds("[Queues]")
             Dim queue As IEnumerable(Of KeyValuePair(Of Integer, ResultSet)) = t.ProcessQuery("Queues_Documentation", q, QueryType.Description, DbName)
-            ' Same string-keyed inner join as for tables.
+            ' Same string-keyed inner join on the row's ID as for tables.
             queue = (From qu In queue
                      Join s In selectedIds
-                     On CStr(qu.Key) Equals s
+                     On qu.Value.ID Equals s
                      Select qu).AsEnumerable()
             Return <element>
                            <Value>

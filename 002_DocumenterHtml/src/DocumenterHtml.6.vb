@@ -30,11 +30,11 @@ Partial Public Class DocumenterHtml
 
             Dim SelectedIds As List(Of String) = QueriesProxy.GetSelectedObjectIds("[Remote Service Bindings]")
             Dim RSet As IEnumerable(Of KeyValuePair(Of Integer, ResultSet)) = VarRemoteServiceBindings.ProcessQuery(DocQueries_QueryPathName_dbo_DocSelectServices, Queries, QueryType.ExcludeColumn, DbName)
-            'add join
+            'add join on the row's id, which the selection holds
             Dim Joinedrset = (From query In RSet
                                     Join
                                     selection In SelectedIds On
-                                    query.Key.ToString Equals (selection)
+                                    query.Value.ID Equals (selection)
                                 Select query)
 
             '#2299 Add Service Header
@@ -72,11 +72,11 @@ Partial Public Class DocumenterHtml
 
             Dim SelectedIds As List(Of String) = QueriesProxy.GetSelectedObjectIds("[Routes]")
             Dim RSet As IEnumerable(Of KeyValuePair(Of Integer, ResultSet)) = VarRemoteServiceBindings.ProcessQuery(DocQueries_QueryPathName_dbo_DocSelectRoutes, Queries, QueryType.ExcludeColumn, DbName)
-            'add join
+            'add join on the row's id, which the selection holds
             Dim Joinedrset = (From query In RSet
                                     Join
                                     selection In SelectedIds On
-                                    query.Key.ToString Equals (selection)
+                                    query.Value.ID Equals (selection)
                                 Select query)
 
             '#2299 Add Service Header
@@ -111,11 +111,11 @@ Partial Public Class DocumenterHtml
             End If
             Dim SelectedIds As List(Of String) = QueriesProxy.GetSelectedObjectIds("[Triggers]")
             Dim RSet As IEnumerable(Of KeyValuePair(Of Integer, ResultSet)) = VarRemoteTriggerBindings.ProcessQuery(DocQueries_QueryPathName_dbo_DocSelectTriggers, Queries, QueryType.ExcludeColumn, DbName, Nothing)
-            'add join
+            'add join on the row's id, which the selection holds
             Dim Joinedrset = (From query In RSet
                                     Join
                                     selection In SelectedIds On
-                                    query.Key.ToString Equals (selection)
+                                    query.Value("object_id") Equals (selection)
                                 Select query)
             '#2299 Add Job Name Header
             xResultCtrl = <Results>
@@ -152,11 +152,11 @@ Partial Public Class DocumenterHtml
 
             Dim SelectedIds As List(Of String) = QueriesProxy.GetSelectedObjectIds("[Services]")
             Dim RSet As IEnumerable(Of KeyValuePair(Of Integer, ResultSet)) = VarLocks.ProcessQuery(DocQueries_QueryPathName_dbo_DocSelectBrokerServices, Queries, QueryType.ExcludeColumn, DbName)
-            'add join
+            'add join on the row's id, which the selection holds
             Dim Joinedrset = (From query In RSet
                                     Join
                                     selection In SelectedIds On
-                                    query.Key.ToString Equals (selection)
+                                    query.Value.ID Equals (selection)
                                 Select query)
 
             '#2299 Add Service Header
@@ -194,11 +194,11 @@ Partial Public Class DocumenterHtml
 
             Dim SelectedIds As List(Of String) = QueriesProxy.GetSelectedObjectIds("[Message Types]")
             Dim RSet As IEnumerable(Of KeyValuePair(Of Integer, ResultSet)) = VarMessageTypes.ProcessQuery(DocQueries_QueryPathName_dbo_DocSelectMessageTypes, Queries, QueryType.ExcludeColumn, DbName)
-            'add join
+            'add join on the row's id, which the selection holds
             Dim Joinedrset = (From query In RSet
                                     Join
                                     selection In SelectedIds On
-                                    query.Key.ToString Equals (selection)
+                                    query.Value.ID Equals (selection)
                                 Select query)
 
             '#1984 Begin #2300 Add MessageTypes header
@@ -236,11 +236,11 @@ Partial Public Class DocumenterHtml
 
             Dim SelectedIds As List(Of String) = QueriesProxy.GetSelectedObjectIds("[Event Notifications]")
             Dim RSet As IEnumerable(Of KeyValuePair(Of Integer, ResultSet)) = VarEventNotifications.ProcessQuery(DocQueries_QueryPathName_dbo_DocSelectEventNotifications, Queries, QueryType.ExcludeColumn, DbName)
-            'add join
+            'add join on the row's id, which the selection holds
             Dim Joinedrset = (From query In RSet
                                     Join
                                     selection In SelectedIds On
-                                    query.Key.ToString Equals (selection)
+                                    query.Value.ID Equals (selection)
                                 Select query)
 
             '#1960 Begin #1985 Add Event Notification

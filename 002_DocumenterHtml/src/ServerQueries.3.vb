@@ -38,11 +38,11 @@ Partial Public Class ServerQueries
             End If
             loginLprops = _Documenter.QueriesProxy.GetSelectedObjectIds("[Logins]")
             qrySet = ProcessQuery("Logins_Documentation", loginSprocs, QueryType.Root, "LoginList", Nothing)
-            ' The join keeps only result sets whose key matches a selected login id. With no
+            ' The join keeps only result sets whose ID matches a selected login id. With no
             ' selection, the file is still written but lists no logins, and an id listed twice
             ' yields that login twice.
             qrySet = From q In qrySet
-                     Join s In loginLprops On q.Key Equals s
+                     Join s In loginLprops On q.Value.ID Equals s
                      Select q
 
             loginNode = New XElement(lname)

@@ -79,12 +79,12 @@ Partial Public Class ServerQueries
 
             Dim selbackups = _Documenter.QueriesProxy.GetSelectedObjectIds("[Backup Devices]")
 
-            ' The join keeps only rows whose Key matches a selected id. A duplicate id yields a
+            ' The join keeps only rows whose ID (the device's name) matches a selected id. A duplicate id yields a
             ' duplicate row, and with no selection the page has no entries. The join runs lazily
             ' inside ModeCheck, so failures there are still caught below.
             Dim results = From
                       x In ProcessQuery("BackupDevices_Documentation", qryList, QueryType.GetData, "Server", Nothing)
-                      Join t In selbackups On x.Key Equals t
+                      Join t In selbackups On x.Value.ID Equals t
                       Select x
 
             Dim xml As XElement = <ServerProperties>
@@ -127,7 +127,7 @@ Partial Public Class ServerQueries
 
             Dim results = From
                       x In ProcessQuery("ServerRoles_Documentation", qryList, QueryType.GetData, "Server", Nothing)
-                      Join t In selusers On x.Key Equals t
+                      Join t In selusers On x.Value.ID Equals t
                       Select x
 
             ' The counts are not filtered by the selection. ModeCheck receives every count row

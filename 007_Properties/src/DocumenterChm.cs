@@ -1,3 +1,4 @@
+// Stand-in for Microsoft's HTML Help compiler, a Windows program not available here: this does not compile a real help file, it packs the pages into a zip archive named .chm.
 using System.IO;
 using System.IO.Compression;
 

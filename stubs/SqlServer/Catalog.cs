@@ -72,6 +72,9 @@ public sealed class Database
     public List<Schema> Schemas = new(); public List<DbObject> Objects = new(); public List<Principal> Principals = new();
     public List<(int Role, int Member)> RoleMembers = new(); public List<ExtProp> ExtProps = new(); public List<UserType> Types = new();
     public int Version; public bool GuestEnabled;
+    /// <summary>Full-text catalogs (ids from 5) and remote service bindings (ids from 65536), which are not objects.</summary>
+    public List<(int Id, string Name, bool IsDefault, bool AccentSensitive)> FullTextCatalogs = new();
+    public List<(int Id, string Name, string Service, int RemotePrincipalId, bool Anonymous)> RemoteServiceBindings = new();
     int nextSchema = 5, nextPrincipal = 5, nextType = 257, nextObject;
     public Database(int id, string name)
     {

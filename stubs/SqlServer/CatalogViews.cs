@@ -219,17 +219,19 @@ public sealed class CatalogViews
             d => messageTypes.Select((m, i) => R(m.Item1, i + 1, 1, m.Item2, m.Item2 switch { "N" => "NONE", "X" => "XML", _ => "EMPTY" }, null)));
         V("sys.services", "name:sysname service_id:int principal_id:int service_queue_id:int", d => services.Select((s, i) => R(s, i + 1, 1, QueueId(i))));
         V("sys.service_queues", OBJ + " max_readers:smallint activation_procedure:nvarchar(776) execute_as_principal_id:int is_activation_enabled:bit is_receive_enabled:bit is_enqueue_enabled:bit is_retention_enabled:bit",
-            d => SystemObjects(d).Select(o => Cat(ObjRow(o), 0, null, null, false, true, true, false)));
+            d => Objects(d).Where(o => o.Type == "SQ").Select(o => Cat(ObjRow(o), 0, null, null, false, true, true, false)));
         V("sys.routes", "name:sysname route_id:int principal_id:int remote_service_name:nvarchar(256) broker_instance:nvarchar(128) lifetime:datetime address:nvarchar(256) mirror_address:nvarchar(256)",
             d => routes.Select(r => R(r.name, r.id, 1, null, null, null, "LOCAL", null)));
         V("sys.conversation_priorities", "priority_id:int name:sysname service_contract_id:int local_service_id:int remote_service_name:nvarchar(256) priority:tinyint", None);
-        V("sys.remote_service_bindings", "name:sysname remote_service_binding_id:int principal_id:int remote_service_name:nvarchar(256) service_contract_id:int remote_principal_id:int is_anonymous_on:bit", None);
+        V("sys.remote_service_bindings", "name:sysname remote_service_binding_id:int principal_id:int remote_service_name:nvarchar(256) service_contract_id:int remote_principal_id:int is_anonymous_on:bit",
+            d => d.RemoteServiceBindings.Select(b => R(b.Name, b.Id, 1, b.Service, null, b.RemotePrincipalId, b.Anonymous)));
         V("sys.service_contract_message_usages", "service_contract_id:int message_type_id:int is_sent_by_initiator:bit is_sent_by_target:bit", d => contractMessages.Select(u => R(u.contract, u.message, u.initiator, u.target)));
         V("sys.service_contract_usages", "service_id:int service_contract_id:int", d => serviceContracts.Select(u => R(u.service, u.contract)));
         // No signature, certificate or key is created here, so nothing is signed or encrypted by one.
         V("sys.crypt_properties", "class:tinyint class_desc:nvarchar(60) major_id:int thumbprint:varbinary(32) crypt_type:char(4) crypt_type_desc:nvarchar(60) crypt_property:varbinary(max)", None);
         V("sys.key_encryptions", "key_id:int thumbprint:varbinary(32) crypt_type:char(4) crypt_type_desc:nvarchar(60) crypt_property:varbinary(max)", None);
-        V("sys.fulltext_catalogs", "fulltext_catalog_id:int name:sysname path:nvarchar(260) is_default:bit is_accent_sensitivity_on:bit data_space_id:int file_id:int principal_id:int is_importing:bit", None);
+        V("sys.fulltext_catalogs", "fulltext_catalog_id:int name:sysname path:nvarchar(260) is_default:bit is_accent_sensitivity_on:bit data_space_id:int file_id:int principal_id:int is_importing:bit",
+            d => d.FullTextCatalogs.Select(f => R(f.Id, f.Name, null, f.IsDefault, f.AccentSensitive, null, null, 1, false)));
         V("sys.fulltext_stoplists", "stoplist_id:int name:sysname create_date:datetime modify_date:datetime principal_id:int", None);
         V("sys.fulltext_stopwords", "stoplist_id:int stopword:nvarchar(64) language:sysname language_id:int", None);
         V("sys.fulltext_indexes", "object_id:int unique_index_id:int fulltext_catalog_id:int is_enabled:bit change_tracking_state:char(1) change_tracking_state_desc:nvarchar(60) has_crawl_completed:bit crawl_type:char(1) crawl_type_desc:nvarchar(60) crawl_start_date:datetime crawl_end_date:datetime incremental_timestamp:binary(8) stoplist_id:int data_space_id:int", None);
@@ -239,10 +241,13 @@ public sealed class CatalogViews
         V("sys.partition_parameters", "function_id:int parameter_id:int system_type_id:tinyint max_length:smallint precision:tinyint scale:tinyint collation_name:sysname user_type_id:int", None);
         V("sys.partition_range_values", "function_id:int boundary_id:int parameter_id:int value:sql_variant", None);
         V("sys.destination_data_spaces", "partition_scheme_id:int destination_id:int data_space_id:int", None);
-        V("sys.event_notifications", "name:sysname object_id:int parent_class:tinyint parent_class_desc:nvarchar(60) parent_id:int create_date:datetime modify_date:datetime service_name:nvarchar(256) broker_instance:nvarchar(128) creator_sid:varbinary(85) principal_id:int", None);
-        // The events that the database's triggers fire on (there are no event notifications).
+        // Event notifications are kept as objects of type EN on the database (parent class 0), outside sys.objects; BaseObjectName holds
+        // the service and Definition the broker instance as given, 'current database' standing for this database's service broker GUID.
+        V("sys.event_notifications", "name:sysname object_id:int parent_class:tinyint parent_class_desc:nvarchar(60) parent_id:int create_date:datetime modify_date:datetime service_name:nvarchar(256) broker_instance:nvarchar(128) creator_sid:varbinary(85) principal_id:int",
+            d => d.Objects.Where(o => o.Type == "EN").Select(o => R(o.Name, o.Id, 0, "DATABASE", 0, o.Created, o.Modified, o.BaseObjectName, o.Definition == "current database" ? Guid(d, 9).ToString().ToUpperInvariant() : o.Definition, new byte[] { 1 }, null)));
+        // The events that the database's triggers and event notifications fire on.
         V("sys.events", "object_id:int type:int type_desc:nvarchar(60) is_trigger_event:bit event_group_type:int event_group_type_desc:nvarchar(60)",
-            d => d.Objects.Where(o => o.Type == "TR").OrderBy(o => o.Id).SelectMany(o => o.Events.Select(e => R(o.Id, EventType(e), e, true, null, null))));
+            d => d.Objects.Where(o => o.Type is "TR" or "EN").OrderBy(o => o.Id).SelectMany(o => o.Events.Select(e => R(o.Id, EventType(e), e, o.Type == "TR", null, null))));
         V("sys.plan_guides", "plan_guide_id:int name:sysname create_date:datetime modify_date:datetime is_disabled:bit query_text:nvarchar(max) scope_type:tinyint scope_type_desc:nvarchar(60) scope_object_id:int scope_batch:nvarchar(max) parameters:nvarchar(max) hints:nvarchar(max)", None);
 
         // ---- server-wide (served from master) ----

@@ -1,5 +1,6 @@
 // Stand-in for SQL Server written for this project's tests (a plain stand-in for a host; not SQL Server).
-// DDL: databases, schemas, tables, constraints, indexes, modules, synonyms, principals; fills the catalog.
+// DDL: databases, schemas, tables, constraints, indexes, modules, synonyms, rules, queues, event notifications, full-text catalogs,
+// remote service bindings, principals; fills the catalog.
 using System.Text;
 using Microsoft.SqlServer.TransactSql.ScriptDom;
 using static SqlServerStandIn.Store;
@@ -169,6 +170,52 @@ public sealed partial class Engine
                     CheckFree(db, sc, syn.Name.BaseIdentifier.Value);
                     string baseName = string.Join(".", syn.ForName.Identifiers.Select(i => "[" + i.Value.Replace("]", "]]") + "]"));
                     AddObject(db, new DbObject { Name = syn.Name.BaseIdentifier.Value, SchemaId = sc.Id, Type = "SN", BaseObjectName = baseName });
+                    return true;
+                }
+            case CreateRuleStatement rule:
+                {
+                    var db = DbFor(c, rule.Name); var sc = SchemaFor(c, db, rule.Name);
+                    CheckFree(db, sc, rule.Name.BaseIdentifier.Value);
+                    AddObject(db, new DbObject { Name = rule.Name.BaseIdentifier.Value, SchemaId = sc.Id, Type = "R", Definition = Text(c, rule) });
+                    return true;
+                }
+            case CreateQueueStatement queue:
+                {
+                    if (queue.QueueOptions.Count > 0 || queue.OnFileGroup != null) throw SqlError.NotSupported("queue options");
+                    var db = DbFor(c, queue.Name); var sc = SchemaFor(c, db, queue.Name);
+                    CheckFree(db, sc, queue.Name.BaseIdentifier.Value);
+                    AddObject(db, new DbObject { Name = queue.Name.BaseIdentifier.Value, SchemaId = sc.Id, Type = "SQ" });
+                    return true;
+                }
+            case CreateEventNotificationStatement en:
+                {
+                    var db = c.Db; string name = en.Name.Value;
+                    if (en.Scope.Target != EventNotificationTarget.Database) throw SqlError.NotSupported("event notifications on the server or a queue");
+                    if (db.Objects.Any(o => o.Type == "EN" && o.Name.Equals(name, StringComparison.OrdinalIgnoreCase)))
+                        throw new SqlError(2714, $"There is already an object named '{name}' in the database.");
+                    var events = en.EventTypeGroups.Select(g => g is EventTypeContainer et ? EventName(et.EventType.ToString()) : EventName(((EventGroupContainer)g).EventGroup.ToString())).ToList();
+                    AddObject(db, new DbObject { Name = name, Type = "EN", ParentClass = 0, Events = events, BaseObjectName = en.BrokerService.Value, Definition = en.BrokerInstanceSpecifier?.Value });
+                    return true;
+                }
+            case CreateFullTextCatalogStatement ftc:
+                {
+                    var db = c.Db; string name = ftc.Name.Value;
+                    if (ftc.Options.Count > 0 || ftc.Path != null || ftc.FileGroup != null || ftc.Owner != null) throw SqlError.NotSupported("full-text catalog options");
+                    if (db.FullTextCatalogs.Any(f => f.Name.Equals(name, StringComparison.OrdinalIgnoreCase))) throw new SqlError(7689, $"Full-text catalog '{name}' already exists in this database. Use a different catalog name.");
+                    if (ftc.IsDefault) db.FullTextCatalogs = db.FullTextCatalogs.Select(f => f with { IsDefault = false }).ToList();
+                    db.FullTextCatalogs.Add((5 + db.FullTextCatalogs.Count, name, ftc.IsDefault, true));
+                    db.Touch();
+                    return true;
+                }
+            case CreateRemoteServiceBindingStatement rsb:
+                {
+                    var db = c.Db; string name = rsb.Name.Value;
+                    if (db.RemoteServiceBindings.Any(b => b.Name.Equals(name, StringComparison.OrdinalIgnoreCase))) throw new SqlError(15575, $"There is already a remote service binding named '{name}' in the database.");
+                    var user = rsb.Options.OfType<UserRemoteServiceBindingOption>().FirstOrDefault()?.User.Value ?? throw new SqlError(102, "A remote service binding needs WITH USER.");
+                    var principal = db.Principal(user) ?? throw new SqlError(15151, $"Cannot find the user '{user}', because it does not exist or you do not have permission.");
+                    bool anonymous = rsb.Options.OfType<OnOffRemoteServiceBindingOption>().Any(o => o.OptionState == OptionState.On);
+                    db.RemoteServiceBindings.Add((65536 + db.RemoteServiceBindings.Count, name, rsb.Service.Value, principal.Id, anonymous));
+                    db.Touch();
                     return true;
                 }
             case DropObjectsStatement dos: DropObjects(c, dos); return true;

@@ -143,6 +143,17 @@ GO
 EXEC sp_addrolemember 'SqlDocReaders', 'sqldoc'
 EXEC sp_addrolemember N'db_datareader', N'sqldoc'
 GO
+CREATE RULE dbo.rPositive AS @value > 0
+GO
+CREATE QUEUE dbo.OrderQueue
+GO
+CREATE EVENT NOTIFICATION TableChanges ON DATABASE FOR CREATE_TABLE, DROP_TABLE
+TO SERVICE 'http://schemas.microsoft.com/SQL/Notifications/EventNotificationService', 'current database'
+GO
+CREATE FULLTEXT CATALOG SqlDocCatalog AS DEFAULT
+GO
+CREATE REMOTE SERVICE BINDING OrderBinding TO SERVICE '//SqlDoc/Orders' WITH USER = sqldoc
+GO
 SET NOCOUNT ON
 INSERT INTO dbo.Customers (CustomerCode, Name, Email, City, Country) VALUES
     ('ALFKI', N'Alfreds Futterkiste', 'alfred@example.com', N'Berlin', N'Germany'),
@@ -171,6 +182,7 @@ EXEC sp_addextendedproperty N'MS_Description', N'N = new, P = processing, S = sh
 EXEC sp_addextendedproperty N'MS_Description', N'Order lines, one per product.', N'SCHEMA', N'Sales', N'TABLE', N'OrderLines'
 EXEC sp_addextendedproperty N'MS_Description', N'Orders with their customer.', N'SCHEMA', N'dbo', N'VIEW', N'vCustomerOrders'
 EXEC sp_addextendedproperty N'MS_Description', N'Lists the orders of one customer.', N'SCHEMA', N'dbo', N'PROCEDURE', N'GetCustomerOrders'
+EXEC sp_addextendedproperty N'MS_Description', N'Orders waiting to be shipped.', N'SCHEMA', N'dbo', N'QUEUE', N'OrderQueue'
 GO
 USE master
 GO

@@ -1,7 +1,9 @@
 using System;
 using System.IO;
 using System.Linq;
+using System.Xml.Linq;
 using ObjectSelectorComponent;
+using ObjectSelectorComponent.SqlObjects;
 using TestSwiches;
 using Xunit;
 
@@ -14,11 +16,16 @@ namespace SqlDoc.Tests
     [Collection("Server")]
     public class DocumentationTests
     {
-        private static string DocumentSample(bool documentSql)
+        /// <summary>
+        /// Ticks objects of the sample database in the object tree, saves the project and
+        /// documents it from the command line; returns the output folder.
+        /// </summary>
+        private static string Document(Action<SqlObjectNode> tickInSample, bool documentSql, Action<SqlObjectNode> tickInServerObjects = null)
         {
             Environment.CurrentDirectory = AppDomain.CurrentDomain.BaseDirectory;
             var tree = SelectorTests.OpenTree(null);
-            SelectorTests.Child(SelectorTests.Child(tree.Nodes[0], "Databases"), TestServer.SampleDatabase).Checked = true;
+            tickInSample(SelectorTests.Child(SelectorTests.Child(tree.Nodes[0], "Databases"), TestServer.SampleDatabase));
+            tickInServerObjects?.Invoke(SelectorTests.Child(tree.Nodes[0], "ServerObjects"));
             DocumenterSwitches.DocumentSql = documentSql;
             string project = Path.GetTempFileName();
             ObjectSelectorStorage.Instance.SaveProject(project);
@@ -26,8 +33,18 @@ namespace SqlDoc.Tests
             string folder = Path.Combine(Path.GetTempPath(), Path.GetRandomFileName());
 
             ProgramTests.RunCommandLine("--input-project=" + project, "--output-path=" + folder, "--auth-mode=sql", "--user=sqldoc", "--password=sqldoc");
+            return folder;
+        }
 
+        private static string DocumentSample(bool documentSql)
+        {
+            string folder = Document(database => database.Checked = true, documentSql);
             return string.Join("\n", Directory.GetFiles(folder, "*", SearchOption.AllDirectories).Select(File.ReadAllText));
+        }
+
+        private static void Tick(SqlObjectNode database, string folder, string name)
+        {
+            SelectorTests.Child(SelectorTests.Child(database, folder), name).Checked = true;
         }
 
         [Fact]
@@ -41,6 +58,50 @@ namespace SqlDoc.Tests
             string withoutSql = DocumentSample(false);
             Assert.Contains("Customers who place orders.", withoutSql);
             Assert.DoesNotContain("CREATE PROCEDURE", withoutSql);
+        }
+
+        /// <summary>
+        /// The database page's sections, and the server's login and role lists, join the selection
+        /// on each row's object id: every ticked object stands in one section, and an unticked one
+        /// of the same kind in none (a row number joined instead lists nothing, or another object
+        /// whose id equals the number).
+        /// </summary>
+        [Fact]
+        public void EachSectionListsTheTickedObjectsOfItsKindAndNoOthers()
+        {
+            const string echo = "http://schemas.microsoft.com/SQL/ServiceBroker/ServiceEcho/Echo";
+            string folder = Document(database =>
+            {
+                Tick(database, "Roles", "SqlDocReaders");
+                Tick(database, "Queues", "dbo.OrderQueue");
+                Tick(database, "Synonyms", "dbo.Orders");
+                Tick(database, "DDL Triggers", "trgNoTableDrop");
+                Tick(database, "Event Notifications", "TableChanges");
+                Tick(database, "Full Text Catalogs", "SqlDocCatalog");
+                Tick(database, "Remote Service Bindings", "OrderBinding");
+                Tick(database, "Message Types", echo);
+            }, true, server =>
+            {
+                Tick(server, "Logins", "sqldoc");
+                Tick(server, "Server Roles", "dbcreator");
+            });
+
+            var sections = XElement.Load(Path.Combine(folder, "Databases.xml")).Descendants("Group")
+                .Single(group => (string)group.Element("Header") == TestServer.SampleDatabase).Element("Items").Elements()
+                .Select(section => string.Join(" ", section.DescendantNodes().OfType<XText>().Select(text => text.Value))).ToList();
+            // The queues section shows each queue's description.
+            foreach (string shown in new[] { "SqlDocReaders", "Orders waiting to be shipped.", "[Sales].[Orders]", "trgNoTableDrop", "TableChanges", "SqlDocCatalog", "OrderBinding", echo })
+            {
+                Assert.Single(sections, section => section.Contains(shown));
+            }
+            foreach (string unticked in new[] { "db_denydatareader", "public", "http://schemas.microsoft.com/SQL/ServiceBroker/EndDialog" })
+            {
+                Assert.DoesNotContain(sections, section => section.Contains(unticked));
+            }
+            Assert.Contains(">sqldoc<", File.ReadAllText(Path.Combine(folder, "Logins.xml")));
+            Assert.DoesNotContain(">sa<", File.ReadAllText(Path.Combine(folder, "Logins.xml")));
+            Assert.Contains(">dbcreator<", File.ReadAllText(Path.Combine(folder, "public", "serverroles.xhtml")));
+            Assert.DoesNotContain(">sysadmin<", File.ReadAllText(Path.Combine(folder, "public", "serverroles.xhtml")));
         }
     }
 }

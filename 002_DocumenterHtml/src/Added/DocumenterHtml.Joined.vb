@@ -151,7 +151,7 @@ Friend NotInheritable Class Strings
     Public Const Synonym As String = "Synonyms_Documentation"
     Public Const databaseDDLTrigger As String = "DDLTriggers_Main"
     Public Const Rule As String = "Rules_Documentation"
-    Public Const XmlSchemaCollection As String = "Schemas_Main"
+    Public Const XmlSchemaCollection As String = "XmlSchemaCollections_Documentation"
 
     ' TableQueries.18: page element names and texts.
     Public Const SECTION As String = "html"
