@@ -45,6 +45,14 @@ public sealed partial class Engine
         if (db.Objects.Any(o => o.SchemaId == s.Id && o.ParentClass != 0 && o.Name.Equals(name, StringComparison.OrdinalIgnoreCase)))
             throw new SqlError(2714, $"There is already an object named '{name}' in the database.");
     }
+    /// <summary>Adds a schema-scoped object under the name and schema of its statement, once the name is free there.</summary>
+    void AddSchemaObject(ExecContext c, SchemaObjectName so, DbObject o)
+    {
+        var db = DbFor(c, so); var sc = SchemaFor(c, db, so);
+        CheckFree(db, sc, so.BaseIdentifier.Value);
+        o.Name = so.BaseIdentifier.Value; o.SchemaId = sc.Id;
+        AddObject(db, o);
+    }
     DbObject AddObject(Database db, DbObject o)
     {
         o.Id = db.NewObjectId();
@@ -166,35 +174,22 @@ public sealed partial class Engine
             case AlterTriggerStatement atr: CreateTrigger(c, atr, true); return true;
             case CreateSynonymStatement syn:
                 {
-                    var db = DbFor(c, syn.Name); var sc = SchemaFor(c, db, syn.Name);
-                    CheckFree(db, sc, syn.Name.BaseIdentifier.Value);
                     string baseName = string.Join(".", syn.ForName.Identifiers.Select(i => "[" + i.Value.Replace("]", "]]") + "]"));
-                    AddObject(db, new DbObject { Name = syn.Name.BaseIdentifier.Value, SchemaId = sc.Id, Type = "SN", BaseObjectName = baseName });
+                    AddSchemaObject(c, syn.Name, new DbObject { Type = "SN", BaseObjectName = baseName });
                     return true;
                 }
-            case CreateRuleStatement rule:
-                {
-                    var db = DbFor(c, rule.Name); var sc = SchemaFor(c, db, rule.Name);
-                    CheckFree(db, sc, rule.Name.BaseIdentifier.Value);
-                    AddObject(db, new DbObject { Name = rule.Name.BaseIdentifier.Value, SchemaId = sc.Id, Type = "R", Definition = Text(c, rule) });
-                    return true;
-                }
+            case CreateRuleStatement rule: AddSchemaObject(c, rule.Name, new DbObject { Type = "R", Definition = Text(c, rule) }); return true;
             case CreateQueueStatement queue:
-                {
-                    if (queue.QueueOptions.Count > 0 || queue.OnFileGroup != null) throw SqlError.NotSupported("queue options");
-                    var db = DbFor(c, queue.Name); var sc = SchemaFor(c, db, queue.Name);
-                    CheckFree(db, sc, queue.Name.BaseIdentifier.Value);
-                    AddObject(db, new DbObject { Name = queue.Name.BaseIdentifier.Value, SchemaId = sc.Id, Type = "SQ" });
-                    return true;
-                }
+                if (queue.QueueOptions.Count > 0 || queue.OnFileGroup != null) throw SqlError.NotSupported("queue options");
+                AddSchemaObject(c, queue.Name, new DbObject { Type = "SQ" });
+                return true;
             case CreateEventNotificationStatement en:
                 {
                     var db = c.Db; string name = en.Name.Value;
                     if (en.Scope.Target != EventNotificationTarget.Database) throw SqlError.NotSupported("event notifications on the server or a queue");
                     if (db.Objects.Any(o => o.Type == "EN" && o.Name.Equals(name, StringComparison.OrdinalIgnoreCase)))
                         throw new SqlError(2714, $"There is already an object named '{name}' in the database.");
-                    var events = en.EventTypeGroups.Select(g => g is EventTypeContainer et ? EventName(et.EventType.ToString()) : EventName(((EventGroupContainer)g).EventGroup.ToString())).ToList();
-                    AddObject(db, new DbObject { Name = name, Type = "EN", ParentClass = 0, Events = events, BaseObjectName = en.BrokerService.Value, Definition = en.BrokerInstanceSpecifier?.Value });
+                    AddObject(db, new DbObject { Name = name, Type = "EN", ParentClass = 0, Events = en.EventTypeGroups.Select(EventName).ToList(), BaseObjectName = en.BrokerService.Value, Definition = en.BrokerInstanceSpecifier?.Value });
                     return true;
                 }
             case CreateFullTextCatalogStatement ftc:
@@ -809,7 +804,7 @@ public sealed partial class Engine
         string text = Text(c, s);
         if (alter) text = System.Text.RegularExpressions.Regex.Replace(text, @"^\s*ALTER\b", "CREATE", System.Text.RegularExpressions.RegexOptions.IgnoreCase);
         var events = s.TriggerActions.Select(a => a.TriggerActionType == TriggerActionType.Event
-            ? (a.EventTypeGroup is EventTypeContainer et ? EventName(et.EventType.ToString()) : a.EventTypeGroup is EventGroupContainer eg ? EventName(eg.EventGroup.ToString()) : "EVENT")
+            ? EventName(a.EventTypeGroup)
             : a.TriggerActionType.ToString().ToUpperInvariant()).ToList();
         if (s.TriggerObject.TriggerScope == TriggerScope.AllServer)
         {
@@ -844,6 +839,8 @@ public sealed partial class Engine
         trg.Encrypted = s.Options.Any(o => o.OptionKind == TriggerOptionKind.Encryption);
         if (!alter) AddObject(db, trg); else db.Touch();
     }
+    static string EventName(EventTypeGroupContainer g) =>
+        g is EventTypeContainer et ? EventName(et.EventType.ToString()) : g is EventGroupContainer eg ? EventName(eg.EventGroup.ToString()) : "EVENT";
     static string EventName(string e) => System.Text.RegularExpressions.Regex.Replace(e, "(?<=[a-z])(?=[A-Z])", "_").ToUpperInvariant();
 
     void DropObjects(ExecContext c, DropObjectsStatement dos)

@@ -98,10 +98,12 @@ namespace SqlDoc.Tests
             {
                 Assert.DoesNotContain(sections, section => section.Contains(unticked));
             }
-            Assert.Contains(">sqldoc<", File.ReadAllText(Path.Combine(folder, "Logins.xml")));
-            Assert.DoesNotContain(">sa<", File.ReadAllText(Path.Combine(folder, "Logins.xml")));
-            Assert.Contains(">dbcreator<", File.ReadAllText(Path.Combine(folder, "public", "serverroles.xhtml")));
-            Assert.DoesNotContain(">sysadmin<", File.ReadAllText(Path.Combine(folder, "public", "serverroles.xhtml")));
+            string logins = File.ReadAllText(Path.Combine(folder, "Logins.xml"));
+            Assert.Contains(">sqldoc<", logins);
+            Assert.DoesNotContain(">sa<", logins);
+            string serverRoles = File.ReadAllText(Path.Combine(folder, "public", "serverroles.xhtml"));
+            Assert.Contains(">dbcreator<", serverRoles);
+            Assert.DoesNotContain(">sysadmin<", serverRoles);
         }
     }
 }
