@@ -286,6 +286,7 @@ namespace ObjectSelectorComponent
                             queriesToRun.Add("ServerRoles_Documentation");
                             queriesToRun.Add("ServerRoles_Permissions");
                             queriesToRun.Add("ServerRoles_Members");
+                            queriesToRun.Add("srl_Count_1");
                             continue;
 
                         case "[Server Triggers]":
@@ -374,6 +375,7 @@ namespace ObjectSelectorComponent
                             queriesToRun.Add("FullTextCatalogs_AssosicatedTables");
                             queriesToRun.Add("FullTextCatalogs_Indexes");
                             queriesToRun.Add("FullTextCatalogs_DependentObjects");
+                            queriesToRun.Add("FullTextCatalogs_Permissions");
                             continue;
 
                         case "[FullText Stoplists]":
@@ -407,6 +409,7 @@ namespace ObjectSelectorComponent
                             // have to add message type queries
                             queriesToRun.Add("MessageTypes_Documentation");
                             queriesToRun.Add("MessageTypes_DependentObjects");
+                            queriesToRun.Add("MessageTypes_Languages");
                             continue;
 
                         case "[Partition Functions]":
@@ -430,6 +433,7 @@ namespace ObjectSelectorComponent
                             // have to add queues queries
                             queriesToRun.Add("Queues_Documentation");
                             queriesToRun.Add("Queues_DependentObjects");
+                            queriesToRun.Add("Queues_Permissions");
                             continue;
 
                         case "[Remote Service Bindings]":
@@ -448,6 +452,7 @@ namespace ObjectSelectorComponent
                             queriesToRun.Add("Roles_ServiceContracts");
                             queriesToRun.Add("Roles_Prest");
                             queriesToRun.Add("Roles_Owns");
+                            queriesToRun.Add("Roles_ExtendedProperties");
                             rolesAdded = true;
                             continue;
 
@@ -478,6 +483,7 @@ namespace ObjectSelectorComponent
                             queriesToRun.Add("Services_Documentation");
                             queriesToRun.Add("Services_ObjectReferences");
                             queriesToRun.Add("Services_Contracts");
+                            queriesToRun.Add("GetServicePermissions");
                             continue;
 
                         case "[Procedures]":
@@ -499,6 +505,7 @@ namespace ObjectSelectorComponent
                             // have to add synonym queries
                             queriesToRun.Add("Synonyms_Documentation");
                             queriesToRun.Add("Synonyms_DependentObjects");
+                            queriesToRun.Add("GetSynonymPermissions");
                             continue;
 
                         case "[Tables]":
@@ -579,6 +586,7 @@ namespace ObjectSelectorComponent
                             // database with both types gets it twice in its list.
                             queriesToRun.Add("Programmability_DependantObjects");
                             queriesToRun.Add("XmlSchemaCollections_ExtendedProperties");
+                            queriesToRun.Add("XmlSchemaCollections_Columns");
                             continue;
 
                         case "[Triggers]":
@@ -694,6 +702,7 @@ namespace ObjectSelectorComponent
                     temp.QueryDictionary.Add("ServerRoles_Documentation", originalList.QueryDictionary["ServerRoles_Documentation"]);
                     temp.QueryDictionary.Add("ServerRoles_Permissions", originalList.QueryDictionary["ServerRoles_Permissions"]);
                     temp.QueryDictionary.Add("ServerRoles_Members", originalList.QueryDictionary["ServerRoles_Members"]);
+                    temp.QueryDictionary.Add("srl_Count_1", originalList.QueryDictionary["srl_Count_1"]);
                     break;
 
                 case DocumentedTypes.ServerTriggers:
@@ -763,6 +772,7 @@ namespace ObjectSelectorComponent
                     temp.QueryDictionary.Add("FullTextCatalogs_AssosicatedTables", originalList.QueryDictionary["FullTextCatalogs_AssosicatedTables"]);
                     temp.QueryDictionary.Add("FullTextCatalogs_Indexes", originalList.QueryDictionary["FullTextCatalogs_Indexes"]);
                     temp.QueryDictionary.Add("FullTextCatalogs_DependentObjects", originalList.QueryDictionary["FullTextCatalogs_DependentObjects"]);
+                    temp.QueryDictionary.Add("FullTextCatalogs_Permissions", originalList.QueryDictionary["FullTextCatalogs_Permissions"]);
                     break;
 
                 case DocumentedTypes.FullTextStopLists:
@@ -783,6 +793,7 @@ namespace ObjectSelectorComponent
                 case DocumentedTypes.MessageTypes:
                     temp.QueryDictionary.Add("MessageTypes_Documentation", originalList.QueryDictionary["MessageTypes_Documentation"]);
                     temp.QueryDictionary.Add("MessageTypes_DependentObjects", originalList.QueryDictionary["MessageTypes_DependentObjects"]);
+                    temp.QueryDictionary.Add("MessageTypes_Languages", originalList.QueryDictionary["MessageTypes_Languages"]);
                     break;
 
                 case DocumentedTypes.PartitionFunctions:
@@ -803,6 +814,7 @@ namespace ObjectSelectorComponent
                 case DocumentedTypes.Queues:
                     temp.QueryDictionary.Add("Queues_Documentation", originalList.QueryDictionary["Queues_Documentation"]);
                     temp.QueryDictionary.Add("Queues_DependentObjects", originalList.QueryDictionary["Queues_DependentObjects"]);
+                    temp.QueryDictionary.Add("Queues_Permissions", originalList.QueryDictionary["Queues_Permissions"]);
                     break;
 
                 case DocumentedTypes.RemoteServiceBindings:
@@ -815,6 +827,7 @@ namespace ObjectSelectorComponent
                     temp.QueryDictionary.Add("Roles_ServiceContracts", originalList.QueryDictionary["Roles_ServiceContracts"]);
                     temp.QueryDictionary.Add("Roles_Prest", originalList.QueryDictionary["Roles_Prest"]);
                     temp.QueryDictionary.Add("Roles_Owns", originalList.QueryDictionary["Roles_Owns"]);
+                    temp.QueryDictionary.Add("Roles_ExtendedProperties", originalList.QueryDictionary["Roles_ExtendedProperties"]);
                     break;
 
                 case DocumentedTypes.Routes:
@@ -840,6 +853,7 @@ namespace ObjectSelectorComponent
                     temp.QueryDictionary.Add("Services_Documentation", originalList.QueryDictionary["Services_Documentation"]);
                     temp.QueryDictionary.Add("Services_ObjectReferences", originalList.QueryDictionary["Services_ObjectReferences"]);
                     temp.QueryDictionary.Add("Services_Contracts", originalList.QueryDictionary["Services_Contracts"]);
+                    temp.QueryDictionary.Add("GetServicePermissions", originalList.QueryDictionary["GetServicePermissions"]);
                     break;
 
                 case DocumentedTypes.Procedures:
@@ -858,6 +872,7 @@ namespace ObjectSelectorComponent
                 case DocumentedTypes.Synonyms:
                     temp.QueryDictionary.Add("Synonyms_Documentation", originalList.QueryDictionary["Synonyms_Documentation"]);
                     temp.QueryDictionary.Add("Synonyms_DependentObjects", originalList.QueryDictionary["Synonyms_DependentObjects"]);
+                    temp.QueryDictionary.Add("GetSynonymPermissions", originalList.QueryDictionary["GetSynonymPermissions"]);
                     break;
 
                 case DocumentedTypes.Tables:
@@ -920,6 +935,7 @@ namespace ObjectSelectorComponent
                     temp.QueryDictionary.Add("XmlSchemaCollections_Prest", originalList.QueryDictionary["XmlSchemaCollections_Prest"]);
                     temp.QueryDictionary.Add("Programmability_DependantObjects", originalList.QueryDictionary["Programmability_DependantObjects"]);
                     temp.QueryDictionary.Add("XmlSchemaCollections_ExtendedProperties", originalList.QueryDictionary["XmlSchemaCollections_ExtendedProperties"]);
+                    temp.QueryDictionary.Add("XmlSchemaCollections_Columns", originalList.QueryDictionary["XmlSchemaCollections_Columns"]);
                     break;
 
                 case DocumentedTypes.Triggers:

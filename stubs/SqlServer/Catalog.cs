@@ -75,6 +75,8 @@ public sealed class Database
     /// <summary>Full-text catalogs (ids from 5) and remote service bindings (ids from 65536), which are not objects.</summary>
     public List<(int Id, string Name, bool IsDefault, bool AccentSensitive)> FullTextCatalogs = new();
     public List<(int Id, string Name, string Service, int RemotePrincipalId, bool Anonymous)> RemoteServiceBindings = new();
+    /// <summary>Permissions given by GRANT on an object (class 1, major id its object id) or a service (class 17, major id its service id).</summary>
+    public List<(byte Class, int Major, int Grantee, int Grantor, string Type, string Name, bool WithGrant)> Permissions = new();
     int nextSchema = 5, nextPrincipal = 5, nextType = 257, nextObject;
     public Database(int id, string name)
     {

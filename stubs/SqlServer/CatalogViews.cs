@@ -176,9 +176,10 @@ public sealed class CatalogViews
         V("sys.database_principals", "name:sysname principal_id:int type:char(1) type_desc:nvarchar(60) default_schema_name:sysname create_date:datetime modify_date:datetime owning_principal_id:int sid:varbinary(85) is_fixed_role:bit",
             d => d.Principals.OrderBy(p => p.Id).Select(p => R(p.Name, p.Id, p.Type, p.TypeDesc, p.Type == "R" ? null : p.DefaultSchema, p.Created, p.Created, p.Type == "R" ? p.OwnerId : null, p.Sid, p.Fixed)));
         V("sys.database_role_members", "role_principal_id:int member_principal_id:int", d => d.RoleMembers.Select(m => R(m.Role, m.Member)));
-        // No GRANT statement is run here; the only permissions are the CONNECT that each user with database access holds, granted by dbo.
+        // The CONNECT that each user with database access holds, granted by dbo, then what GRANT gave on objects and services (DENY and REVOKE are not run here).
         V("sys.database_permissions", "class:tinyint class_desc:nvarchar(60) major_id:int minor_id:int grantee_principal_id:int grantor_principal_id:int type:char(4) permission_name:nvarchar(128) state:char(1) state_desc:nvarchar(60)",
-            d => d.Principals.Where(p => p.Type is "S" or "U" or "G" && p.Id is not (3 or 4) && (p.Id != 2 || d.GuestEnabled)).OrderBy(p => p.Id).Select(p => R(0, "DATABASE", 0, 0, p.Id, 1, "CO  ", "CONNECT", "G", "GRANT")));
+            d => d.Principals.Where(p => p.Type is "S" or "U" or "G" && p.Id is not (3 or 4) && (p.Id != 2 || d.GuestEnabled)).OrderBy(p => p.Id).Select(p => R(0, "DATABASE", 0, 0, p.Id, 1, "CO  ", "CONNECT", "G", "GRANT"))
+                .Concat(d.Permissions.Select(p => R(p.Class, ClassDesc(p.Class), p.Major, 0, p.Grantee, p.Grantor, p.Type, p.Name, p.WithGrant ? "W" : "G", p.WithGrant ? "GRANT_WITH_GRANT_OPTION" : "GRANT"))));
         V("sys.extended_properties", "class:tinyint class_desc:nvarchar(60) major_id:int minor_id:int name:sysname value:sql_variant",
             d => d.ExtProps.Select(p => R(p.Class, ClassDesc(p.Class), p.Major, p.Minor, p.Name, p.Value)));
         V("sys.sql_expression_dependencies", "referencing_id:int referencing_minor_id:int referencing_class:tinyint referencing_class_desc:nvarchar(60) is_schema_bound_reference:bit referenced_class:tinyint referenced_class_desc:nvarchar(60) referenced_server_name:sysname referenced_database_name:sysname referenced_schema_name:sysname referenced_entity_name:sysname referenced_id:int referenced_minor_id:int is_caller_dependent:bit is_ambiguous:bit",

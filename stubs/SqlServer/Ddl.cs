@@ -1,6 +1,6 @@
 // Stand-in for SQL Server written for this project's tests (a plain stand-in for a host; not SQL Server).
 // DDL: databases, schemas, tables, constraints, indexes, modules, synonyms, rules, queues, event notifications, full-text catalogs,
-// remote service bindings, principals; fills the catalog.
+// remote service bindings, principals, GRANT on objects and services; fills the catalog.
 using System.Text;
 using Microsoft.SqlServer.TransactSql.ScriptDom;
 using static SqlServerStandIn.Store;
@@ -213,6 +213,7 @@ public sealed partial class Engine
                     db.Touch();
                     return true;
                 }
+            case GrantStatement g: Grant(c, g); return true;
             case DropObjectsStatement dos: DropObjects(c, dos); return true;
             case CreateTypeUddtStatement or CreateTypeTableStatement: CreateType(c, (CreateTypeStatement)s); return true;
             case DropTypeStatement dt: DropType(c, dt); return true;
@@ -281,6 +282,50 @@ public sealed partial class Engine
         if (db.Schemas.Any(s => s.PrincipalId == p.Id)) throw new SqlError(15138, $"The database principal owns a schema in the database, and cannot be dropped.");
         if (type == "R" && db.RoleMembers.Any(m => m.Role == p.Id)) throw new SqlError(15144, "The role has members. It must be empty before it can be dropped.");
         db.Principals.Remove(p); db.RoleMembers.RemoveAll(m => m.Member == p.Id); db.ExtProps.RemoveAll(x => x.Class == 4 && x.Major == p.Id);
+        db.Permissions.RemoveAll(x => x.Grantee == p.Id);
+        db.Touch();
+    }
+
+    /// <summary>The codes sys.database_permissions gives the permissions GRANT takes here.</summary>
+    static readonly Dictionary<string, string> permissionCodes = new(StringComparer.OrdinalIgnoreCase)
+    {
+        ["SELECT"] = "SL  ", ["INSERT"] = "IN  ", ["UPDATE"] = "UP  ", ["DELETE"] = "DL  ", ["REFERENCES"] = "RF  ", ["EXECUTE"] = "EX  ", ["RECEIVE"] = "RC  ", ["SEND"] = "SN  ",
+        ["ALTER"] = "AL  ", ["CONTROL"] = "CL  ", ["TAKE OWNERSHIP"] = "TO  ", ["VIEW DEFINITION"] = "VW  ", ["VIEW CHANGE TRACKING"] = "VWCT"
+    };
+    /// <summary>GRANT of permissions on a table, view, synonym or queue, or on a system service, to database principals.</summary>
+    void Grant(ExecContext c, GrantStatement g)
+    {
+        var db = c.Db; var t = g.SecurityTargetObject;
+        if (t == null || t.Columns.Count > 0 || g.AsClause != null || g.Permissions.Any(p => p.Columns.Count > 0)) throw SqlError.NotSupported("GRANT other than on a whole object or a service");
+        var ids = t.ObjectName.MultiPartIdentifier.Identifiers; string name = ids[^1].Value;
+        byte cls; int major; string allowed;
+        if (t.ObjectKind == SecurityObjectKind.Service)
+        {
+            int i = Array.IndexOf(CatalogViews.services, name);
+            if (ids.Count > 1 || i < 0) throw new SqlError(15151, $"Cannot find the service '{name}', because it does not exist or you do not have permission.");
+            (cls, major, allowed) = (17, i + 1, "SN AL CL TO VW");
+        }
+        else if (t.ObjectKind is SecurityObjectKind.NotSpecified or SecurityObjectKind.Object)
+        {
+            var o = (ids.Count > 2 ? null : Resolve(db, ids.Count == 2 ? ids[0].Value : null, name, c)) ?? throw new SqlError(15151, $"Cannot find the object '{name}', because it does not exist or you do not have permission.");
+            allowed = o.Type switch { "U" or "V" => "SL IN UP DL RF AL CL TO VW VWCT", "SN" => "SL IN UP DL EX CL TO VW", "SQ" => "SL RC AL CL TO VW", _ => throw SqlError.NotSupported("GRANT on an object of type " + o.TypeDesc) };
+            (cls, major) = (1, o.Id);
+        }
+        else throw SqlError.NotSupported("GRANT on " + t.ObjectKind);
+        int grantor = db.Principal(UserName(c, db)).Id;
+        foreach (var sp in g.Principals)
+        {
+            var grantee = sp.PrincipalType == PrincipalType.Public ? db.Principal(0) : db.Principal(sp.Identifier.Value) ?? throw new SqlError(15151, $"Cannot find the user '{sp.Identifier.Value}', because it does not exist or you do not have permission.");
+            if (grantee.Id is 1 or 3 or 4 || grantee.Id == grantor) throw new SqlError(15150, "Cannot grant, deny, or revoke permissions to sa, dbo, entity owner, information_schema, sys, or yourself.");
+            foreach (var p in g.Permissions)
+            {
+                string perm = string.Join(" ", p.Identifiers.Select(x => x.Value.ToUpperInvariant()));
+                if (!permissionCodes.TryGetValue(perm, out var code) || !allowed.Split(' ').Contains(code.Trim())) throw new SqlError(4606, $"Granted or revoked privilege {perm} is not compatible with object.");
+                int i = db.Permissions.FindIndex(x => x.Class == cls && x.Major == major && x.Grantee == grantee.Id && x.Type == code);
+                var row = (cls, major, grantee.Id, grantor, code, perm, g.WithGrantOption || i >= 0 && db.Permissions[i].WithGrant);
+                if (i >= 0) db.Permissions[i] = row; else db.Permissions.Add(row);
+            }
+        }
         db.Touch();
     }
 
@@ -882,6 +927,7 @@ public sealed partial class Engine
             }
             db.Objects.Remove(o);
             db.ExtProps.RemoveAll(p => p.Class is 1 or 2 or 7 && p.Major == o.Id);
+            db.Permissions.RemoveAll(p => p.Class == 1 && p.Major == o.Id);
             db.Touch();
         }
     }

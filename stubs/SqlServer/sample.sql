@@ -154,6 +154,10 @@ CREATE FULLTEXT CATALOG SqlDocCatalog AS DEFAULT
 GO
 CREATE REMOTE SERVICE BINDING OrderBinding TO SERVICE '//SqlDoc/Orders' WITH USER = sqldoc
 GO
+GRANT SELECT ON dbo.Orders TO SqlDocReaders
+GRANT RECEIVE ON dbo.OrderQueue TO SqlDocReaders
+GRANT SEND ON SERVICE::[http://schemas.microsoft.com/SQL/ServiceBroker/ServiceBroker] TO SqlDocReaders
+GO
 SET NOCOUNT ON
 INSERT INTO dbo.Customers (CustomerCode, Name, Email, City, Country) VALUES
     ('ALFKI', N'Alfreds Futterkiste', 'alfred@example.com', N'Berlin', N'Germany'),

@@ -16,11 +16,11 @@ Public Class DocumentTests
     Private Const Db As String = "SampleDb"
     Private Const CatalogKey As String = "FullTextCatalogs_DocumentationAndGeneral"
 
-    ''' <summary>The five full-text catalog queries the selector hands the full-text writer.</summary>
+    ''' <summary>The six full-text catalog queries the selector hands the full-text writer.</summary>
     Private Shared Function CatalogQueries(catalogRows As IEnumerable(Of String())) As QueryList
         Dim list As New QueryList()
         For Each key In {"FullTextCatalogs_DocumentationAndGeneral", "FullTextCatalogs_PopulationSchedules", "FullTextCatalogs_AssosicatedTables",
-                         "FullTextCatalogs_Indexes", "FullTextCatalogs_DependentObjects"}
+                         "FullTextCatalogs_Indexes", "FullTextCatalogs_DependentObjects", "FullTextCatalogs_Permissions"}
             list.QueryDictionary.Add(key, NewQuery(key, {}, {}))
         Next
         list.QueryDictionary(CatalogKey) = NewQuery(CatalogKey, {"table", "full_text_catalog", "object_report_text", "object_report_size"}, catalogRows)

@@ -101,9 +101,54 @@ namespace SqlDoc.Tests
             string logins = File.ReadAllText(Path.Combine(folder, "Logins.xml"));
             Assert.Contains(">sqldoc<", logins);
             Assert.DoesNotContain(">sa<", logins);
+            // The member counts that follow the list are of every server role.
             string serverRoles = File.ReadAllText(Path.Combine(folder, "public", "serverroles.xhtml"));
-            Assert.Contains(">dbcreator<", serverRoles);
-            Assert.DoesNotContain(">sysadmin<", serverRoles);
+            string listed = serverRoles.Substring(0, serverRoles.IndexOf("<Counts>"));
+            Assert.Contains(">dbcreator<", listed);
+            Assert.DoesNotContain(">sysadmin<", listed);
+        }
+
+        /// <summary>
+        /// Each ticked object's detail page is written from the queries its writer reads, with the
+        /// object's name and the grants of the sample (SELECT on the synonym, RECEIVE on the queue,
+        /// SEND on the service, all to SqlDocReaders), not as the error page.
+        /// </summary>
+        [Fact]
+        public void DetailPagesShowEachTickedObjectAndItsGrants()
+        {
+            const string service = "http://schemas.microsoft.com/SQL/ServiceBroker/ServiceBroker";
+            const string echo = "http://schemas.microsoft.com/SQL/ServiceBroker/ServiceEcho/Echo";
+            string folder = Document(database =>
+            {
+                Tick(database, "Roles", "SqlDocReaders");
+                Tick(database, "Queues", "dbo.OrderQueue");
+                Tick(database, "Message Types", echo);
+                Tick(database, "Services", service);
+                Tick(database, "Synonyms", "dbo.Orders");
+                Tick(database, "Full Text Catalogs", "SqlDocCatalog");
+            }, true);
+
+            var shown = new[]
+            {
+                new[] { "Role_*.html", "SqlDocReaders", "dbo.Orders (Synonym)", "dbo.OrderQueue (Service_Queue)" },
+                new[] { "Queue_*.html", "OrderQueue", ">SqlDocReaders<" },
+                new[] { Path.Combine("Messages", "*.html"), echo },
+                new[] { Path.Combine("Services", "Service_*.html"), service, ">SqlDocReaders<" },
+                new[] { "Synonym_*.xml", "Orders", ">SqlDocReaders<" },
+                new[] { "FullTextCatalog_*.html", "SqlDocCatalog" },
+            };
+            foreach (string[] texts in shown)
+            {
+                string[] pages = Directory.GetFiles(Path.Combine(folder, TestServer.SampleDatabase, Path.GetDirectoryName(texts[0])), Path.GetFileName(texts[0]));
+                string page = File.ReadAllText(Assert.Single(pages));
+                Assert.DoesNotContain("An error occured", page);
+                Assert.All(texts.Skip(1), text => Assert.Contains(text, page));
+            }
+            string role = File.ReadAllText(Directory.GetFiles(Path.Combine(folder, TestServer.SampleDatabase), "Role_*.html").Single());
+            foreach (string permission in new[] { "SELECT", "RECEIVE", "SEND" })
+            {
+                Assert.Matches("<td>" + permission + @"</td>\s*<td>dbo</td>\s*<td>\s*<img[^>]*alt=""true""", role);
+            }
         }
     }
 }

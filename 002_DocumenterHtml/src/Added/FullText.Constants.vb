@@ -34,7 +34,7 @@ Partial Public Class FullText
     Private Const DeclaringSchema As String = "Declaring Schema"
     Private Const Definition As String = "Script"
     Private Const Description As String = "description"
-    Private Const DetailsColumnsQuery As String = "FullTextCatalogs_Columns"
+    Private Const DetailsColumnsQuery As String = "FullTextCatalogs_DependentObjects"
     Private Const DetailsHeader As String = "FullTextCatalog_"
     Private Const DetailsLink As String = "FullTextCatalog_"
     Private Const DetailsPage As String = ".html"

@@ -5,9 +5,9 @@ Friend NotInheritable Class QueryNames
     End Sub
 
     Public Const FUNCTION_DETAILS As String = "Tables_UsedByUserDefinedFunctions"
-    Public Const GetClassColumnReferences As String = "Roles_ColumnPermissions"
+    Public Const GetClassColumnReferences As String = "Roles_Prest"
     Public Const GetClassDescriptionsByClassForPrincipal As String = "Roles_ClassDescriptions"
-    Public Const GetColumnLevelPermissionsByClassForPrincipal As String = "Roles_ColumnPermissions"
+    Public Const GetColumnLevelPermissionsByClassForPrincipal As String = "Roles_Prest"
     Public Const GetColumnLevelPermissionsForPrincipal As String = "Roles_Prest"
     Public Const GetExtendedProperties As String = "Roles_ExtendedProperties"
     Public Const GetRolePrincipals As String = "Roles_Prest"
