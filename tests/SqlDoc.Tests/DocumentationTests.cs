@@ -137,14 +137,15 @@ namespace SqlDoc.Tests
                 new[] { "Synonym_*.xml", "Orders", ">SqlDocReaders<" },
                 new[] { "FullTextCatalog_*.html", "SqlDocCatalog" },
             };
+            Func<string, string> single = pattern => File.ReadAllText(Assert.Single(Directory.GetFiles(
+                Path.Combine(folder, TestServer.SampleDatabase, Path.GetDirectoryName(pattern)), Path.GetFileName(pattern))));
+            var pages = shown.ToDictionary(texts => texts[0], texts => single(texts[0]));
             foreach (string[] texts in shown)
             {
-                string[] pages = Directory.GetFiles(Path.Combine(folder, TestServer.SampleDatabase, Path.GetDirectoryName(texts[0])), Path.GetFileName(texts[0]));
-                string page = File.ReadAllText(Assert.Single(pages));
-                Assert.DoesNotContain("An error occured", page);
-                Assert.All(texts.Skip(1), text => Assert.Contains(text, page));
+                Assert.DoesNotContain("An error occured", pages[texts[0]]);
+                Assert.All(texts.Skip(1), text => Assert.Contains(text, pages[texts[0]]));
             }
-            string role = File.ReadAllText(Directory.GetFiles(Path.Combine(folder, TestServer.SampleDatabase), "Role_*.html").Single());
+            string role = pages["Role_*.html"];
             foreach (string permission in new[] { "SELECT", "RECEIVE", "SEND" })
             {
                 Assert.Matches("<td>" + permission + @"</td>\s*<td>dbo</td>\s*<td>\s*<img[^>]*alt=""true""", role);
