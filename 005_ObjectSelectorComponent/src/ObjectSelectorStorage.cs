@@ -332,6 +332,7 @@ namespace ObjectSelectorComponent
                             queriesToRun.Add("DDLTriggers_Code");
                             queriesToRun.Add("DDLTriggers_Scripts");
                             queriesToRun.Add("DDLTriggers_References");
+                            queriesToRun.Add("ReferencedBy");
                             continue;
 
                         // These three type keys share one query set. The flag makes sure the set
@@ -587,6 +588,9 @@ namespace ObjectSelectorComponent
                             queriesToRun.Add("Programmability_DependantObjects");
                             queriesToRun.Add("XmlSchemaCollections_ExtendedProperties");
                             queriesToRun.Add("XmlSchemaCollections_Columns");
+                            queriesToRun.Add("XmlSchemaCollections_IndexColumns");
+                            queriesToRun.Add("XmlSchemaCollections_RepresentsTableIndex");
+                            queriesToRun.Add("XmlSchemaCollections_SuperiorObjects");
                             continue;
 
                         case "[Triggers]":
@@ -742,6 +746,7 @@ namespace ObjectSelectorComponent
                     temp.QueryDictionary.Add("DDLTriggers_Code", originalList.QueryDictionary["DDLTriggers_Code"]);
                     temp.QueryDictionary.Add("DDLTriggers_Scripts", originalList.QueryDictionary["DDLTriggers_Scripts"]);
                     temp.QueryDictionary.Add("DDLTriggers_References", originalList.QueryDictionary["DDLTriggers_References"]);
+                    temp.QueryDictionary.Add("ReferencedBy", originalList.QueryDictionary["ReferencedBy"]);
                     break;
 
                 case DocumentedTypes.Datatypes:
@@ -936,6 +941,9 @@ namespace ObjectSelectorComponent
                     temp.QueryDictionary.Add("Programmability_DependantObjects", originalList.QueryDictionary["Programmability_DependantObjects"]);
                     temp.QueryDictionary.Add("XmlSchemaCollections_ExtendedProperties", originalList.QueryDictionary["XmlSchemaCollections_ExtendedProperties"]);
                     temp.QueryDictionary.Add("XmlSchemaCollections_Columns", originalList.QueryDictionary["XmlSchemaCollections_Columns"]);
+                    temp.QueryDictionary.Add("XmlSchemaCollections_IndexColumns", originalList.QueryDictionary["XmlSchemaCollections_IndexColumns"]);
+                    temp.QueryDictionary.Add("XmlSchemaCollections_RepresentsTableIndex", originalList.QueryDictionary["XmlSchemaCollections_RepresentsTableIndex"]);
+                    temp.QueryDictionary.Add("XmlSchemaCollections_SuperiorObjects", originalList.QueryDictionary["XmlSchemaCollections_SuperiorObjects"]);
                     break;
 
                 case DocumentedTypes.Triggers:

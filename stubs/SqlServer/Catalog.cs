@@ -6,7 +6,7 @@ public sealed class ColumnDef
 {
     public int Id; public string Name; public SqlType Type; public bool Nullable = true;
     public bool Identity; public long Seed = 1, Increment = 1; public long? LastIdentity;
-    public string Computed; public bool Persisted; public int DefaultObjectId; public bool RowGuid;
+    public string Computed; public bool Persisted; public int DefaultObjectId; public bool RowGuid; public int XmlCollectionId;
     public string Collation => Type.IsString && Type.Name is not ("xml") ? "SQL_Latin1_General_CP1_CI_AS" : null;
 }
 
@@ -77,6 +77,8 @@ public sealed class Database
     public List<(int Id, string Name, string Service, int RemotePrincipalId, bool Anonymous)> RemoteServiceBindings = new();
     /// <summary>Permissions given by GRANT on an object (class 1, major id its object id) or a service (class 17, major id its service id).</summary>
     public List<(byte Class, int Major, int Grantee, int Grantor, string Type, string Name, bool WithGrant)> Permissions = new();
+    /// <summary>XML schema collections (the system collection sys, then those of CREATE XML SCHEMA COLLECTION from id 65536) with the target namespace of their schema.</summary>
+    public List<(int Id, int SchemaId, string Name, string Namespace, DateTime Created)> XmlSchemaCollections = new();
     int nextSchema = 5, nextPrincipal = 5, nextType = 257, nextObject;
     public Database(int id, string name)
     {
@@ -95,6 +97,7 @@ public sealed class Database
         Schemas.Add(new Schema { Id = 3, Name = "INFORMATION_SCHEMA", PrincipalId = 3 });
         Schemas.Add(new Schema { Id = 4, Name = "sys", PrincipalId = 4 });
         foreach (var (n, i) in fixedRoles) Schemas.Add(new Schema { Id = i, Name = n, PrincipalId = i });
+        XmlSchemaCollections.Add((1, 4, "sys", null, Created));
     }
     public int NewObjectId()
     {

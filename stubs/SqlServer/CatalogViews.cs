@@ -65,7 +65,7 @@ public sealed class CatalogViews
     static object[] TypeRow(UserType u) => u.Table != null ? R(u.Name, 243, u.Id, u.SchemaId, null, -1, 0, 0, null, false, true, false, 0, 0, true)
         : R(u.Name, u.Base.TI.SystemTypeId, u.Id, u.SchemaId, null, u.Base.MaxLength, u.Base.CatalogPrecision, u.Base.CatalogScale, u.Base.IsString && u.Base.Name != "xml" ? "SQL_Latin1_General_CP1_CI_AS" : null, u.Nullable, true, false, 0, 0, false);
     static object[] ColRow(int objId, ColumnDef c) => R(objId, c.Name, c.Id, c.Type.TI.SystemTypeId, c.Type.UserTypeId, c.Type.MaxLength, c.Type.CatalogPrecision, c.Type.CatalogScale, c.Collation,
-        c.Nullable, c.Type.IsString || c.Type.IsBinary, c.RowGuid, c.Identity, c.Computed != null, false, false, false, false, false, false, 0, c.DefaultObjectId, 0, false, false);
+        c.Nullable, c.Type.IsString || c.Type.IsBinary, c.RowGuid, c.Identity, c.Computed != null, false, false, false, false, false, false, c.XmlCollectionId, c.DefaultObjectId, 0, false, false);
 
     // System objects that every database has.
     static readonly string[] queues = { "EventNotificationErrorsQueue", "QueryNotificationErrorsQueue", "ServiceBrokerQueue" };
@@ -82,7 +82,6 @@ public sealed class CatalogViews
         ("http://schemas.microsoft.com/SQL/ServiceBroker/ServiceDiagnostic/Description", "X"), ("http://schemas.microsoft.com/SQL/ServiceBroker/ServiceDiagnostic/Query", "X"),
         ("http://schemas.microsoft.com/SQL/ServiceBroker/ServiceDiagnostic/Status", "X"), ("http://schemas.microsoft.com/SQL/ServiceBroker/ServiceEcho/Echo", "N") };
     internal static readonly (string name, int id)[] routes = { ("AutoCreatedLocal", 65536) };
-    internal static readonly (int id, int schema, string name)[] xmlCollections = { (1, 4, "sys") };
     internal static readonly (string name, int id, string fullName)[] assemblies = { ("Microsoft.SqlServer.Types", 1, "Microsoft.SqlServer.Types, Version=10.0.0.0, Culture=neutral, PublicKeyToken=89845dcd8080cc91") };
     /// <summary>The CLR types of the system assembly: type name, class, is_binary_ordered.</summary>
     static readonly (string type, string cls, bool ordered)[] assemblyTypes = {
@@ -202,9 +201,9 @@ public sealed class CatalogViews
                 R(2, Guid(d, 2), 1, "LOG", 0, LogFile(d), @"C:\Program Files\Microsoft SQL Server\MSSQL10.MSSQLSERVER\MSSQL\DATA\" + LogFile(d) + ".ldf", 0, "ONLINE", 128, 268435456, 10, false, false, false, true, false) });
         V("sys.data_spaces", "name:sysname data_space_id:int type:char(2) type_desc:nvarchar(60) is_default:bit", d => new[] { R("PRIMARY", 1, "FG", "ROWS_FILEGROUP", true) });
         V("sys.filegroups", "name:sysname data_space_id:int type:char(2) type_desc:nvarchar(60) is_default:bit filegroup_guid:uniqueidentifier log_filegroup_id:int is_read_only:bit", d => new[] { R("PRIMARY", 1, "FG", "ROWS_FILEGROUP", true, null, null, false) });
-        V("sys.xml_schema_collections", "xml_collection_id:int schema_id:int principal_id:int name:sysname create_date:datetime modify_date:datetime", d => xmlCollections.Select(x => R(x.id, x.schema, null, x.name, d.Created, d.Created)));
-        // No CREATE XML SCHEMA COLLECTION is run here; the namespaces of the system collection sys are not held.
-        V("sys.xml_schema_namespaces", "xml_collection_id:int name:nvarchar(4000) xml_namespace_id:int", None);
+        V("sys.xml_schema_collections", "xml_collection_id:int schema_id:int principal_id:int name:sysname create_date:datetime modify_date:datetime", d => d.XmlSchemaCollections.Select(x => R(x.Id, x.SchemaId, null, x.Name, x.Created, x.Created)));
+        // The namespaces of the system collection sys are not held.
+        V("sys.xml_schema_namespaces", "xml_collection_id:int name:nvarchar(4000) xml_namespace_id:int", d => d.XmlSchemaCollections.Where(x => x.Namespace != null).Select(x => R(x.Id, x.Namespace, 1)));
         V("sys.assemblies", "name:sysname principal_id:int assembly_id:int clr_name:nvarchar(4000) permission_set:tinyint permission_set_desc:nvarchar(60) is_visible:bit create_date:datetime modify_date:datetime is_user_defined:bit",
             d => assemblies.Select(a => R(a.name, 4, a.id, (a.fullName + ", processorArchitecture=MSIL").ToLowerInvariant(), 3, "UNSAFE_ACCESS", true, d.Created, d.Created, false)));
         // No CREATE ASSEMBLY is run here: no assembly files, CLR modules or assembly references; the file of the system assembly is not held.

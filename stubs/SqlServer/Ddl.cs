@@ -1,6 +1,6 @@
 // Stand-in for SQL Server written for this project's tests (a plain stand-in for a host; not SQL Server).
 // DDL: databases, schemas, tables, constraints, indexes, modules, synonyms, rules, queues, event notifications, full-text catalogs,
-// remote service bindings, principals, GRANT on objects and services; fills the catalog.
+// remote service bindings, XML schema collections, principals, GRANT on objects and services; fills the catalog.
 using System.Text;
 using Microsoft.SqlServer.TransactSql.ScriptDom;
 using static SqlServerStandIn.Store;
@@ -210,6 +210,16 @@ public sealed partial class Engine
                     var principal = db.Principal(user) ?? throw new SqlError(15151, $"Cannot find the user '{user}', because it does not exist or you do not have permission.");
                     bool anonymous = rsb.Options.OfType<OnOffRemoteServiceBindingOption>().Any(o => o.OptionState == OptionState.On);
                     db.RemoteServiceBindings.Add((65536 + db.RemoteServiceBindings.Count, name, rsb.Service.Value, principal.Id, anonymous));
+                    db.Touch();
+                    return true;
+                }
+            case CreateXmlSchemaCollectionStatement xsc:
+                {
+                    var db = DbFor(c, xsc.Name); var sc = SchemaFor(c, db, xsc.Name); string name = xsc.Name.BaseIdentifier.Value;
+                    if (db.XmlSchemaCollections.Any(x => x.SchemaId == sc.Id && x.Name.Equals(name, StringComparison.OrdinalIgnoreCase)))
+                        throw new SqlError(2714, $"There is already an object named '{name}' in the database.");
+                    var schema = System.Xml.Linq.XElement.Parse(SqlType.Str(Eval(c, xsc.Expression)));
+                    db.XmlSchemaCollections.Add((65535 + db.XmlSchemaCollections.Count, sc.Id, name, (string)schema.Attribute("targetNamespace") ?? "", DateTime.Now));
                     db.Touch();
                     return true;
                 }
@@ -426,6 +436,12 @@ public sealed partial class Engine
         }
         else col.Type = SqlType.From(cd.DataType, n => AliasType(db, n));
         if (col.Type.Alias != null) col.Nullable = col.Type.Alias.Nullable;
+        if (cd.DataType is XmlDataTypeReference { XmlSchemaCollection: { } xs })
+        {
+            var sc = SchemaFor(c, db, xs);
+            col.XmlCollectionId = db.XmlSchemaCollections.FirstOrDefault(x => x.SchemaId == sc.Id && x.Name.Equals(xs.BaseIdentifier.Value, StringComparison.OrdinalIgnoreCase)).Id;
+            if (col.XmlCollectionId == 0) throw new SqlError(15151, $"Cannot find the XML schema collection '{xs.BaseIdentifier.Value}', because it does not exist or you do not have permission.");
+        }
         if (cd.IdentityOptions != null)
         {
             if (!col.Type.IsInteger && col.Type.Name is not ("decimal" or "numeric")) throw new SqlError(2749, $"Identity column '{col.Name}' must be of data type int, bigint, smallint, tinyint, or decimal or numeric with a scale of 0, and constrained to be nonnullable.");

@@ -178,7 +178,7 @@ public static class SystemProcs
             }
             if (t1 == "XML SCHEMA COLLECTION")
             {
-                if (t2 == null) foreach (var x in CatalogViews.xmlCollections.Where(x => x.schema == s.Id && Match(n1, x.name))) r.Add((10, x.id, 0, t1, x.name));
+                if (t2 == null) foreach (var x in db.XmlSchemaCollections.Where(x => x.SchemaId == s.Id && Match(n1, x.Name))) r.Add((10, x.Id, 0, t1, x.Name));
                 continue;
             }
             if (!level1Object.Contains(t1)) continue;

@@ -6,6 +6,10 @@ USE SqlDocSample
 GO
 CREATE SCHEMA Sales AUTHORIZATION dbo
 GO
+CREATE XML SCHEMA COLLECTION Sales.OrderNotes AS N'<xsd:schema xmlns:xsd="http://www.w3.org/2001/XMLSchema" targetNamespace="urn:sqldoc:order-notes">
+    <xsd:element name="note" type="xsd:string" />
+</xsd:schema>'
+GO
 CREATE TABLE dbo.Customers (
     CustomerID int IDENTITY(1,1) NOT NULL CONSTRAINT PK_Customers PRIMARY KEY CLUSTERED,
     CustomerCode nchar(8) NOT NULL CONSTRAINT UQ_Customers_CustomerCode UNIQUE,
@@ -30,7 +34,8 @@ CREATE TABLE Sales.Orders (
     CustomerID int NOT NULL CONSTRAINT FK_Orders_Customers REFERENCES dbo.Customers (CustomerID),
     OrderDate datetime NOT NULL CONSTRAINT DF_Orders_OrderDate DEFAULT (getdate()),
     Status char(1) NOT NULL CONSTRAINT DF_Orders_Status DEFAULT ('N'),
-    Comment nvarchar(max) NULL
+    Comment nvarchar(max) NULL,
+    Notes xml(Sales.OrderNotes) NULL
 )
 GO
 CREATE TABLE Sales.OrderLines (

@@ -1,6 +1,7 @@
 using System;
 using System.IO;
 using System.Linq;
+using System.Text.RegularExpressions;
 using System.Xml.Linq;
 using ObjectSelectorComponent;
 using ObjectSelectorComponent.SqlObjects;
@@ -17,22 +18,25 @@ namespace SqlDoc.Tests
     public class DocumentationTests
     {
         /// <summary>
-        /// Ticks objects of the sample database in the object tree, saves the project and
-        /// documents it from the command line; returns the output folder.
+        /// Ticks objects of the sample database in the object tree, saves the project (with the
+        /// options' document SQL and dependencies) and documents it from the command line;
+        /// returns the output folder.
         /// </summary>
-        private static string Document(Action<SqlObjectNode> tickInSample, bool documentSql, Action<SqlObjectNode> tickInServerObjects = null)
+        private static string Document(Action<SqlObjectNode> tickInSample, bool documentSql, Action<SqlObjectNode> tickInServerObjects = null, bool documentDependencies = false)
         {
             Environment.CurrentDirectory = AppDomain.CurrentDomain.BaseDirectory;
             var tree = SelectorTests.OpenTree(null);
             tickInSample(SelectorTests.Child(SelectorTests.Child(tree.Nodes[0], "Databases"), TestServer.SampleDatabase));
             tickInServerObjects?.Invoke(SelectorTests.Child(tree.Nodes[0], "ServerObjects"));
             DocumenterSwitches.DocumentSql = documentSql;
+            DocumenterSwitches.DocumentDependencies = documentDependencies;
             string project = Path.GetTempFileName();
             ObjectSelectorStorage.Instance.SaveProject(project);
             DocumenterSwitches.DocumentSql = ExecutorSwitches.DocumentSql = true;
             string folder = Path.Combine(Path.GetTempPath(), Path.GetRandomFileName());
 
             ProgramTests.RunCommandLine("--input-project=" + project, "--output-path=" + folder, "--auth-mode=sql", "--user=sqldoc", "--password=sqldoc");
+            DocumenterSwitches.DocumentDependencies = ExecutorSwitches.DocumentDependencies = false;
             return folder;
         }
 
@@ -111,7 +115,9 @@ namespace SqlDoc.Tests
         /// <summary>
         /// Each ticked object's detail page is written from the queries its writer reads, with the
         /// object's name and the grants of the sample (SELECT on the synonym, RECEIVE on the queue,
-        /// SEND on the service, all to SqlDocReaders), not as the error page.
+        /// SEND on the service, all to SqlDocReaders), not as the error page; with dependencies
+        /// documented, the DDL trigger's page too, and the XML schema collections' overview links
+        /// each collection to its page, which lists the column the collection types.
         /// </summary>
         [Fact]
         public void DetailPagesShowEachTickedObjectAndItsGrants()
@@ -126,7 +132,10 @@ namespace SqlDoc.Tests
                 Tick(database, "Services", service);
                 Tick(database, "Synonyms", "dbo.Orders");
                 Tick(database, "Full Text Catalogs", "SqlDocCatalog");
-            }, true);
+                Tick(database, "DDL Triggers", "trgNoTableDrop");
+                Tick(database, "XML Schema Collections", "Sales.OrderNotes");
+                Tick(database, "XML Schema Collections", "sys.sys");
+            }, true, null, true);
 
             var shown = new[]
             {
@@ -136,9 +145,16 @@ namespace SqlDoc.Tests
                 new[] { Path.Combine("Services", "Service_*.html"), service, ">SqlDocReaders<" },
                 new[] { "Synonym_*.xml", "Orders", ">SqlDocReaders<" },
                 new[] { "FullTextCatalog_*.html", "SqlDocCatalog" },
+                // overview#name: the page that the overview's link of that name opens.
+                new[] { "DatabaseDdlTriggers.html#trgNoTableDrop", "trgNoTableDrop", "<ol id=\"referenced by\">", "<ol id=\"depends on\">" },
+                new[] { "XmlSchemaCollections.html#OrderNotes", "<span>Orders</span>", "<span>Notes</span>", "<ol id=\"dependents\">", "<ol id=\"superiors\">" },
+                new[] { "XmlSchemaCollections.html#sys", "No columns use this collection." },
             };
-            Func<string, string> single = pattern => File.ReadAllText(Assert.Single(Directory.GetFiles(
-                Path.Combine(folder, TestServer.SampleDatabase, Path.GetDirectoryName(pattern)), Path.GetFileName(pattern))));
+            Func<string, string> read = name => File.ReadAllText(Path.Combine(folder, TestServer.SampleDatabase, name));
+            Func<string, string> single = pattern => pattern.Contains("#")
+                ? read(Regex.Match(read(pattern.Split('#')[0]), "href=\"([^\"]+)\">" + pattern.Split('#')[1] + "<").Groups[1].Value)
+                : File.ReadAllText(Assert.Single(Directory.GetFiles(
+                    Path.Combine(folder, TestServer.SampleDatabase, Path.GetDirectoryName(pattern)), Path.GetFileName(pattern))));
             var pages = shown.ToDictionary(texts => texts[0], texts => single(texts[0]));
             foreach (string[] texts in shown)
             {
