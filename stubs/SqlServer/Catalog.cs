@@ -115,6 +115,8 @@ public sealed class Database
     public DbObject Obj(int id) => Objects.FirstOrDefault(o => o.Id == id);
     public Principal Principal(string name) => Principals.FirstOrDefault(p => p.Name.Equals(name, StringComparison.OrdinalIgnoreCase));
     public Principal Principal(int id) => Principals.FirstOrDefault(p => p.Id == id);
+    /// <summary>The id of the XML schema collection of that name in the schema, or 0.</summary>
+    public int XmlSchemaCollectionId(int schemaId, string name) => XmlSchemaCollections.FirstOrDefault(x => x.SchemaId == schemaId && x.Name.Equals(name, StringComparison.OrdinalIgnoreCase)).Id;
     /// <summary>Schema-scoped object lookup (not constraints' parent logic; DDL triggers excluded).</summary>
     public DbObject Find(string schema, string name, Func<DbObject, bool> filter = null)
     {

@@ -216,7 +216,7 @@ public sealed partial class Engine
             case CreateXmlSchemaCollectionStatement xsc:
                 {
                     var db = DbFor(c, xsc.Name); var sc = SchemaFor(c, db, xsc.Name); string name = xsc.Name.BaseIdentifier.Value;
-                    if (db.XmlSchemaCollections.Any(x => x.SchemaId == sc.Id && x.Name.Equals(name, StringComparison.OrdinalIgnoreCase)))
+                    if (db.XmlSchemaCollectionId(sc.Id, name) != 0)
                         throw new SqlError(2714, $"There is already an object named '{name}' in the database.");
                     var schema = System.Xml.Linq.XElement.Parse(SqlType.Str(Eval(c, xsc.Expression)));
                     db.XmlSchemaCollections.Add((65535 + db.XmlSchemaCollections.Count, sc.Id, name, (string)schema.Attribute("targetNamespace") ?? "", DateTime.Now));
@@ -439,7 +439,7 @@ public sealed partial class Engine
         if (cd.DataType is XmlDataTypeReference { XmlSchemaCollection: { } xs })
         {
             var sc = SchemaFor(c, db, xs);
-            col.XmlCollectionId = db.XmlSchemaCollections.FirstOrDefault(x => x.SchemaId == sc.Id && x.Name.Equals(xs.BaseIdentifier.Value, StringComparison.OrdinalIgnoreCase)).Id;
+            col.XmlCollectionId = db.XmlSchemaCollectionId(sc.Id, xs.BaseIdentifier.Value);
             if (col.XmlCollectionId == 0) throw new SqlError(15151, $"Cannot find the XML schema collection '{xs.BaseIdentifier.Value}', because it does not exist or you do not have permission.");
         }
         if (cd.IdentityOptions != null)
