@@ -200,15 +200,13 @@ namespace DocumenterDocx
                 {
                     // The table is scanned ahead to count rows for CreateTable, and the saved
                     // position is restored so the rows are then parsed normally. Counting stops at
-                    // the first thead tag.
+                    // the closing table tag.
                     args.PushPosition();
                     var count = 0;
-                    while (args.ReadLine())
+                    while (args.ReadLineMatching("table"))
                     {
                         if (args.GetTagName() == "tr")
                             count++;
-                        if (args.GetTagName() == "thead")
-                            break;
                     }
                     args.PopPosition();
                     table = DocumentTag.CreateTable(count);
@@ -229,8 +227,8 @@ namespace DocumenterDocx
             result.Add("thead", args => AddElementContentWithoutTag(args));
             result.Add("tbody", args => AddElementContentWithoutTag(args));
             result.Add("tfoot", args => AddElementContentWithoutTag(args));
-            result.Add("tr", args => AddElementContent(args));
-            result.Add("td", args => AddTR(args));
+            result.Add("tr", args => AddTR(args));
+            result.Add("td", args => AddElementContent(args));
             result.Add("img", args => AddImage(args));
             return result;
         }
@@ -307,9 +305,8 @@ namespace DocumenterDocx
                     FillListParts(para);
                 }
                 Parse(descriptor, "li");
-                // Content collected for the item itself is cleared after parsing, so it is emitted
-                // only when the next item or the list end flushes it.
-                listOpenXmlEl.Clear();
+                // Content collected for the item itself is kept after parsing, so it is emitted
+                // when the next item or the list end flushes it.
             }
             catch (Exception ex)
             {
@@ -541,10 +538,10 @@ namespace DocumenterDocx
         {
             try
             {
-                // The cell is added to whichever row the last td tag created, so a row must be
+                // The cell is added to whichever row the last tr tag created, so a row must be
                 // created before this runs.
                 TableCell tableCell = DocumentTag.CreateTD(row);
-                Parse(descriptor, "th");
+                Parse(descriptor, "td");
 
                 Paragraph para = new Paragraph();
                 para.Append(listOpenXmlEl);
@@ -583,8 +580,8 @@ namespace DocumenterDocx
         {
             try
             {
-                // The td tag only opens a new row on the current table; its cell content comes
-                // from the tr, thead, tbody or tfoot handlers.
+                // The tr tag only opens a new row on the current table; its cell content comes
+                // from the td, thead, tbody or tfoot handlers.
                 row = DocumentTag.CreateTR(table);
             }
             catch (Exception ex)
