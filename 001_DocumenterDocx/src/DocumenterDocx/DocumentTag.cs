@@ -174,7 +174,7 @@ namespace DocumenterDocx
             var stylesWithEffectsPart = mainDocumentPart.AddNewPart<StylesWithEffectsPart>("rId2");
             PopulateStylesWithEffectsPart(stylesWithEffectsPart);
 
-            var styleDefinitionsPart = mainDocumentPart.AddNewPart<StyleDefinitionsPart>("rId1");
+            var styleDefinitionsPart = mainDocumentPart.AddNewPart<StyleDefinitionsPart>();
             PopulateStyleDefinitionsPart(styleDefinitionsPart);
 
             var themePart = mainDocumentPart.AddNewPart<ThemePart>("rId3");
