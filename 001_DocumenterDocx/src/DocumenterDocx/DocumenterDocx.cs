@@ -248,7 +248,7 @@ namespace DocumenterDocx
                                             addPageBreak = false;
                                         }
 
-                                        if (i != 0 && i < converter.HashesAndFiles.Count)
+                                        if (i != 0 && i + 1 < converter.HashesAndFiles.Count)
                                         {
                                             content = converter.Parse(html, false, false, filename);
                                         }
@@ -277,7 +277,7 @@ namespace DocumenterDocx
 
                                             if (addPageBreak)
                                             {
-                                                body.Append(new Break() { Type = BreakValues.Page });
+                                                body.Append(new Paragraph(new Run(new Break() { Type = BreakValues.Page })));
                                             }
                                         }
                                     }
