@@ -27,7 +27,7 @@ namespace DocumenterDocx
         {
             // Place this form field in first paragraph in body (needs to
             //   be wrapped in a run).
-            string sdt = @"<w:p xmlns:w='" + WordNamespace + "' />";
+            string sdt = @"<w:p xmlns:w='" + WordNamespace + @"'><w:r><w:fldChar w:fldCharType='begin' w:dirty='true' /></w:r><w:r><w:instrText xml:space='preserve'> TOC \o \h \z \u </w:instrText></w:r><w:r><w:fldChar w:fldCharType='separate' /></w:r><w:r><w:fldChar w:fldCharType='end' /></w:r></w:p>";
 
             // The explicit w namespace makes the new paragraph match the document's own w:p
             // elements.
