@@ -71,6 +71,14 @@ namespace ExtendedPropertiesEditor.ServerNodes.Databases
                 catch (Exception exception)
                 {
                     ExceptionHandler.Handle(exception);
+                    try
+                    {
+                        ExtendedProperties.mainForm.Invoke(new MethodInvoker(() => ((EditorForm)ExtendedProperties.mainForm).EnableTree()));
+                    }
+                    catch (Exception enableException)
+                    {
+                        ExceptionHandler.Handle(enableException);
+                    }
                 }
             }
         }
