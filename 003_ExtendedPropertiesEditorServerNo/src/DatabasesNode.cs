@@ -43,6 +43,7 @@ namespace ExtendedPropertiesEditor.ServerNodes.Databases
                         catch (Exception exception)
                         {
                             ExceptionHandler.Handle(exception);
+                            ExtendedProperties.mainForm.Invoke(new MethodInvoker(() => ((EditorForm) ExtendedProperties.mainForm).EnableTree()));
                         }
                     }
                 }).Start();
