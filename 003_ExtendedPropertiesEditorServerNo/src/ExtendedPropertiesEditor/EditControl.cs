@@ -1406,6 +1406,7 @@ namespace ExtendedPropertiesEditor
                         {
                             aggregate.ExtendedProperties.Add(new ExtendedProperty(aggregate, MY_SMO_NAME, tbProperty.Text));
                         }
+                        aggregate.Alter();
                     }
                     catch (Exception ex)
                     {
