@@ -1,3 +1,4 @@
+using System;
 using System.Linq;
 using System.Threading;
 using System.Windows.Forms;
@@ -26,10 +27,11 @@ namespace ExtendedPropertiesEditor.ServerNodes.Databases.Programmability
 
         private void Expand()
         {
-            // This expand has no try/catch, so an SMO error here ends the thread and leaves the
-            // tree disabled.
+            // An SMO error here is caught, logged and the tree is enabled again.
             lock (ExtendedProperties.Sync)
             {
+                try
+                {
                 ExtendedProperties.mainForm.Invoke(new MethodInvoker(() => ((EditorForm)ExtendedProperties.mainForm).DisableTree()));
                 ExtendedProperties.mainForm.Invoke(new MethodInvoker(() => Nodes.Clear()));
                 ExtendedProperties.mainForm.Invoke(new MethodInvoker(() => ((EditorForm)ExtendedProperties.mainForm).EnableTree()));
@@ -50,7 +52,12 @@ namespace ExtendedPropertiesEditor.ServerNodes.Databases.Programmability
                 }
 
                 ExtendedProperties.mainForm.Invoke(new MethodInvoker(() => ((EditorForm)ExtendedProperties.mainForm).EnableTree()));
-
+                }
+                catch (Exception ex)
+                {
+                    ExceptionHandler.Handle(ex);
+                    ExtendedProperties.mainForm.Invoke(new MethodInvoker(() => ((EditorForm)ExtendedProperties.mainForm).EnableTree()));
+                }
             }
         }
     }
