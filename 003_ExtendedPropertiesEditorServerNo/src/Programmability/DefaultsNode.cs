@@ -66,9 +66,19 @@ namespace ExtendedPropertiesEditor.ServerNodes.Databases.Programmability
                     }
                     catch (Exception exception)
                     {
-                        // Errors are logged only; EnableTree is skipped if the throw came after
-                        // DisableTree.
+                        // Errors are logged, then the tree is re-enabled so it is not left disabled.
                         exception.LogException();
+                        try
+                        {
+                            ExtendedProperties.mainForm.Invoke((MethodInvoker)(() =>
+                                                                               ((EditorForm)
+                                                                                ExtendedProperties.mainForm).
+                                                                                   EnableTree()));
+                        }
+                        catch (Exception enableException)
+                        {
+                            enableException.LogException();
+                        }
                     }
                 }
             }).Start();
