@@ -122,10 +122,13 @@ namespace ExtendedPropertiesEditor.ServerNodes.Databases.Programmability
 					catch (Exception exception)
 					{
 						// Any failure, including SMO errors raised while enumerating a collection,
-						// is passed here instead of ending the background thread. If the failure
-						// comes after DisableTree, the matching EnableTree in the try block is
-						// skipped.
+						// is passed here instead of ending the background thread, and the tree is
+						// enabled again.
 						global::ErrorLibrary.Error.dj(exception);
+						ExtendedProperties.mainForm.Invoke((MethodInvoker)delegate
+						{
+							((EditorForm)ExtendedProperties.mainForm).EnableTree();
+						});
 					}
 				}
 				finally
@@ -231,6 +234,10 @@ namespace ExtendedPropertiesEditor.ServerNodes.Databases.Programmability
 					catch (Exception exception)
 					{
 						global::ErrorLibrary.Error.dj(exception);
+						ExtendedProperties.mainForm.Invoke((MethodInvoker)delegate
+						{
+							((EditorForm)ExtendedProperties.mainForm).EnableTree();
+						});
 					}
 				}
 				finally
@@ -273,8 +280,8 @@ namespace ExtendedPropertiesEditor.ServerNodes.Databases.Programmability
 				{
 					syncRoot = ExtendedProperties.gg;
 					Monitor.Enter(syncRoot, ref lockTaken);
-					// This method has no catch of its own, so only the finally block below runs if
-					// a step fails. The lock is still released in that case.
+					// If a step fails, the catch below reports it and the finally block below runs.
+					// The lock is still released in that case.
 					ExtendedProperties.mainForm.Invoke((MethodInvoker)delegate
 					{
 						((EditorForm)ExtendedProperties.mainForm).DisableTree();
@@ -310,6 +317,14 @@ namespace ExtendedPropertiesEditor.ServerNodes.Databases.Programmability
 							((EditorForm)ExtendedProperties.mainForm).EnableTree();
 						});
 					}
+				}
+				catch (Exception exception)
+				{
+					global::ErrorLibrary.Error.dj(exception);
+					ExtendedProperties.mainForm.Invoke((MethodInvoker)delegate
+					{
+						((EditorForm)ExtendedProperties.mainForm).EnableTree();
+					});
 				}
 				finally
 				{
@@ -387,6 +402,10 @@ namespace ExtendedPropertiesEditor.ServerNodes.Databases.Programmability
 					catch (Exception exception)
 					{
 						global::ErrorLibrary.Error.dj(exception);
+						ExtendedProperties.mainForm.Invoke((MethodInvoker)delegate
+						{
+							((EditorForm)ExtendedProperties.mainForm).EnableTree();
+						});
 					}
 				}
 				finally
@@ -485,6 +504,10 @@ namespace ExtendedPropertiesEditor.ServerNodes.Databases.Programmability
 					catch (Exception exception)
 					{
 						global::ErrorLibrary.Error.dj(exception);
+						ExtendedProperties.mainForm.Invoke((MethodInvoker)delegate
+						{
+							((EditorForm)ExtendedProperties.mainForm).EnableTree();
+						});
 					}
 				}
 				finally
@@ -570,6 +593,10 @@ namespace ExtendedPropertiesEditor.ServerNodes.Databases.Programmability
 					catch (Exception exception)
 					{
 						global::ErrorLibrary.Error.dj(exception);
+						ExtendedProperties.mainForm.Invoke((MethodInvoker)delegate
+						{
+							((EditorForm)ExtendedProperties.mainForm).EnableTree();
+						});
 					}
 				}
 				finally
