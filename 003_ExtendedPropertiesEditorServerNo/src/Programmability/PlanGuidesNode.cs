@@ -60,9 +60,13 @@ namespace ExtendedPropertiesEditor.ServerNodes.Databases.Programmability
                     }
                     catch (Exception exception)
                     {
-                        // Errors are only logged; a throw mid-loop leaves a partial list and skips
-                        // EnableTree.
+                        // Errors are only logged; a throw mid-loop leaves a partial list and the
+                        // tree is enabled again.
                         exception.LogException();
+                        ExtendedProperties.mainForm.Invoke((MethodInvoker) (() =>
+                                                                                ((EditorForm)
+                                                                                 ExtendedProperties.mainForm).
+                                                                                    EnableTree()));
                     }
                 }
             }).Start();
