@@ -25,8 +25,8 @@ namespace ExtendedPropertiesEditor.ServerNodes.Databases.Programmability {
 		/// </summary>
 		private void UpDateChildNodes() {
 			// Holding ExtendedProperties.gg keeps two expansions from clearing and filling
-			// branches at the same time. An exception here is not caught and ends the worker
-			// thread.
+			// branches at the same time. An exception while listing the functions is caught so
+			// the tree is enabled again.
 			lock(ExtendedProperties.gg) {
 			ExtendedProperties.mainForm.Invoke((MethodInvoker)delegate {
 			                                   	((EditorForm)ExtendedProperties.mainForm).DisableTree();
@@ -47,12 +47,17 @@ namespace ExtendedPropertiesEditor.ServerNodes.Databases.Programmability {
 			                                   }); 
 			// Enumerating the SMO collection may query the server, which is why this runs off the
 			// UI thread. Only the function type Table is kept here.
+			try {
 			foreach (var a in database.UserDefinedFunctions.Cast<UserDefinedFunction>().Where(a => !a.IsSystemObject &&
 			                                                                                 a.FunctionType == UserDefinedFunctionType.Table)) {
 				// One Invoke per item, so the tree fills in as items are enumerated.
 				ExtendedProperties.mainForm.Invoke((MethodInvoker)delegate {
 				                                   	Nodes.Add(new FunctionNode(a));
 				                                   }); 
+			}
+			} catch (System.Exception e) {
+				// A failed listing leaves the branch with the items read so far.
+				ErrorLib.LogError(e);
 			}
 			
 			ExtendedProperties.mainForm.Invoke((MethodInvoker)delegate {
