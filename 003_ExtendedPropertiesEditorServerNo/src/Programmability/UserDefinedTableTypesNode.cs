@@ -46,7 +46,14 @@ namespace ExtendedPropertiesEditor.ServerNodes.Databases.Programmability {
 							ExtendedProperties.mainForm.Invoke((MethodInvoker)delegate {
 							                                   	((EditorForm)ExtendedProperties.mainForm).EnableTree();
 							                                   }); 
-						} catch (Exception e) { ErrorLib.LogError(e); }
+						} catch (Exception e) {
+							ErrorLib.LogError(e);
+							try {
+								ExtendedProperties.mainForm.Invoke((MethodInvoker)delegate {
+								                                   	((EditorForm)ExtendedProperties.mainForm).EnableTree();
+								                                   });
+							} catch (Exception e2) { ErrorLib.LogError(e2); }
+						}
 					} finally {
 						// Exit is called only when Enter succeeded, so the lock is never released
 						// without being held.
