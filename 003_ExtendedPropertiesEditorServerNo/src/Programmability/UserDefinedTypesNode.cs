@@ -49,7 +49,12 @@ namespace ExtendedPropertiesEditor.ServerNodes.Databases.Programmability {
 			ExtendedProperties.mainForm.Invoke((MethodInvoker)delegate {
 			                                   	((EditorForm)ExtendedProperties.mainForm).EnableTree();
 			                                   }); 
-		} catch (Exception e) { ErrorLib.LogError(e); }
+		} catch (Exception e) {
+			ErrorLib.LogError(e);
+			ExtendedProperties.mainForm.Invoke((MethodInvoker)delegate {
+			                                   	((EditorForm)ExtendedProperties.mainForm).EnableTree();
+			                                   });
+		}
     }
 		}
 	}
