@@ -24,8 +24,7 @@ namespace ExtendedPropertiesEditor.ServerNodes.Databases.Programmability {
 		/// </summary>
 		private void UpDateChildNodes() {
 			lock(ExtendedProperties.gg) {
-			// Any failure is logged. If it happens after DisableTree, EnableTree is not called
-			// again by this method.
+			// Any failure is logged, and the tree is enabled again afterwards.
 			try {
 			ExtendedProperties.mainForm.Invoke((MethodInvoker)delegate
 			                                   {
@@ -56,7 +55,15 @@ namespace ExtendedPropertiesEditor.ServerNodes.Databases.Programmability {
 			                                   {
 			                                   	((EditorForm)ExtendedProperties.mainForm).EnableTree();
 			                                   }); 
-		} catch (Exception e) { ErrorLib.LogError(e); }
+		} catch (Exception e) {
+			ErrorLib.LogError(e);
+			try {
+				ExtendedProperties.mainForm.Invoke((MethodInvoker)delegate
+				                                   {
+				                                   	((EditorForm)ExtendedProperties.mainForm).EnableTree();
+				                                   });
+			} catch (Exception ex) { ErrorLib.LogError(ex); }
+		}
     }
 		}
 	}
