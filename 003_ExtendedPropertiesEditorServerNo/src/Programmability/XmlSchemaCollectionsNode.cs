@@ -50,7 +50,14 @@ namespace ExtendedPropertiesEditor.ServerNodes.Databases.Programmability {
 			ExtendedProperties.mainForm.Invoke((MethodInvoker)delegate {
 			                                   	((EditorForm)ExtendedProperties.mainForm).EnableTree();
 			                                   }); 
-		} catch (Exception e) { ErrorLib.LogError(e); }
+		} catch (Exception e) {
+			ErrorLib.LogError(e);
+			try {
+				ExtendedProperties.mainForm.Invoke((MethodInvoker)delegate {
+				                                   	((EditorForm)ExtendedProperties.mainForm).EnableTree();
+				                                   });
+			} catch (Exception ex) { ErrorLib.LogError(ex); }
+		}
     }
 		}
 	}
