@@ -51,8 +51,11 @@ namespace ExtendedPropertiesEditor.ServerNodes.Databases.ServiceBrocker {
                         });
                     } catch (Exception ex) {
                         // A failure partway through leaves the nodes already added in place and
-                        // skips EnableTree.
+                        // re-enables the tree.
                         ErrorLibrary.ErrorHandler.HandleException(ex);
+                        ExtendedProperties.mainForm.Invoke((MethodInvoker)delegate {
+                            ((EditorForm)ExtendedProperties.mainForm).EnableTree();
+                        });
                     }
                 }
             }).Start();
