@@ -49,7 +49,10 @@ namespace ExtendedPropertiesEditor.ServerNodes.Databases.ServiceBrocker {
                             ((EditorForm)ExtendedProperties.mainForm).EnableTree();
                         });
                     } catch (Exception ex) {
-                        // An exception skips the closing EnableTree call.
+                        // An exception skips the closing EnableTree call, so the tree is enabled here.
+                        ExtendedProperties.mainForm.Invoke((MethodInvoker)delegate {
+                            ((EditorForm)ExtendedProperties.mainForm).EnableTree();
+                        });
                         ErrorLibrary.ErrorHandler.HandleException(ex);
                     }
                 }
