@@ -77,8 +77,9 @@ namespace ExtendedPropertiesEditor.ServerNodes.Databases.ServiceBrocker
                 catch (Exception ex)
                 {
                     // If an exception is thrown after DisableTree, the EnableTree call below it is
-                    // skipped, so the tree stays disabled.
+                    // skipped, so the tree is re-enabled here.
                     ExtendedPropertiesEditor.Classes.MyException.WriteException(ex);
+                    ExtendedProperties.mainForm.Invoke(new MethodInvoker(delegate { ((EditorForm)ExtendedProperties.mainForm).EnableTree(); }));
                 }
             }
         }
