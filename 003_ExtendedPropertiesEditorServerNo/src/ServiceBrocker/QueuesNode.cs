@@ -73,8 +73,9 @@ namespace ExtendedPropertiesEditor.ServerNodes.Databases.ServiceBrocker
                 }
                 catch (Exception ex)
                 {
-                    // After a failure the tree stays disabled if DisableTree has already run.
+                    // After a failure the tree is enabled again so the UI stays usable.
                     ExtendedPropertiesEditor.Classes.MyException.WriteException(ex);
+                    ExtendedProperties.mainForm.Invoke(new MethodInvoker(delegate { ((EditorForm)ExtendedProperties.mainForm).EnableTree(); }));
                 }
             }
         }
