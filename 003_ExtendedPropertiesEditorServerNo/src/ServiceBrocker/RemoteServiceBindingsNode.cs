@@ -68,9 +68,16 @@ namespace ExtendedPropertiesEditor.ServerNodes.Databases.ServiceBrocker
                     }
                     catch (Exception ex)
                     {
-                        // Errors are only logged; the tree stays disabled if the failure comes
-                        // after DisableTree.
+                        // Errors are logged and the tree is enabled again.
                         ExtendedPropertiesEditor.Classes.MyException.WriteException(ex);
+                        try
+                        {
+                            ExtendedProperties.mainForm.Invoke(new MethodInvoker(delegate { ((EditorForm)ExtendedProperties.mainForm).EnableTree(); }));
+                        }
+                        catch (Exception inner)
+                        {
+                            ExtendedPropertiesEditor.Classes.MyException.WriteException(inner);
+                        }
                     }
                 }
             });
