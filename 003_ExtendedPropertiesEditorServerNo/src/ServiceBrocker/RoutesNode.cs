@@ -64,9 +64,10 @@ namespace ExtendedPropertiesEditor.ServerNodes.Databases.ServiceBrocker
                     }
                     catch (Exception ex)
                     {
-                        // Logged only; the tree is not re-enabled when this path is taken after
+                        // Logged, and the tree is re-enabled in case this path is taken after
                         // DisableTree.
                         ExtendedPropertiesEditor.Classes.MyException.WriteException(ex);
+                        ExtendedProperties.mainForm.Invoke(new MethodInvoker(delegate { ((EditorForm)ExtendedProperties.mainForm).EnableTree(); }));
                     }
                 }
             });
