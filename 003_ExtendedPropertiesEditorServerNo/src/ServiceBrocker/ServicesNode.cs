@@ -71,9 +71,16 @@ namespace ExtendedPropertiesEditor.ServerNodes.Databases.ServiceBrocker
                 }
                 catch (Exception ex)
                 {
-                    // Logged only; after a failure that follows DisableTree, the tree remains
-                    // disabled.
+                    // Logged, then the tree is enabled again so that it stays usable.
                     ExtendedPropertiesEditor.Classes.MyException.WriteException(ex);
+                    try
+                    {
+                        ExtendedProperties.mainForm.Invoke(new MethodInvoker(delegate { ((EditorForm)ExtendedProperties.mainForm).EnableTree(); }));
+                    }
+                    catch (Exception enableEx)
+                    {
+                        ExtendedPropertiesEditor.Classes.MyException.WriteException(enableEx);
+                    }
                 }
             }
         }
