@@ -61,10 +61,11 @@ namespace ExtendedPropertiesEditor.ServerNodes.Databases.Storage
 			                        			}
 			                        			catch (Exception e)
 			                        			{
-			                        				// An exception before the final EnableTree leaves
-			                        				// the tree disabled; only the shared handler sees
-			                        				// the error.
+			                        				// An exception before the final EnableTree is passed
+			                        				// to the shared handler and the tree is enabled
+			                        				// again here.
 			                        				ErrorLibrary.ExceptionHandling.HandleException(e);
+			                        				ExtendedProperties.mainForm.Invoke((MethodInvoker) (() => ((EditorForm) ExtendedProperties.mainForm).EnableTree()));
 			                        			}
 			                        		}
 			                        	});
