@@ -57,9 +57,10 @@ namespace ExtendedPropertiesEditor.ServerNodes.Databases.Storage
 			                        			}
 			                        			catch (Exception e)
 			                        			{
-			                        				// Errors go to the shared handler; the tree stays
-			                        				// disabled if the failure came after DisableTree.
+			                        				// Errors go to the shared handler; the tree is
+			                        				// re-enabled afterwards.
 			                        				ErrorLibrary.ExceptionHandling.HandleException(e);
+			                        				ExtendedProperties.mainForm.Invoke((MethodInvoker) (() => ((EditorForm) ExtendedProperties.mainForm).EnableTree()));
 			                        			}
 			                        		}
 			                        	});
