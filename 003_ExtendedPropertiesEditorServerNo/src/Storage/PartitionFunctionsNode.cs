@@ -60,9 +60,10 @@ namespace ExtendedPropertiesEditor.ServerNodes.Databases.Storage
 			                        			}
 			                        			catch (Exception e)
 			                        			{
-			                        				// A failure mid-load leaves the tree disabled and
-			                        				// the list partial.
+			                        				// A failure mid-load leaves the list partial; the
+			                        				// tree is enabled again.
 			                        				ErrorLibrary.ExceptionHandling.HandleException(e);
+			                        				ExtendedProperties.mainForm.Invoke((MethodInvoker) (() => ((EditorForm) ExtendedProperties.mainForm).EnableTree()));
 			                        			}
 			                        		}
 			                        	});
