@@ -54,9 +54,10 @@ namespace ExtendedPropertiesEditor.ServerNodes.Databases.Storage
 			                        			}
 			                        			catch (Exception e)
 			                        			{
-			                        				// Exceptions reach the shared handler; EnableTree is
-			                        				// skipped if the error follows DisableTree.
+			                        				// Exceptions reach the shared handler; the tree is
+			                        				// enabled again afterwards.
 			                        				ErrorLibrary.ExceptionHandling.HandleException(e);
+			                        				ExtendedProperties.mainForm.Invoke((MethodInvoker) (() => ((EditorForm) ExtendedProperties.mainForm).EnableTree()));
 			                        			}
 			                        		}
 			                        	});
