@@ -58,9 +58,10 @@ namespace ExtendedPropertiesEditor.ServerNodes.Databases.Synonyms
 			                        			}
 			                        			catch (Exception e)
 			                        			{
-			                        				// A failure after DisableTree leaves the tree locked
-			                        				// and the list partial.
+			                        				// A failure leaves the list partial; the tree is
+			                        				// enabled again.
 			                        				ErrorLibrary.ExceptionHandling.HandleException(e);
+			                        				ExtendedProperties.mainForm.Invoke((MethodInvoker) (() => ((EditorForm) ExtendedProperties.mainForm).EnableTree()));
 			                        			}
 			                        		}
 			                        	});
