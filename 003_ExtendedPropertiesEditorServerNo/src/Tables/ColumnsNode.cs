@@ -47,7 +47,8 @@ namespace ExtendedPropertiesEditor.ServerNodes.Databases.Tables
 			                        			}
 			                        			catch (Exception e)
 			                        			{
-			                        				// Errors after DisableTree leave the tree disabled.
+			                        				// Errors after DisableTree re-enable the tree before being handled.
+			                        				ExtendedProperties.mainForm.Invoke((MethodInvoker) (() => ((EditorForm) ExtendedProperties.mainForm).EnableTree()));
 			                        				ErrorLibrary.ExceptionHandling.HandleException(e);
 			                        			}
 			                        		}
