@@ -49,9 +49,10 @@ namespace ExtendedPropertiesEditor.ServerNodes.Databases.Tables
                     }
                     catch (Exception ex)
                     {
-                        // An exception thrown during the loop skips the EnableTree call below, so
-                        // the tree can stay disabled.
+                        // An exception thrown during the loop skips the EnableTree call above, so
+                        // the tree is enabled again here.
                         ErrorLogger.WriteLog(ex);
+                        ExtendedProperties.mainForm.Invoke((MethodInvoker) (() => ((EditorForm) ExtendedProperties.mainForm).EnableTree()));
                     }
             });
 
