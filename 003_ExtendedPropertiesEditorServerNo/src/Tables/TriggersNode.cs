@@ -36,15 +36,17 @@ namespace ExtendedPropertiesEditor.ServerNodes.Databases.Tables
                         foreach (Trigger trigger in _table.Triggers)
                             ExtendedProperties.mainForm.Invoke((MethodInvoker) (() => Nodes.Add(new TriggerNode(trigger))));
 
-                        // EnableTree is reached only on success; if an error is logged the tree
-                        // stays disabled.
-                        ExtendedProperties.mainForm.Invoke((MethodInvoker) (() => ((EditorForm) ExtendedProperties.mainForm).EnableTree()));
                     }
                     catch (Exception ex)
                     {
                         // The exception is logged and not rethrown, so the worker thread ends
                         // quietly.
                         ErrorLogger.WriteLog(ex);
+                    }
+                    finally
+                    {
+                        // EnableTree is reached whether or not an error was logged.
+                        ExtendedProperties.mainForm.Invoke((MethodInvoker) (() => ((EditorForm) ExtendedProperties.mainForm).EnableTree()));
                     }
                 });
 
