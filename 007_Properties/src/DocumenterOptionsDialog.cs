@@ -96,6 +96,7 @@ public sealed partial class DocumenterOptionsDialog : Form
 
             DialogResult = DialogResult.OK;
             Close();
+            return;
         }
 
         var exDir = new DirectoryInfo(dirName);
