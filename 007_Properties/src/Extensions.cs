@@ -182,7 +182,8 @@ public static class Extensions {
             // whose column lookup returns null is always kept. Each row is compared against every
             // row kept so far.
             var exists = column != null && dest.Any(
-                p => p.Value.GetColumnByName(property).Value.Equals(
+                p => p.Value.GetColumnByName(property) != null &&
+                    p.Value.GetColumnByName(property).Value.Equals(
                     column.Value)
             );
 
