@@ -493,11 +493,11 @@ public sealed class ServerConnectionControl : UserControl
       else
       {
         SqlConnectionInformation.Instance.AuthenticationMode = SqlAuthentication.Sql;
-        SqlConnectionInformation.Instance.Credentials = new SqlCredentials
+        SqlConnectionInformation.Instance.Credentials = (SqlCredentials)this.Invoke(new Func<SqlCredentials>(() => new SqlCredentials
           {
             UserName = UserName.Text,
             Password = Password.Text
-          };
+          }));
       }
 
       {
