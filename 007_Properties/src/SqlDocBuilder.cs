@@ -54,21 +54,6 @@ public sealed class SqlDocBuilder
         DirectoryInfo tempDir = new DirectoryInfo(tempPath);
 
 
-        // The folder is emptied before the authentication and document-type checks, so existing
-        // output is deleted even when a later check stops the run.
-        if (!Extensions.IsEmpty(outputDirInf))
-        {
-            try
-            {
-                Extensions.DeleteContents(outputDirInf);
-            }
-            catch (Exception e)
-            {
-                MessageBox.Show(e.Message, "SqlDocDevConsole", MessageBoxButtons.OK, MessageBoxIcon.Error);
-                return;
-            }
-        }
-
         SqlHelper.ConnectionPropertiesElement = new ConnectionProperties();
 
 
@@ -98,6 +83,26 @@ public sealed class SqlDocBuilder
             }
             SqlTools.SqlConnectionInformation.Instance.Credentials
                 = new SqlTools.SqlCredentials() { UserName = usr, Password = psw };
+        }
+
+        if (!string.IsNullOrWhiteSpace(doc) && doc != "none" && doc != "chm" && doc != "docx")
+        {
+            System.Console.WriteLine("Invalid documentation type");
+            return;
+        }
+
+        // The folder is emptied once the authentication settings and documentation type are known to be valid.
+        if (!Extensions.IsEmpty(outputDirInf))
+        {
+            try
+            {
+                Extensions.DeleteContents(outputDirInf);
+            }
+            catch (Exception e)
+            {
+                MessageBox.Show(e.Message, "SqlDocDevConsole", MessageBoxButtons.OK, MessageBoxIcon.Error);
+                return;
+            }
         }
 
         // Runs after the authentication settings are stored in the shared SqlConnectionInformation

@@ -68,15 +68,16 @@ namespace SqlDoc.Tests
         }
 
         [Fact]
-        public void InvalidAuthenticationModePrintsItsMessageAndWritesNothing()
+        public void InvalidAuthenticationModeOrDocumentationTypePrintsItsMessageAndKeepsTheEarlierOutput()
         {
             string project = SaveSampleProject();
-            string folder = Path.Combine(Path.GetTempPath(), Path.GetRandomFileName());
+            string folder = Directory.CreateDirectory(Path.Combine(Path.GetTempPath(), Path.GetRandomFileName())).FullName;
+            string earlier = Path.Combine(folder, "earlier.html");
+            File.WriteAllText(earlier, "earlier");
 
-            string output = RunCommandLine("--input-project=" + project, "--output-path=" + folder, "--auth-mode=kerberos");
-
-            Assert.Contains("Invalid authentication mode", output);
-            Assert.False(Directory.Exists(folder) && Directory.EnumerateFileSystemEntries(folder).Any());
+            Assert.Contains("Invalid authentication mode", RunCommandLine("--input-project=" + project, "--output-path=" + folder, "--auth-mode=kerberos"));
+            Assert.Contains("Invalid documentation type", RunCommandLine("--input-project=" + project, "--output-path=" + folder, "--auth-mode=sql", "--user=sqldoc", "--password=sqldoc", "--doc-type=pdf"));
+            Assert.Equal(new[] { earlier }, Directory.GetFileSystemEntries(folder));
         }
     }
 }
