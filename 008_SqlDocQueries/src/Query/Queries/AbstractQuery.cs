@@ -41,8 +41,8 @@ namespace SqlDocQueries.Query.Queries
                     ParentObjectIdColumnName = info.ParentObjectIdColumnName
                 };
             }
-            // Statistics is not copied on this path, so simple queries always keep Statistics
-            // false.
+            // Statistics is copied on this path as well, so simple queries keep the configured
+            // Statistics flag.
             return new SimpleResultQuery
             {
                 Name = info.Name,
@@ -55,6 +55,7 @@ namespace SqlDocQueries.Query.Queries
                 Sql2008Query = info.Version2008,
                 BuildTree = info.BuildTree,
                 RunScripter = info.RunScripter,
+                Statistics = info.Statistics,
                 DatabaseObjectTypes = info.DatabaseObjectTypes,
                 DatabaseObjectTypesColumnName = info.DatabaseObjectTypesColumnName,
                 RealDatabaseObjectTypesColumnName = info.RealDatabaseObjectTypesColumnName,
