@@ -230,10 +230,10 @@ namespace SqlDocQueries.Query.Queries
                                     }
                                     break;
                                 case Messages.ReferenceView:
-                                    objectType = SmoDatabaseObjectTypes.UserDefinedType;
+                                    objectType = SmoDatabaseObjectTypes.View;
                                     break;
                                 case Messages.ReferenceStoredProcedure:
-                                    objectType = SmoDatabaseObjectTypes.UserDefinedDataType;
+                                    objectType = SmoDatabaseObjectTypes.StoredProcedure;
                                     break;
                             }
                         }
