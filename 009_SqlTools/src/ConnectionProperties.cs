@@ -515,7 +515,7 @@ namespace SqlTools
         {
             // The string is rebuilt from scratch on every call, and the stored field is
             // overwritten each time. Keys are appended in a fixed order, each ending with ';', and
-            // values are inserted as they stand.
+            // values are inserted as they stand, except that password and user ID are quoted when needed.
             _connectionString = string.Empty;
             if (_multipleActiveResultSets)
             {
@@ -598,11 +598,11 @@ namespace SqlTools
             // is not blank. The password is written before the user ID.
             if (!string.IsNullOrWhiteSpace(_password) && !_integratedSecurity)
             {
-                _connectionString += string.Format("Password={0};", _password);
+                _connectionString += string.Format("Password={0};", QuoteValue(_password));
             }
             if (!string.IsNullOrWhiteSpace(_userId) && !_integratedSecurity)
             {
-                _connectionString += string.Format("User ID={0};", _userId);
+                _connectionString += string.Format("User ID={0};", QuoteValue(_userId));
             }
             if (!_enlistInternal)
             {
@@ -673,6 +673,15 @@ namespace SqlTools
                 _connectionString += string.Format("Initial Catalog={0};", _initialCatalog);
             }
             return _connectionString;
+        }
+
+        private static string QuoteValue(string value)
+        {
+            if (value.IndexOfAny(new[] { ';', '=', '\'', '"' }) < 0 && value.Trim() == value)
+            {
+                return value;
+            }
+            return "\"" + value.Replace("\"", "\"\"") + "\"";
         }
     }
 }

@@ -21,6 +21,8 @@ namespace SqlDoc.Tests
             Assert.Contains("Password=secret;User ID=reader;", sql);
             Assert.DoesNotContain("Integrated Security", sql);
             Assert.EndsWith(@"Data Source=DBHOST\SQLEXPRESS;Initial Catalog=Sales;", sql);
+            information.Credentials = new SqlCredentials { UserName = "reader", Password = "se;cret=\"x" };
+            Assert.Equal("se;cret=\"x", new System.Data.SqlClient.SqlConnectionStringBuilder(SqlHelper.GetConnectionStringForDatabase("Sales")).Password);
 
             information.AuthenticationMode = SqlAuthentication.Windows;
             string windows = SqlHelper.GetConnectionStringForDatabase("Sales");
