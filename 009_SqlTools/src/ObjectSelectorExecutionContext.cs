@@ -38,7 +38,7 @@ namespace SqlTools
 
         public DataTable GetTriggers(string databaseName)
         {
-            return ObjectSelectorHelper.GetObjectFromDatabase(databaseName, "SELECT TABLE_SCHEMA, TABLE_NAME FROM INFORMATION_SCHEMA.Tables WHERE TABLE_TYPE = 'TRIGGER'", false, SqlServerVersion.Unknown);
+            return ObjectSelectorHelper.GetObjectFromDatabase(databaseName, "SELECT OBJECT_SCHEMA_NAME(object_id) AS TABLE_SCHEMA, name AS TABLE_NAME FROM sys.triggers WHERE parent_class = 1", false, SqlServerVersion.Unknown);
         }
 
         public DataTable GetUsers(string databaseName)

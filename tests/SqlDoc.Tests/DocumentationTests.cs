@@ -80,6 +80,7 @@ namespace SqlDoc.Tests
                 Tick(database, "Queues", "dbo.OrderQueue");
                 Tick(database, "Synonyms", "dbo.Orders");
                 Tick(database, "DDL Triggers", "trgNoTableDrop");
+                Tick(database, "Triggers", "Sales.trgOrderLines_CheckPrice");
                 Tick(database, "Event Notifications", "TableChanges");
                 Tick(database, "Full Text Catalogs", "SqlDocCatalog");
                 Tick(database, "Remote Service Bindings", "OrderBinding");
@@ -94,7 +95,7 @@ namespace SqlDoc.Tests
                 .Single(group => (string)group.Element("Header") == TestServer.SampleDatabase).Element("Items").Elements()
                 .Select(section => string.Join(" ", section.DescendantNodes().OfType<XText>().Select(text => text.Value))).ToList();
             // The queues section shows each queue's description.
-            foreach (string shown in new[] { "SqlDocReaders", "Orders waiting to be shipped.", "[Sales].[Orders]", "trgNoTableDrop", "TableChanges", "SqlDocCatalog", "OrderBinding", echo })
+            foreach (string shown in new[] { "SqlDocReaders", "Orders waiting to be shipped.", "[Sales].[Orders]", "trgNoTableDrop", "trgOrderLines_CheckPrice", "TableChanges", "SqlDocCatalog", "OrderBinding", echo })
             {
                 Assert.Single(sections, section => section.Contains(shown));
             }
