@@ -50,6 +50,7 @@ namespace ExtendedPropertiesEditor.ServerNodes.Databases.Files
                 catch (Exception exception)
                 {
                     ExceptionHandler.Handle(exception);
+                    ExtendedProperties.mainForm.Invoke(new MethodInvoker(() => ((EditorForm)ExtendedProperties.mainForm).EnableTree()));
                 }
             }
         }

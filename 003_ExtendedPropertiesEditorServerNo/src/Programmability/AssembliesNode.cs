@@ -69,8 +69,9 @@ namespace ExtendedPropertiesEditor.ServerNodes.Databases.Programmability
                     catch (Exception exception)
                     {
                         // Exceptions are logged and swallowed; if one is thrown after DisableTree,
-                        // the EnableTree call that follows it is skipped.
+                        // the tree is enabled again here.
                         exception.LogException();
+                        ExtendedProperties.mainForm.Invoke((MethodInvoker) (() => ((EditorForm) ExtendedProperties.mainForm).EnableTree()));
                     }
                 }
             }).Start();

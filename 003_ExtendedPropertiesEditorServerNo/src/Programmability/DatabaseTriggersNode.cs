@@ -66,9 +66,10 @@ namespace ExtendedPropertiesEditor.ServerNodes.Databases.Programmability
                     }
                     catch (Exception exception)
                     {
-                        // Failures are only logged; a throw mid-loop leaves a partial list and
-                        // skips EnableTree.
+                        // Failures are logged; a throw mid-loop leaves a partial list, and the
+                        // tree is enabled again.
                         exception.LogException();
+                        ExtendedProperties.mainForm.Invoke((MethodInvoker) (() => ((EditorForm) ExtendedProperties.mainForm).EnableTree()));
                     }
                 }
             }).Start();

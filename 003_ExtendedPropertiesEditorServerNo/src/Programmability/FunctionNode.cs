@@ -61,9 +61,10 @@ namespace ExtendedPropertiesEditor.ServerNodes.Databases.Programmability
                                    }
                                    catch (Exception exception)
                                    {
-                                       // Errors are logged and swallowed; the tree can stay
-                                       // disabled if DisableTree ran before the throw.
+                                       // Errors are logged and swallowed; the tree is enabled
+                                       // again if DisableTree ran before the throw.
                                        exception.LogException();
+                                       ExtendedProperties.mainForm.Invoke((MethodInvoker) (() =>((EditorForm) ExtendedProperties.mainForm).EnableTree()));
                                    }
                                }
                            }).Start();

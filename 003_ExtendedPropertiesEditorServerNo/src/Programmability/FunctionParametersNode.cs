@@ -62,9 +62,10 @@ namespace ExtendedPropertiesEditor.ServerNodes.Databases.Programmability
                     }
                     catch (Exception exception)
                     {
-                        // Logged only; a failure partway leaves a partial list and the tree
-                        // disabled.
+                        // Logged; a failure partway leaves a partial list, and the tree is
+                        // enabled again.
                         exception.LogException();
+                        ExtendedProperties.mainForm.Invoke((MethodInvoker) (() => ((EditorForm) ExtendedProperties.mainForm).EnableTree()));
                     }
                 }
             }).Start();

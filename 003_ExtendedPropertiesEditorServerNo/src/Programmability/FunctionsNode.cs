@@ -64,9 +64,10 @@ namespace ExtendedPropertiesEditor.ServerNodes.Databases.Programmability
                     }
                     catch (Exception exception)
                     {
-                        // Exceptions are logged only; EnableTree is skipped if one is thrown after
-                        // DisableTree.
+                        // Exceptions are logged, and the tree is enabled again if one is thrown
+                        // after DisableTree.
                         exception.LogException();
+                        ExtendedProperties.mainForm.Invoke((MethodInvoker) (() => ((EditorForm) ExtendedProperties.mainForm).EnableTree()));
                     }
                 }
             }).Start();

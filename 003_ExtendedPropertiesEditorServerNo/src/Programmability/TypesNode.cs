@@ -56,7 +56,12 @@ namespace ExtendedPropertiesEditor.ServerNodes.Databases.Programmability {
 							ExtendedProperties.mainForm.Invoke((MethodInvoker)delegate {
 							                                   	((EditorForm)ExtendedProperties.mainForm).EnableTree();
 							                                   }); 
-						} catch (Exception e) { ErrorLib.LogError(e); }
+						} catch (Exception e) {
+							ErrorLib.LogError(e);
+							ExtendedProperties.mainForm.Invoke((MethodInvoker)delegate {
+							                                   	((EditorForm)ExtendedProperties.mainForm).EnableTree();
+							                                   });
+						}
 					} finally {
 						// Without this check, Exit on a lock that was never taken would throw
 						// SynchronizationLockException.

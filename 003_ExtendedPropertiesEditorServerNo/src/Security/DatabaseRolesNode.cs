@@ -47,9 +47,12 @@ namespace ExtendedPropertiesEditor.ServerNodes.Databases.Security {
                             ((EditorForm)ExtendedProperties.mainForm).EnableTree();
                         });
                     } catch (Exception ex) {
-                        // After an exception the final EnableTree is skipped, so the tree stays
-                        // disabled unless the handler re-enables it.
+                        // After an exception the final EnableTree is skipped, so the tree is
+                        // enabled again here.
                         ErrorLibrary.ErrorHandler.HandleException(ex);
+                        ExtendedProperties.mainForm.Invoke((MethodInvoker)delegate {
+                            ((EditorForm)ExtendedProperties.mainForm).EnableTree();
+                        });
                     }
                 }
             }).Start();

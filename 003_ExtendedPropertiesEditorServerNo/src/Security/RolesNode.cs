@@ -50,8 +50,12 @@ namespace ExtendedPropertiesEditor.ServerNodes.Databases.Security {
                             ((EditorForm)ExtendedProperties.mainForm).EnableTree();
                         });
                     } catch (Exception ex) {
-                        // An exception here skips the closing EnableTree call.
+                        // An exception here skips the closing EnableTree call, so the tree is
+                        // enabled here.
                         ErrorLibrary.ErrorHandler.HandleException(ex);
+                        ExtendedProperties.mainForm.Invoke((MethodInvoker)delegate {
+                            ((EditorForm)ExtendedProperties.mainForm).EnableTree();
+                        });
                     }
                 }
             }).Start();

@@ -49,9 +49,12 @@ namespace ExtendedPropertiesEditor.ServerNodes.Databases.Security {
                             ((EditorForm)ExtendedProperties.mainForm).EnableTree();
                         });
                     } catch (Exception ex) {
-                        // If the failure happens after DisableTree, the tree is not re-enabled
+                        // If the failure happens after DisableTree, the tree is enabled again
                         // here.
                         ErrorLibrary.ErrorHandler.HandleException(ex);
+                        ExtendedProperties.mainForm.Invoke((MethodInvoker)delegate {
+                            ((EditorForm)ExtendedProperties.mainForm).EnableTree();
+                        });
                     }
                 }
             }).Start();

@@ -53,8 +53,11 @@ namespace ExtendedPropertiesEditor.ServerNodes.Databases.Security
                             ((EditorForm)ExtendedProperties.mainForm).EnableTree();
                         });
                     } catch (Exception ex) {
-                        // An exception skips the final EnableTree.
+                        // An exception skips the final EnableTree, so the tree is enabled here.
                         ErrorLibrary.ErrorHandler.HandleException(ex);
+                        ExtendedProperties.mainForm.Invoke((MethodInvoker)delegate {
+                            ((EditorForm)ExtendedProperties.mainForm).EnableTree();
+                        });
                     }
                 }
             }).Start();

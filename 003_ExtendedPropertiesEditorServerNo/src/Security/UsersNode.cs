@@ -45,9 +45,11 @@ namespace ExtendedPropertiesEditor.ServerNodes.Databases.Security {
                             ((EditorForm)ExtendedProperties.mainForm).EnableTree();
                         });
                     } catch (Exception ex) {
-                        // After an exception the tree stays disabled unless the handler enables
-                        // it.
+                        // After an exception the tree is enabled again.
                         ErrorLibrary.ErrorHandler.HandleException(ex);
+                        ExtendedProperties.mainForm.Invoke((MethodInvoker)delegate {
+                            ((EditorForm)ExtendedProperties.mainForm).EnableTree();
+                        });
                     }
                 }
 			}).Start();

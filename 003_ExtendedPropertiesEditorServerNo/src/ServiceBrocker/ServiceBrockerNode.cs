@@ -102,8 +102,9 @@ namespace ExtendedPropertiesEditor.ServerNodes.Databases.ServiceBrocker
                 }
                 catch (Exception ex)
                 {
-                    // The tree stays disabled if a folder constructor throws after DisableTree.
+                    // The tree is enabled again if a folder constructor throws after DisableTree.
                     ExtendedPropertiesEditor.Classes.MyException.WriteException(ex);
+                    ExtendedProperties.mainForm.Invoke(new MethodInvoker(delegate { ((EditorForm)ExtendedProperties.mainForm).EnableTree(); }));
                 }
             }
         }

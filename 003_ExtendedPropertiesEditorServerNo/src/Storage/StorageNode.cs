@@ -64,9 +64,10 @@ namespace ExtendedPropertiesEditor.ServerNodes.Databases.Storage
 			                        			}
 			                        			catch (Exception e)
 			                        			{
-			                        				// Errors go to the shared handler; the tree stays
-			                        				// disabled if a later step failed.
+			                        				// Errors go to the shared handler; the tree is
+			                        				// enabled again if a later step failed.
 			                        				ErrorLibrary.ExceptionHandling.HandleException(e);
+			                        				ExtendedProperties.mainForm.Invoke((MethodInvoker) (() => ((EditorForm) ExtendedProperties.mainForm).EnableTree()));
 			                        			}
 			                        		}
 			                        	});

@@ -56,9 +56,10 @@ namespace ExtendedPropertiesEditor.ServerNodes.Databases.Views
                         }
                         catch (Exception ex)
                         {
-                            // Errors are logged only; if an Add fails, the tree stays disabled
-                            // because EnableTree is skipped.
+                            // Errors are logged; if an Add fails, EnableTree above is skipped,
+                            // so the tree is enabled again here.
                             ErrorLogger.WriteLog(ex);
+                            ExtendedProperties.mainForm.Invoke((MethodInvoker)(() => ((EditorForm)ExtendedProperties.mainForm).EnableTree()));
                         }
                 });
 

@@ -69,8 +69,9 @@ namespace ExtendedPropertiesEditor.ServerNodes.Databases.Views {
                                   ExtendedProperties.mainForm.Invoke(new MethodInvoker(EnableForm));
                               } catch (Exception ex) {
                                   // Any exception, including one from the server query, is logged
-                                  // here; the tree is not re-enabled on this path.
+                                  // here, and the tree is enabled again.
                                   ErrorLibrary.Error.dj(ex);
+                                  ExtendedProperties.mainForm.Invoke(new MethodInvoker(EnableForm));
                               }
                           }
                       }).Start();
