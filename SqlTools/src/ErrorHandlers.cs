@@ -22,7 +22,7 @@ namespace ErrorLibrary
 
     public static class Error
     {
-        public static void dj(Exception exception)
+        public static void Log(Exception exception)
         {
             ErrorLogger.Log(exception);
         }

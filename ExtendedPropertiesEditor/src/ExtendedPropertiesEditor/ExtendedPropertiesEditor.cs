@@ -251,7 +251,7 @@ namespace ExtendedPropertiesEditor
         /// <summary>
         /// The names under which the node classes take that same lock.
         /// </summary>
-        internal static readonly object Lock = Sync, lockObj = Sync, threadLock = Sync, gg = Sync, DbLock = Sync, globalObject = Sync, objectDynamicExpand = Sync;
+        internal static readonly object Lock = Sync, lockObj = Sync, threadLock = Sync, DbLock = Sync, globalObject = Sync, objectDynamicExpand = Sync;
 
         public SqlConnection Connection { get { return sqlConnection; } set { sqlConnection = value; } }
 

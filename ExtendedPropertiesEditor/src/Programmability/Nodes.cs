@@ -46,7 +46,7 @@ namespace ExtendedPropertiesEditor.ServerNodes.Databases.Programmability
 				object syncRoot = null;
 				try
 				{
-					syncRoot = ExtendedProperties.gg;
+					syncRoot = ExtendedProperties.Sync;
 					// Every expansion thread takes this same lock, so only one branch fills at a
 					// time and two expansions cannot interleave their Clear and Add calls on the
 					// tree. The ref overload sets lockTaken only once the lock is actually held,
@@ -124,7 +124,7 @@ namespace ExtendedPropertiesEditor.ServerNodes.Databases.Programmability
 						// Any failure, including SMO errors raised while enumerating a collection,
 						// is passed here instead of ending the background thread, and the tree is
 						// enabled again.
-						global::ErrorLibrary.Error.dj(exception);
+						global::ErrorLibrary.Error.Log(exception);
 						ExtendedProperties.mainForm.Invoke((MethodInvoker)delegate
 						{
 							((EditorForm)ExtendedProperties.mainForm).EnableTree();
@@ -190,7 +190,7 @@ namespace ExtendedPropertiesEditor.ServerNodes.Databases.Programmability
 				object syncRoot = null;
 				try
 				{
-					syncRoot = ExtendedProperties.gg;
+					syncRoot = ExtendedProperties.Sync;
 					Monitor.Enter(syncRoot, ref lockTaken);
 					try
 					{
@@ -233,7 +233,7 @@ namespace ExtendedPropertiesEditor.ServerNodes.Databases.Programmability
 					}
 					catch (Exception exception)
 					{
-						global::ErrorLibrary.Error.dj(exception);
+						global::ErrorLibrary.Error.Log(exception);
 						ExtendedProperties.mainForm.Invoke((MethodInvoker)delegate
 						{
 							((EditorForm)ExtendedProperties.mainForm).EnableTree();
@@ -278,7 +278,7 @@ namespace ExtendedPropertiesEditor.ServerNodes.Databases.Programmability
 				object syncRoot = null;
 				try
 				{
-					syncRoot = ExtendedProperties.gg;
+					syncRoot = ExtendedProperties.Sync;
 					Monitor.Enter(syncRoot, ref lockTaken);
 					// If a step fails, the catch below reports it and the finally block below runs.
 					// The lock is still released in that case.
@@ -320,7 +320,7 @@ namespace ExtendedPropertiesEditor.ServerNodes.Databases.Programmability
 				}
 				catch (Exception exception)
 				{
-					global::ErrorLibrary.Error.dj(exception);
+					global::ErrorLibrary.Error.Log(exception);
 					ExtendedProperties.mainForm.Invoke((MethodInvoker)delegate
 					{
 						((EditorForm)ExtendedProperties.mainForm).EnableTree();
@@ -366,7 +366,7 @@ namespace ExtendedPropertiesEditor.ServerNodes.Databases.Programmability
 				object syncRoot = null;
 				try
 				{
-					syncRoot = ExtendedProperties.gg;
+					syncRoot = ExtendedProperties.Sync;
 					Monitor.Enter(syncRoot, ref lockTaken);
 					try
 					{
@@ -401,7 +401,7 @@ namespace ExtendedPropertiesEditor.ServerNodes.Databases.Programmability
 					}
 					catch (Exception exception)
 					{
-						global::ErrorLibrary.Error.dj(exception);
+						global::ErrorLibrary.Error.Log(exception);
 						ExtendedProperties.mainForm.Invoke((MethodInvoker)delegate
 						{
 							((EditorForm)ExtendedProperties.mainForm).EnableTree();
@@ -457,7 +457,7 @@ namespace ExtendedPropertiesEditor.ServerNodes.Databases.Programmability
 				object syncRoot = null;
 				try
 				{
-					syncRoot = ExtendedProperties.gg;
+					syncRoot = ExtendedProperties.Sync;
 					Monitor.Enter(syncRoot, ref lockTaken);
 					try
 					{
@@ -503,7 +503,7 @@ namespace ExtendedPropertiesEditor.ServerNodes.Databases.Programmability
 					}
 					catch (Exception exception)
 					{
-						global::ErrorLibrary.Error.dj(exception);
+						global::ErrorLibrary.Error.Log(exception);
 						ExtendedProperties.mainForm.Invoke((MethodInvoker)delegate
 						{
 							((EditorForm)ExtendedProperties.mainForm).EnableTree();
@@ -552,7 +552,7 @@ namespace ExtendedPropertiesEditor.ServerNodes.Databases.Programmability
 				object syncRoot = null;
 				try
 				{
-					syncRoot = ExtendedProperties.gg;
+					syncRoot = ExtendedProperties.Sync;
 					Monitor.Enter(syncRoot, ref lockTaken);
 					try
 					{
@@ -592,7 +592,7 @@ namespace ExtendedPropertiesEditor.ServerNodes.Databases.Programmability
 					}
 					catch (Exception exception)
 					{
-						global::ErrorLibrary.Error.dj(exception);
+						global::ErrorLibrary.Error.Log(exception);
 						ExtendedProperties.mainForm.Invoke((MethodInvoker)delegate
 						{
 							((EditorForm)ExtendedProperties.mainForm).EnableTree();

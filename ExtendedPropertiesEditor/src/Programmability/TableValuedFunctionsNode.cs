@@ -24,10 +24,10 @@ namespace ExtendedPropertiesEditor.ServerNodes.Databases.Programmability {
 		/// mainForm.Invoke and so runs on the UI thread.
 		/// </summary>
 		private void UpDateChildNodes() {
-			// Holding ExtendedProperties.gg keeps two expansions from clearing and filling
+			// Holding ExtendedProperties.Sync keeps two expansions from clearing and filling
 			// branches at the same time. An exception while listing the functions is caught so
 			// the tree is enabled again.
-			lock(ExtendedProperties.gg) {
+			lock(ExtendedProperties.Sync) {
 			ExtendedProperties.mainForm.Invoke((MethodInvoker)delegate {
 			                                   	((EditorForm)ExtendedProperties.mainForm).DisableTree();
 			                                   }); 

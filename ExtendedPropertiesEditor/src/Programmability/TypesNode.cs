@@ -21,7 +21,7 @@ namespace ExtendedPropertiesEditor.ServerNodes.Databases.Programmability {
 					try {
 						// The Monitor.Enter overload that takes lockTaken lets finally release the
 						// lock only if it was really acquired.
-						System.Threading.Monitor.Enter(ExtendedProperties.gg, ref lockTaken);
+						System.Threading.Monitor.Enter(ExtendedProperties.Sync, ref lockTaken);
 						// Exceptions are logged here, so a failing server call does not end the
 						// worker thread unhandled.
 						try {
@@ -65,7 +65,7 @@ namespace ExtendedPropertiesEditor.ServerNodes.Databases.Programmability {
 					} finally {
 						// Without this check, Exit on a lock that was never taken would throw
 						// SynchronizationLockException.
-						if(lockTaken) System.Threading.Monitor.Exit(ExtendedProperties.gg);
+						if(lockTaken) System.Threading.Monitor.Exit(ExtendedProperties.Sync);
 					}
 				}).Start();
 		}

@@ -21,7 +21,7 @@ namespace ExtendedPropertiesEditor.ServerNodes.Databases.Programmability {
 					try {
 						// lockTaken tells finally whether Exit is needed, even if Enter is
 						// interrupted.
-						System.Threading.Monitor.Enter(ExtendedProperties.gg, ref lockTaken);
+						System.Threading.Monitor.Enter(ExtendedProperties.Sync, ref lockTaken);
 						try {
 							ExtendedProperties.mainForm.Invoke((MethodInvoker)delegate {
 							                                   	((EditorForm)ExtendedProperties.mainForm).DisableTree();
@@ -57,7 +57,7 @@ namespace ExtendedPropertiesEditor.ServerNodes.Databases.Programmability {
 					} finally {
 						// Exit is called only when Enter succeeded, so the lock is never released
 						// without being held.
-						if(lockTaken) System.Threading.Monitor.Exit(ExtendedProperties.gg);
+						if(lockTaken) System.Threading.Monitor.Exit(ExtendedProperties.Sync);
 					}
 				}).Start();
 		}

@@ -19,11 +19,11 @@ namespace ExtendedPropertiesEditor.ServerNodes.Databases.Programmability {
 		}
 		
 		/// <summary>
-		/// Runs on a worker thread under ExtendedProperties.gg, so only one expansion edits the
+		/// Runs on a worker thread under ExtendedProperties.Sync, so only one expansion edits the
 		/// tree at a time.
 		/// </summary>
 		private void UpDateChildNodes() {
-			lock(ExtendedProperties.gg) {
+			lock(ExtendedProperties.Sync) {
 			try {
 			ExtendedProperties.mainForm.Invoke((MethodInvoker)delegate
 			                                   {

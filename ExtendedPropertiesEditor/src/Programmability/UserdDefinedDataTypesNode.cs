@@ -19,11 +19,11 @@ namespace ExtendedPropertiesEditor.ServerNodes.Databases.Programmability {
 		}
 		
 		/// <summary>
-		/// Worker-thread body. The lock on ExtendedProperties.gg serializes it with other
+		/// Worker-thread body. The lock on ExtendedProperties.Sync serializes it with other
 		/// expansions, and UI work goes through Invoke.
 		/// </summary>
 		private void UpDateChildNodes() {
-			lock(ExtendedProperties.gg) {
+			lock(ExtendedProperties.Sync) {
 			// Any failure is logged, and the tree is enabled again afterwards.
 			try {
 			ExtendedProperties.mainForm.Invoke((MethodInvoker)delegate

@@ -23,7 +23,7 @@ namespace ExtendedPropertiesEditor.ServerNodes.Databases.Programmability {
 		/// logged rather than thrown.
 		/// </summary>
 		private void UpDateChildNodes() {
-			lock(ExtendedProperties.gg) {
+			lock(ExtendedProperties.Sync) {
 			try {
 			ExtendedProperties.mainForm.Invoke((MethodInvoker)delegate
 			                                   {

@@ -23,7 +23,7 @@ namespace ExtendedPropertiesEditor.ServerNodes.Databases.Security {
 		/// still serializes it with other expansions.
 		/// </summary>
 		private void UpDateChildNodes() {
-			lock(ExtendedProperties.gg) {
+			lock(ExtendedProperties.Sync) {
 			try {
 			// Clearing first means a repeated expand does not duplicate the roles.
 			ExtendedProperties.mainForm.Invoke((MethodInvoker)delegate { Nodes.Clear(); });

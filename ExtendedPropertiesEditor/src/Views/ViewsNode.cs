@@ -70,7 +70,7 @@ namespace ExtendedPropertiesEditor.ServerNodes.Databases.Views {
                               } catch (Exception ex) {
                                   // Any exception, including one from the server query, is logged
                                   // here, and the tree is enabled again.
-                                  ErrorLibrary.Error.dj(ex);
+                                  ErrorLibrary.Error.Log(ex);
                                   ExtendedProperties.mainForm.Invoke(new MethodInvoker(EnableForm));
                               }
                           }

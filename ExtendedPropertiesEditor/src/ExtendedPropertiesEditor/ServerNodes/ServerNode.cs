@@ -39,7 +39,7 @@ namespace ExtendedPropertiesEditor.ServerNodes {
                                           Nodes.Add(
                                               new DatabasesNode())));
                               } catch (Exception ex) {
-                                  ErrorLibrary.Error.dj(ex);
+                                  ErrorLibrary.Error.Log(ex);
                               }
                           }
                       }).Start();
