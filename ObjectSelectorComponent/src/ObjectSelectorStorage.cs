@@ -97,8 +97,7 @@ namespace ObjectSelectorComponent
             // Null, not an empty list, tells the caller that nothing of this type was selected in
             // this database. An empty list can still come back for a type with no query set.
             if (!found) { return null; }
-            QueryList returnList = ObjectSelectorStorage.FilterQueriesForDatabase(type, originalList);
-            return returnList;
+            return ObjectSelectorStorage.FilterQueriesForDatabase(type, originalList);
         }
 
         public bool CheckIfDocumentObject(string databaseName, string type, string objectId)

@@ -143,8 +143,7 @@ public static class Extensions {
         TreeNode node
     ) {
         // This returns null when the Tag holds no Control. The tree argument is not used.
-        var ctl = node.Tag as Control;
-        return ctl;
+        return node.Tag as Control;
     }
 
     /// <summary>

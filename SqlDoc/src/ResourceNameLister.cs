@@ -36,7 +36,6 @@ internal static class ResourceNameLister
 
     internal static string[] GetResourceNames(Assembly asm)
     {
-        var allResources = GetManifestResourceNames(asm);
-        return allResources;
+        return GetManifestResourceNames(asm);
     }
 }

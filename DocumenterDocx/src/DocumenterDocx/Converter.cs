@@ -120,8 +120,7 @@ namespace DocumenterDocx
                 // The path is returned only when its hash is a key in HashesAndFiles; otherwise
                 // the result is empty. HashesAndFiles must be set before any link is parsed, or
                 // this throws and the error is logged.
-                var returing = (converter.HashesAndFiles.ContainsKey(md5)) ? combinedPath : string.Empty;
-                return returing;
+                return converter.HashesAndFiles.ContainsKey(md5) ? combinedPath : string.Empty;
             }
             catch (Exception ex)
             {
@@ -350,13 +349,13 @@ namespace DocumenterDocx
         {
             try
             {
-                var zeUrl = descriptor.GetAttributes().GetAttribute("href");
+                var url = descriptor.GetAttributes().GetAttribute("href");
                 Parse(descriptor, "a");
-                zeUrl = ReplacePath(this.currentFile, zeUrl, this, null);
+                url = ReplacePath(this.currentFile, url, this, null);
                 // The hash of the resolved path is used as the bookmark anchor, so the link points
                 // inside the Word document. An unresolved link still gets the hash of the empty
                 // path it received.
-                var md5 = MenuParser.GetMd5Hash(zeUrl);
+                var md5 = MenuParser.GetMd5Hash(url);
                 var newHyperlink = new Hyperlink
                 {
                     Anchor = md5
@@ -373,8 +372,8 @@ namespace DocumenterDocx
                         childElement is Run &&
                         childElement.FirstChild is Text)
                     {
-                        var testy = childElement.FirstChild as Text;
-                        sb.Append(testy.InnerText);
+                        var text = childElement.FirstChild as Text;
+                        sb.Append(text.InnerText);
                     }
                 }
                 var value = sb.ToString();
