@@ -2,17 +2,17 @@ Imports SqlDocQueries
 
 ''' <summary>
 ''' Writes the asymmetric key documentation files for one database. Every file goes under
-''' vo.StoreDirectory, and the queries, database name and server version all come from vo.
+''' AsymmetricKeysDocumenter.StoreDirectory, and the queries, database name and server version all come from AsymmetricKeysDocumenter.
 ''' </summary>
 Public Class AsymmetricKeys
-    Dim vo As DocumenterHtml = Nothing
+    Dim AsymmetricKeysDocumenter As DocumenterHtml = Nothing
 
     ''' <summary>
     ''' Keeps the documenter. DbName, StoreDirectory, QueriesProxy, ServerVersion and
     ''' FormattedServerVersion are read from it on every call, not copied here.
     ''' </summary>
     Sub New(ByRef doc As DocumenterHtml)
-        vo = doc
+        AsymmetricKeysDocumenter = doc
     End Sub
 
     Function General() As String
@@ -21,8 +21,8 @@ Public Class AsymmetricKeys
         ' page adds the Provider_Type, Cryptographic_Provider_Guid and
         ' Cryptographic_Provider_Algid rows. A change to one path has to be repeated in the
         ' other.
-        If vo.FormattedServerVersion = SqlTools.SqlServerVersion.Sql2005 Then Return ReturnSql2005()
-        If vo.FormattedServerVersion = SqlTools.SqlServerVersion.Sql2008 Then Return ReturnSql2008()
+        If AsymmetricKeysDocumenter.FormattedServerVersion = SqlTools.SqlServerVersion.Sql2005 Then Return ReturnSql2005()
+        If AsymmetricKeysDocumenter.FormattedServerVersion = SqlTools.SqlServerVersion.Sql2008 Then Return ReturnSql2008()
         Return Nothing
     End Function
 
@@ -33,12 +33,12 @@ Public Class AsymmetricKeys
     ''' </summary>
     Private Function ReturnSql2005() As String
         Try
-            Dim queries As SqlDocQueries.QueryList = vo.QueriesProxy.GetQueries(ObjectSelectorComponent.DocumentedTypes.Asymmetric_keys)
+            Dim queries As SqlDocQueries.QueryList = AsymmetricKeysDocumenter.QueriesProxy.GetQueries(ObjectSelectorComponent.DocumentedTypes.Asymmetric_keys)
             ' With no query list, the method returns Nothing without writing a page and
             ' without setting HasErrors.
             If queries Is Nothing Then Return Nothing
-            Dim selected As List(Of String) = vo.QueriesProxy.GetSelectedObjectIds("[Asymmetric Keys]")
-            Dim results As IEnumerable(Of KeyValuePair(Of Integer, SqlDocQueries.ResultSet)) = ProcessQuery("AsymmetricKeys_Documentation", queries, QueryType.SimpleQuery, vo.DbName)
+            Dim selected As List(Of String) = AsymmetricKeysDocumenter.QueriesProxy.GetSelectedObjectIds("[Asymmetric Keys]")
+            Dim results As IEnumerable(Of KeyValuePair(Of Integer, SqlDocQueries.ResultSet)) = ProcessQuery("AsymmetricKeys_Documentation", queries, QueryType.SimpleQuery, AsymmetricKeysDocumenter.DbName)
             ' Only keys whose Asymmetric_Key_Id matches an entry in the selection survive. A
             ' key that is not selected is dropped. An id that appears twice in the selection
             ' yields two list rows, and the detail page for that key is built and written
@@ -88,14 +88,14 @@ Public Class AsymmetricKeys
                                                                                                                                    DocumenterHelper.LinkByOwner(ResultSetColumn.GetValue(ProcessColumn("Owner_Type", row)), _
                                                                                                                                                                 ResultSetColumn.GetValue(ProcessColumn("Owner_Id", row)), _
                                                                                                                                                                 ResultSetColumn.GetValue(ProcessColumn("Owner", row)), _
-                                                                                                                                                                vo.QueriesProxy, 1)), _
+                                                                                                                                                                AsymmetricKeysDocumenter.QueriesProxy, 1)), _
                                                                                                                       New XElement("value", ResultSetColumn.GetValue(ProcessColumn("Algorithm", row))), _
                                                                                                                       New XElement("value", ResultSetColumn.GetValue(ProcessColumn("Key_Length", row))))))))
 
                 ' The list, empty and error exits all write to
                 ' Asymmetric_Keys_Asymmetric_Keys_Query.xml. The caller gets the same
                 ' PathConcat result whichever exit ran.
-                Return DocumenterHelper.PathConcat(vo.DbName, xe, vo.StoreDirectory.FullName, "Asymmetric_Keys_Asymmetric_Keys_Query.xml", False)
+                Return DocumenterHelper.PathConcat(AsymmetricKeysDocumenter.DbName, xe, AsymmetricKeysDocumenter.StoreDirectory.FullName, "Asymmetric_Keys_Asymmetric_Keys_Query.xml", False)
             End If
 
             ' This page is used both when the query has no rows and when none of its rows are
@@ -115,13 +115,13 @@ Public Class AsymmetricKeys
                                                                  New XElement("header", "Database"), _
                                                                  "There are no asymmetric keys in this database."))
 
-            Return DocumenterHelper.PathConcat(vo.DbName, emptyXml, vo.StoreDirectory.FullName, "Asymmetric_Keys_Asymmetric_Keys_Query.xml", False)
+            Return DocumenterHelper.PathConcat(AsymmetricKeysDocumenter.DbName, emptyXml, AsymmetricKeysDocumenter.StoreDirectory.FullName, "Asymmetric_Keys_Asymmetric_Keys_Query.xml", False)
         Catch ex As Exception
             ' HasErrors is shared across the documenter. This class only ever sets it to True
             ' and never clears it.
             DocumenterHtml.HasErrors = True
             ErrorLibrary.ErrorLogger.Log(New ErrorLibrary.SqlDocException("Documenter", "Unable to document the Asymmetric_keys", ex))
-            Return DocumenterHelper.PathConcat(vo.DbName, DocumenterHelper.ReturnErrorPage("Asymmetric Keys"), vo.StoreDirectory.FullName, "Asymmetric_Keys_Asymmetric_Keys_Query.xml", False)
+            Return DocumenterHelper.PathConcat(AsymmetricKeysDocumenter.DbName, DocumenterHelper.ReturnErrorPage("Asymmetric Keys"), AsymmetricKeysDocumenter.StoreDirectory.FullName, "Asymmetric_Keys_Asymmetric_Keys_Query.xml", False)
         End Try
     End Function
 
@@ -135,7 +135,7 @@ Public Class AsymmetricKeys
             ' The whole permissions result for the database is fetched for every key and
             ' filtered here by Object_Id. The unfiltered results are also passed on to
             ' ReturnObjectLevelPermissions.
-            Dim results As Dictionary(Of Integer, SqlDocQueries.ResultSet) = ProcessQuery("Asymmetric_keys_Permissions_Query", queries, QueryType.SimpleQuery, vo.DbName)
+            Dim results As Dictionary(Of Integer, SqlDocQueries.ResultSet) = ProcessQuery("Asymmetric_keys_Permissions_Query", queries, QueryType.SimpleQuery, AsymmetricKeysDocumenter.DbName)
             ' Distinct compares these String arrays by reference, so it removes nothing. The
             ' loop below is what drops duplicate (Grantee, Permission_Name, State_Desc)
             ' triples. The rows are already ordered by Grantee, and the loop keeps the
@@ -209,7 +209,7 @@ Public Class AsymmetricKeys
                                                                                       New XElement("value", DocumenterHelper.LinkByOwner(ResultSetColumn.GetValue(ProcessColumn("Owner_Type", input)), _
                                                                                                                                          ResultSetColumn.GetValue(ProcessColumn("Owner_Id", input)), _
                                                                                                                                          ResultSetColumn.GetValue(ProcessColumn("Owner", input)), _
-                                                                                                                                         vo.QueriesProxy, 2))), _
+                                                                                                                                         AsymmetricKeysDocumenter.QueriesProxy, 2))), _
                                                                          New XElement("row", _
                                                                                       New XElement("value", ResultSetColumn.GetHeader(ProcessColumn("Key_Thumbprint", input))), _
                                                                                       New XElement("value", ResultSetColumn.GetValue(ProcessColumn("Key_Thumbprint", input)))), _
@@ -247,8 +247,8 @@ Public Class AsymmetricKeys
                                                                                                     ResultSetColumn.GetValue(ProcessColumn("value", input))), _
                                                             New XElement("section", "Permissions"), _
                                                             DocumenterHelper.ReturnObjectLevelPermissions(permissions, input, results, columns, _
-                                                                                                          vo.QueriesProxy, DocumenterHtml.HasErrors, "ASYMMETRIC KEY", _
-                                                                                                          vo.DbName, vo.ServerVersion, "Asymmetric_Key_Id"), _
+                                                                                                          AsymmetricKeysDocumenter.QueriesProxy, DocumenterHtml.HasErrors, "ASYMMETRIC KEY", _
+                                                                                                          AsymmetricKeysDocumenter.DbName, AsymmetricKeysDocumenter.ServerVersion, "Asymmetric_Key_Id"), _
                                                             New XElement("note", _
                                                                          New XAttribute("format", "footer"), _
                                                                          "Generated by the SQL documenter"), _
@@ -259,7 +259,7 @@ Public Class AsymmetricKeys
             ' The page file name is built from Asymmetric_Key_Id, so each key gets its own
             ' file. The string returned here, not the PathConcat result, is what the list row
             ' uses as its link target.
-            DocumenterHelper.PathConcat(vo.DbName, xml, vo.StoreDirectory.FullName, "Assembly_Modules_" & ResultSetColumn.GetValue(ProcessColumn("Asymmetric_Key_Id", input)).ToString & ".xml", False)
+            DocumenterHelper.PathConcat(AsymmetricKeysDocumenter.DbName, xml, AsymmetricKeysDocumenter.StoreDirectory.FullName, "Assembly_Modules_" & ResultSetColumn.GetValue(ProcessColumn("Asymmetric_Key_Id", input)).ToString & ".xml", False)
             Return "Assembly_Modules" & ResultSetColumn.GetValue(ProcessColumn("Asymmetric_Key_Id", input)).ToString & ".xml"
         Catch ex As Exception
             DocumenterHtml.HasErrors = True
@@ -268,8 +268,8 @@ Public Class AsymmetricKeys
             ' page. If writing it fails as well, ReturnMainErrorPage(2) becomes the link
             ' target, so this method never throws to the list page.
             Try
-                DocumenterHelper.PathConcat(vo.DbName, DocumenterHelper.ReturnErrorPage("Asymmetric Keys"), _
-                   vo.StoreDirectory.FullName, "Assembly_Modules_" & ResultSetColumn.GetValue(ProcessColumn("Asymmetric_Key_Id", input)).ToString & ".xml", False)
+                DocumenterHelper.PathConcat(AsymmetricKeysDocumenter.DbName, DocumenterHelper.ReturnErrorPage("Asymmetric Keys"), _
+                   AsymmetricKeysDocumenter.StoreDirectory.FullName, "Assembly_Modules_" & ResultSetColumn.GetValue(ProcessColumn("Asymmetric_Key_Id", input)).ToString & ".xml", False)
                 Return "Assembly_Modules" & ResultSetColumn.GetValue(ProcessColumn("Asymmetric_Key_Id", input)).ToString & ".xml"
             Catch ex2 As Exception
                 Return DocumenterHelper.ReturnMainErrorPage(2)
@@ -284,12 +284,12 @@ Public Class AsymmetricKeys
     ''' </summary>
     Private Function ReturnSql2008() As String
         Try
-            Dim queries As SqlDocQueries.QueryList = vo.QueriesProxy.GetQueries(ObjectSelectorComponent.DocumentedTypes.Asymmetric_keys)
+            Dim queries As SqlDocQueries.QueryList = AsymmetricKeysDocumenter.QueriesProxy.GetQueries(ObjectSelectorComponent.DocumentedTypes.Asymmetric_keys)
             ' With no query list, the method returns Nothing without writing a page and
             ' without setting HasErrors.
             If queries Is Nothing Then Return Nothing
-            Dim selected As List(Of String) = vo.QueriesProxy.GetSelectedObjectIds("[Asymmetric Keys]")
-            Dim results As IEnumerable(Of KeyValuePair(Of Integer, SqlDocQueries.ResultSet)) = ProcessQuery("AsymmetricKeys_Documentation", queries, QueryType.SimpleQuery, vo.DbName)
+            Dim selected As List(Of String) = AsymmetricKeysDocumenter.QueriesProxy.GetSelectedObjectIds("[Asymmetric Keys]")
+            Dim results As IEnumerable(Of KeyValuePair(Of Integer, SqlDocQueries.ResultSet)) = ProcessQuery("AsymmetricKeys_Documentation", queries, QueryType.SimpleQuery, AsymmetricKeysDocumenter.DbName)
             ' Only keys whose Asymmetric_Key_Id matches an entry in the selection survive. An
             ' id that appears twice in the selection yields two rows and two writes of the
             ' same detail page. A Nothing result from ProcessQuery makes this join throw into
@@ -337,11 +337,11 @@ Public Class AsymmetricKeys
                                                                                                                                    DocumenterHelper.LinkByOwner(ResultSetColumn.GetValue(ProcessColumn("Owner_Type", row)), _
                                                                                                                                                                 ResultSetColumn.GetValue(ProcessColumn("Owner_Id", row)), _
                                                                                                                                                                 ResultSetColumn.GetValue(ProcessColumn("Owner", row)), _
-                                                                                                                                                                vo.QueriesProxy, 1)), _
+                                                                                                                                                                AsymmetricKeysDocumenter.QueriesProxy, 1)), _
                                                                                                                       New XElement("value", ResultSetColumn.GetValue(ProcessColumn("Algorithm", row))), _
                                                                                                                       New XElement("value", ResultSetColumn.GetValue(ProcessColumn("Key_Length", row))))))))
 
-                Return DocumenterHelper.PathConcat(vo.DbName, xe, vo.StoreDirectory.FullName, "Asymmetric_Keys_Asymmetric_Keys_Query.xml", False)
+                Return DocumenterHelper.PathConcat(AsymmetricKeysDocumenter.DbName, xe, AsymmetricKeysDocumenter.StoreDirectory.FullName, "Asymmetric_Keys_Asymmetric_Keys_Query.xml", False)
             End If
 
             ' This page is used both when the query has no rows and when none of its rows are
@@ -361,13 +361,13 @@ Public Class AsymmetricKeys
                                                                  New XElement("header", "Database"), _
                                                                  "There are no asymmetric keys in this database."))
 
-            Return DocumenterHelper.PathConcat(vo.DbName, emptyXml, vo.StoreDirectory.FullName, "Asymmetric_Keys_Asymmetric_Keys_Query.xml", False)
+            Return DocumenterHelper.PathConcat(AsymmetricKeysDocumenter.DbName, emptyXml, AsymmetricKeysDocumenter.StoreDirectory.FullName, "Asymmetric_Keys_Asymmetric_Keys_Query.xml", False)
         Catch ex As Exception
             ' HasErrors is shared across the documenter. This class only ever sets it to True
             ' and never clears it.
             DocumenterHtml.HasErrors = True
             ErrorLibrary.ErrorLogger.Log(New ErrorLibrary.SqlDocException("Documenter", "Unable to document the Asymmetric_keys", ex))
-            Return DocumenterHelper.PathConcat(vo.DbName, DocumenterHelper.ReturnErrorPage("Asymmetric Keys"), vo.StoreDirectory.FullName, "Asymmetric_Keys_Asymmetric_Keys_Query.xml", False)
+            Return DocumenterHelper.PathConcat(AsymmetricKeysDocumenter.DbName, DocumenterHelper.ReturnErrorPage("Asymmetric Keys"), AsymmetricKeysDocumenter.StoreDirectory.FullName, "Asymmetric_Keys_Asymmetric_Keys_Query.xml", False)
         End Try
     End Function
 
@@ -381,7 +381,7 @@ Public Class AsymmetricKeys
             ' The whole permissions result for the database is fetched for every key and
             ' filtered here by Object_Id. The unfiltered results are also passed on to
             ' ReturnObjectLevelPermissions.
-            Dim results As Dictionary(Of Integer, SqlDocQueries.ResultSet) = ProcessQuery("Asymmetric_keys_Permissions_Query", queries, QueryType.SimpleQuery, vo.DbName)
+            Dim results As Dictionary(Of Integer, SqlDocQueries.ResultSet) = ProcessQuery("Asymmetric_keys_Permissions_Query", queries, QueryType.SimpleQuery, AsymmetricKeysDocumenter.DbName)
             ' Distinct compares String arrays by reference and removes nothing. The loop below
             ' drops duplicate triples with SequenceEqual and keeps the Grantee ordering.
             Dim types = (From i In results _
@@ -450,7 +450,7 @@ Public Class AsymmetricKeys
                                                                                       New XElement("value", DocumenterHelper.LinkByOwner(ResultSetColumn.GetValue(ProcessColumn("Owner_Type", input)), _
                                                                                                                                          ResultSetColumn.GetValue(ProcessColumn("Owner_Id", input)), _
                                                                                                                                          ResultSetColumn.GetValue(ProcessColumn("Owner", input)), _
-                                                                                                                                         vo.QueriesProxy, 2))), _
+                                                                                                                                         AsymmetricKeysDocumenter.QueriesProxy, 2))), _
                                                                          New XElement("row", _
                                                                                       New XElement("value", ResultSetColumn.GetHeader(ProcessColumn("Key_Thumbprint", input))), _
                                                                                       New XElement("value", ResultSetColumn.GetValue(ProcessColumn("Key_Thumbprint", input)))), _
@@ -494,8 +494,8 @@ Public Class AsymmetricKeys
                                                                                                     ResultSetColumn.GetValue(ProcessColumn("value", input))), _
                                                             New XElement("section", "Permissions"), _
                                                             DocumenterHelper.ReturnObjectLevelPermissions(permissions, input, results, columns, _
-                                                                                                          vo.QueriesProxy, DocumenterHtml.HasErrors, "ASYMMETRIC KEY", _
-                                                                                                          vo.DbName, vo.ServerVersion, "Asymmetric_Key_Id"), _
+                                                                                                          AsymmetricKeysDocumenter.QueriesProxy, DocumenterHtml.HasErrors, "ASYMMETRIC KEY", _
+                                                                                                          AsymmetricKeysDocumenter.DbName, AsymmetricKeysDocumenter.ServerVersion, "Asymmetric_Key_Id"), _
                                                             New XElement("note", _
                                                                          New XAttribute("format", "footer"), _
                                                                          "Generated by the SQL documenter"), _
@@ -505,7 +505,7 @@ Public Class AsymmetricKeys
 
             ' The page file name is built from Asymmetric_Key_Id. The string returned below,
             ' not the PathConcat result, is what the list row uses as its link target.
-            DocumenterHelper.PathConcat(vo.DbName, xml, vo.StoreDirectory.FullName, "Assembly_Modules_" & ResultSetColumn.GetValue(ProcessColumn("Asymmetric_Key_Id", input)).ToString & ".xml", False)
+            DocumenterHelper.PathConcat(AsymmetricKeysDocumenter.DbName, xml, AsymmetricKeysDocumenter.StoreDirectory.FullName, "Assembly_Modules_" & ResultSetColumn.GetValue(ProcessColumn("Asymmetric_Key_Id", input)).ToString & ".xml", False)
             Return "Assembly_Modules" & ResultSetColumn.GetValue(ProcessColumn("Asymmetric_Key_Id", input)).ToString & ".xml"
         Catch ex As Exception
             DocumenterHtml.HasErrors = True
@@ -514,8 +514,8 @@ Public Class AsymmetricKeys
             ' page. If writing it fails as well, ReturnMainErrorPage(2) becomes the link
             ' target, so this method never throws to the list page.
             Try
-                DocumenterHelper.PathConcat(vo.DbName, DocumenterHelper.ReturnErrorPage("Asymmetric Keys"), _
-                   vo.StoreDirectory.FullName, "Assembly_Modules_" & ResultSetColumn.GetValue(ProcessColumn("Asymmetric_Key_Id", input)).ToString & ".xml", False)
+                DocumenterHelper.PathConcat(AsymmetricKeysDocumenter.DbName, DocumenterHelper.ReturnErrorPage("Asymmetric Keys"), _
+                   AsymmetricKeysDocumenter.StoreDirectory.FullName, "Assembly_Modules_" & ResultSetColumn.GetValue(ProcessColumn("Asymmetric_Key_Id", input)).ToString & ".xml", False)
                 Return "Assembly_Modules" & ResultSetColumn.GetValue(ProcessColumn("Asymmetric_Key_Id", input)).ToString & ".xml"
             Catch ex2 As Exception
                 Return DocumenterHelper.ReturnMainErrorPage(2)
@@ -547,7 +547,7 @@ Public Class AsymmetricKeys
                 DocumenterHtml.HasErrors = True
                 ErrorLibrary.ErrorLogger.Log(New DocumenterException("DocumenterHtml", _
                          String.Format("Could not find the {0} column for the {1} query in the {2} ({3})", _
-                                       column, name, vo.DbName, vo.ServerVersion), Nothing))
+                                       column, name, AsymmetricKeysDocumenter.DbName, AsymmetricKeysDocumenter.ServerVersion), Nothing))
             End If
 
             ' c is an Object. A value that is not a ResultSetColumn makes CType throw, and
@@ -557,7 +557,7 @@ Public Class AsymmetricKeys
             DocumenterHtml.HasErrors = True
             ErrorLibrary.ErrorLogger.Log(New DocumenterException("DocumenterHtml", _
                      String.Format("Could not find the {0} column for the {1} query in the {2} ({3})", _
-                                   column, name, vo.DbName, vo.ServerVersion), ex))
+                                   column, name, AsymmetricKeysDocumenter.DbName, AsymmetricKeysDocumenter.ServerVersion), ex))
         End Try
 
         Return Nothing
@@ -586,7 +586,7 @@ Public Class AsymmetricKeys
             DocumenterHtml.HasErrors = True
             ErrorLibrary.ErrorLogger.Log(New DocumenterException("DocumenterHtml", _
                      String.Format("Unable to find the {0} query in the queries for {1}", _
-                                     query, vo.ServerVersion), ex))
+                                     query, AsymmetricKeysDocumenter.ServerVersion), ex))
         End Try
         Return Nothing
     End Function
@@ -604,7 +604,7 @@ Public Class AsymmetricKeys
             DocumenterHtml.HasErrors = True
             ErrorLibrary.ErrorLogger.Log(New DocumenterException("DocumenterHTML", _
                 String.Format("Unable to get the column {1} from the {0} query for database {2} version {3}.", _
-                              query, column, vo.DbName, vo.ServerVersion), ex))
+                              query, column, AsymmetricKeysDocumenter.DbName, AsymmetricKeysDocumenter.ServerVersion), ex))
         End Try
         Return Nothing
     End Function

@@ -10,12 +10,12 @@ Imports TestSwiches
 Public Class DatabaseDdlTriggers
     ''' <summary>
     ''' This is the shared documenter context. Every page here takes from it the database name,
-    ''' server version, pcc column names and output directory.
+    ''' server version, DdlTriggerColumnNames column names and output directory.
     ''' </summary>
-    Private zx As DocumenterHtml = Nothing
+    Private DatabaseDdlTriggersDocumenter As DocumenterHtml = Nothing
 
     Sub New(ByRef doc As DocumenterHtml)
-        zx = doc
+        DatabaseDdlTriggersDocumenter = doc
     End Sub
 
     ''' <summary>
@@ -49,8 +49,8 @@ Public Class DatabaseDdlTriggers
                                      "The column '{0}' was not found in the results of '{1}' for {2} version {3}",
                                      column,
                                      QueryName,
-                                     zx.DbName,
-                                     zx.ServerVersion)))
+                                     DatabaseDdlTriggersDocumenter.DbName,
+                                     DatabaseDdlTriggersDocumenter.ServerVersion)))
             End If
             Return rsc
         Catch ex As Exception
@@ -61,8 +61,8 @@ Public Class DatabaseDdlTriggers
                                      "The column '{0}' was not found in the results of '{1}' for {2} version {3}",
                                      column,
                                      QueryName,
-                                     zx.DbName,
-                                     zx.ServerVersion),
+                                     DatabaseDdlTriggersDocumenter.DbName,
+                                     DatabaseDdlTriggersDocumenter.ServerVersion),
                                      ex
                                  ))
             Return Nothing
@@ -109,7 +109,7 @@ Public Class DatabaseDdlTriggers
                                                 String.Format(
                                                     "The required result set is missing from the queries object for the query '{0}', version {1}.",
                                                     query,
-                                                    zx.ServerVersion),
+                                                    DatabaseDdlTriggersDocumenter.ServerVersion),
                                                     ex
                                                 ))
             Return Nothing
@@ -138,7 +138,7 @@ Public Class DatabaseDdlTriggers
                ErrorsAndWarnings.CoreDevError,
                String.Format(
                    "Unable to find the column '{0}', in the query '{1}'; database: '{2}'; version: {3}",
-                   queryName, columnName, zx.DbName, zx.ServerVersion),
+                   queryName, columnName, DatabaseDdlTriggersDocumenter.DbName, DatabaseDdlTriggersDocumenter.ServerVersion),
                    ex
                 ))
         End Try
@@ -150,7 +150,7 @@ Public Class DatabaseDdlTriggers
     Function General() As String
         ' Only the 2008 and 2005 layouts exist. Any other formatted server version returns
         ' Nothing, and no trigger page is written.
-        Select Case zx.FormattedServerVersion
+        Select Case DatabaseDdlTriggersDocumenter.FormattedServerVersion
             Case SqlServerVersion.SqlServer2008 : Return PageBuilder_DbDdlTriggers()
             Case SqlServerVersion.SqlServer2005 : Return PageBuilder_DbDdlTriggers_2005()
         End Select
@@ -168,7 +168,7 @@ Public Class DatabaseDdlTriggers
         ' list of two Nothing items. LINQ to XML ignores Nothing content, so adding that list to
         ' the properties table adds no row at all. When the flag is set, the single tr in the list
         ' is flattened into the table.
-        If ProcessColumn(zx.pcc.IsInsteadOfTrigger, row).GetValue().ToUpper <> "TRUE" Then
+        If ProcessColumn(DatabaseDdlTriggersDocumenter.DdlTriggerColumnNames.IsInsteadOfTrigger, row).GetValue().ToUpper <> "TRUE" Then
             Dim empty As New List(Of XElement)
             ' These are Nothing rather than empty elements so the caller's XElement constructor
             ' drops them instead of rendering blank cells.
@@ -180,9 +180,9 @@ Public Class DatabaseDdlTriggers
         'add tr > td, td
         data.Add(
             New XElement(PageXml.PageElements.tr,
-                         New XElement(PageXml.PageElements.td, ProcessColumn(zx.pcc.InsteadOfTrigger, row).GetHeader),
+                         New XElement(PageXml.PageElements.td, ProcessColumn(DatabaseDdlTriggersDocumenter.DdlTriggerColumnNames.InsteadOfTrigger, row).GetHeader),
                          New XElement(PageXml.PageElements.td,
-                                      New XElement(ReturnTrueFalseImage(ProcessColumn(zx.pcc.InsteadOfTrigger, row).GetValue(),
+                                      New XElement(ReturnTrueFalseImage(ProcessColumn(DatabaseDdlTriggersDocumenter.DdlTriggerColumnNames.InsteadOfTrigger, row).GetValue(),
                                                                         3)))))
         Return data
     End Function
@@ -220,25 +220,25 @@ Public Class DatabaseDdlTriggers
         Dim alt As XName = ns.GetName(PageXml.PageElements.alt)
         Dim a As XName = ns.GetName(PageXml.PageElements.a)
         Try
-            Dim queries As QueryList = zx.QueriesProxy.GetQueries(ObjectSelectorComponent.DocumentedTypes.DatabaseTriggers)
+            Dim queries As QueryList = DatabaseDdlTriggersDocumenter.QueriesProxy.GetQueries(ObjectSelectorComponent.DocumentedTypes.DatabaseTriggers)
             ' When there is no query list for database triggers, this returns Nothing without
             ' writing a page and without setting HasErrors.
             If queries Is Nothing Then Return Nothing
 
             ' Selected ids are matched against the TriggerName column, not KeyName.
-            Dim l As List(Of String) = zx.QueriesProxy.GetSelectedObjectIds("[DDL Triggers]")
+            Dim l As List(Of String) = DatabaseDdlTriggersDocumenter.QueriesProxy.GetSelectedObjectIds("[DDL Triggers]")
 
             ' If ProcessQuery returns Nothing, the Join below throws, and the Catch writes the
             ' error page in place of the summary.
             Dim rs As IEnumerable(Of KeyValuePair(Of Integer, ResultSet)) =
-                ProcessQuery("DDLTriggers_Main", queries, QueryType.SimpleQuery, zx.DbName, Nothing)
+                ProcessQuery("DDLTriggers_Main", queries, QueryType.SimpleQuery, DatabaseDdlTriggersDocumenter.DbName, Nothing)
             ' This inner join keeps only triggers whose TriggerName value appears in the selected
             ' id list, and unselected triggers are dropped. An id listed twice yields the row
             ' twice. The join is deferred, so rs.Count and the later Select each re-run it,
             ' calling ProcessColumn again for every row.
             rs =
                 rs.Join(l, Function(x)
-                               Return ProcessColumn(zx.pcc.TriggerName, x).GetValue()
+                               Return ProcessColumn(DatabaseDdlTriggersDocumenter.DdlTriggerColumnNames.TriggerName, x).GetValue()
                            End Function, Function(y) y, Function(x, y) x).AsEnumerable()
             ' An empty selection still writes a page under the same footer name, without the
             ' table, so the link to it exists.
@@ -257,19 +257,19 @@ Public Class DatabaseDdlTriggers
                         New XElement(table, New XAttribute(id, "DatabaseDdlTriggers"),
                             New XElement(tr,
                                 New XElement(th, String.Empty),
-                                New XElement(th, returnHeader("DDLTriggers_Main", zx.pcc.KeyName, queries)),
-                                New XElement(th, returnHeader("DDLTriggers_Main", zx.pcc.Description, queries)),
-                                New XElement(th, returnHeader("DDLTriggers_Main", zx.pcc.IsEnabled, queries)),
-                                New XElement(th, returnHeader("DDLTriggers_Main", zx.pcc.TypeDesc, queries))),
+                                New XElement(th, returnHeader("DDLTriggers_Main", DatabaseDdlTriggersDocumenter.DdlTriggerColumnNames.KeyName, queries)),
+                                New XElement(th, returnHeader("DDLTriggers_Main", DatabaseDdlTriggersDocumenter.DdlTriggerColumnNames.Description, queries)),
+                                New XElement(th, returnHeader("DDLTriggers_Main", DatabaseDdlTriggersDocumenter.DdlTriggerColumnNames.IsEnabled, queries)),
+                                New XElement(th, returnHeader("DDLTriggers_Main", DatabaseDdlTriggersDocumenter.DdlTriggerColumnNames.TypeDesc, queries))),
                             rs.Select(Function(x) New XElement(tr,
                                 New XElement(td, New XElement(img, New XAttribute(src, ""), New XAttribute(alt, ""))),
                                 New XElement(td, New XElement(a, New XAttribute(href, Details2005(x, queries)),
-                                                              ProcessColumn(zx.pcc.KeyName, x).GetValue())),
-                                New XElement(td, ProcessColumn(zx.pcc.Description, x).GetValue()),
-                                New XElement(td, ReturnTrueFalseImage(ProcessColumn(zx.pcc.IsEnabled, x).GetValue(), 2)),
-                                New XElement(td, ProcessColumn(zx.pcc.TypeDesc, x).GetValue()))))))
+                                                              ProcessColumn(DatabaseDdlTriggersDocumenter.DdlTriggerColumnNames.KeyName, x).GetValue())),
+                                New XElement(td, ProcessColumn(DatabaseDdlTriggersDocumenter.DdlTriggerColumnNames.Description, x).GetValue()),
+                                New XElement(td, ReturnTrueFalseImage(ProcessColumn(DatabaseDdlTriggersDocumenter.DdlTriggerColumnNames.IsEnabled, x).GetValue(), 2)),
+                                New XElement(td, ProcessColumn(DatabaseDdlTriggersDocumenter.DdlTriggerColumnNames.TypeDesc, x).GetValue()))))))
                 'NOTE: the file link values are really the title property!
-                link = PathConcat(zx.DbName, page, zx.StoreDirectory.FullName, PageBuilder_Footer, False)
+                link = PathConcat(DatabaseDdlTriggersDocumenter.DbName, page, DatabaseDdlTriggersDocumenter.StoreDirectory.FullName, PageBuilder_Footer, False)
                 ' A successful summary returns here, inside the Try. The final Return is reached
                 ' only for the empty-selection and error paths.
                 Return link
@@ -285,9 +285,9 @@ Public Class DatabaseDdlTriggers
                         ""))
                 'NOTE: the file link values are really the title property!
                 link =
-                    PathConcat(zx.DbName,
+                    PathConcat(DatabaseDdlTriggersDocumenter.DbName,
                                page,
-                               zx.StoreDirectory.FullName,
+                               DatabaseDdlTriggersDocumenter.StoreDirectory.FullName,
                                PageBuilder_Footer, False)
             End If
         Catch ex As Exception
@@ -295,7 +295,7 @@ Public Class DatabaseDdlTriggers
             ErrorLogger.Log(New SqlDocException(ErrorsAndWarnings.CoreFileError, "Failed to document the DEL triggers.", ex))
             ' The error page is stored under the same footer name as the normal summary, so links
             ' to the summary still resolve.
-            link = PathConcat(zx.DbName, ReturnErrorPage("DES triggers"), zx.StoreDirectory.FullName, PageBuilder_Footer, False)
+            link = PathConcat(DatabaseDdlTriggersDocumenter.DbName, ReturnErrorPage("DES triggers"), DatabaseDdlTriggersDocumenter.StoreDirectory.FullName, PageBuilder_Footer, False)
         End Try
         Return link
     End Function
@@ -336,26 +336,26 @@ Public Class DatabaseDdlTriggers
         Try
             ' TriggerName is read first. If that column is absent, GetValue on Nothing throws here
             ' and the Catch writes the error page.
-            Dim TriggerName As String = ProcessColumn(zx.pcc.TriggerName, row).GetValue
-            Dim keyName As String = ProcessColumn(zx.pcc.KeyName, row).GetValue
+            Dim TriggerName As String = ProcessColumn(DatabaseDdlTriggersDocumenter.DdlTriggerColumnNames.TriggerName, row).GetValue
+            Dim keyName As String = ProcessColumn(DatabaseDdlTriggersDocumenter.DdlTriggerColumnNames.KeyName, row).GetValue
             Dim refs As Dictionary(Of Integer, ResultSet) = Nothing
             Dim dependsOn As Dictionary(Of Integer, ResultSet) = Nothing
             ' The dependency queries run only when the DocumentDependencies switch is on.
             ' Otherwise refs and dependsOn stay Nothing and are passed to BuildATree as such.
             If ExecutorSwitches.DocumentDependencies Then
                 refs =
-                    ProcessQuery("ReferencedBy", Queries, QueryType.ComplexQuery, zx.DbName, keyName)
+                    ProcessQuery("ReferencedBy", Queries, QueryType.ComplexQuery, DatabaseDdlTriggersDocumenter.DbName, keyName)
                 dependsOn =
-                    ProcessQuery("DDLTriggers_References", Queries, QueryType.ComplexQuery, zx.DbName, keyName)
+                    ProcessQuery("DDLTriggers_References", Queries, QueryType.ComplexQuery, DatabaseDdlTriggersDocumenter.DbName, keyName)
             End If
             ' Event rows come from the same DatabaseDdlTriggers result set, filtered to rows whose
             ' EventTriggerName equals this trigger's TriggerName. The filter is deferred and runs
             ' only when BuildTriggerEvents2005 enumerates it.
             Dim mainQueryResults As Dictionary(Of Integer, ResultSet) =
-                ProcessQuery("DDLTriggers_Main", Queries, QueryType.SimpleQuery, zx.DbName, Nothing)
+                ProcessQuery("DDLTriggers_Main", Queries, QueryType.SimpleQuery, DatabaseDdlTriggersDocumenter.DbName, Nothing)
             Dim queryResults As IEnumerable(Of KeyValuePair(Of Integer, ResultSet)) =
-                mainQueryResults.Where(Function(x) ResultSetColumn.Equals(ProcessColumn(zx.pcc.TriggerName, row),
-                                                                          ProcessColumn(zx.pcc.EventTriggerName, x))).
+                mainQueryResults.Where(Function(x) ResultSetColumn.Equals(ProcessColumn(DatabaseDdlTriggersDocumenter.DdlTriggerColumnNames.TriggerName, row),
+                                                                          ProcessColumn(DatabaseDdlTriggersDocumenter.DdlTriggerColumnNames.EventTriggerName, x))).
                     Select(Function(r) r)
 
             'determine the output of this page
@@ -373,62 +373,62 @@ Public Class DatabaseDdlTriggers
                     New XElement(h1,
                                  New XElement(img, New XAttribute(src, ""), New XAttribute(alt, "")),
                                  "",
-                                 ProcessColumn(zx.pcc.KeyName, row).GetValue()),
+                                 ProcessColumn(DatabaseDdlTriggersDocumenter.DdlTriggerColumnNames.KeyName, row).GetValue()),
                     New XElement(h3, ""),
                     New XElement(table, New XAttribute(id, "DatabaseDdlTriggers"),
                         New XElement(tr, New XElement(th, ""), New XElement(th, "")),
                         New XElement(tr,
-                                     New XElement(td, ProcessColumn(zx.pcc.KeyName, row).GetHeader),
-                                     New XElement(td, ProcessColumn(zx.pcc.KeyName, row).GetValue())),
+                                     New XElement(td, ProcessColumn(DatabaseDdlTriggersDocumenter.DdlTriggerColumnNames.KeyName, row).GetHeader),
+                                     New XElement(td, ProcessColumn(DatabaseDdlTriggersDocumenter.DdlTriggerColumnNames.KeyName, row).GetValue())),
                         New XElement(tr,
-                                     New XElement(td, ProcessColumn(zx.pcc.TriggerName, row).GetHeader),
-                                     New XElement(td, ProcessColumn(zx.pcc.TriggerName, row).GetValue())),
+                                     New XElement(td, ProcessColumn(DatabaseDdlTriggersDocumenter.DdlTriggerColumnNames.TriggerName, row).GetHeader),
+                                     New XElement(td, ProcessColumn(DatabaseDdlTriggersDocumenter.DdlTriggerColumnNames.TriggerName, row).GetValue())),
                         New XElement(tr,
-                                     New XElement(td, ProcessColumn(zx.pcc.ObjectId, row).GetHeader),
-                                     New XElement(td, ProcessColumn(zx.pcc.ObjectId, row).GetValue())),
+                                     New XElement(td, ProcessColumn(DatabaseDdlTriggersDocumenter.DdlTriggerColumnNames.ObjectId, row).GetHeader),
+                                     New XElement(td, ProcessColumn(DatabaseDdlTriggersDocumenter.DdlTriggerColumnNames.ObjectId, row).GetValue())),
                         New XElement(tr,
-                                     New XElement(td, ProcessColumn(zx.pcc.IsEnabled, row).GetHeader),
-                                     New XElement(td, ReturnTrueFalseImage(ProcessColumn(zx.pcc.IsEnabled, row).GetValue(), 3))),
+                                     New XElement(td, ProcessColumn(DatabaseDdlTriggersDocumenter.DdlTriggerColumnNames.IsEnabled, row).GetHeader),
+                                     New XElement(td, ReturnTrueFalseImage(ProcessColumn(DatabaseDdlTriggersDocumenter.DdlTriggerColumnNames.IsEnabled, row).GetValue(), 3))),
                         CreateTriggerDefinition(row),
                         New XElement(tr,
-                                     New XElement(td, ProcessColumn(zx.pcc.IsMsShipped, row).GetHeader),
-                                     New XElement(td, ReturnTrueFalseImage(ProcessColumn(zx.pcc.IsMsShipped, row).GetValue(), 3))),
+                                     New XElement(td, ProcessColumn(DatabaseDdlTriggersDocumenter.DdlTriggerColumnNames.IsMsShipped, row).GetHeader),
+                                     New XElement(td, ReturnTrueFalseImage(ProcessColumn(DatabaseDdlTriggersDocumenter.DdlTriggerColumnNames.IsMsShipped, row).GetValue(), 3))),
                         New XElement(tr,
-                                     New XElement(td, ProcessColumn(zx.pcc.IsNotForReplication, row).GetHeader),
-                                     New XElement(td, ReturnTrueFalseImage(ProcessColumn(zx.pcc.IsNotForReplication, row).GetValue(), 3))),
+                                     New XElement(td, ProcessColumn(DatabaseDdlTriggersDocumenter.DdlTriggerColumnNames.IsNotForReplication, row).GetHeader),
+                                     New XElement(td, ReturnTrueFalseImage(ProcessColumn(DatabaseDdlTriggersDocumenter.DdlTriggerColumnNames.IsNotForReplication, row).GetValue(), 3))),
                         New XElement(tr,
-                                     New XElement(td, ProcessColumn(zx.pcc.IsFirst, row).GetHeader),
-                                     New XElement(td, ReturnTrueFalseImage(ProcessColumn(zx.pcc.IsFirst, row).GetValue(), 3))),
+                                     New XElement(td, ProcessColumn(DatabaseDdlTriggersDocumenter.DdlTriggerColumnNames.IsFirst, row).GetHeader),
+                                     New XElement(td, ReturnTrueFalseImage(ProcessColumn(DatabaseDdlTriggersDocumenter.DdlTriggerColumnNames.IsFirst, row).GetValue(), 3))),
                         New XElement(tr,
-                                     New XElement(td, ProcessColumn(zx.pcc.IsLast, row).GetHeader),
-                                     New XElement(td, ReturnTrueFalseImage(ProcessColumn(zx.pcc.IsLast, row).GetValue(), 3))),
+                                     New XElement(td, ProcessColumn(DatabaseDdlTriggersDocumenter.DdlTriggerColumnNames.IsLast, row).GetHeader),
+                                     New XElement(td, ReturnTrueFalseImage(ProcessColumn(DatabaseDdlTriggersDocumenter.DdlTriggerColumnNames.IsLast, row).GetValue(), 3))),
                         New XElement(tr,
-                                     New XElement(td, ProcessColumn(zx.pcc.CreateDate, row).GetHeader),
-                                     New XElement(td, ProcessColumn(zx.pcc.CreateDate, row).GetValue())),
+                                     New XElement(td, ProcessColumn(DatabaseDdlTriggersDocumenter.DdlTriggerColumnNames.CreateDate, row).GetHeader),
+                                     New XElement(td, ProcessColumn(DatabaseDdlTriggersDocumenter.DdlTriggerColumnNames.CreateDate, row).GetValue())),
                         New XElement(tr,
-                                     New XElement(td, ProcessColumn(zx.pcc.ModifyDate, row).GetHeader),
-                                     New XElement(td, ProcessColumn(zx.pcc.ModifyDate, row).GetValue())),
+                                     New XElement(td, ProcessColumn(DatabaseDdlTriggersDocumenter.DdlTriggerColumnNames.ModifyDate, row).GetHeader),
+                                     New XElement(td, ProcessColumn(DatabaseDdlTriggersDocumenter.DdlTriggerColumnNames.ModifyDate, row).GetValue())),
                         New XElement(tr,
-                                     New XElement(td, ProcessColumn(zx.pcc.TypeDesc, row).GetHeader),
-                                     New XElement(td, ProcessColumn(zx.pcc.TypeDesc, row).GetValue()))),
+                                     New XElement(td, ProcessColumn(DatabaseDdlTriggersDocumenter.DdlTriggerColumnNames.TypeDesc, row).GetHeader),
+                                     New XElement(td, ProcessColumn(DatabaseDdlTriggersDocumenter.DdlTriggerColumnNames.TypeDesc, row).GetValue()))),
                     New XElement(h3, ""),
-                    ReturnExtendedProperty(ProcessColumn(zx.pcc.ExtendedPropertyName, row).GetValue(),
-                                           ProcessColumn(zx.pcc.Description, row).GetValue()),
+                    ReturnExtendedProperty(ProcessColumn(DatabaseDdlTriggersDocumenter.DdlTriggerColumnNames.ExtendedPropertyName, row).GetValue(),
+                                           ProcessColumn(DatabaseDdlTriggersDocumenter.DdlTriggerColumnNames.Description, row).GetValue()),
                     New XElement(h3, ""),
                     BuildTriggerEvents2005(Queries, queryResults),
-                    New XElement(h3, "", ProcessColumn(zx.pcc.KeyName, row).GetValue(), ""),
-                    DocumenterHelper.BuildATree(refs, TriggerName, Queries, zx, "referenced by"),
-                    New XElement(h3, "", ProcessColumn(zx.pcc.KeyName, row).GetValue(), ""),
-                    DocumenterHelper.BuildATree(dependsOn, TriggerName, Queries, zx, "depends on"),
-                    ReturnSql(ProcessColumn(zx.pcc.TriggerDefinition, row).GetValue()),
+                    New XElement(h3, "", ProcessColumn(DatabaseDdlTriggersDocumenter.DdlTriggerColumnNames.KeyName, row).GetValue(), ""),
+                    DocumenterHelper.BuildATree(refs, TriggerName, Queries, DatabaseDdlTriggersDocumenter, "referenced by"),
+                    New XElement(h3, "", ProcessColumn(DatabaseDdlTriggersDocumenter.DdlTriggerColumnNames.KeyName, row).GetValue(), ""),
+                    DocumenterHelper.BuildATree(dependsOn, TriggerName, Queries, DatabaseDdlTriggersDocumenter, "depends on"),
+                    ReturnSql(ProcessColumn(DatabaseDdlTriggersDocumenter.DdlTriggerColumnNames.TriggerDefinition, row).GetValue()),
                     New XElement(span, New XAttribute(style, ""), ""),
                     New XElement(a, New XAttribute(href, ""), "")))
             'NOTE: the file link values are really the title property!
-            PathConcat(zx.DbName, page, zx.StoreDirectory.FullName, "" & ProcessColumn(zx.pcc.TriggerName, row).GetValue.ToString & "", False)
+            PathConcat(DatabaseDdlTriggersDocumenter.DbName, page, DatabaseDdlTriggersDocumenter.StoreDirectory.FullName, "" & ProcessColumn(DatabaseDdlTriggersDocumenter.DdlTriggerColumnNames.TriggerName, row).GetValue.ToString & "", False)
             ' The href returned to the summary is the same string passed above as the file name to
             ' PathConcat. The two expressions must stay identical or the summary link will not
             ' match the written file. PathConcat's own return value is not used here.
-            link = "" & ProcessColumn(zx.pcc.TriggerName, row).GetValue.ToString & ""
+            link = "" & ProcessColumn(DatabaseDdlTriggersDocumenter.DdlTriggerColumnNames.TriggerName, row).GetValue.ToString & ""
         Catch ex As Exception
             DocumenterHtml.HasErrors = True
             ErrorLogger.Log(New SqlDocException(ErrorsAndWarnings.CoreFileError, "General document error.  Please send to support@docs.example: DatabaseTriggers.Details2005()", ex))
@@ -436,8 +436,8 @@ Public Class DatabaseDdlTriggers
             ' still resolves. Reading TriggerName can itself fail, which drops to the main error
             ' page.
             Try
-                PathConcat(zx.DbName, ReturnErrorPage("Database Triggers 2000"), zx.StoreDirectory.FullName, "" & ProcessColumn(zx.pcc.TriggerName, row).GetValue.ToString & "", False)
-                link = "" & ProcessColumn(zx.pcc.TriggerName, row).GetValue.ToString & ""
+                PathConcat(DatabaseDdlTriggersDocumenter.DbName, ReturnErrorPage("Database Triggers 2000"), DatabaseDdlTriggersDocumenter.StoreDirectory.FullName, "" & ProcessColumn(DatabaseDdlTriggersDocumenter.DdlTriggerColumnNames.TriggerName, row).GetValue.ToString & "", False)
+                link = "" & ProcessColumn(DatabaseDdlTriggersDocumenter.DdlTriggerColumnNames.TriggerName, row).GetValue.ToString & ""
             Catch ex2 As Exception
                 ' This is the final fallback href, used when even the trigger name cannot be read.
                 link = ReturnMainErrorPage(2)
@@ -458,12 +458,12 @@ Public Class DatabaseDdlTriggers
             ' used by the page builders.
             Dim eventTable As New XElement(PageXml.PageElements.table)
             Dim headerRow As New XElement(PageXml.PageElements.tr)
-            Dim eventHeader As New XElement(PageXml.PageElements.th, returnHeader("DDLTriggers_Main", zx.pcc.EventType, queries))
+            Dim eventHeader As New XElement(PageXml.PageElements.th, returnHeader("DDLTriggers_Main", DatabaseDdlTriggersDocumenter.DdlTriggerColumnNames.EventType, queries))
             headerRow.Add(eventHeader)
             eventTable.Add(headerRow)
             For Each eventRow As KeyValuePair(Of Integer, ResultSet) In rows
                 Dim dataRow As New XElement(PageXml.PageElements.tr)
-                Dim eventCell As New XElement(PageXml.PageElements.td, ProcessColumn(zx.pcc.EventType, eventRow).GetValue())
+                Dim eventCell As New XElement(PageXml.PageElements.td, ProcessColumn(DatabaseDdlTriggersDocumenter.DdlTriggerColumnNames.EventType, eventRow).GetValue())
                 dataRow.Add(eventCell)
                 eventTable.Add(dataRow)
             Next
@@ -506,18 +506,18 @@ Public Class DatabaseDdlTriggers
         Dim alt As XName = ns.GetName(PageXml.PageElements.alt)
         Dim a As XName = ns.GetName(PageXml.PageElements.a)
         Try
-            Dim queries As QueryList = zx.QueriesProxy.GetQueries(ObjectSelectorComponent.DocumentedTypes.DatabaseTriggers)
+            Dim queries As QueryList = DatabaseDdlTriggersDocumenter.QueriesProxy.GetQueries(ObjectSelectorComponent.DocumentedTypes.DatabaseTriggers)
             If queries Is Nothing Then Return Nothing
 
-            Dim l As List(Of String) = zx.QueriesProxy.GetSelectedObjectIds("[DDL Triggers]")
+            Dim l As List(Of String) = DatabaseDdlTriggersDocumenter.QueriesProxy.GetSelectedObjectIds("[DDL Triggers]")
 
             Dim rs As IEnumerable(Of KeyValuePair(Of Integer, ResultSet)) =
-                ProcessQuery("DDLTriggers_Main", queries, QueryType.SimpleQuery, zx.DbName, Nothing)
+                ProcessQuery("DDLTriggers_Main", queries, QueryType.SimpleQuery, DatabaseDdlTriggersDocumenter.DbName, Nothing)
             ' Same join as the 2005 summary: only selected TriggerName values survive, duplicates
             ' in the list repeat rows, and the query is re-evaluated on each enumeration.
             rs =
                 rs.Join(l, Function(x)
-                               Return ProcessColumn(zx.pcc.TriggerName, x).GetValue()
+                               Return ProcessColumn(DatabaseDdlTriggersDocumenter.DdlTriggerColumnNames.TriggerName, x).GetValue()
                            End Function, Function(y) y, Function(x, y) x).AsEnumerable()
             If rs.Count > 0 Then
                 ' Building this element enumerates rs and calls Details2008 once per row, so every
@@ -533,19 +533,19 @@ Public Class DatabaseDdlTriggers
                         New XElement(table, New XAttribute(id, "DatabaseDdlTriggers"),
                             New XElement(tr,
                                 New XElement(th, String.Empty),
-                                New XElement(th, returnHeader("DDLTriggers_Main", zx.pcc.KeyName, queries)),
-                                New XElement(th, returnHeader("DDLTriggers_Main", zx.pcc.Description, queries)),
-                                New XElement(th, returnHeader("DDLTriggers_Main", zx.pcc.IsEnabled, queries)),
-                                New XElement(th, returnHeader("DDLTriggers_Main", zx.pcc.TypeDesc, queries))),
+                                New XElement(th, returnHeader("DDLTriggers_Main", DatabaseDdlTriggersDocumenter.DdlTriggerColumnNames.KeyName, queries)),
+                                New XElement(th, returnHeader("DDLTriggers_Main", DatabaseDdlTriggersDocumenter.DdlTriggerColumnNames.Description, queries)),
+                                New XElement(th, returnHeader("DDLTriggers_Main", DatabaseDdlTriggersDocumenter.DdlTriggerColumnNames.IsEnabled, queries)),
+                                New XElement(th, returnHeader("DDLTriggers_Main", DatabaseDdlTriggersDocumenter.DdlTriggerColumnNames.TypeDesc, queries))),
                             rs.Select(Function(x) New XElement(tr,
                                 New XElement(td, New XElement(img, New XAttribute(src, ""), New XAttribute(alt, ""))),
                                 New XElement(td, New XElement(a, New XAttribute(href, Details2008(x, queries)),
-                                                              ProcessColumn(zx.pcc.KeyName, x).GetValue())),
-                                New XElement(td, ProcessColumn(zx.pcc.Description, x).GetValue()),
-                                New XElement(td, ReturnTrueFalseImage(ProcessColumn(zx.pcc.IsEnabled, x).GetValue(), 2)),
-                                New XElement(td, ProcessColumn(zx.pcc.TypeDesc, x).GetValue()))))))
+                                                              ProcessColumn(DatabaseDdlTriggersDocumenter.DdlTriggerColumnNames.KeyName, x).GetValue())),
+                                New XElement(td, ProcessColumn(DatabaseDdlTriggersDocumenter.DdlTriggerColumnNames.Description, x).GetValue()),
+                                New XElement(td, ReturnTrueFalseImage(ProcessColumn(DatabaseDdlTriggersDocumenter.DdlTriggerColumnNames.IsEnabled, x).GetValue(), 2)),
+                                New XElement(td, ProcessColumn(DatabaseDdlTriggersDocumenter.DdlTriggerColumnNames.TypeDesc, x).GetValue()))))))
                 'NOTE: the file link values are really the title property!
-                link = PathConcat(zx.DbName, page, zx.StoreDirectory.FullName, PageBuilder_Footer, False)
+                link = PathConcat(DatabaseDdlTriggersDocumenter.DbName, page, DatabaseDdlTriggersDocumenter.StoreDirectory.FullName, PageBuilder_Footer, False)
                 ' A successful summary returns here. The final Return covers the empty-selection
                 ' and error paths.
                 Return link
@@ -561,9 +561,9 @@ Public Class DatabaseDdlTriggers
                         ""))
                 'NOTE: the file link values are really the title property!
                 link =
-                    PathConcat(zx.DbName,
+                    PathConcat(DatabaseDdlTriggersDocumenter.DbName,
                                page,
-                               zx.StoreDirectory.FullName,
+                               DatabaseDdlTriggersDocumenter.StoreDirectory.FullName,
                                PageBuilder_Footer, False)
             End If
         Catch ex As Exception
@@ -571,7 +571,7 @@ Public Class DatabaseDdlTriggers
             ErrorLogger.Log(New SqlDocException(ErrorsAndWarnings.CoreFileError, "Failed to document the DEL triggers.", ex))
             ' The error page uses the same footer name as the normal summary page, so existing
             ' links still resolve.
-            link = PathConcat(zx.DbName, ReturnErrorPage("DES triggers"), zx.StoreDirectory.FullName, PageBuilder_Footer, False)
+            link = PathConcat(DatabaseDdlTriggersDocumenter.DbName, ReturnErrorPage("DES triggers"), DatabaseDdlTriggersDocumenter.StoreDirectory.FullName, PageBuilder_Footer, False)
         End Try
         Return link
     End Function
@@ -610,26 +610,26 @@ Public Class DatabaseDdlTriggers
         Dim style As XName = ns.GetName(PageXml.PageElements.style)
         Dim a As XName = ns.GetName(PageXml.PageElements.a)
         Try
-            Dim TriggerName As String = ProcessColumn(zx.pcc.TriggerName, row).GetValue
-            Dim keyName As String = ProcessColumn(zx.pcc.KeyName, row).GetValue
+            Dim TriggerName As String = ProcessColumn(DatabaseDdlTriggersDocumenter.DdlTriggerColumnNames.TriggerName, row).GetValue
+            Dim keyName As String = ProcessColumn(DatabaseDdlTriggersDocumenter.DdlTriggerColumnNames.KeyName, row).GetValue
             Dim refs As Dictionary(Of Integer, ResultSet) = Nothing
             Dim dependsOn As Dictionary(Of Integer, ResultSet) = Nothing
             ' Dependency results are fetched only when DocumentDependencies is on, and are
             ' otherwise passed to BuildATree as Nothing.
             If ExecutorSwitches.DocumentDependencies Then
                 refs =
-                    ProcessQuery("ReferencedBy", Queries, QueryType.ComplexQuery, zx.DbName, keyName)
+                    ProcessQuery("ReferencedBy", Queries, QueryType.ComplexQuery, DatabaseDdlTriggersDocumenter.DbName, keyName)
                 dependsOn =
-                    ProcessQuery("DDLTriggers_References", Queries, QueryType.ComplexQuery, zx.DbName, keyName)
+                    ProcessQuery("DDLTriggers_References", Queries, QueryType.ComplexQuery, DatabaseDdlTriggersDocumenter.DbName, keyName)
             End If
             Dim mainQueryResults As Dictionary(Of Integer, ResultSet) =
-                ProcessQuery("DDLTriggers_Main", Queries, QueryType.SimpleQuery, zx.DbName, Nothing)
+                ProcessQuery("DDLTriggers_Main", Queries, QueryType.SimpleQuery, DatabaseDdlTriggersDocumenter.DbName, Nothing)
             ' Event rows are filtered from the main result set by EventTriggerName matching this
             ' trigger's TriggerName. Evaluation is deferred until BuildTriggerEvents2008
             ' enumerates it.
             Dim queryResults As IEnumerable(Of KeyValuePair(Of Integer, ResultSet)) =
-                mainQueryResults.Where(Function(x) ResultSetColumn.Equals(ProcessColumn(zx.pcc.TriggerName, row),
-                                                                          ProcessColumn(zx.pcc.EventTriggerName, x))).
+                mainQueryResults.Where(Function(x) ResultSetColumn.Equals(ProcessColumn(DatabaseDdlTriggersDocumenter.DdlTriggerColumnNames.TriggerName, row),
+                                                                          ProcessColumn(DatabaseDdlTriggersDocumenter.DdlTriggerColumnNames.EventTriggerName, x))).
                     Select(Function(r) r)
 
             'determine the output of this page
@@ -647,69 +647,69 @@ Public Class DatabaseDdlTriggers
                     New XElement(h1,
                                  New XElement(img, New XAttribute(src, ""), New XAttribute(alt, "")),
                                  "",
-                                 ProcessColumn(zx.pcc.KeyName, row).GetValue()),
+                                 ProcessColumn(DatabaseDdlTriggersDocumenter.DdlTriggerColumnNames.KeyName, row).GetValue()),
                     New XElement(h3, ""),
                     New XElement(table, New XAttribute(id, "DatabaseDdlTriggers"),
                         New XElement(tr, New XElement(th, ""), New XElement(th, "")),
                         New XElement(tr,
-                                     New XElement(td, ProcessColumn(zx.pcc.KeyName, row).GetHeader),
-                                     New XElement(td, ProcessColumn(zx.pcc.KeyName, row).GetValue())),
+                                     New XElement(td, ProcessColumn(DatabaseDdlTriggersDocumenter.DdlTriggerColumnNames.KeyName, row).GetHeader),
+                                     New XElement(td, ProcessColumn(DatabaseDdlTriggersDocumenter.DdlTriggerColumnNames.KeyName, row).GetValue())),
                         New XElement(tr,
-                                     New XElement(td, ProcessColumn(zx.pcc.TriggerName, row).GetHeader),
-                                     New XElement(td, ProcessColumn(zx.pcc.TriggerName, row).GetValue())),
+                                     New XElement(td, ProcessColumn(DatabaseDdlTriggersDocumenter.DdlTriggerColumnNames.TriggerName, row).GetHeader),
+                                     New XElement(td, ProcessColumn(DatabaseDdlTriggersDocumenter.DdlTriggerColumnNames.TriggerName, row).GetValue())),
                         New XElement(tr,
-                                     New XElement(td, ProcessColumn(zx.pcc.ObjectId, row).GetHeader),
-                                     New XElement(td, ProcessColumn(zx.pcc.ObjectId, row).GetValue())),
+                                     New XElement(td, ProcessColumn(DatabaseDdlTriggersDocumenter.DdlTriggerColumnNames.ObjectId, row).GetHeader),
+                                     New XElement(td, ProcessColumn(DatabaseDdlTriggersDocumenter.DdlTriggerColumnNames.ObjectId, row).GetValue())),
                         New XElement(tr,
-                                     New XElement(td, ProcessColumn(zx.pcc.IsEnabled, row).GetHeader),
-                                     New XElement(td, ReturnTrueFalseImage(ProcessColumn(zx.pcc.IsEnabled, row).GetValue(), 3))),
+                                     New XElement(td, ProcessColumn(DatabaseDdlTriggersDocumenter.DdlTriggerColumnNames.IsEnabled, row).GetHeader),
+                                     New XElement(td, ReturnTrueFalseImage(ProcessColumn(DatabaseDdlTriggersDocumenter.DdlTriggerColumnNames.IsEnabled, row).GetValue(), 3))),
                         CreateTriggerDefinition(row),
                         New XElement(tr,
-                                     New XElement(td, ProcessColumn(zx.pcc.IsMsShipped, row).GetHeader),
-                                     New XElement(td, ReturnTrueFalseImage(ProcessColumn(zx.pcc.IsMsShipped, row).GetValue(), 3))),
+                                     New XElement(td, ProcessColumn(DatabaseDdlTriggersDocumenter.DdlTriggerColumnNames.IsMsShipped, row).GetHeader),
+                                     New XElement(td, ReturnTrueFalseImage(ProcessColumn(DatabaseDdlTriggersDocumenter.DdlTriggerColumnNames.IsMsShipped, row).GetValue(), 3))),
                         New XElement(tr,
-                                     New XElement(td, ProcessColumn(zx.pcc.IsNotForReplication, row).GetHeader),
-                                     New XElement(td, ReturnTrueFalseImage(ProcessColumn(zx.pcc.IsNotForReplication, row).GetValue(), 3))),
+                                     New XElement(td, ProcessColumn(DatabaseDdlTriggersDocumenter.DdlTriggerColumnNames.IsNotForReplication, row).GetHeader),
+                                     New XElement(td, ReturnTrueFalseImage(ProcessColumn(DatabaseDdlTriggersDocumenter.DdlTriggerColumnNames.IsNotForReplication, row).GetValue(), 3))),
                         New XElement(tr,
-                                     New XElement(td, ProcessColumn(zx.pcc.IsFirst, row).GetHeader),
-                                     New XElement(td, ReturnTrueFalseImage(ProcessColumn(zx.pcc.IsFirst, row).GetValue(), 3))),
+                                     New XElement(td, ProcessColumn(DatabaseDdlTriggersDocumenter.DdlTriggerColumnNames.IsFirst, row).GetHeader),
+                                     New XElement(td, ReturnTrueFalseImage(ProcessColumn(DatabaseDdlTriggersDocumenter.DdlTriggerColumnNames.IsFirst, row).GetValue(), 3))),
                         New XElement(tr,
-                                     New XElement(td, ProcessColumn(zx.pcc.IsLast, row).GetHeader),
-                                     New XElement(td, ReturnTrueFalseImage(ProcessColumn(zx.pcc.IsLast, row).GetValue(), 3))),
+                                     New XElement(td, ProcessColumn(DatabaseDdlTriggersDocumenter.DdlTriggerColumnNames.IsLast, row).GetHeader),
+                                     New XElement(td, ReturnTrueFalseImage(ProcessColumn(DatabaseDdlTriggersDocumenter.DdlTriggerColumnNames.IsLast, row).GetValue(), 3))),
                         New XElement(tr,
-                                     New XElement(td, ProcessColumn(zx.pcc.CreateDate, row).GetHeader),
-                                     New XElement(td, ProcessColumn(zx.pcc.CreateDate, row).GetValue())),
+                                     New XElement(td, ProcessColumn(DatabaseDdlTriggersDocumenter.DdlTriggerColumnNames.CreateDate, row).GetHeader),
+                                     New XElement(td, ProcessColumn(DatabaseDdlTriggersDocumenter.DdlTriggerColumnNames.CreateDate, row).GetValue())),
                         New XElement(tr,
-                                     New XElement(td, ProcessColumn(zx.pcc.ModifyDate, row).GetHeader),
-                                     New XElement(td, ProcessColumn(zx.pcc.ModifyDate, row).GetValue())),
+                                     New XElement(td, ProcessColumn(DatabaseDdlTriggersDocumenter.DdlTriggerColumnNames.ModifyDate, row).GetHeader),
+                                     New XElement(td, ProcessColumn(DatabaseDdlTriggersDocumenter.DdlTriggerColumnNames.ModifyDate, row).GetValue())),
                         New XElement(tr,
-                                     New XElement(td, ProcessColumn(zx.pcc.TypeDesc, row).GetHeader),
-                                     New XElement(td, ProcessColumn(zx.pcc.TypeDesc, row).GetValue()))),
+                                     New XElement(td, ProcessColumn(DatabaseDdlTriggersDocumenter.DdlTriggerColumnNames.TypeDesc, row).GetHeader),
+                                     New XElement(td, ProcessColumn(DatabaseDdlTriggersDocumenter.DdlTriggerColumnNames.TypeDesc, row).GetValue()))),
                     New XElement(h3, ""),
-                    ReturnExtendedProperty(ProcessColumn(zx.pcc.ExtendedPropertyName, row).GetValue(),
-                                           ProcessColumn(zx.pcc.Description, row).GetValue()),
+                    ReturnExtendedProperty(ProcessColumn(DatabaseDdlTriggersDocumenter.DdlTriggerColumnNames.ExtendedPropertyName, row).GetValue(),
+                                           ProcessColumn(DatabaseDdlTriggersDocumenter.DdlTriggerColumnNames.Description, row).GetValue()),
                     New XElement(h3, ""),
                     BuildTriggerEvents2008(Queries, queryResults),
-                    New XElement(h3, "", ProcessColumn(zx.pcc.KeyName, row).GetValue(), ""),
-                    DocumenterHelper.BuildATree(refs, TriggerName, Queries, zx, "referenced by"),
-                    New XElement(h3, "", ProcessColumn(zx.pcc.KeyName, row).GetValue(), ""),
-                    DocumenterHelper.BuildATree(dependsOn, TriggerName, Queries, zx, "depends on"),
-                    ReturnSql(ProcessColumn(zx.pcc.TriggerDefinition, row).GetValue()),
+                    New XElement(h3, "", ProcessColumn(DatabaseDdlTriggersDocumenter.DdlTriggerColumnNames.KeyName, row).GetValue(), ""),
+                    DocumenterHelper.BuildATree(refs, TriggerName, Queries, DatabaseDdlTriggersDocumenter, "referenced by"),
+                    New XElement(h3, "", ProcessColumn(DatabaseDdlTriggersDocumenter.DdlTriggerColumnNames.KeyName, row).GetValue(), ""),
+                    DocumenterHelper.BuildATree(dependsOn, TriggerName, Queries, DatabaseDdlTriggersDocumenter, "depends on"),
+                    ReturnSql(ProcessColumn(DatabaseDdlTriggersDocumenter.DdlTriggerColumnNames.TriggerDefinition, row).GetValue()),
                     New XElement(span, New XAttribute(style, ""), ""),
                     New XElement(a, New XAttribute(href, ""), "")))
             'NOTE: the file link values are really the title property!
-            PathConcat(zx.DbName, page, zx.StoreDirectory.FullName, "" & ProcessColumn(zx.pcc.TriggerName, row).GetValue.ToString & "", False)
+            PathConcat(DatabaseDdlTriggersDocumenter.DbName, page, DatabaseDdlTriggersDocumenter.StoreDirectory.FullName, "" & ProcessColumn(DatabaseDdlTriggersDocumenter.DdlTriggerColumnNames.TriggerName, row).GetValue.ToString & "", False)
             ' Must match the file name passed to PathConcat above, because the summary uses this
             ' string as the href for this trigger's page.
-            link = "" & ProcessColumn(zx.pcc.TriggerName, row).GetValue.ToString & ""
+            link = "" & ProcessColumn(DatabaseDdlTriggersDocumenter.DdlTriggerColumnNames.TriggerName, row).GetValue.ToString & ""
         Catch ex As Exception
             DocumenterHtml.HasErrors = True
             ErrorLogger.Log(New SqlDocException(ErrorsAndWarnings.CoreFileError, "General document error.  Please send to support@docs.example: DatabaseTriggers.Details2005()", ex))
             ' The error page goes under the trigger's name so the summary link still resolves. If
             ' the name itself cannot be read, the main error page is linked instead.
             Try
-                PathConcat(zx.DbName, ReturnErrorPage("Database Triggers 2000"), zx.StoreDirectory.FullName, "" & ProcessColumn(zx.pcc.TriggerName, row).GetValue.ToString & "", False)
-                link = "" & ProcessColumn(zx.pcc.TriggerName, row).GetValue.ToString & ""
+                PathConcat(DatabaseDdlTriggersDocumenter.DbName, ReturnErrorPage("Database Triggers 2000"), DatabaseDdlTriggersDocumenter.StoreDirectory.FullName, "" & ProcessColumn(DatabaseDdlTriggersDocumenter.DdlTriggerColumnNames.TriggerName, row).GetValue.ToString & "", False)
+                link = "" & ProcessColumn(DatabaseDdlTriggersDocumenter.DdlTriggerColumnNames.TriggerName, row).GetValue.ToString & ""
             Catch ex2 As Exception
                 link = ReturnMainErrorPage(2)
             End Try
@@ -727,15 +727,15 @@ Public Class DatabaseDdlTriggers
         If rows.Count > 0 Then
             Dim eventTable As New XElement(PageXml.PageElements.table)
             Dim headerRow As New XElement(PageXml.PageElements.tr)
-            Dim eventHeader As New XElement(PageXml.PageElements.th, returnHeader("DDLTriggers_Main", zx.pcc.EventType, queries))
-            Dim groupHeader As New XElement(PageXml.PageElements.th, returnHeader("DDLTriggers_Main", zx.pcc.EventGroup, queries))
+            Dim eventHeader As New XElement(PageXml.PageElements.th, returnHeader("DDLTriggers_Main", DatabaseDdlTriggersDocumenter.DdlTriggerColumnNames.EventType, queries))
+            Dim groupHeader As New XElement(PageXml.PageElements.th, returnHeader("DDLTriggers_Main", DatabaseDdlTriggersDocumenter.DdlTriggerColumnNames.EventGroup, queries))
             headerRow.Add(eventHeader)
             headerRow.Add(groupHeader)
             eventTable.Add(headerRow)
             For Each eventRow As KeyValuePair(Of Integer, ResultSet) In rows
                 Dim dataRow As New XElement(PageXml.PageElements.tr)
-                Dim eventCell As New XElement(PageXml.PageElements.td, ProcessColumn(zx.pcc.EventType, eventRow).GetValue())
-                Dim groupCell As New XElement(PageXml.PageElements.td, ProcessColumn(zx.pcc.EventGroup, eventRow).GetValue())
+                Dim eventCell As New XElement(PageXml.PageElements.td, ProcessColumn(DatabaseDdlTriggersDocumenter.DdlTriggerColumnNames.EventType, eventRow).GetValue())
+                Dim groupCell As New XElement(PageXml.PageElements.td, ProcessColumn(DatabaseDdlTriggersDocumenter.DdlTriggerColumnNames.EventGroup, eventRow).GetValue())
                 dataRow.Add(eventCell)
                 dataRow.Add(groupCell)
                 eventTable.Add(dataRow)

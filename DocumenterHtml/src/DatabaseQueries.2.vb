@@ -64,24 +64,24 @@ Partial Public Class DatabaseQueries
 
         Try
 
-            list = abo.QueriesProxy.GetQueries(ObjectSelectorComponent.DocumentedTypes.DatabaseLibrary)
+            list = DatabaseQueriesDocumenter.QueriesProxy.GetQueries(ObjectSelectorComponent.DocumentedTypes.DatabaseLibrary)
             ' Without a query list no file is written, Nothing is returned and HasErrors stays
             ' unchanged.
             If list Is Nothing Then Return Nothing
 
-            rsl = ProcessQuery("1", list, 0, abo.DbName)
+            rsl = ProcessQuery("1", list, 0, DatabaseQueriesDocumenter.DbName)
             ' First throws on an empty result, so a database that query "1" does not return ends
             ' in the Catch below, which saves the error page.
             db = rsl.First
             ' Queries "4" to "7" take this name read from the result set as their parameter, while
-            ' queries "1" to "3" take abo.DbName.
+            ' queries "1" to "3" take DatabaseQueriesDocumenter.DbName.
             dbName = ProcessColumn("Database.Name", db, True).Value.ToString()
 
 
-            rslID = ProcessQuery("2", list, 0, abo.DbName)
+            rslID = ProcessQuery("2", list, 0, DatabaseQueriesDocumenter.DbName)
 
 
-            templist = ProcessQuery("3", list, 0, abo.DbName).ToList
+            templist = ProcessQuery("3", list, 0, DatabaseQueriesDocumenter.DbName).ToList
 
             defaultDatabaseCollation = String.Empty
             ' If query "3" returns no rows, the Collation element is written empty. Otherwise only
@@ -222,9 +222,9 @@ Partial Public Class DatabaseQueries
 
             xe_Database.Add(xeBackupInfo)
 
-            ' The document is stored under abo.DbName in the store directory, and the result of
+            ' The document is stored under DatabaseQueriesDocumenter.DbName in the store directory, and the result of
             ' PathConcat is returned.
-            Return DocumenterHelper.PathConcat(abo.DbName, xe_Database, abo.StoreDirectory.FullName, "Database.xml")
+            Return DocumenterHelper.PathConcat(DatabaseQueriesDocumenter.DbName, xe_Database, DatabaseQueriesDocumenter.StoreDirectory.FullName, "Database.xml")
 
         Catch ex As Exception
             ' Sets the shared error flag before logging, so callers can tell the page failed even
@@ -233,7 +233,7 @@ Partial Public Class DatabaseQueries
             ErrorLogger.Log(New SqlDocException("todo:what data was being accessed when the error happened", "todo: issue searching for the recent data to build the Table.xml page.", ex))
             ' The error page is saved under the same database name, so this database still gets an
             ' output page.
-            Return DocumenterHelper.PathConcat(abo.DbName, DocumenterHelper.ReturnErrorPage("Database.xml"), abo.StoreDirectory.FullName, "Database.xml")
+            Return DocumenterHelper.PathConcat(DatabaseQueriesDocumenter.DbName, DocumenterHelper.ReturnErrorPage("Database.xml"), DatabaseQueriesDocumenter.StoreDirectory.FullName, "Database.xml")
 
         End Try
 

@@ -42,7 +42,7 @@ Partial Public Class DatabaseQueries
         Public TableName As XName
         Public CellName As XName
         ''' <summary>
-        ''' Supplies ProcessColumn and abo.QueriesProxy to the nested row context. If it is
+        ''' Supplies ProcessColumn and DatabaseQueriesDocumenter.QueriesProxy to the nested row context. If it is
         ''' Nothing, the first call through Parent.Owner raises NullReferenceException.
         ''' </summary>
         Public Owner As DatabaseQueries
@@ -116,12 +116,12 @@ Partial Public Class DatabaseQueries
                 cell.Add(SqlDocQueries.ResultSetColumn.GetHeader(Parent.Owner.ProcessColumn(n.nk(-421641867), source, True)))
                 row.Add(cell)
                 cell = New XElement(Parent.CellName)
-                ' LinkByLogin also receives abo.QueriesProxy from the owner, so this row
-                ' cannot be built without an owner that has abo set.
+                ' LinkByLogin also receives DatabaseQueriesDocumenter.QueriesProxy from the owner, so this row
+                ' cannot be built without an owner that has DatabaseQueriesDocumenter set.
                 cell.Add(DocumenterHelper.LinkByLogin(SqlDocQueries.ResultSetColumn.GetValue(Parent.Owner.ProcessColumn(n.nk(-421641891), source, True)),
                                                       SqlDocQueries.ResultSetColumn.GetValue(Parent.Owner.ProcessColumn(n.nk(-421641906), source, True)),
                                                       SqlDocQueries.ResultSetColumn.GetValue(Parent.Owner.ProcessColumn(n.nk(-421641867), source, True)),
-                                                      Parent.Owner.abo.QueriesProxy))
+                                                      Parent.Owner.DatabaseQueriesDocumenter.QueriesProxy))
                 row.Add(cell)
                 table.Add(row)
 

@@ -5,7 +5,7 @@ Partial Public Class DatabaseQueries
     Public Sub New(ByRef doc As DocumenterHtml)
         newdoc = doc
         documenter = doc
-        abo = doc
+        DatabaseQueriesDocumenter = doc
     End Sub
 
     Public Function General() As String

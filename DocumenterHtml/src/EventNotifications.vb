@@ -11,13 +11,13 @@ Public Class EventNotifications
     ''' The owning documenter supplies DbName, ServerVersion, FormattedServerVersion, QueriesProxy
     ''' and StoreDirectory for every page built here.
     ''' </summary>
-    Private bam As DocumenterHtml = Nothing
+    Private EventNotificationsDocumenter As DocumenterHtml = Nothing
 
     ''' <summary>
     ''' Stores the documenter only. No query runs until General is called.
     ''' </summary>
     Sub New(ByRef doc As DocumenterHtml)
-        bam = doc
+        EventNotificationsDocumenter = doc
     End Sub
 
     ''' <summary>
@@ -40,12 +40,12 @@ Public Class EventNotifications
                 ' HasErrors is shared across the documenter. It is only ever set here, never
                 ' cleared, so one failure marks the whole run.
                 DocumenterHtml.HasErrors = True
-                ErrorLogger.Log(New DocumenterException(My.Resources.DocumenterExceptions_001, String.Format(My.Resources.DocumenterColumnNullErrorMsg, column, queryName, bam.DbName, bam.ServerVersion), Nothing))
+                ErrorLogger.Log(New DocumenterException(My.Resources.DocumenterExceptions_001, String.Format(My.Resources.DocumenterColumnNullErrorMsg, column, queryName, EventNotificationsDocumenter.DbName, EventNotificationsDocumenter.ServerVersion), Nothing))
             End If
             Return CType(tmp, ResultSetColumn)
         Catch ex As Exception
             DocumenterHtml.HasErrors = True
-            ErrorLogger.Log(New DocumenterException(My.Resources.DocumenterExceptions_001, String.Format(My.Resources.DocumenterColumnErrorMsg, column, queryName, bam.DbName, bam.ServerVersion), ex))
+            ErrorLogger.Log(New DocumenterException(My.Resources.DocumenterExceptions_001, String.Format(My.Resources.DocumenterColumnErrorMsg, column, queryName, EventNotificationsDocumenter.DbName, EventNotificationsDocumenter.ServerVersion), ex))
         End Try
         Return Nothing
     End Function
@@ -77,7 +77,7 @@ Public Class EventNotifications
             ' A missing query name, or a failure inside QueryAs or Results, is logged here and
             ' Nothing is returned.
             DocumenterHtml.HasErrors = True
-            ErrorLogger.Log(New DocumenterException(My.Resources.DocumenterExceptions_002, String.Format(My.Resources.DocumenterQueryMissing, query, bam.ServerVersion), ex))
+            ErrorLogger.Log(New DocumenterException(My.Resources.DocumenterExceptions_002, String.Format(My.Resources.DocumenterQueryMissing, query, EventNotificationsDocumenter.ServerVersion), ex))
         End Try
         Return Nothing
     End Function
@@ -95,7 +95,7 @@ Public Class EventNotifications
             ' header is then left empty.
             DocumenterHtml.HasErrors = True
             ErrorLogger.Log(New DocumenterException(My.Resources.DocumenterExceptions_003, String.Format(My.Resources.DocumenterColumnMissingErrorMsg, _
-                                                                                                            queryName, columnName, bam.DbName, bam.ServerVersion), ex))
+                                                                                                            queryName, columnName, EventNotificationsDocumenter.DbName, EventNotificationsDocumenter.ServerVersion), ex))
         End Try
         Return Nothing
     End Function
@@ -107,9 +107,9 @@ Public Class EventNotifications
     ''' Nothing and writes no files.
     ''' </summary>
     Public Function General() As String
-        If bam.FormattedServerVersion >= SqlServerVersion.SQL2005 Then
+        If EventNotificationsDocumenter.FormattedServerVersion >= SqlServerVersion.SQL2005 Then
             Return Summary_05()
-        ElseIf bam.FormattedServerVersion = SqlServerVersion.SQL2000 Then
+        ElseIf EventNotificationsDocumenter.FormattedServerVersion = SqlServerVersion.SQL2000 Then
             Return Summary_00()
         End If
         Return Nothing
@@ -148,15 +148,15 @@ Public Class EventNotifications
         Dim _anchor As XName = ns.GetName(My.Resources.AnchorTag)
 
         Try
-            Dim q As QueryList = bam.QueriesProxy.GetQueries(DocumentedTypes.EventNotifications)
+            Dim q As QueryList = EventNotificationsDocumenter.QueriesProxy.GetQueries(DocumentedTypes.EventNotifications)
             ' When no query list exists for this type, no summary file is written and Nothing is
             ' returned instead of a path.
             If q Is Nothing Then Return Nothing
 
-            Dim ids As List(Of String) = bam.QueriesProxy.GetSelectedObjectIds(My.Resources.EVENT_NOTIFICATIONS_SELECTION)
+            Dim ids As List(Of String) = EventNotificationsDocumenter.QueriesProxy.GetSelectedObjectIds(My.Resources.EVENT_NOTIFICATIONS_SELECTION)
             ' ProcessQuery returns Nothing on failure. The join below then throws on a Nothing
             ' source, and the catch writes the error page under the summary file name.
-            Dim rs As IEnumerable(Of KeyValuePair(Of Integer, ResultSet)) = ProcessQuery(My.Resources.QUERY_EVENT_NOTIFICATIONS_REGISTERED, q, QueryType.SimpleQuery, bam.DbName)
+            Dim rs As IEnumerable(Of KeyValuePair(Of Integer, ResultSet)) = ProcessQuery(My.Resources.QUERY_EVENT_NOTIFICATIONS_REGISTERED, q, QueryType.SimpleQuery, EventNotificationsDocumenter.DbName)
             ' This join is deferred. rs.Count() below runs it once and the row projection runs it
             ' again, so ProcessColumn is called, and any missing OBJECT_ID is logged, once per
             ' pass. Matching is by string equality against the selected ids, so a row appears once
@@ -193,7 +193,7 @@ Public Class EventNotifications
                                       Select <<%= _tr %>>
                                                  <<%= _td %>><<%= _img %> <%= _src %>=<%= My.Resources.ImgSrc %> <%= _alt %>=<%= My.Resources.ImgAlt %>/></>
                                                  <<%= _td %>><<%= _anchor %> <%= _href %>=<%= Details_05(a, q) %>><%= ResultSetColumn.GetValue(ProcessColumn(My.Resources.ERRORLOG_NAME, a)) %></></>
-                                                 <<%= _td %>><%= DocumenterHelper.LinkByOwner(ResultSetColumn.GetValue(ProcessColumn(My.Resources.OWNER_SCHEMA, a)), ResultSetColumn.GetValue(ProcessColumn(My.Resources.OWNER_NAME, a)), ResultSetColumn.GetValue(ProcessColumn(My.Resources.SOURCE_NAME, a)), bam.QueriesProxy, 1) %></>
+                                                 <<%= _td %>><%= DocumenterHelper.LinkByOwner(ResultSetColumn.GetValue(ProcessColumn(My.Resources.OWNER_SCHEMA, a)), ResultSetColumn.GetValue(ProcessColumn(My.Resources.OWNER_NAME, a)), ResultSetColumn.GetValue(ProcessColumn(My.Resources.SOURCE_NAME, a)), EventNotificationsDocumenter.QueriesProxy, 1) %></>
                                                  <<%= _td %>><%= ResultSetColumn.GetValue(ProcessColumn(My.Resources.EVENT_NOTIFICATIONS_NAME, a)) %></>
                                                  <<%= _td %>><%= ResultSetColumn.GetValue(ProcessColumn(My.Resources.EVENT_TYPES_NAME, a)) %></>
                                                  <<%= _td %>><%= ResultSetColumn.GetValue(ProcessColumn(My.Resources.REF_SERVICE_NAME, a)) %></>
@@ -202,7 +202,7 @@ Public Class EventNotifications
                           </>
                       </>
 
-                Return DocumenterHelper.PathConcat(bam.DbName, doc, bam.StoreDirectory.FullName, My.Resources.DocFileEventNotifications, False)
+                Return DocumenterHelper.PathConcat(EventNotificationsDocumenter.DbName, doc, EventNotificationsDocumenter.StoreDirectory.FullName, My.Resources.DocFileEventNotifications, False)
             Else
                 ' Written when no selected notification matched. The file name is the same as the
                 ' populated summary, so the link from other pages still resolves.
@@ -216,7 +216,7 @@ Public Class EventNotifications
                         <<%= _body %>><<%= _heading %>><%= My.Resources.NoEventNotificationsHeader %></>There are no Event Notifications Registered in this database.</>
                     </>
 
-                Return DocumenterHelper.PathConcat(bam.DbName, doc, bam.StoreDirectory.FullName, My.Resources.DocFileEventNotifications, False)
+                Return DocumenterHelper.PathConcat(EventNotificationsDocumenter.DbName, doc, EventNotificationsDocumenter.StoreDirectory.FullName, My.Resources.DocFileEventNotifications, False)
             End If
         Catch ex As Exception
             ' All failures while building the summary end here. The error page is saved under the
@@ -225,7 +225,7 @@ Public Class EventNotifications
             ErrorLogger.Log(New SqlDocException(My.Resources.DocumenterQueryErrorMsg, My.Resources.EventNotificationsQueryErrorMsg, ex))
             ' The returned path points at the error page, so the caller links to it as it would to
             ' a normal summary.
-            Return DocumenterHelper.PathConcat(bam.DbName, DocumenterHelper.ReturnErrorPage(My.Resources.EventNotifications), bam.StoreDirectory.FullName, My.Resources.DocFileEventNotifications, False)
+            Return DocumenterHelper.PathConcat(EventNotificationsDocumenter.DbName, DocumenterHelper.ReturnErrorPage(My.Resources.EventNotifications), EventNotificationsDocumenter.StoreDirectory.FullName, My.Resources.DocFileEventNotifications, False)
         End Try
     End Function
 
@@ -267,7 +267,7 @@ Public Class EventNotifications
             ' If the scope query yields Nothing, the From clause below throws, and the catch
             ' writes an error page in place of this detail page. The query is run again for every
             ' notification documented.
-            Dim scope As Dictionary(Of Integer, ResultSet) = ProcessQuery(My.Resources.QUERY_EVENT_NOTIFICATIONS_SCOPE, queries, QueryType.SimpleQuery, bam.DbName)
+            Dim scope As Dictionary(Of Integer, ResultSet) = ProcessQuery(My.Resources.QUERY_EVENT_NOTIFICATIONS_SCOPE, queries, QueryType.SimpleQuery, EventNotificationsDocumenter.DbName)
 
             ' The scope query returns event types for all notifications. Only rows whose OBJECT_ID
             ' equals this notification's are kept. No match gives an empty list, which
@@ -301,7 +301,7 @@ Public Class EventNotifications
                               </>
                               <<%= _tr %>>
                                   <<%= _td %>><%= ResultSetColumn.GetHeader(ProcessColumn(My.Resources.SOURCE_NAME, rs)) %></>
-                                  <<%= _td %>><%= DocumenterHelper.LinkByOwner(ResultSetColumn.GetValue(ProcessColumn(My.Resources.OWNER_SCHEMA, rs)), ResultSetColumn.GetValue(ProcessColumn(My.Resources.OWNER_NAME, rs)), ResultSetColumn.GetValue(ProcessColumn(My.Resources.SOURCE_NAME, rs)), bam.QueriesProxy, 2) %></>
+                                  <<%= _td %>><%= DocumenterHelper.LinkByOwner(ResultSetColumn.GetValue(ProcessColumn(My.Resources.OWNER_SCHEMA, rs)), ResultSetColumn.GetValue(ProcessColumn(My.Resources.OWNER_NAME, rs)), ResultSetColumn.GetValue(ProcessColumn(My.Resources.SOURCE_NAME, rs)), EventNotificationsDocumenter.QueriesProxy, 2) %></>
                               </>
                               <<%= _tr %>>
                                   <<%= _td %>><%= ResultSetColumn.GetHeader(ProcessColumn(My.Resources.EVENT_NOTIFICATIONS_NAME, rs)) %></>
@@ -334,7 +334,7 @@ Public Class EventNotifications
                       </>
                   </>
 
-            DocumenterHelper.PathConcat(bam.DbName, doc, bam.StoreDirectory.FullName, String.Concat( _
+            DocumenterHelper.PathConcat(EventNotificationsDocumenter.DbName, doc, EventNotificationsDocumenter.StoreDirectory.FullName, String.Concat( _
                                                                 My.Resources.ELAName, _
                                                                 ResultSetColumn.GetValue(ProcessColumn(My.Resources.OBJECT_ID, rs)), _
                                                                 My.Resources.DOCFileAppend), False)
@@ -354,7 +354,7 @@ Public Class EventNotifications
             Try
                 ' The error page is written under the same file name as the real detail page, so
                 ' the link already placed on the summary page still resolves.
-                DocumenterHelper.PathConcat(bam.DbName, DocumenterHelper.ReturnErrorPage(My.Resources.EventNotifications), bam.StoreDirectory.FullName, String.Concat(My.Resources.ELAName, _
+                DocumenterHelper.PathConcat(EventNotificationsDocumenter.DbName, DocumenterHelper.ReturnErrorPage(My.Resources.EventNotifications), EventNotificationsDocumenter.StoreDirectory.FullName, String.Concat(My.Resources.ELAName, _
                      ResultSetColumn.GetValue(ProcessColumn(My.Resources.OBJECT_ID, rs)).ToString, My.Resources.DOCFileAppend), False)
                 Return String.Concat(My.Resources.DetailsLinkPrefix, _
                      ResultSetColumn.GetValue(ProcessColumn(My.Resources.OBJECT_ID, rs)).ToString, My.Resources.DOCFileAppend)
@@ -437,12 +437,12 @@ Public Class EventNotifications
         Dim _anchor As XName = ns.GetName(My.Resources.AnchorTag)
 
         Try
-            Dim q As QueryList = bam.QueriesProxy.GetQueries(DocumentedTypes.EventNotifications)
+            Dim q As QueryList = EventNotificationsDocumenter.QueriesProxy.GetQueries(DocumentedTypes.EventNotifications)
             ' When no query list exists, no file is written and Nothing is returned.
             If q Is Nothing Then Return Nothing
 
-            Dim ids As List(Of String) = bam.QueriesProxy.GetSelectedObjectIds(My.Resources.EVENT_NOTIFICATIONS_SELECTION)
-            Dim rs As IEnumerable(Of KeyValuePair(Of Integer, ResultSet)) = ProcessQuery(My.Resources.QUERY_EVENT_NOTIFICATIONS_REGISTERED, q, QueryType.SimpleQuery, bam.DbName)
+            Dim ids As List(Of String) = EventNotificationsDocumenter.QueriesProxy.GetSelectedObjectIds(My.Resources.EVENT_NOTIFICATIONS_SELECTION)
+            Dim rs As IEnumerable(Of KeyValuePair(Of Integer, ResultSet)) = ProcessQuery(My.Resources.QUERY_EVENT_NOTIFICATIONS_REGISTERED, q, QueryType.SimpleQuery, EventNotificationsDocumenter.DbName)
             ' This join is deferred and enumerated twice, once by Count() and once by the row
             ' projection. Each pass calls ProcessColumn again.
             rs = (From a In rs _
@@ -473,7 +473,7 @@ Public Class EventNotifications
                                       Select <<%= _tr %>>
                                                  <<%= _td %>><<%= _img %> <%= _src %>=<%= My.Resources.ImgSrc %> <%= _alt %>=<%= My.Resources.ImgAlt %>/></>
                                                  <<%= _td %>><<%= _anchor %> <%= _href %>=<%= Details_00(a, q) %>><%= ResultSetColumn.GetValue(ProcessColumn(My.Resources.ERRORLOG_NAME, a)) %></></>
-                                                 <<%= _td %>><%= DocumenterHelper.LinkByOwner(ResultSetColumn.GetValue(ProcessColumn(My.Resources.OWNER_SCHEMA, a)), ResultSetColumn.GetValue(ProcessColumn(My.Resources.OWNER_NAME, a)), ResultSetColumn.GetValue(ProcessColumn(My.Resources.SOURCE_NAME, a)), bam.QueriesProxy, 1) %></>
+                                                 <<%= _td %>><%= DocumenterHelper.LinkByOwner(ResultSetColumn.GetValue(ProcessColumn(My.Resources.OWNER_SCHEMA, a)), ResultSetColumn.GetValue(ProcessColumn(My.Resources.OWNER_NAME, a)), ResultSetColumn.GetValue(ProcessColumn(My.Resources.SOURCE_NAME, a)), EventNotificationsDocumenter.QueriesProxy, 1) %></>
                                                  <<%= _td %>><%= ResultSetColumn.GetValue(ProcessColumn(My.Resources.EVENT_NOTIFICATIONS_NAME, a)) %></>
                                                  <<%= _td %>><%= ResultSetColumn.GetValue(ProcessColumn(My.Resources.EVENT_TYPES_NAME, a)) %></>
                                                  <<%= _td %>><%= ResultSetColumn.GetValue(ProcessColumn(My.Resources.REF_SERVICE_NAME, a)) %></>
@@ -482,7 +482,7 @@ Public Class EventNotifications
                           </>
                       </>
 
-                Return DocumenterHelper.PathConcat(bam.DbName, doc, bam.StoreDirectory.FullName, My.Resources.DocFileEventNotifications, False)
+                Return DocumenterHelper.PathConcat(EventNotificationsDocumenter.DbName, doc, EventNotificationsDocumenter.StoreDirectory.FullName, My.Resources.DocFileEventNotifications, False)
             Else
                 ' Written when no selected notification matched. The file name is the same as the
                 ' populated summary.
@@ -496,14 +496,14 @@ Public Class EventNotifications
                         <<%= _body %>><<%= _heading %>><%= My.Resources.NoEventNotificationsHeader %></>There are no Event Notifications Registered in this database.</>
                     </>
 
-                Return DocumenterHelper.PathConcat(bam.DbName, doc, bam.StoreDirectory.FullName, My.Resources.DocFileEventNotifications, False)
+                Return DocumenterHelper.PathConcat(EventNotificationsDocumenter.DbName, doc, EventNotificationsDocumenter.StoreDirectory.FullName, My.Resources.DocFileEventNotifications, False)
             End If
         Catch ex As Exception
             ' All summary failures are logged here, and the error page is saved under the summary
             ' file name.
             DocumenterHtml.HasErrors = True
             ErrorLogger.Log(New SqlDocException(My.Resources.DocumenterQueryErrorMsg, My.Resources.EventNotificationsQueryErrorMsg, ex))
-            Return DocumenterHelper.PathConcat(bam.DbName, DocumenterHelper.ReturnErrorPage(My.Resources.EventNotifications), bam.StoreDirectory.FullName, My.Resources.DocFileEventNotifications, False)
+            Return DocumenterHelper.PathConcat(EventNotificationsDocumenter.DbName, DocumenterHelper.ReturnErrorPage(My.Resources.EventNotifications), EventNotificationsDocumenter.StoreDirectory.FullName, My.Resources.DocFileEventNotifications, False)
         End Try
     End Function
 
@@ -541,7 +541,7 @@ Public Class EventNotifications
         Dim _anchor As XName = ns.GetName(My.Resources.AnchorTag)
 
         Try
-            Dim scope As Dictionary(Of Integer, ResultSet) = ProcessQuery(My.Resources.QUERY_EVENT_NOTIFICATIONS_SCOPE, queries, QueryType.SimpleQuery, bam.DbName)
+            Dim scope As Dictionary(Of Integer, ResultSet) = ProcessQuery(My.Resources.QUERY_EVENT_NOTIFICATIONS_SCOPE, queries, QueryType.SimpleQuery, EventNotificationsDocumenter.DbName)
 
             ' Keeps only scope rows whose OBJECT_ID matches this notification. No match gives the
             ' empty-table markup.
@@ -575,7 +575,7 @@ Public Class EventNotifications
                               </>
                               <<%= _tr %>>
                                   <<%= _td %>><%= ResultSetColumn.GetHeader(ProcessColumn(My.Resources.SOURCE_NAME, rs)) %></>
-                                  <<%= _td %>><%= DocumenterHelper.LinkByOwner(ResultSetColumn.GetValue(ProcessColumn(My.Resources.OWNER_SCHEMA, rs)), ResultSetColumn.GetValue(ProcessColumn(My.Resources.OWNER_NAME, rs)), ResultSetColumn.GetValue(ProcessColumn(My.Resources.SOURCE_NAME, rs)), bam.QueriesProxy, 2) %></>
+                                  <<%= _td %>><%= DocumenterHelper.LinkByOwner(ResultSetColumn.GetValue(ProcessColumn(My.Resources.OWNER_SCHEMA, rs)), ResultSetColumn.GetValue(ProcessColumn(My.Resources.OWNER_NAME, rs)), ResultSetColumn.GetValue(ProcessColumn(My.Resources.SOURCE_NAME, rs)), EventNotificationsDocumenter.QueriesProxy, 2) %></>
                               </>
                               <<%= _tr %>>
                                   <<%= _td %>><%= ResultSetColumn.GetHeader(ProcessColumn(My.Resources.EVENT_NOTIFICATIONS_NAME, rs)) %></>
@@ -608,7 +608,7 @@ Public Class EventNotifications
                       </>
                   </>
 
-            DocumenterHelper.PathConcat(bam.DbName, doc, bam.StoreDirectory.FullName, String.Concat( _
+            DocumenterHelper.PathConcat(EventNotificationsDocumenter.DbName, doc, EventNotificationsDocumenter.StoreDirectory.FullName, String.Concat( _
                                                                 My.Resources.ELAName, _
                                                                 ResultSetColumn.GetValue(ProcessColumn(My.Resources.OBJECT_ID, rs)), _
                                                                 My.Resources.DOCFileAppend), False)
@@ -624,7 +624,7 @@ Public Class EventNotifications
             Try
                 ' Writes the error page under the detail file name so the summary link still
                 ' resolves.
-                DocumenterHelper.PathConcat(bam.DbName, DocumenterHelper.ReturnErrorPage(My.Resources.EventNotifications), bam.StoreDirectory.FullName, String.Concat(My.Resources.ELAName, _
+                DocumenterHelper.PathConcat(EventNotificationsDocumenter.DbName, DocumenterHelper.ReturnErrorPage(My.Resources.EventNotifications), EventNotificationsDocumenter.StoreDirectory.FullName, String.Concat(My.Resources.ELAName, _
                      ResultSetColumn.GetValue(ProcessColumn(My.Resources.OBJECT_ID, rs)).ToString, My.Resources.DOCFileAppend), False)
                 Return String.Concat(My.Resources.DetailsLinkPrefix, _
                      ResultSetColumn.GetValue(ProcessColumn(My.Resources.OBJECT_ID, rs)).ToString, My.Resources.DOCFileAppend)

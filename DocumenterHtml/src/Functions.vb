@@ -3,7 +3,7 @@ Imports SqlDocQueries
 Imports SqlDocQueries.Query
 
 ''' <summary>
-''' Builds the role documentation pages for one database. bel supplies the database name, server
+''' Builds the role documentation pages for one database. FunctionsDocumenter supplies the database name, server
 ''' version, query proxy and output directory. Failures are logged and set the shared
 ''' DocumenterHtml.HasErrors.
 ''' </summary>
@@ -11,7 +11,7 @@ Public Class Functions
 
 #Region "Member Variables"
 
-	Private bel As DocumenterHtml= Nothing
+	Private FunctionsDocumenter As DocumenterHtml= Nothing
 
 #End Region
 	
@@ -23,7 +23,7 @@ Public Class Functions
 	''' </summary>
 	Public Sub New(ByRef doc As DocumenterHtml)
 	
-		bel = doc
+		FunctionsDocumenter = doc
 	
 	End Sub
 	
@@ -55,7 +55,7 @@ Public Class Functions
 		' DirectCast below, so every caller must accept a Nothing column.
 		If (col Is Nothing)
 			
-			' HasErrors is set on the type, not on bel, so it records failures for the whole run.
+			' HasErrors is set on the type, not on FunctionsDocumenter, so it records failures for the whole run.
 			' Nothing in this class resets it.
 			DocumenterHtml.HasErrors = True
 			
@@ -64,7 +64,7 @@ Public Class Functions
 			' The format string receives four values, {0} to {3}. String.Format throws
 			' FormatException if it refers to a higher index, and that exception lands in the
 			' Catch.
-			Dim message As String = String.Format(error_format, column, queryname, bel.DbName, bel.ServerVersion)
+			Dim message As String = String.Format(error_format, column, queryname, FunctionsDocumenter.DbName, FunctionsDocumenter.ServerVersion)
 			Dim exep As Exception = Nothing
 			
 			ErrorLibrary.ErrorLogger.Log(new DocumenterException(error_message, message, exep))
@@ -83,7 +83,7 @@ Public Class Functions
 		Dim error_format As String = ErrorLibrary.ErrorStrings.Retrieve(-421640058)
 		' An exception raised here, by the format or the log call, leaves the method, because the
 		' Catch has no handler of its own.
-		Dim message As String = String.Format(error_format, column, queryname, bel.DbName, bel.ServerVersion)
+		Dim message As String = String.Format(error_format, column, queryname, FunctionsDocumenter.DbName, FunctionsDocumenter.ServerVersion)
 		
 		ErrorLibrary.ErrorLogger.Log (new DocumenterException(error_message, message, ex))
 	
@@ -147,7 +147,7 @@ Public Class Functions
 		Dim error_format As String = ErrorLibrary.ErrorStrings.Retrieve (-421637930)
 
 		' Only two values are passed here, so the format string may use {0} and {1} only.
-		Dim message As String = String.Format (error_format, query, bel.ServerVersion)
+		Dim message As String = String.Format (error_format, query, FunctionsDocumenter.ServerVersion)
 		
 		ErrorLibrary.ErrorLogger.Log (new DocumenterException(error_message, message, ex))
 	
@@ -174,7 +174,7 @@ Public Class Functions
 		
 		Dim error_message As String = ErrorLibrary.ErrorStrings.Retrieve(-421644446)
 		Dim error_format As String = ErrorLibrary.ErrorStrings.Retrieve (-421637984)
-		Dim message As String = String.Format (error_format, tempquery, tempcolumn, bel.DbName, bel.ServerVersion)
+		Dim message As String = String.Format (error_format, tempquery, tempcolumn, FunctionsDocumenter.DbName, FunctionsDocumenter.ServerVersion)
 		
 		ErrorLibrary.ErrorLogger.Log (new DocumenterException(error_message, message, ex))
 	
@@ -190,7 +190,7 @@ Public Class Functions
 	''' </summary>
 	Public Function General () As String
 	
-		Select bel.FormattedServerVersion
+		Select FunctionsDocumenter.FormattedServerVersion
 		
 			Case SqlTools.SqlServerVersion.Ver2000
 			
@@ -368,7 +368,7 @@ Public Class Functions
 
 		Try
 		
-			Dim queries As QueryList = bel.QueriesProxy.GetQueries(ObjectSelectorComponent.DocumentedTypes.Database)
+			Dim queries As QueryList = FunctionsDocumenter.QueriesProxy.GetQueries(ObjectSelectorComponent.DocumentedTypes.Database)
 
 			' Returning here writes no page at all, and General passes the Nothing on.
 			If queries Is Nothing Then
@@ -377,18 +377,18 @@ Public Class Functions
 			
 			' Each call gets the ids selected under one category. A role is documented if it is
 			' selected under any of them.
-			Dim TypeKeyList As IEnumerable (Of String) = bel.QueriesProxy.GetSelectedObjectIds (BuildDocumentation(-421626879))
-			Dim RoleKeyList As IEnumerable (Of String) = bel.QueriesProxy.GetSelectedObjectIds (BuildDocumentation(-421625937))
-			Dim MemKeyList As IEnumerable (Of String) = bel.QueriesProxy.GetSelectedObjectIds (BuildDocumentation(-421626040))
-			Dim PermKeyList As IEnumerable (Of String) = bel.QueriesProxy.GetSelectedObjectIds (BuildDocumentation(-421626082))
-			Dim OwnedObjectInfoList As IEnumerable (Of String) = bel.QueriesProxy.GetSelectedObjectIds (BuildDocumentation(-421626070))
-			Dim AddKeysList As IEnumerable (Of String) = bel.QueriesProxy.GetSelectedObjectIds (BuildDocumentation(-421658269))
+			Dim TypeKeyList As IEnumerable (Of String) = FunctionsDocumenter.QueriesProxy.GetSelectedObjectIds (BuildDocumentation(-421626879))
+			Dim RoleKeyList As IEnumerable (Of String) = FunctionsDocumenter.QueriesProxy.GetSelectedObjectIds (BuildDocumentation(-421625937))
+			Dim MemKeyList As IEnumerable (Of String) = FunctionsDocumenter.QueriesProxy.GetSelectedObjectIds (BuildDocumentation(-421626040))
+			Dim PermKeyList As IEnumerable (Of String) = FunctionsDocumenter.QueriesProxy.GetSelectedObjectIds (BuildDocumentation(-421626082))
+			Dim OwnedObjectInfoList As IEnumerable (Of String) = FunctionsDocumenter.QueriesProxy.GetSelectedObjectIds (BuildDocumentation(-421626070))
+			Dim AddKeysList As IEnumerable (Of String) = FunctionsDocumenter.QueriesProxy.GetSelectedObjectIds (BuildDocumentation(-421658269))
 
 			' Union drops duplicate ids across the selections, using the default string
 			' comparison, so ids that differ only in case stay separate.
 			Dim mainlist As IEnumerable (Of String) = TypeKeyList.Union (RoleKeyList).Union (MemKeyList).Union (MemKeyList).Union (PermKeyList).Union (OwnedObjectInfoList).Union (AddKeysList)
 
-			fintemp = ProcessQuery(BuildDocumentation(-421650889), queries, QueryType.SimpleQuery, bel.DbName, Nothing)
+			fintemp = ProcessQuery(BuildDocumentation(-421650889), queries, QueryType.SimpleQuery, FunctionsDocumenter.DbName, Nothing)
 			
 			' The join keeps a role row once for each equal id in mainlist. Union has already
 			' removed duplicate ids, so a row joins at most once, even when its id is selected
@@ -433,14 +433,14 @@ Public Class Functions
 					 Select New XElement ("tr",
 						New XElement ("td", New XElement (BuildDocumentation(-421642227), New XAttribute (BuildDocumentation(-421642233), BuildDocumentation(-421645246)), New XAttribute (BuildDocumentation(-421642183), BuildDocumentation(-421645288)))),
 						New XElement ("td", New XComment (BuildDocumentation(-421645312)), New XElement (BuildDocumentation(-421642189), New XAttribute (BuildDocumentation(-421642057), BuildErrorPage (rolerow, queries)), ResultSetColumn.GetValue(ProcessColumn (BuildDocumentation(-421653111), rolerow)))),
-						New XElement ("td", DocumenterHelper.LinkBySchema (ResultSetColumn.GetValue(ProcessColumn (BuildDocumentation(-421630837), rolerow)), ResultSetColumn.GetValue(ProcessColumn (BuildDocumentation(-421630789), rolerow)), bel.QueriesProxy, 1)),
+						New XElement ("td", DocumenterHelper.LinkBySchema (ResultSetColumn.GetValue(ProcessColumn (BuildDocumentation(-421630837), rolerow)), ResultSetColumn.GetValue(ProcessColumn (BuildDocumentation(-421630789), rolerow)), FunctionsDocumenter.QueriesProxy, 1)),
 						New XElement ("td", ResultSetColumn.GetValue(ProcessColumn (BuildDocumentation(-421638832), rolerow))),
 						New XElement ("td", DocumenterHelper.ReturnTrueFalseImage (ResultSetColumn.GetValue(ProcessColumn (BuildDocumentation(-421644291), rolerow)), 2)),
 						New XElement ("td", DocumenterHelper.ReturnTrueFalseImage (ResultSetColumn.GetValue(ProcessColumn (BuildDocumentation(-421644309), rolerow)), 2)),
 						New XElement ("td", DocumenterHelper.ReturnTrueFalseImage (If(ResultSetColumn.GetValue(ProcessColumn (BuildDocumentation(-421644400), rolerow)) = BuildDocumentation(-421644416), BuildDocumentation(-421628679), BuildDocumentation(-421657351)), 2)),
 						New XElement ("td", ResultSetColumn.GetValue(ProcessColumn (BuildDocumentation(-421641975), rolerow))))))))
 
-			keeper = DocumenterHelper.PathConcat(bel.DbName, bodylist, bel.StoreDirectory.FullName, BuildDocumentation(-421644780), False)
+			keeper = DocumenterHelper.PathConcat(FunctionsDocumenter.DbName, bodylist, FunctionsDocumenter.StoreDirectory.FullName, BuildDocumentation(-421644780), False)
 
 		Else
 			' When no selected role matched, the page keeps the same head and title but shows a
@@ -453,7 +453,7 @@ Public Class Functions
 				New XElement (BuildDocumentation(-421642159),
 					New XElement (BuildDocumentation(-421642166), BuildDocumentation(-421644692)),
 					BuildDocumentation(-421644741)))
-				keeper = DocumenterHelper.PathConcat(bel.DbName, emptyelement, bel.StoreDirectory.FullName, BuildDocumentation(-421644780), False)
+				keeper = DocumenterHelper.PathConcat(FunctionsDocumenter.DbName, emptyelement, FunctionsDocumenter.StoreDirectory.FullName, BuildDocumentation(-421644780), False)
 		End If
 			
 		Catch ex As Exception
@@ -464,7 +464,7 @@ Public Class Functions
 			
 			' The error page is written under the same file name as the normal index, so links to
 			' the index still resolve.
-			keeper = DocumenterHelper.PathConcat(bel.DbName, DocumenterHelper.ReturnErrorPage (BuildDocumentation(-421657694)), bel.StoreDirectory.FullName, BuildDocumentation(-421644780), False)
+			keeper = DocumenterHelper.PathConcat(FunctionsDocumenter.DbName, DocumenterHelper.ReturnErrorPage (BuildDocumentation(-421657694)), FunctionsDocumenter.StoreDirectory.FullName, BuildDocumentation(-421644780), False)
 			
 		End Try
 		
@@ -486,12 +486,12 @@ Public Class Functions
 				
 				' Any of these may be Nothing after a logged failure. Walking one that is Nothing
 				' throws, which sends the whole page to the Catch.
-				Dim level1nodesservererrors1q As Dictionary(Of Integer, ResultSet) = ProcessQuery(BuildDocumentation(-421644495), tempqueries, QueryType.SimpleQuery, bel.DbName, Nothing)
+				Dim level1nodesservererrors1q As Dictionary(Of Integer, ResultSet) = ProcessQuery(BuildDocumentation(-421644495), tempqueries, QueryType.SimpleQuery, FunctionsDocumenter.DbName, Nothing)
 				
-				Dim defaultnodesservererrors1 As Dictionary (Of Integer, ResultSet) = ProcessQuery (BuildDocumentation(-421644722), tempqueries, QueryType.SimpleQuery, bel.DbName, Nothing)
+				Dim defaultnodesservererrors1 As Dictionary (Of Integer, ResultSet) = ProcessQuery (BuildDocumentation(-421644722), tempqueries, QueryType.SimpleQuery, FunctionsDocumenter.DbName, Nothing)
 				
 				Dim defaultnodesservererrors2 As Dictionary (Of Integer, ResultSet) = ProcessQuery (BuildDocumentation(-421643944),
-																  tempqueries, QueryType.SimpleQuery, bel.DbName, Nothing)
+																  tempqueries, QueryType.SimpleQuery, FunctionsDocumenter.DbName, Nothing)
 
 		' Selects the permission rows whose matching column equals this role's key, sorts them
 		' ascending by the first field and turns each into a three-element array, since New
@@ -545,9 +545,9 @@ Public Class Functions
 		' are handed to BuildATree as they are.
 		If TestSwiches.ExecutorSwitches.DocumentDependencies Then
 
-			invokingdependency1 = ProcessQuery (BuildDocumentation(-421643923), tempqueries, QueryType.ComplexQuery, bel.DbName, dependencykey)
+			invokingdependency1 = ProcessQuery (BuildDocumentation(-421643923), tempqueries, QueryType.ComplexQuery, FunctionsDocumenter.DbName, dependencykey)
 
-			invokingdependency2 = ProcessQuery (BuildDocumentation(-421644018), tempqueries, QueryType.ComplexQuery, bel.DbName, dependencykey)
+			invokingdependency2 = ProcessQuery (BuildDocumentation(-421644018), tempqueries, QueryType.ComplexQuery, FunctionsDocumenter.DbName, dependencykey)
 
 		End If
 
@@ -575,8 +575,8 @@ Public Class Functions
 					New XElement ("tr", New XElement ("th", BuildDocumentation(-421640419)), New XElement ("th", BuildDocumentation(-421638418))),
 					New XElement ("tr", New XElement ("td", ResultSetColumn.GetHeader(ProcessColumn(BuildDocumentation(-421653111), tempresults))), New XElement ("td", ResultSetColumn.GetValue(ProcessColumn(BuildDocumentation(-421653111), tempresults)))),
 					New XElement ("tr", New XElement ("td", ResultSetColumn.GetHeader(ProcessColumn(BuildDocumentation(-421634344), tempresults))), New XElement ("td", ResultSetColumn.GetValue(ProcessColumn(BuildDocumentation(-421634344), tempresults)))),
-					New XElement ("tr", New XElement ("td", ResultSetColumn.GetHeader(ProcessColumn(BuildDocumentation(-421630789), tempresults))), New XElement ("td", DocumenterHelper.LinkBySchema(ResultSetColumn.GetValue(ProcessColumn(BuildDocumentation(-421630837), tempresults)), ResultSetColumn.GetValue(ProcessColumn(BuildDocumentation(-421630789), tempresults)), bel.QueriesProxy, 2))),
-					New XElement ("tr", New XElement ("td", ResultSetColumn.GetHeader(ProcessColumn(BuildDocumentation(-421641867), tempresults))), New XElement ("td", DocumenterHelper.LinkByOwner(ResultSetColumn.GetValue(ProcessColumn(BuildDocumentation(-421641891), tempresults)), ResultSetColumn.GetValue(ProcessColumn(BuildDocumentation(-421641906), tempresults)), ResultSetColumn.GetValue(ProcessColumn(BuildDocumentation(-421641867), tempresults)), bel.QueriesProxy, 2))),
+					New XElement ("tr", New XElement ("td", ResultSetColumn.GetHeader(ProcessColumn(BuildDocumentation(-421630789), tempresults))), New XElement ("td", DocumenterHelper.LinkBySchema(ResultSetColumn.GetValue(ProcessColumn(BuildDocumentation(-421630837), tempresults)), ResultSetColumn.GetValue(ProcessColumn(BuildDocumentation(-421630789), tempresults)), FunctionsDocumenter.QueriesProxy, 2))),
+					New XElement ("tr", New XElement ("td", ResultSetColumn.GetHeader(ProcessColumn(BuildDocumentation(-421641867), tempresults))), New XElement ("td", DocumenterHelper.LinkByOwner(ResultSetColumn.GetValue(ProcessColumn(BuildDocumentation(-421641891), tempresults)), ResultSetColumn.GetValue(ProcessColumn(BuildDocumentation(-421641906), tempresults)), ResultSetColumn.GetValue(ProcessColumn(BuildDocumentation(-421641867), tempresults)), FunctionsDocumenter.QueriesProxy, 2))),
 					New XElement ("tr", New XElement ("td", ResultSetColumn.GetHeader(ProcessColumn(BuildDocumentation(-421639622), tempresults))), New XElement ("td", ResultSetColumn.GetValue(ProcessColumn(BuildDocumentation(-421639622), tempresults)))),
 					New XElement ("tr", New XElement ("td", ResultSetColumn.GetHeader(ProcessColumn(BuildDocumentation(-421633483), tempresults))), New XElement ("td", ResultSetColumn.GetValue(ProcessColumn(BuildDocumentation(-421633483), tempresults)))),
 					New XElement ("tr", New XElement ("td", ResultSetColumn.GetHeader(ProcessColumn(BuildDocumentation(-421633288), tempresults))), New XElement ("td", DocumenterHelper.ReturnTrueFalseImage(ResultSetColumn.GetValue(ProcessColumn(BuildDocumentation(-421633288), tempresults)), 3))),
@@ -598,15 +598,15 @@ Public Class Functions
 				New XElement (BuildDocumentation(-421641540), BuildDocumentation(-421640485)),
 				DocumenterHelper.ReturnExtendedProperty(ResultSetColumn.GetValue(ProcessColumn(BuildDocumentation(-421638739), tempresults)), ResultSetColumn.GetValue(ProcessColumn(BuildDocumentation(-421638832), tempresults))),
 				New XElement (BuildDocumentation(-421641540), BuildDocumentation(-421640565)),
-				DocumenterHelper.ReturnObjectLevelPermissions(level5uniquereturnslist, tempresults, defaultnodesservererrors2, samplekeer, bel.QueriesProxy, DocumenterHtml.HasErrors, BuildDocumentation(-421644186), bel.DbName, bel.ServerVersion, BuildDocumentation(-421634344)),
+				DocumenterHelper.ReturnObjectLevelPermissions(level5uniquereturnslist, tempresults, defaultnodesservererrors2, samplekeer, FunctionsDocumenter.QueriesProxy, DocumenterHtml.HasErrors, BuildDocumentation(-421644186), FunctionsDocumenter.DbName, FunctionsDocumenter.ServerVersion, BuildDocumentation(-421634344)),
 				New XElement (BuildDocumentation(-421641540), BuildDocumentation(-421644285)),
 				GetRoleDetailModule (tempqueries, level1nodesservererrors1q, tempresults),
 				New XElement (BuildDocumentation(-421641540), BuildDocumentation(-421644238)),
 				GetRoleTypeModule (tempqueries, level1nodesservererrors1q, tempresults),
 				New XElement (BuildDocumentation(-421641540), BuildDocumentation(-421640624), ResultSetColumn.GetValue(ProcessColumn(BuildDocumentation(-421653111), tempresults)), BuildDocumentation(-421640591)),
-				DocumenterHelper.BuildATree(invokingdependency1, rolekeyvalue, tempqueries, bel, BuildDocumentation(-421640599)),
+				DocumenterHelper.BuildATree(invokingdependency1, rolekeyvalue, tempqueries, FunctionsDocumenter, BuildDocumentation(-421640599)),
 				New XElement (BuildDocumentation(-421641540), BuildDocumentation(-421640677), ResultSetColumn.GetValue(ProcessColumn(BuildDocumentation(-421653111), tempresults)), BuildDocumentation(-421640702)),
-				DocumenterHelper.BuildATree(invokingdependency2, rolekeyvalue, tempqueries, bel, BuildDocumentation(-421640654)),
+				DocumenterHelper.BuildATree(invokingdependency2, rolekeyvalue, tempqueries, FunctionsDocumenter, BuildDocumentation(-421640654)),
 				GetRoleModule (tempqueries, defaultnodesservererrors1),
 				DocumenterHelper.ReturnSql(ResultSetColumn.GetValue(ProcessColumn(BuildDocumentation(-421639716), tempresults))),
 				New XElement (BuildDocumentation(-421641545), New XAttribute (BuildDocumentation(-421641554), BuildDocumentation(-421639736)), BuildDocumentation(-421639682)),
@@ -614,7 +614,7 @@ Public Class Functions
 
 		' The PathConcat result is not used here. The page is reached through the link built next,
 		' which must point to this same file.
-		DocumenterHelper.PathConcat(bel.DbName, tempstored, bel.StoreDirectory.FullName, BuildDocumentation(-421643307) & ResultSetColumn.GetValue(ProcessColumn(BuildDocumentation(-421634344), tempresults)).ToString() & BuildDocumentation(-421639756), False)
+		DocumenterHelper.PathConcat(FunctionsDocumenter.DbName, tempstored, FunctionsDocumenter.StoreDirectory.FullName, BuildDocumentation(-421643307) & ResultSetColumn.GetValue(ProcessColumn(BuildDocumentation(-421634344), tempresults)).ToString() & BuildDocumentation(-421639756), False)
 
 		keepr = BuildDocumentation(-421639768) & ResultSetColumn.GetValue(ProcessColumn(BuildDocumentation(-421634344), tempresults)).ToString() & BuildDocumentation(-421639756)
 					
@@ -628,7 +628,7 @@ Public Class Functions
 			
 		Try
 		
-			DocumenterHelper.PathConcat(bel.DbName, DocumenterHelper.ReturnErrorPage (BuildDocumentation(-421657694)), bel.StoreDirectory.FullName, BuildDocumentation(-421643307) & ResultSetColumn.GetValue(ProcessColumn(BuildDocumentation(-421634344), tempresults)).ToString() & BuildDocumentation(-421639756), False)
+			DocumenterHelper.PathConcat(FunctionsDocumenter.DbName, DocumenterHelper.ReturnErrorPage (BuildDocumentation(-421657694)), FunctionsDocumenter.StoreDirectory.FullName, BuildDocumentation(-421643307) & ResultSetColumn.GetValue(ProcessColumn(BuildDocumentation(-421634344), tempresults)).ToString() & BuildDocumentation(-421639756), False)
 			
 			keepr = BuildDocumentation(-421639768) & ResultSetColumn.GetValue(ProcessColumn(BuildDocumentation(-421634344), tempresults)).ToString() & BuildDocumentation(-421639756)
 			
@@ -728,23 +728,23 @@ Public Class Functions
 	 
 		Try
 	
-			Dim queries As QueryList = bel.QueriesProxy.GetQueries(ObjectSelectorComponent.DocumentedTypes.Database)
+			Dim queries As QueryList = FunctionsDocumenter.QueriesProxy.GetQueries(ObjectSelectorComponent.DocumentedTypes.Database)
 
 			' Returning here writes no index and no detail pages.
 			If queries Is Nothing Then
 				Return Nothing
 			End If
 
-			Dim TypeKeyList As IEnumerable (Of String) = bel.QueriesProxy.GetSelectedObjectIds (BuildDocumentation(-421626879))
-			Dim RoleKeyList As IEnumerable (Of String) = bel.QueriesProxy.GetSelectedObjectIds (BuildDocumentation(-421625937))
-			Dim MemKeyList As IEnumerable (Of String) = bel.QueriesProxy.GetSelectedObjectIds (BuildDocumentation(-421626040))
-			Dim PermKeyList As IEnumerable (Of String) = bel.QueriesProxy.GetSelectedObjectIds (BuildDocumentation(-421626082))
-			Dim OwnedObjectInfoList As IEnumerable (Of String) = bel.QueriesProxy.GetSelectedObjectIds (BuildDocumentation(-421626070))
-			Dim AddKeysList As IEnumerable (Of String) = bel.QueriesProxy.GetSelectedObjectIds (BuildDocumentation (-421658269))
+			Dim TypeKeyList As IEnumerable (Of String) = FunctionsDocumenter.QueriesProxy.GetSelectedObjectIds (BuildDocumentation(-421626879))
+			Dim RoleKeyList As IEnumerable (Of String) = FunctionsDocumenter.QueriesProxy.GetSelectedObjectIds (BuildDocumentation(-421625937))
+			Dim MemKeyList As IEnumerable (Of String) = FunctionsDocumenter.QueriesProxy.GetSelectedObjectIds (BuildDocumentation(-421626040))
+			Dim PermKeyList As IEnumerable (Of String) = FunctionsDocumenter.QueriesProxy.GetSelectedObjectIds (BuildDocumentation(-421626082))
+			Dim OwnedObjectInfoList As IEnumerable (Of String) = FunctionsDocumenter.QueriesProxy.GetSelectedObjectIds (BuildDocumentation(-421626070))
+			Dim AddKeysList As IEnumerable (Of String) = FunctionsDocumenter.QueriesProxy.GetSelectedObjectIds (BuildDocumentation (-421658269))
 
 			Dim mainlist As IEnumerable (Of String) = TypeKeyList.Union (RoleKeyList).Union (MemKeyList).Union (MemKeyList).Union (PermKeyList).Union (OwnedObjectInfoList).Union (AddKeysList)
 
-			fintemp = ProcessQuery(BuildDocumentation(-421650889), queries, QueryType.SimpleQuery, bel.DbName, Nothing)
+			fintemp = ProcessQuery(BuildDocumentation(-421650889), queries, QueryType.SimpleQuery, FunctionsDocumenter.DbName, Nothing)
 
 			' The join works as in Build2000DatabaseList. Only rows whose key is among the
 			' selected ids are kept, and a Nothing result from ProcessQuery ends in the Catch.
@@ -780,14 +780,14 @@ Public Class Functions
 						 Select New XElement ("tr",
 							New XElement ("td", New XElement (BuildDocumentation(-421642227), New XAttribute (BuildDocumentation(-421642233), BuildDocumentation(-421645246)), New XAttribute (BuildDocumentation(-421642183), BuildDocumentation(-421645288)))),
 							New XElement ("td", New XComment (BuildDocumentation(-421645312)), New XElement (BuildDocumentation(-421642189), New XAttribute (BuildDocumentation(-421642057), BuildErrorPage2005 (rolerow, queries)), ResultSetColumn.GetValue(ProcessColumn (BuildDocumentation(-421653111), rolerow)))),
-							New XElement ("td", DocumenterHelper.LinkBySchema (ResultSetColumn.GetValue(ProcessColumn (BuildDocumentation(-421630837), rolerow)), ResultSetColumn.GetValue(ProcessColumn (BuildDocumentation(-421630789), rolerow)), bel.QueriesProxy, 1)),
+							New XElement ("td", DocumenterHelper.LinkBySchema (ResultSetColumn.GetValue(ProcessColumn (BuildDocumentation(-421630837), rolerow)), ResultSetColumn.GetValue(ProcessColumn (BuildDocumentation(-421630789), rolerow)), FunctionsDocumenter.QueriesProxy, 1)),
 							New XElement ("td", ResultSetColumn.GetValue(ProcessColumn (BuildDocumentation(-421638832), rolerow))),
 							New XElement ("td", DocumenterHelper.ReturnTrueFalseImage (ResultSetColumn.GetValue(ProcessColumn (BuildDocumentation(-421644291), rolerow)), 2)),
 							New XElement ("td", DocumenterHelper.ReturnTrueFalseImage (ResultSetColumn.GetValue(ProcessColumn (BuildDocumentation(-421644309), rolerow)), 2)),
 							New XElement ("td", DocumenterHelper.ReturnTrueFalseImage (If(ResultSetColumn.GetValue(ProcessColumn (BuildDocumentation(-421644400), rolerow)) = BuildDocumentation(-421644416), BuildDocumentation(-421628679), BuildDocumentation(-421657351)), 2)),
 							New XElement ("td", ResultSetColumn.GetValue(ProcessColumn (BuildDocumentation(-421641975), rolerow))))))))
 					
-			keeper = DocumenterHelper.PathConcat(bel.DbName, rootnodes, bel.StoreDirectory.FullName, BuildDocumentation(-421644780), False)
+			keeper = DocumenterHelper.PathConcat(FunctionsDocumenter.DbName, rootnodes, FunctionsDocumenter.StoreDirectory.FullName, BuildDocumentation(-421644780), False)
 		Else
 			Dim emptyelement As New XElement (BuildDocumentation(-421642040),
 				New XElement (BuildDocumentation(-421641987),
@@ -797,7 +797,7 @@ Public Class Functions
 				New XElement (BuildDocumentation(-421642159),
 					New XElement (BuildDocumentation(-421642166), BuildDocumentation(-421644692)),
 					BuildDocumentation(-421644741)))
-			keeper = DocumenterHelper.PathConcat(bel.DbName, emptyelement, bel.StoreDirectory.FullName, BuildDocumentation(-421644780), False)
+			keeper = DocumenterHelper.PathConcat(FunctionsDocumenter.DbName, emptyelement, FunctionsDocumenter.StoreDirectory.FullName, BuildDocumentation(-421644780), False)
 		End If
 	
 		Catch ex As Exception
@@ -806,7 +806,7 @@ Public Class Functions
 	
 		ErrorLibrary.ErrorLogger.Log (New ErrorLibrary.SqlDocException (ErrorLibrary.ErrorStrings.Retrieve(-421643798), ErrorLibrary.ErrorStrings.Retrieve(-421643892), ex))
 		
-		keeper = DocumenterHelper.PathConcat(bel.DbName, DocumenterHelper.ReturnErrorPage (BuildDocumentation(-421657694)), bel.StoreDirectory.FullName,
+		keeper = DocumenterHelper.PathConcat(FunctionsDocumenter.DbName, DocumenterHelper.ReturnErrorPage (BuildDocumentation(-421657694)), FunctionsDocumenter.StoreDirectory.FullName,
 		   BuildDocumentation(-421644780), False)
 			
 		End Try
@@ -828,15 +828,15 @@ Public Class Functions
 
 	Dim fintemp As Dictionary (Of Integer, ResultSet) =
 		ProcessQuery(BuildDocumentation(-421644495), tempqueries, 
-		   QueryType.SimpleQuery, bel.DbName, Nothing)
+		   QueryType.SimpleQuery, FunctionsDocumenter.DbName, Nothing)
 
 	Dim defaultnodesservererrors1 As Dictionary (Of Integer, ResultSet) =
 		ProcessQuery(BuildDocumentation(-421644722), tempqueries, 
-		   QueryType.SimpleQuery, bel.DbName, Nothing)
+		   QueryType.SimpleQuery, FunctionsDocumenter.DbName, Nothing)
 
 	Dim defaultnodesservererrors2 As Dictionary (Of Integer, ResultSet) =
 		ProcessQuery(BuildDocumentation(-421643944), tempqueries, 
-		   QueryType.SimpleQuery, bel.DbName, Nothing)
+		   QueryType.SimpleQuery, FunctionsDocumenter.DbName, Nothing)
 
 	' Works like the permission query in BuildErrorPage. New String(2) holds three values, and
 	' Distinct compares the arrays by reference, so the loop below has to remove equal triples by
@@ -887,9 +887,9 @@ Public Class Functions
 		' With the switch off, BuildATree receives Nothing for both dependency trees.
 		If TestSwiches.ExecutorSwitches.DocumentDependencies Then
 
-			invokingdependency1 = ProcessQuery (BuildDocumentation(-421643923), tempqueries, QueryType.ComplexQuery, bel.DbName, dependencykey)
+			invokingdependency1 = ProcessQuery (BuildDocumentation(-421643923), tempqueries, QueryType.ComplexQuery, FunctionsDocumenter.DbName, dependencykey)
 
-			invokingdependency2 = ProcessQuery (BuildDocumentation(-421644018), tempqueries, QueryType.ComplexQuery, bel.DbName, dependencykey)
+			invokingdependency2 = ProcessQuery (BuildDocumentation(-421644018), tempqueries, QueryType.ComplexQuery, FunctionsDocumenter.DbName, dependencykey)
 
 		End If
 
@@ -913,8 +913,8 @@ Public Class Functions
 					New XElement ("tr", New XElement ("th", BuildDocumentation(-421640419)), New XElement ("th", BuildDocumentation(-421638418))),
 					New XElement ("tr", New XElement ("td", ResultSetColumn.GetHeader(ProcessColumn(BuildDocumentation(-421653111), tempresults))), New XElement ("td", ResultSetColumn.GetValue(ProcessColumn(BuildDocumentation(-421653111), tempresults)))),
 					New XElement ("tr", New XElement ("td", ResultSetColumn.GetHeader(ProcessColumn(BuildDocumentation(-421634344), tempresults))), New XElement ("td", ResultSetColumn.GetValue(ProcessColumn(BuildDocumentation(-421634344), tempresults)))),
-					New XElement ("tr", New XElement ("td", ResultSetColumn.GetHeader(ProcessColumn(BuildDocumentation(-421630789), tempresults))), New XElement ("td", DocumenterHelper.LinkBySchema(ResultSetColumn.GetValue(ProcessColumn(BuildDocumentation(-421630837), tempresults)), ResultSetColumn.GetValue(ProcessColumn(BuildDocumentation(-421630789), tempresults)), bel.QueriesProxy, 2))),
-					New XElement ("tr", New XElement ("td", ResultSetColumn.GetHeader(ProcessColumn(BuildDocumentation(-421641867), tempresults))), New XElement ("td", DocumenterHelper.LinkByOwner(ResultSetColumn.GetValue(ProcessColumn(BuildDocumentation(-421641891), tempresults)), ResultSetColumn.GetValue(ProcessColumn(BuildDocumentation(-421641906), tempresults)), ResultSetColumn.GetValue(ProcessColumn(BuildDocumentation(-421641867), tempresults)), bel.QueriesProxy, 2))),
+					New XElement ("tr", New XElement ("td", ResultSetColumn.GetHeader(ProcessColumn(BuildDocumentation(-421630789), tempresults))), New XElement ("td", DocumenterHelper.LinkBySchema(ResultSetColumn.GetValue(ProcessColumn(BuildDocumentation(-421630837), tempresults)), ResultSetColumn.GetValue(ProcessColumn(BuildDocumentation(-421630789), tempresults)), FunctionsDocumenter.QueriesProxy, 2))),
+					New XElement ("tr", New XElement ("td", ResultSetColumn.GetHeader(ProcessColumn(BuildDocumentation(-421641867), tempresults))), New XElement ("td", DocumenterHelper.LinkByOwner(ResultSetColumn.GetValue(ProcessColumn(BuildDocumentation(-421641891), tempresults)), ResultSetColumn.GetValue(ProcessColumn(BuildDocumentation(-421641906), tempresults)), ResultSetColumn.GetValue(ProcessColumn(BuildDocumentation(-421641867), tempresults)), FunctionsDocumenter.QueriesProxy, 2))),
 					New XElement ("tr", New XElement ("td", ResultSetColumn.GetHeader(ProcessColumn(BuildDocumentation(-421639622), tempresults))), New XElement ("td", ResultSetColumn.GetValue(ProcessColumn(BuildDocumentation(-421639622), tempresults)))),
 					New XElement ("tr", New XElement ("td", ResultSetColumn.GetHeader(ProcessColumn(BuildDocumentation(-421633483), tempresults))), New XElement ("td", ResultSetColumn.GetValue(ProcessColumn(BuildDocumentation(-421633483), tempresults)))),
 					New XElement ("tr", New XElement ("td", ResultSetColumn.GetHeader(ProcessColumn(BuildDocumentation(-421633288), tempresults))), New XElement ("td", DocumenterHelper.ReturnTrueFalseImage(ResultSetColumn.GetValue(ProcessColumn(BuildDocumentation(-421633288), tempresults)), 3))),
@@ -936,21 +936,21 @@ Public Class Functions
 				New XElement (BuildDocumentation(-421641540), BuildDocumentation(-421640485)),
 				DocumenterHelper.ReturnExtendedProperty(ResultSetColumn.GetValue(ProcessColumn(BuildDocumentation(-421638739), tempresults)), ResultSetColumn.GetValue(ProcessColumn(BuildDocumentation(-421638832), tempresults))),
 				New XElement (BuildDocumentation(-421641540), BuildDocumentation(-421640565)),
-				DocumenterHelper.ReturnObjectLevelPermissions(level5uniquereturnslist, tempresults, defaultnodesservererrors2, addlatercolumn2, bel.QueriesProxy, DocumenterHtml.HasErrors, BuildDocumentation(-421643425), bel.DbName, bel.ServerVersion, BuildDocumentation(-421634344)),
+				DocumenterHelper.ReturnObjectLevelPermissions(level5uniquereturnslist, tempresults, defaultnodesservererrors2, addlatercolumn2, FunctionsDocumenter.QueriesProxy, DocumenterHtml.HasErrors, BuildDocumentation(-421643425), FunctionsDocumenter.DbName, FunctionsDocumenter.ServerVersion, BuildDocumentation(-421634344)),
 				New XElement (BuildDocumentation(-421641540), BuildDocumentation(-421644285)),
 				GetRoleDetailModule2005 (tempqueries, fintemp, tempresults),
 				New XElement (BuildDocumentation(-421641540), BuildDocumentation(-421644238)),
 				GetRoleTypeModule (tempqueries, fintemp, tempresults),
 				New XElement (BuildDocumentation(-421641540), BuildDocumentation(-421640624), ResultSetColumn.GetValue(ProcessColumn(BuildDocumentation(-421653111), tempresults)), BuildDocumentation(-421640591)),
-				DocumenterHelper.BuildATree(invokingdependency1, rolekeyvalue, tempqueries, bel, BuildDocumentation(-421640599)),
+				DocumenterHelper.BuildATree(invokingdependency1, rolekeyvalue, tempqueries, FunctionsDocumenter, BuildDocumentation(-421640599)),
 				New XElement (BuildDocumentation(-421641540), BuildDocumentation(-421640677), ResultSetColumn.GetValue(ProcessColumn(BuildDocumentation(-421653111), tempresults)), BuildDocumentation(-421640702)),
-				DocumenterHelper.BuildATree(invokingdependency2, rolekeyvalue, tempqueries, bel, BuildDocumentation(-421640654)),
+				DocumenterHelper.BuildATree(invokingdependency2, rolekeyvalue, tempqueries, FunctionsDocumenter, BuildDocumentation(-421640654)),
 				GetRoleModule (tempqueries, defaultnodesservererrors1),
 				DocumenterHelper.ReturnSql(ResultSetColumn.GetValue(ProcessColumn(BuildDocumentation(-421639716), tempresults))),
 				New XElement (BuildDocumentation(-421641545), New XAttribute (BuildDocumentation(-421641554), BuildDocumentation(-421639736)), BuildDocumentation(-421639682)),
 				New XElement (BuildDocumentation(-421642189), New XAttribute (BuildDocumentation(-421642057), BuildDocumentation(-421639697)), BuildDocumentation(-421644692))))
 
-		DocumenterHelper.PathConcat(bel.DbName, element5pathrole, bel.StoreDirectory.FullName, BuildDocumentation(-421643307) & ResultSetColumn.GetValue(ProcessColumn(BuildDocumentation(-421634344), tempresults)).ToString() & BuildDocumentation(-421639756), False)
+		DocumenterHelper.PathConcat(FunctionsDocumenter.DbName, element5pathrole, FunctionsDocumenter.StoreDirectory.FullName, BuildDocumentation(-421643307) & ResultSetColumn.GetValue(ProcessColumn(BuildDocumentation(-421634344), tempresults)).ToString() & BuildDocumentation(-421639756), False)
 
 		keeerstr = BuildDocumentation(-421639768) & ResultSetColumn.GetValue(ProcessColumn(BuildDocumentation(-421634344), tempresults)).ToString() & BuildDocumentation(-421639756)
 		
@@ -963,7 +963,7 @@ Public Class Functions
 	ErrorLibrary.ErrorLogger.Log (new ErrorLibrary.SqlDocException (ErrorLibrary.ErrorStrings.Retrieve(-421643798), ErrorLibrary.ErrorStrings.Retrieve(-421643275), ex))
 	
 		Try
-			DocumenterHelper.PathConcat(bel.DbName, DocumenterHelper.ReturnErrorPage (BuildDocumentation(-421657694)), bel.StoreDirectory.FullName, BuildDocumentation(-421643307) & ResultSetColumn.GetValue(ProcessColumn(BuildDocumentation(-421634344), tempresults)).ToString() & BuildDocumentation(-421639756), False)
+			DocumenterHelper.PathConcat(FunctionsDocumenter.DbName, DocumenterHelper.ReturnErrorPage (BuildDocumentation(-421657694)), FunctionsDocumenter.StoreDirectory.FullName, BuildDocumentation(-421643307) & ResultSetColumn.GetValue(ProcessColumn(BuildDocumentation(-421634344), tempresults)).ToString() & BuildDocumentation(-421639756), False)
 			
 			keeerstr = BuildDocumentation(-421639768) & ResultSetColumn.GetValue(ProcessColumn(BuildDocumentation(-421634344), tempresults)).ToString() & BuildDocumentation(-421639756)
 			

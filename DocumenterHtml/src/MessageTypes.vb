@@ -1,9 +1,9 @@
 Imports SqlDocQueries
 
 Public Class MessageTypes
-    Private bgr As DocumenterHtml = Nothing
+    Private MessageTypesDocumenter As DocumenterHtml = Nothing
     Sub New(ByRef doc As DocumenterHtml)
-        Me.bgr = doc
+        Me.MessageTypesDocumenter = doc
     End Sub
     Function ProcessColumn(ByRef column As String, ByRef rs As KeyValuePair(Of Integer, ResultSet)) As ResultSetColumn
         Dim res As ResultSetColumn
@@ -17,12 +17,12 @@ Public Class MessageTypes
             Dim col = If(rs.Value Is Nothing, Nothing, rs.Value.GetColumnByName(column))
             If col Is Nothing Then
                 DocumenterHtml.HasErrors = True
-                ErrorLibrary.ErrorLogger.Log(New DocumenterException(L_MissingColumn, [String].Format(L_MissingColumnMsg, column, Source, Me.bgr.DbName, Me.bgr.ServerVersion)))
+                ErrorLibrary.ErrorLogger.Log(New DocumenterException(L_MissingColumn, [String].Format(L_MissingColumnMsg, column, Source, Me.MessageTypesDocumenter.DbName, Me.MessageTypesDocumenter.ServerVersion)))
             End If
             res = col
         Catch ex As Exception
             DocumenterHtml.HasErrors = True
-            ErrorLibrary.ErrorLogger.Log(New DocumenterException(L_MissingColumn, [String].Format(L_MissingColumnMsgHelp, column, Source, Me.bgr.DbName, Me.bgr.ServerVersion), ex))
+            ErrorLibrary.ErrorLogger.Log(New DocumenterException(L_MissingColumn, [String].Format(L_MissingColumnMsgHelp, column, Source, Me.MessageTypesDocumenter.DbName, Me.MessageTypesDocumenter.ServerVersion), ex))
             Return Nothing
         End Try
         Return res
@@ -51,7 +51,7 @@ Public Class MessageTypes
             res = r
         Catch ex As Exception
             DocumenterHtml.HasErrors = True
-            ErrorLibrary.ErrorLogger.Log(New DocumenterException(L_NoResultSets, [String].Format(L_SqlException, query, Me.bgr.ServerVersion), ex))
+            ErrorLibrary.ErrorLogger.Log(New DocumenterException(L_NoResultSets, [String].Format(L_SqlException, query, Me.MessageTypesDocumenter.ServerVersion), ex))
             Return Nothing
         End Try
         Return res
@@ -69,7 +69,7 @@ Public Class MessageTypes
             res = tmpHeader
         Catch ex As Exception
             DocumenterHtml.HasErrors = True
-            ErrorLibrary.ErrorLogger.Log(New DocumenterException(L_MissingHeader, [String].Format(L_MissingHeaderMsg, q, c, Me.bgr.DbName, Me.bgr.ServerVersion), ex))
+            ErrorLibrary.ErrorLogger.Log(New DocumenterException(L_MissingHeader, [String].Format(L_MissingHeaderMsg, q, c, Me.MessageTypesDocumenter.DbName, Me.MessageTypesDocumenter.ServerVersion), ex))
             Return Nothing
         End Try
         Return res
@@ -84,18 +84,18 @@ Public Class MessageTypes
 
         Try
             Dim Rows As IEnumerable(Of KeyValuePair(Of Integer, ResultSet))
-            Dim q = bgr.QueriesProxy.GetQueries(ObjectSelectorComponent.DocumentedTypes.Messages)
+            Dim q = MessageTypesDocumenter.QueriesProxy.GetQueries(ObjectSelectorComponent.DocumentedTypes.Messages)
 
             ' With no message queries available, no page is written and Nothing is returned.
             If q Is Nothing Then
                 Return Nothing
             End If
 
-            Dim sel = bgr.QueriesProxy.GetSelectedObjectIds(L_TempResultsSetId)
+            Dim sel = MessageTypesDocumenter.QueriesProxy.GetSelectedObjectIds(L_TempResultsSetId)
             ' An inner join between the query rows and the selected object ids, matched on the
             ' L_SQLText value. Rows that are not selected are dropped. An id that appears twice in
             ' sel yields that row twice.
-            Rows = ProcessQuery(L_MessagesQuery, q, QueryType.SimpleQuery, bgr.DbName) _
+            Rows = ProcessQuery(L_MessagesQuery, q, QueryType.SimpleQuery, MessageTypesDocumenter.DbName) _
                .Join(sel,
                      Function(row) ProcessColumn(L_SQLText, row).GetValue,
                      Function(string_id) string_id,
@@ -128,7 +128,7 @@ Public Class MessageTypes
                                                                            <Cell><%= DocumenterHelper.LinkByOwner(ProcessColumn(L_OwnerId, row).GetValue,
                                                                                                                   ProcessColumn(L_OwnerType, row).GetValue,
                                                                                                                   ProcessColumn(L_OwnerName, row).GetValue,
-                                                                                                                  bgr.QueriesProxy, 1) %></Cell>
+                                                                                                                  MessageTypesDocumenter.QueriesProxy, 1) %></Cell>
                                                                            <Cell><%= ProcessColumn(L_MessageInfo, row).GetValue %></Cell>
                                                                            <Cell><%= ProcessColumn("Message_Description", row).GetValue %></Cell>
                                                                        </Row>) %>
@@ -137,7 +137,7 @@ Public Class MessageTypes
                              </Page>
 
 
-                res = DocumenterHelper.PathConcat(bgr.DbName, Script, bgr.StoreDirectory.FullName, "Messages Script.html", False)
+                res = DocumenterHelper.PathConcat(MessageTypesDocumenter.DbName, Script, MessageTypesDocumenter.StoreDirectory.FullName, "Messages Script.html", False)
             Else
                 ' An empty selection still writes the same file, holding a not-found message
                 ' instead of an empty table.
@@ -154,7 +154,7 @@ Public Class MessageTypes
                              </Page>
 
 
-                res = DocumenterHelper.PathConcat(bgr.DbName, Script, bgr.StoreDirectory.FullName, "Messages Script.html", False)
+                res = DocumenterHelper.PathConcat(MessageTypesDocumenter.DbName, Script, MessageTypesDocumenter.StoreDirectory.FullName, "Messages Script.html", False)
             End If
 
         Catch ex As Exception
@@ -162,7 +162,7 @@ Public Class MessageTypes
             ErrorLibrary.ErrorLogger.Log(New ErrorLibrary.SqlDocException("Sql Documentor", L_ErrorCreatingMessagesObject, ex))
             ' On any failure the index file is replaced by an error page, so the home link still
             ' resolves.
-            res = DocumenterHelper.PathConcat(bgr.DbName, DocumenterHelper.ReturnErrorPage(L_ReturnText), bgr.StoreDirectory.FullName, "Messages Script.html", False)
+            res = DocumenterHelper.PathConcat(MessageTypesDocumenter.DbName, DocumenterHelper.ReturnErrorPage(L_ReturnText), MessageTypesDocumenter.StoreDirectory.FullName, "Messages Script.html", False)
         End Try
         Return res
     End Function
@@ -178,7 +178,7 @@ Public Class MessageTypes
             Dim currentRow = row
             ' The language query runs once per message, because Details is called for every index
             ' row.
-            Dim results = ProcessQuery(L_MessageLanguages, Queries, QueryType.SimpleQuery, bgr.DbName)
+            Dim results = ProcessQuery(L_MessageLanguages, Queries, QueryType.SimpleQuery, MessageTypesDocumenter.DbName)
             ' Each item is {alias, message text, language message id} for the language rows whose
             ' L_MessageId equals this message's L_SQLText, ordered by alias. Distinct compares
             ' these arrays by reference, so it removes no duplicates. The SequenceEqual loop below
@@ -250,7 +250,7 @@ Public Class MessageTypes
                                            <Cell><%= DocumenterHelper.LinkByOwner(ProcessColumn(L_OwnerId, row).GetValue,
                                                                                   ProcessColumn(L_OwnerType, row).GetValue,
                                                                                   ProcessColumn(L_OwnerName, row).GetValue,
-                                                                                  bgr.QueriesProxy, 2) %></Cell>
+                                                                                  MessageTypesDocumenter.QueriesProxy, 2) %></Cell>
                                        </Row>
                                        <Row>
                                            <Cell><%= ProcessColumn(L_MessageDetail, row).GetHeader %></Cell>
@@ -261,7 +261,7 @@ Public Class MessageTypes
                                            <Cell><%= DocumenterHelper.LinkByObjectIdAndTypeWithoutSchema(ProcessColumn(L_Language_ID, row).GetValue,
                                                                                                          L_LanguageType,
                                                                                                          ProcessColumn(L_Language_Alias, row).GetValue,
-                                                                                                         bgr.QueriesProxy, DocumenterHtml.HasErrors, L_ID,
+                                                                                                         MessageTypesDocumenter.QueriesProxy, DocumenterHtml.HasErrors, L_ID,
                                                                                                          "Sql_Document_CodeReview", 2) %></Cell>
                                        </Row>
                                    </Table>
@@ -269,11 +269,11 @@ Public Class MessageTypes
                                    <%= DocumenterHelper.ReturnExtendedProperty(ProcessColumn(L_Message_Type, row).GetValue, ProcessColumn("Message_Description", row).GetValue) %>
                                    <SubHeading><%= L_PermissionsHeading %></SubHeading>
                                    <%= DocumenterHelper.ReturnObjectLevelPermissions(languages, row, results, ids,
-                                                                                     bgr.QueriesProxy,
+                                                                                     MessageTypesDocumenter.QueriesProxy,
                                                                                      DocumenterHtml.HasErrors,
                                                                                      L_DatabasePermission,
-                                                                                     bgr.DbName,
-                                                                                     bgr.ServerVersion,
+                                                                                     MessageTypesDocumenter.DbName,
+                                                                                     MessageTypesDocumenter.ServerVersion,
                                                                                      L_SQLText) %>
                                    <%= DocumenterHelper.ReturnSql(ProcessColumn(L_MessageDefinition, row).GetValue) %>
                                    <Script file=<%= L_ScriptSource %>><%= L_ScriptText %></Script>
@@ -283,7 +283,7 @@ Public Class MessageTypes
 
             ' The file is written with a backslash path, while the returned href uses a forward
             ' slash for the link in the page.
-            DocumenterHelper.PathConcat(bgr.DbName, Messages, bgr.StoreDirectory.FullName, "Messages\" & ProcessColumn(L_SQLText, row).GetValue & ".html", False)
+            DocumenterHelper.PathConcat(MessageTypesDocumenter.DbName, Messages, MessageTypesDocumenter.StoreDirectory.FullName, "Messages\" & ProcessColumn(L_SQLText, row).GetValue & ".html", False)
             Return "Messages/" & ProcessColumn(L_SQLText, row).GetValue & ".html"
         Catch ex As Exception
             ' Writes an error page at the same path, so the index link still points to an existing
@@ -291,7 +291,7 @@ Public Class MessageTypes
             DocumenterHtml.HasErrors = True
             ErrorLibrary.ErrorLogger.Log(New ErrorLibrary.SqlDocException("Sql_Document_General_Failure", "Sql_Document_CodeReview", ex))
             Try
-                DocumenterHelper.PathConcat(bgr.DbName, DocumenterHelper.ReturnErrorPage(L_ReturnText), bgr.StoreDirectory.FullName, "Messages\" + ProcessColumn(L_SQLText, row).GetValue.ToString + ".html", False)
+                DocumenterHelper.PathConcat(MessageTypesDocumenter.DbName, DocumenterHelper.ReturnErrorPage(L_ReturnText), MessageTypesDocumenter.StoreDirectory.FullName, "Messages\" + ProcessColumn(L_SQLText, row).GetValue.ToString + ".html", False)
                 Return "Messages/" + ProcessColumn(L_SQLText, row).GetValue.ToString + ".html"
             Catch exNested As Exception
                 ' If even the row's L_SQLText value cannot be read, the link falls back to the

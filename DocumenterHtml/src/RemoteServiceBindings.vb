@@ -10,10 +10,10 @@ Imports ObjectSelectorComponent
 ''' and StoreDirectory.
 ''' </summary>
 Public Class RemoteServiceBindings
-    Private boi As DocumenterHtml = Nothing
+    Private RemoteServiceBindingsDocumenter As DocumenterHtml = Nothing
 
     Public Sub New(ByRef doc As DocumenterHtml)
-        boi = doc
+        RemoteServiceBindingsDocumenter = doc
     End Sub
 
     ''' <summary>
@@ -30,12 +30,12 @@ Public Class RemoteServiceBindings
                 ' HasErrors is read through the type name. This class only ever sets it to
                 ' True and never clears it.
                 DocumenterHtml.HasErrors = True
-                ErrorLogger.Log(New DocumenterException("100088", String.Format("The column '{0}' could not be located on the resultset query '{1}' on table localized table DbName '{2}' server version '{3}'", column, queryName, boi.DbName, boi.ServerVersion), Nothing))
+                ErrorLogger.Log(New DocumenterException("100088", String.Format("The column '{0}' could not be located on the resultset query '{1}' on table localized table DbName '{2}' server version '{3}'", column, queryName, RemoteServiceBindingsDocumenter.DbName, RemoteServiceBindingsDocumenter.ServerVersion), Nothing))
             End If
             Return CType(c, SqlDocQueries.ResultSetColumn)
         Catch ex As Exception
             DocumenterHtml.HasErrors = True
-            ErrorLogger.Log(New DocumenterException("100088", String.Format("The column '{0}' could not be located on the resultset query '{1}' on table localized table DbName '{2}' server version '{3}'", column, queryName, boi.DbName, boi.ServerVersion), ex))
+            ErrorLogger.Log(New DocumenterException("100088", String.Format("The column '{0}' could not be located on the resultset query '{1}' on table localized table DbName '{2}' server version '{3}'", column, queryName, RemoteServiceBindingsDocumenter.DbName, RemoteServiceBindingsDocumenter.ServerVersion), ex))
         End Try
         Return Nothing
     End Function
@@ -57,7 +57,7 @@ Public Class RemoteServiceBindings
             Return res
         Catch ex As Exception
             DocumenterHtml.HasErrors = True
-            ErrorLogger.Log(New DocumenterException("100092", String.Format("A result set was not acquired for query name '{0}'. Server Version '{1}'. Details:", query, boi.ServerVersion), ex))
+            ErrorLogger.Log(New DocumenterException("100092", String.Format("A result set was not acquired for query name '{0}'. Server Version '{1}'. Details:", query, RemoteServiceBindingsDocumenter.ServerVersion), ex))
         End Try
         Return Nothing
     End Function
@@ -68,11 +68,11 @@ Public Class RemoteServiceBindings
     ''' </summary>
     Public Function General() As String
         Try
-            Dim q = boi.QueriesProxy.GetQueries(DocumentedTypes.Errors)
+            Dim q = RemoteServiceBindingsDocumenter.QueriesProxy.GetQueries(DocumentedTypes.Errors)
             ' Without Errors queries there is no list page and no detail page.
             If q Is Nothing Then Return Nothing
-            Dim ObjectsToProcess As List(Of String) = boi.QueriesProxy.GetSelectedObjectIds("Database")
-            Dim results As IEnumerable(Of KeyValuePair(Of Integer, ResultSet)) = ProcessQuery("ErrorList", q, QueryType.SimpleQuery, boi.DbName)
+            Dim ObjectsToProcess As List(Of String) = RemoteServiceBindingsDocumenter.QueriesProxy.GetSelectedObjectIds("Database")
+            Dim results As IEnumerable(Of KeyValuePair(Of Integer, ResultSet)) = ProcessQuery("ErrorList", q, QueryType.SimpleQuery, RemoteServiceBindingsDocumenter.DbName)
             ' This inner join keeps only rows whose Id is among the selected Database ids. If
             ' an id appears twice in ObjectsToProcess, its row is listed twice. The query is
             ' lazy, so Count and the embedded query below each run it again.
@@ -114,7 +114,7 @@ Public Class RemoteServiceBindings
                                                     Select <Row>
                                                                <Cell><Image Source="error.png" Text="Error"/></Cell>
                                                                <Cell><Link Key=<%= Details(keyValue, q) %>><%= ResultSetColumn.GetValue(ProcessColumn("LocalizedDbName", keyValue)) %></Link></Cell>
-                                                               <Cell><%= DocumenterHelper.LinkByOwner(ResultSetColumn.GetValue(ProcessColumn("SchemaName", keyValue)), ResultSetColumn.GetValue(ProcessColumn("ObjectName", keyValue)), ResultSetColumn.GetValue(ProcessColumn("type_name", keyValue)), boi.QueriesProxy, 1) %></Cell>
+                                                               <Cell><%= DocumenterHelper.LinkByOwner(ResultSetColumn.GetValue(ProcessColumn("SchemaName", keyValue)), ResultSetColumn.GetValue(ProcessColumn("ObjectName", keyValue)), ResultSetColumn.GetValue(ProcessColumn("type_name", keyValue)), RemoteServiceBindingsDocumenter.QueriesProxy, 1) %></Cell>
                                                                <Cell><%= DocumenterHelper.ReturnTrueFalseImage(ResultSetColumn.GetValue(ProcessColumn("IsLogged", keyValue)), 2) %></Cell>
                                                                <Cell><%= ResultSetColumn.GetValue(ProcessColumn("Message", keyValue)) %></Cell>
                                                                <Cell><%= ResultSetColumn.GetValue(ProcessColumn("ExceptionType", keyValue)) %></Cell>
@@ -123,13 +123,13 @@ Public Class RemoteServiceBindings
                                         </Value>
                                     </ErrorLogged>
             End If
-            Return DocumenterHelper.PathConcat(boi.DbName, errorsResults, boi.StoreDirectory.FullName, "Errors.html", False)
+            Return DocumenterHelper.PathConcat(RemoteServiceBindingsDocumenter.DbName, errorsResults, RemoteServiceBindingsDocumenter.StoreDirectory.FullName, "Errors.html", False)
         Catch ex As Exception
             ' Errors.html is still written, as the 100135 error page, so the file exists even
             ' after a failure.
             DocumenterHtml.HasErrors = True
             ErrorLogger.Log(New SqlDocException("100135", "S100104: There was a critical error when generating errors page. Details:", ex))
-            Return DocumenterHelper.PathConcat(boi.DbName, DocumenterHelper.ReturnErrorPage("100135"), boi.StoreDirectory.FullName, "Errors.html", False)
+            Return DocumenterHelper.PathConcat(RemoteServiceBindingsDocumenter.DbName, DocumenterHelper.ReturnErrorPage("100135"), RemoteServiceBindingsDocumenter.StoreDirectory.FullName, "Errors.html", False)
         End Try
     End Function
 
@@ -141,7 +141,7 @@ Public Class RemoteServiceBindings
         Try
             Dim currentRow As KeyValuePair(Of Integer, ResultSet) = row
             ' The ErrorDetail query runs again on every call, so once per listed error.
-            Dim results As Dictionary(Of Integer, ResultSet) = ProcessQuery("ErrorDetail", Queries, QueryType.SimpleQuery, boi.DbName)
+            Dim results As Dictionary(Of Integer, ResultSet) = ProcessQuery("ErrorDetail", Queries, QueryType.SimpleQuery, RemoteServiceBindingsDocumenter.DbName)
             ' Keeps the detail rows whose LogId equals this row's Id and orders them by
             ' DatabaseName. Each row is projected to the triple {DatabaseName, ErrorId,
             ' ObjectFullName}. Distinct compares these arrays by reference, so identical
@@ -204,7 +204,7 @@ Public Class RemoteServiceBindings
                                                           </Row>
                                                           <Row>
                                                               <Cell><%= ResultSetColumn.GetHeader(ProcessColumn("type_name", row)) %></Cell>
-                                                              <Cell><%= DocumenterHelper.LinkByOwner(ResultSetColumn.GetValue(ProcessColumn("SchemaName", row)), ResultSetColumn.GetValue(ProcessColumn("ObjectName", row)), ResultSetColumn.GetValue(ProcessColumn("type_name", row)), boi.QueriesProxy, 2) %></Cell>
+                                                              <Cell><%= DocumenterHelper.LinkByOwner(ResultSetColumn.GetValue(ProcessColumn("SchemaName", row)), ResultSetColumn.GetValue(ProcessColumn("ObjectName", row)), ResultSetColumn.GetValue(ProcessColumn("type_name", row)), RemoteServiceBindingsDocumenter.QueriesProxy, 2) %></Cell>
                                                           </Row>
                                                           <Row>
                                                               <Cell><%= ResultSetColumn.GetHeader(ProcessColumn("Message", row)) %></Cell>
@@ -220,13 +220,13 @@ Public Class RemoteServiceBindings
                                                           </Row>
                                                           <Row>
                                                               <Cell><%= ResultSetColumn.GetHeader(ProcessColumn("original_type_name", row)) %></Cell>
-                                                              <Cell><%= DocumenterHelper.LinkByOwner(ResultSetColumn.GetValue(ProcessColumn("OriginalSchemaName", row)), ResultSetColumn.GetValue(ProcessColumn("FullOriginalName", row)), ResultSetColumn.GetValue(ProcessColumn("original_type_name", row)), boi.QueriesProxy, 2) %></Cell>
+                                                              <Cell><%= DocumenterHelper.LinkByOwner(ResultSetColumn.GetValue(ProcessColumn("OriginalSchemaName", row)), ResultSetColumn.GetValue(ProcessColumn("FullOriginalName", row)), ResultSetColumn.GetValue(ProcessColumn("original_type_name", row)), RemoteServiceBindingsDocumenter.QueriesProxy, 2) %></Cell>
                                                           </Row>
                                                       </Rows>
                                                       <Section>Exception</Section>
                                                       <%= DocumenterHelper.ReturnExtendedProperty(ResultSetColumn.GetValue(ProcessColumn("level_one_name", row)), ResultSetColumn.GetValue(ProcessColumn("ExceptionType", row))) %>
                                                       <Section>Permissions</Section>
-                                                      <%= DocumenterHelper.ReturnObjectLevelPermissions(errorList, row, results, l2, boi.QueriesProxy, DocumenterHtml.HasErrors, "Id", boi.DbName, boi.ServerVersion, "Id") %>
+                                                      <%= DocumenterHelper.ReturnObjectLevelPermissions(errorList, row, results, l2, RemoteServiceBindingsDocumenter.QueriesProxy, DocumenterHtml.HasErrors, "Id", RemoteServiceBindingsDocumenter.DbName, RemoteServiceBindingsDocumenter.ServerVersion, "Id") %>
                                                       <%= DocumenterHelper.ReturnSql(ResultSetColumn.GetValue(ProcessColumn("sql_text", row))) %>
                                                       <Note Kind="info">Attempt log, worklog</Note>
                                                       <Link Key="../Errors.html">Errors</Link>
@@ -235,7 +235,7 @@ Public Class RemoteServiceBindings
             ' The file path uses a backslash for the file system, while the returned link uses
             ' a forward slash. Rows with the same Id write to the same file, and the later
             ' write replaces the earlier one.
-            DocumenterHelper.PathConcat(boi.DbName, detailsPage, boi.StoreDirectory.FullName, "ErrorDetails\ErrorDetail_" & ResultSetColumn.GetValue(ProcessColumn("Id", row)).ToString() & ".html", False)
+            DocumenterHelper.PathConcat(RemoteServiceBindingsDocumenter.DbName, detailsPage, RemoteServiceBindingsDocumenter.StoreDirectory.FullName, "ErrorDetails\ErrorDetail_" & ResultSetColumn.GetValue(ProcessColumn("Id", row)).ToString() & ".html", False)
             Return "ErrorDetails/ErrorDetail_" & ResultSetColumn.GetValue(ProcessColumn("Id", row)).ToString() & ".html"
         Catch ex As Exception
             ' An error page is written at the same path so the link from the list still
@@ -245,7 +245,7 @@ Public Class RemoteServiceBindings
             ' If even that fails, for example because the Id cannot be read, the link key
             ' becomes ReturnMainErrorPage(2) instead.
             Try
-                DocumenterHelper.PathConcat(boi.DbName, DocumenterHelper.ReturnErrorPage("100135"), boi.StoreDirectory.FullName, "ErrorDetails\ErrorDetail_" & ResultSetColumn.GetValue(ProcessColumn("Id", row)).ToString() & ".html", False)
+                DocumenterHelper.PathConcat(RemoteServiceBindingsDocumenter.DbName, DocumenterHelper.ReturnErrorPage("100135"), RemoteServiceBindingsDocumenter.StoreDirectory.FullName, "ErrorDetails\ErrorDetail_" & ResultSetColumn.GetValue(ProcessColumn("Id", row)).ToString() & ".html", False)
                 Return "ErrorDetails/ErrorDetail_" & ResultSetColumn.GetValue(ProcessColumn("Id", row)).ToString() & ".html"
             Catch ex2 As Exception
                 Return DocumenterHelper.ReturnMainErrorPage(2)
@@ -262,7 +262,7 @@ Public Class RemoteServiceBindings
         If String.IsNullOrEmpty(TypeName) OrElse TypeName = "None" Then
             Return XElement.Parse("<Object>" + id + "</Object>")
         End If
-        Dim count As Integer = boi.QueriesProxy.GetObjectIdCount(DocumentedTypes.TableColumn, TypeName)
+        Dim count As Integer = RemoteServiceBindingsDocumenter.QueriesProxy.GetObjectIdCount(DocumentedTypes.TableColumn, TypeName)
         If count = 0 Then
             Return XElement.Parse("<Object>" + id + "</Object>")
         End If

@@ -6,13 +6,13 @@ Imports TestSwiches
 
 ''' <summary>
 ''' Builds the view pages for the owning document. The output folder, database name, server
-''' version and query access all come from brd.
+''' version and query access all come from RulesDocumenter.
 ''' </summary>
 Public Class Rules
-    Private brd As DocumenterHtml = Nothing
+    Private RulesDocumenter As DocumenterHtml = Nothing
 
     Public Sub New(ByRef doc As DocumenterHtml)
-        brd = doc
+        RulesDocumenter = doc
     End Sub
 
     ''' <summary>
@@ -36,7 +36,7 @@ Public Class Rules
                 DocumenterHtml.HasErrors = True
                 ErrorLogger.Log(New DocumenterException(
                     n.nk(-421602674),
-                    String.Format(n.nk(-421639974), column, rv, brd.DbName, brd.ServerVersion),
+                    String.Format(n.nk(-421639974), column, rv, RulesDocumenter.DbName, RulesDocumenter.ServerVersion),
                     Nothing))
             End If
             ' t is Nothing when the column was not found, and that Nothing is what the caller
@@ -45,7 +45,7 @@ Public Class Rules
         Catch e As Exception
             DocumenterHtml.HasErrors = True
             ErrorLogger.Log(New DocumenterException(n.nk(-421602674),
-                String.Format(n.nk(-421640058), column, rv, brd.DbName, brd.ServerVersion), e))
+                String.Format(n.nk(-421640058), column, rv, RulesDocumenter.DbName, RulesDocumenter.ServerVersion), e))
             Return Nothing
         End Try
     End Function
@@ -82,7 +82,7 @@ Public Class Rules
         Catch e As Exception
             DocumenterHtml.HasErrors = True
             ErrorLogger.Log(New DocumenterException(n.nk(-421628294),
-                String.Format(n.nk(-421637930), query, brd.ServerVersion), e))
+                String.Format(n.nk(-421637930), query, RulesDocumenter.ServerVersion), e))
         End Try
         Return Nothing
     End Function
@@ -98,7 +98,7 @@ Public Class Rules
         Catch e As Exception
             DocumenterHtml.HasErrors = True
             ErrorLogger.Log(New DocumenterException(n.nk(-421602655),
-                String.Format(n.nk(-421639241), q, column, brd.DbName, brd.ServerVersion), e))
+                String.Format(n.nk(-421639241), q, column, RulesDocumenter.DbName, RulesDocumenter.ServerVersion), e))
         End Try
         Return Nothing
     End Function
@@ -108,10 +108,10 @@ Public Class Rules
     ''' For any other version nothing is written and Nothing is returned.
     ''' </summary>
     Public Function General() As String
-        If brd.FormattedServerVersion >= SqlTools.SqlServerVersion.sql2005 Then
+        If RulesDocumenter.FormattedServerVersion >= SqlTools.SqlServerVersion.sql2005 Then
             Return Sql2005()
         End If
-        If brd.FormattedServerVersion = SqlTools.SqlServerVersion.sql2000 Then
+        If RulesDocumenter.FormattedServerVersion = SqlTools.SqlServerVersion.sql2000 Then
             Return Sql2000()
         End If
         ' Callers get Nothing here instead of a page path.
@@ -141,7 +141,7 @@ Public Class Rules
                     ResultSetColumn.GetValue(ProcessColumn(n.nk(-421630007), r)),
                     n.nk(-421630069),
                     ResultSetColumn.GetValue(ProcessColumn(n.nk(-421641816), r)),
-                    brd.QueriesProxy,
+                    RulesDocumenter.QueriesProxy,
                     DocumenterHtml.HasErrors,
                     n.nk(-421601834),
                     n.nk(-421601796),
@@ -151,7 +151,7 @@ Public Class Rules
                 DocumenterHelper.LinkBySchema(
                     ResultSetColumn.GetValue(ProcessColumn(n.nk(-421630837), r)),
                     ResultSetColumn.GetValue(ProcessColumn(n.nk(-421630789), r)),
-                    brd.QueriesProxy,
+                    RulesDocumenter.QueriesProxy,
                     2).ToString() &
                 n.nk(-421636135)
             rv &= n.nk(-421637072)
@@ -167,14 +167,14 @@ Public Class Rules
     ''' </summary>
     Private Function Sql2000() As String
         Try
-            Dim queries As QueryList = brd.QueriesProxy.GetQueries(
+            Dim queries As QueryList = RulesDocumenter.QueriesProxy.GetQueries(
                 ObjectSelectorComponent.DocumentedTypes.Views_Only)
             If queries Is Nothing Then
                 ' Without a query list nothing is written, not even the empty page.
                 Return Nothing
             End If
-            Dim ViewIds As List(Of String) = brd.QueriesProxy.GetSelectedObjectIds(n.nk(-421626358))
-            Dim TempViews As Dictionary(Of Integer, ResultSet) = ProcessQuery(n.nk(-421650672), queries, QueryType.SimpleQuery, brd.DbName, Nothing)
+            Dim ViewIds As List(Of String) = RulesDocumenter.QueriesProxy.GetSelectedObjectIds(n.nk(-421626358))
+            Dim TempViews As Dictionary(Of Integer, ResultSet) = ProcessQuery(n.nk(-421650672), queries, QueryType.SimpleQuery, RulesDocumenter.DbName, Nothing)
             ' The join is inner, so views that were not selected are dropped, a selected id
             ' with no matching row gives no row, and an id listed twice gives the row twice,
             ' which writes its detail page twice. If the query lookup returned Nothing, the
@@ -227,7 +227,7 @@ Public Class Rules
                                                   DocumenterHelper.LinkBySchema(
                                                       ResultSetColumn.GetValue(ProcessColumn(n.nk(-421630837), a)),
                                                       ResultSetColumn.GetValue(ProcessColumn(n.nk(-421630789), a)),
-                                                      brd.QueriesProxy,
+                                                      RulesDocumenter.QueriesProxy,
                                                       1)),
                                               New XElement(n.nk(-421642214),
                                                   Regex.Replace(ResultSetColumn.GetValue(ProcessColumn(n.nk(-421628273), a)).ToString(), n.nk(-421602576), String.Empty, RegexOptions.IgnoreCase)),
@@ -237,7 +237,7 @@ Public Class Rules
                 ' The index page's numeric link arguments are 1, the detail pages use 2, and
                 ' the sub-pages use 3. A new call should copy the value from a call on the
                 ' same kind of page.
-                Return DocumenterHelper.PathConcat(brd.DbName, vw, brd.StoreDirectory.FullName, n.nk(-421601885), False)
+                Return DocumenterHelper.PathConcat(RulesDocumenter.DbName, vw, RulesDocumenter.StoreDirectory.FullName, n.nk(-421601885), False)
             End If
             Dim emptyPage As New XElement(n.nk(-421642040),
                 New XElement(n.nk(-421641987),
@@ -254,16 +254,16 @@ Public Class Rules
                     n.nk(-421601974)))
             ' This page is written when no selected view matched, so the index link always has
             ' a target file.
-            Return DocumenterHelper.PathConcat(brd.DbName, emptyPage, brd.StoreDirectory.FullName, n.nk(-421601885), False)
+            Return DocumenterHelper.PathConcat(RulesDocumenter.DbName, emptyPage, RulesDocumenter.StoreDirectory.FullName, n.nk(-421601885), False)
         Catch e As Exception
             DocumenterHtml.HasErrors = True
             ErrorLogger.Log(New ErrorLibrary.SqlDocException(n.nk(-421601834), n.nk(-421601989), e))
             ' The error page uses the index file name, so callers get the same path back
             ' whether the build succeeded or not.
             Return DocumenterHelper.PathConcat(
-                brd.DbName,
+                RulesDocumenter.DbName,
                 DocumenterHelper.ReturnErrorPage(n.nk(-421657731)),
-                brd.StoreDirectory.FullName,
+                RulesDocumenter.StoreDirectory.FullName,
                 n.nk(-421601885),
                 False)
         End Try
@@ -277,8 +277,8 @@ Public Class Rules
     Private Function GetSpHelpGrid(ByRef rs As KeyValuePair(Of Integer, ResultSet), ByRef q As QueryList) As String
         Try
             Dim objectIdColumn As ResultSetColumn = ProcessColumn(n.nk(-421634344), rs)
-            Dim tempViews As Dictionary(Of Integer, ResultSet) = ProcessQuery(n.nk(-421653587), q, QueryType.SimpleQuery, brd.DbName, Nothing)
-            Dim tempColumns As Dictionary(Of Integer, ResultSet) = ProcessQuery(n.nk(-421602101), q, QueryType.SimpleQuery, brd.DbName, Nothing)
+            Dim tempViews As Dictionary(Of Integer, ResultSet) = ProcessQuery(n.nk(-421653587), q, QueryType.SimpleQuery, RulesDocumenter.DbName, Nothing)
+            Dim tempColumns As Dictionary(Of Integer, ResultSet) = ProcessQuery(n.nk(-421602101), q, QueryType.SimpleQuery, RulesDocumenter.DbName, Nothing)
             ' This keeps only the rows whose id column compares equal to the current view's
             ' id. The two lookups above are repeated for every view on the index.
             Dim TempViews3 As List(Of KeyValuePair(Of Integer, ResultSet)) = tempColumns.Where(Function(ss) ResultSetColumn.Equals(ProcessColumn(n.nk(-421653626), ss), objectIdColumn)).Select(Function(ss) ss).ToList()
@@ -296,8 +296,8 @@ Public Class Rules
             ' When the switch is off, both dependency sets stay Nothing and are passed to
             ' BuildATree that way, so the tree sections are still emitted.
             If ExecutorSwitches.DocumentDependencies Then
-                XDependsOn = ProcessQuery(n.nk(-421602072), q, QueryType.ComplexQuery, brd.DbName, defaultGet)
-                XDependents = ProcessQuery(n.nk(-421602167), q, QueryType.ComplexQuery, brd.DbName, defaultGet)
+                XDependsOn = ProcessQuery(n.nk(-421602072), q, QueryType.ComplexQuery, RulesDocumenter.DbName, defaultGet)
+                XDependents = ProcessQuery(n.nk(-421602167), q, QueryType.ComplexQuery, RulesDocumenter.DbName, defaultGet)
             End If
             Dim Xr As New XElement(n.nk(-421642040),
                 New XElement(n.nk(-421641987),
@@ -352,7 +352,7 @@ Public Class Rules
                                 DocumenterHelper.LinkBySchema(
                                     ResultSetColumn.GetValue(ProcessColumn(n.nk(-421630837), rs)),
                                     ResultSetColumn.GetValue(ProcessColumn(n.nk(-421630789), rs)),
-                                    brd.QueriesProxy,
+                                    RulesDocumenter.QueriesProxy,
                                     2))),
                         New XElement(n.nk(-421642136),
                             New XElement(n.nk(-421642214), ResultSetColumn.GetHeader(ProcessColumn(n.nk(-421641867), rs))),
@@ -361,7 +361,7 @@ Public Class Rules
                                     ResultSetColumn.GetValue(ProcessColumn(n.nk(-421641891), rs)),
                                     ResultSetColumn.GetValue(ProcessColumn(n.nk(-421641906), rs)),
                                     ResultSetColumn.GetValue(ProcessColumn(n.nk(-421641867), rs)),
-                                    brd.QueriesProxy,
+                                    RulesDocumenter.QueriesProxy,
                                     2))),
                         New XElement(n.nk(-421642136),
                             New XElement(n.nk(-421642214), n.nk(-421601872)),
@@ -403,12 +403,12 @@ Public Class Rules
                         n.nk(-421640624),
                         ResultSetColumn.GetValue(ProcessColumn(n.nk(-421641816), rs)),
                         n.nk(-421640591)),
-                    DocumenterHelper.BuildATree(XDependsOn, objectId, q, brd, n.nk(-421640599)),
+                    DocumenterHelper.BuildATree(XDependsOn, objectId, q, RulesDocumenter, n.nk(-421640599)),
                     New XElement(n.nk(-421641540),
                         n.nk(-421640677),
                         ResultSetColumn.GetValue(ProcessColumn(n.nk(-421641816), rs)),
                         n.nk(-421640702)),
-                    DocumenterHelper.BuildATree(XDependents, objectId, q, brd, n.nk(-421640654)),
+                    DocumenterHelper.BuildATree(XDependents, objectId, q, RulesDocumenter, n.nk(-421640654)),
                     New XElement(n.nk(-421641540), n.nk(-421654223)),
                     New XElement(n.nk(-421642115),
                         New XAttribute(n.nk(-421642127), n.nk(-421627402)),
@@ -427,9 +427,9 @@ Public Class Rules
             ' same object id. If either one changes, the other has to change with it, or the
             ' link from the index points at a file that does not exist.
             DocumenterHelper.PathConcat(
-                brd.DbName,
+                RulesDocumenter.DbName,
                 Xr,
-                brd.StoreDirectory.FullName,
+                RulesDocumenter.StoreDirectory.FullName,
                 n.nk(-421602274) &
                 ResultSetColumn.GetValue(ProcessColumn(n.nk(-421634344), rs)).ToString() &
                 n.nk(-421639756),
@@ -447,9 +447,9 @@ Public Class Rules
             ' the id column is missing, the path of the main error page is returned instead.
             Try
                 DocumenterHelper.PathConcat(
-                    brd.DbName,
+                    RulesDocumenter.DbName,
                     DocumenterHelper.ReturnErrorPage(n.nk(-421601326)),
-                    brd.StoreDirectory.FullName,
+                    RulesDocumenter.StoreDirectory.FullName,
                     n.nk(-421602274) &
                     ResultSetColumn.GetValue(ProcessColumn(n.nk(-421634344), rs)).ToString() &
                     n.nk(-421639756),
@@ -503,7 +503,7 @@ Public Class Rules
                                 DocumenterHelper.LinkBySchema(
                                     ResultSetColumn.GetValue(ProcessColumn(n.nk(-421627103), rs)),
                                     ResultSetColumn.GetValue(ProcessColumn(n.nk(-421630789), rs)),
-                                    brd.QueriesProxy,
+                                    RulesDocumenter.QueriesProxy,
                                     3))),
                         New XElement(n.nk(-421642136),
                             New XElement(n.nk(-421642214), n.nk(-421627182)),
@@ -512,7 +512,7 @@ Public Class Rules
                                     ResultSetColumn.GetValue(ProcessColumn(n.nk(-421634344), rs)),
                                     n.nk(-421627139),
                                     ResultSetColumn.GetValue(ProcessColumn(n.nk(-421626398), rs)),
-                                    brd.QueriesProxy,
+                                    RulesDocumenter.QueriesProxy,
                                     DocumenterHtml.HasErrors,
                                     n.nk(-421601834),
                                     n.nk(-421601282),
@@ -566,9 +566,9 @@ Public Class Rules
             ' under one view gets its own sub-page. The returned link has to be built from the
             ' same two values.
             DocumenterHelper.PathConcat(
-                brd.DbName,
+                RulesDocumenter.DbName,
                 rv,
-                brd.StoreDirectory.FullName,
+                RulesDocumenter.StoreDirectory.FullName,
                 n.nk(-421601351) &
                 ResultSetColumn.GetValue(ProcessColumn(n.nk(-421634344), rs)) &
                 n.nk(-421627354) &
@@ -590,9 +590,9 @@ Public Class Rules
             ' is returned.
             Try
                 DocumenterHelper.PathConcat(
-                    brd.DbName,
+                    RulesDocumenter.DbName,
                     DocumenterHelper.ReturnErrorPage(n.nk(-421601484)),
-                    brd.StoreDirectory.FullName,
+                    RulesDocumenter.StoreDirectory.FullName,
                     n.nk(-421601351) &
                     ResultSetColumn.GetValue(ProcessColumn(n.nk(-421634344), rs)) &
                     n.nk(-421627354) &
@@ -639,7 +639,7 @@ Public Class Rules
                 DocumenterHelper.LinkBySchema(
                     ResultSetColumn.GetValue(ProcessColumn(n.nk(-421627103), r)),
                     ResultSetColumn.GetValue(ProcessColumn(n.nk(-421630789), r)),
-                    brd.QueriesProxy,
+                    RulesDocumenter.QueriesProxy,
                     2).ToString() &
                 n.nk(-421636135)
             rv &= n.nk(-421637084) &
@@ -647,7 +647,7 @@ Public Class Rules
                     ResultSetColumn.GetValue(ProcessColumn(n.nk(-421634344), r)),
                     n.nk(-421627139),
                     ResultSetColumn.GetValue(ProcessColumn(n.nk(-421626398), r)),
-                    brd.QueriesProxy,
+                    RulesDocumenter.QueriesProxy,
                     DocumenterHtml.HasErrors,
                     n.nk(-421601834),
                     n.nk(-421600815),
@@ -676,14 +676,14 @@ Public Class Rules
     ''' </summary>
     Private Function Sql2005() As String
         Try
-            Dim queries As QueryList = brd.QueriesProxy.GetQueries(
+            Dim queries As QueryList = RulesDocumenter.QueriesProxy.GetQueries(
                 ObjectSelectorComponent.DocumentedTypes.Views_Only)
             If queries Is Nothing Then
                 ' Without a query list nothing is written, not even the empty page.
                 Return Nothing
             End If
-            Dim ViewIds As List(Of String) = brd.QueriesProxy.GetSelectedObjectIds(n.nk(-421626358))
-            Dim Temp As Dictionary(Of Integer, ResultSet) = ProcessQuery(n.nk(-421650672), queries, QueryType.SimpleQuery, brd.DbName, Nothing)
+            Dim ViewIds As List(Of String) = RulesDocumenter.QueriesProxy.GetSelectedObjectIds(n.nk(-421626358))
+            Dim Temp As Dictionary(Of Integer, ResultSet) = ProcessQuery(n.nk(-421650672), queries, QueryType.SimpleQuery, RulesDocumenter.DbName, Nothing)
             ' The join is inner, so views that were not selected are dropped, a selected id
             ' with no matching row gives no row, and an id listed twice gives the row twice,
             ' which writes its detail page twice. If the query lookup returned Nothing, the
@@ -736,14 +736,14 @@ Public Class Rules
                                                   DocumenterHelper.LinkBySchema(
                                                       ResultSetColumn.GetValue(ProcessColumn(n.nk(-421630837), a)),
                                                       ResultSetColumn.GetValue(ProcessColumn(n.nk(-421630789), a)),
-                                                      brd.QueriesProxy,
+                                                      RulesDocumenter.QueriesProxy,
                                                       1)),
                                               New XElement(n.nk(-421642214),
                                                   Regex.Replace(ResultSetColumn.GetValue(ProcessColumn(n.nk(-421628273), a)).ToString(), n.nk(-421602576), String.Empty, RegexOptions.IgnoreCase)),
                                               New XElement(n.nk(-421642214), ResultSetColumn.GetValue(ProcessColumn(n.nk(-421640407), a))),
                                               New XElement(n.nk(-421642214), ResultSetColumn.GetValue(ProcessColumn(n.nk(-421641975), a))))
                                       End Function))))
-                Return DocumenterHelper.PathConcat(brd.DbName, Vw, brd.StoreDirectory.FullName, n.nk(-421601885), False)
+                Return DocumenterHelper.PathConcat(RulesDocumenter.DbName, Vw, RulesDocumenter.StoreDirectory.FullName, n.nk(-421601885), False)
             End If
             Dim emptyPage As New XElement(n.nk(-421642040),
                 New XElement(n.nk(-421641987),
@@ -760,16 +760,16 @@ Public Class Rules
                     n.nk(-421601974)))
             ' This page is written when no selected view matched, so the index link always has
             ' a target file.
-            Return DocumenterHelper.PathConcat(brd.DbName, emptyPage, brd.StoreDirectory.FullName, n.nk(-421601885), False)
+            Return DocumenterHelper.PathConcat(RulesDocumenter.DbName, emptyPage, RulesDocumenter.StoreDirectory.FullName, n.nk(-421601885), False)
         Catch e As Exception
             DocumenterHtml.HasErrors = True
             ErrorLogger.Log(New ErrorLibrary.SqlDocException(n.nk(-421601834), n.nk(-421601989), e))
             ' The error page uses the index file name, so callers get the same path back
             ' whether the build succeeded or not.
             Return DocumenterHelper.PathConcat(
-                brd.DbName,
+                RulesDocumenter.DbName,
                 DocumenterHelper.ReturnErrorPage(n.nk(-421657731)),
-                brd.StoreDirectory.FullName,
+                RulesDocumenter.StoreDirectory.FullName,
                 n.nk(-421601885),
                 False)
         End Try
@@ -782,8 +782,8 @@ Public Class Rules
     Private Function GetSpHelpDataType(ByRef rs As KeyValuePair(Of Integer, ResultSet), ByRef q As QueryList) As String
         Try
             Dim objectIdColumn As ResultSetColumn = ProcessColumn(n.nk(-421634344), rs)
-            Dim tempViews As Dictionary(Of Integer, ResultSet) = ProcessQuery(n.nk(-421653587), q, QueryType.SimpleQuery, brd.DbName, Nothing)
-            Dim tempColumns As Dictionary(Of Integer, ResultSet) = ProcessQuery(n.nk(-421602101), q, QueryType.SimpleQuery, brd.DbName, Nothing)
+            Dim tempViews As Dictionary(Of Integer, ResultSet) = ProcessQuery(n.nk(-421653587), q, QueryType.SimpleQuery, RulesDocumenter.DbName, Nothing)
+            Dim tempColumns As Dictionary(Of Integer, ResultSet) = ProcessQuery(n.nk(-421602101), q, QueryType.SimpleQuery, RulesDocumenter.DbName, Nothing)
             ' This keeps only the rows whose id column compares equal to the current view's
             ' id. The two lookups above are repeated for every view on the index.
             Dim TempViews3 As List(Of KeyValuePair(Of Integer, ResultSet)) = tempColumns.Where(Function(ss) ResultSetColumn.Equals(ProcessColumn(n.nk(-421653626), ss), objectIdColumn)).Select(Function(ss) ss).ToList()
@@ -801,8 +801,8 @@ Public Class Rules
             ' When the switch is off, both dependency sets stay Nothing and are passed to
             ' BuildATree that way, so the tree sections are still emitted.
             If ExecutorSwitches.DocumentDependencies Then
-                XDependsOn = ProcessQuery(n.nk(-421602072), q, QueryType.ComplexQuery, brd.DbName, defaultGet)
-                XDependents = ProcessQuery(n.nk(-421602167), q, QueryType.ComplexQuery, brd.DbName, defaultGet)
+                XDependsOn = ProcessQuery(n.nk(-421602072), q, QueryType.ComplexQuery, RulesDocumenter.DbName, defaultGet)
+                XDependents = ProcessQuery(n.nk(-421602167), q, QueryType.ComplexQuery, RulesDocumenter.DbName, defaultGet)
             End If
             Dim Xr As New XElement(n.nk(-421642040),
                 New XElement(n.nk(-421641987),
@@ -857,7 +857,7 @@ Public Class Rules
                                 DocumenterHelper.LinkBySchema(
                                     ResultSetColumn.GetValue(ProcessColumn(n.nk(-421630837), rs)),
                                     ResultSetColumn.GetValue(ProcessColumn(n.nk(-421630789), rs)),
-                                    brd.QueriesProxy,
+                                    RulesDocumenter.QueriesProxy,
                                     2))),
                         New XElement(n.nk(-421642136),
                             New XElement(n.nk(-421642214), ResultSetColumn.GetHeader(ProcessColumn(n.nk(-421641867), rs))),
@@ -866,7 +866,7 @@ Public Class Rules
                                     ResultSetColumn.GetValue(ProcessColumn(n.nk(-421641891), rs)),
                                     ResultSetColumn.GetValue(ProcessColumn(n.nk(-421641906), rs)),
                                     ResultSetColumn.GetValue(ProcessColumn(n.nk(-421641867), rs)),
-                                    brd.QueriesProxy,
+                                    RulesDocumenter.QueriesProxy,
                                     2))),
                         New XElement(n.nk(-421642136),
                             New XElement(n.nk(-421642214), n.nk(-421601872)),
@@ -908,12 +908,12 @@ Public Class Rules
                         n.nk(-421640624),
                         ResultSetColumn.GetValue(ProcessColumn(n.nk(-421641816), rs)),
                         n.nk(-421640591)),
-                    DocumenterHelper.BuildATree(XDependsOn, objectId, q, brd, n.nk(-421640599)),
+                    DocumenterHelper.BuildATree(XDependsOn, objectId, q, RulesDocumenter, n.nk(-421640599)),
                     New XElement(n.nk(-421641540),
                         n.nk(-421640677),
                         ResultSetColumn.GetValue(ProcessColumn(n.nk(-421641816), rs)),
                         n.nk(-421640702)),
-                    DocumenterHelper.BuildATree(XDependents, objectId, q, brd, n.nk(-421640654)),
+                    DocumenterHelper.BuildATree(XDependents, objectId, q, RulesDocumenter, n.nk(-421640654)),
                     New XElement(n.nk(-421641540), n.nk(-421654223)),
                     New XElement(n.nk(-421642115),
                         New XAttribute(n.nk(-421642127), n.nk(-421627402)),
@@ -932,9 +932,9 @@ Public Class Rules
             ' same object id. If either one changes, the other has to change with it, or the
             ' link from the index points at a file that does not exist.
             DocumenterHelper.PathConcat(
-                brd.DbName,
+                RulesDocumenter.DbName,
                 Xr,
-                brd.StoreDirectory.FullName,
+                RulesDocumenter.StoreDirectory.FullName,
                 n.nk(-421602274) &
                 ResultSetColumn.GetValue(ProcessColumn(n.nk(-421634344), rs)).ToString() &
                 n.nk(-421639756),
@@ -952,9 +952,9 @@ Public Class Rules
             ' main error page is returned instead.
             Try
                 DocumenterHelper.PathConcat(
-                    brd.DbName,
+                    RulesDocumenter.DbName,
                     DocumenterHelper.ReturnErrorPage(n.nk(-421601326)),
-                    brd.StoreDirectory.FullName,
+                    RulesDocumenter.StoreDirectory.FullName,
                     n.nk(-421602274) &
                     ResultSetColumn.GetValue(ProcessColumn(n.nk(-421634344), rs)).ToString() &
                     n.nk(-421639756),
@@ -1008,7 +1008,7 @@ Public Class Rules
                                 DocumenterHelper.LinkBySchema(
                                     ResultSetColumn.GetValue(ProcessColumn(n.nk(-421627103), rs)),
                                     ResultSetColumn.GetValue(ProcessColumn(n.nk(-421630789), rs)),
-                                    brd.QueriesProxy,
+                                    RulesDocumenter.QueriesProxy,
                                     3))),
                         New XElement(n.nk(-421642136),
                             New XElement(n.nk(-421642214), n.nk(-421627182)),
@@ -1017,7 +1017,7 @@ Public Class Rules
                                     ResultSetColumn.GetValue(ProcessColumn(n.nk(-421634344), rs)),
                                     n.nk(-421627139),
                                     ResultSetColumn.GetValue(ProcessColumn(n.nk(-421626398), rs)),
-                                    brd.QueriesProxy,
+                                    RulesDocumenter.QueriesProxy,
                                     DocumenterHtml.HasErrors,
                                     n.nk(-421601834),
                                     n.nk(-421600839),
@@ -1077,9 +1077,9 @@ Public Class Rules
             ' under one view gets its own sub-page. The returned link has to be built from the
             ' same two values.
             DocumenterHelper.PathConcat(
-                brd.DbName,
+                RulesDocumenter.DbName,
                 rv,
-                brd.StoreDirectory.FullName,
+                RulesDocumenter.StoreDirectory.FullName,
                 n.nk(-421601351) &
                 ResultSetColumn.GetValue(ProcessColumn(n.nk(-421634344), rs)) &
                 n.nk(-421627354) &
@@ -1101,9 +1101,9 @@ Public Class Rules
             ' is returned.
             Try
                 DocumenterHelper.PathConcat(
-                    brd.DbName,
+                    RulesDocumenter.DbName,
                     DocumenterHelper.ReturnErrorPage(n.nk(-421600955)),
-                    brd.StoreDirectory.FullName,
+                    RulesDocumenter.StoreDirectory.FullName,
                     n.nk(-421601351) &
                     ResultSetColumn.GetValue(ProcessColumn(n.nk(-421634344), rs)) &
                     n.nk(-421627354) &
@@ -1150,7 +1150,7 @@ Public Class Rules
                 DocumenterHelper.LinkBySchema(
                     ResultSetColumn.GetValue(ProcessColumn(n.nk(-421627103), r)),
                     ResultSetColumn.GetValue(ProcessColumn(n.nk(-421630789), r)),
-                    brd.QueriesProxy,
+                    RulesDocumenter.QueriesProxy,
                     2).ToString() &
                 n.nk(-421636135)
             rv &= n.nk(-421637084) &
@@ -1158,7 +1158,7 @@ Public Class Rules
                     ResultSetColumn.GetValue(ProcessColumn(n.nk(-421634344), r)),
                     n.nk(-421627139),
                     ResultSetColumn.GetValue(ProcessColumn(n.nk(-421626398), r)),
-                    brd.QueriesProxy,
+                    RulesDocumenter.QueriesProxy,
                     DocumenterHtml.HasErrors,
                     n.nk(-421601834),
                     n.nk(-421600917),

@@ -55,7 +55,7 @@ Partial Public Class ServerQueries
             .Add(New XElement(xefailsafeoperator, _
                               New XElement(xeoperatorsemail, _
                                            n.nk(-421593266)), _
-                              bvw(alertsRuleData, qlist)))
+                              AlertsTable(alertsRuleData, qlist)))
          End With
          Return DocumenterHelper.PathConcat(String.Empty, xml, _Documenter.StoreDirectory.FullName, n.nk(-421593227), True)
       Catch ex As Exception

@@ -76,8 +76,8 @@ Partial Public Class ServerQueries
                                    <<%= edatatypename %>><%= ResultSetColumn.GetHeader(ProcessColumn("ModifyDate", queryout)) %></>
                                    <<%= edatatypename %>><%= ResultSetColumn.GetValue(ProcessColumn("ModifyDate", queryout)) %></>
                                </>
-                               <%= bvm(ResultSetColumn.GetHeader(ProcessColumn("Parameters", queryout)), ResultSetColumn.GetValue(ProcessColumn("Parameters", queryout))) %>
-                               <%= bvm(ResultSetColumn.GetHeader(ProcessColumn("Returns", queryout)), ResultSetColumn.GetValue(ProcessColumn("Returns", queryout))) %>
+                               <%= HeaderValueRow(ResultSetColumn.GetHeader(ProcessColumn("Parameters", queryout)), ResultSetColumn.GetValue(ProcessColumn("Parameters", queryout))) %>
+                               <%= HeaderValueRow(ResultSetColumn.GetHeader(ProcessColumn("Returns", queryout)), ResultSetColumn.GetValue(ProcessColumn("Returns", queryout))) %>
                            </>
                            <%= DocumenterHelper.ReturnSql(ResultSetColumn.GetValue(ProcessColumn("Sql", queryout))) %>
                            <<%= eelement %> <%= esqlblock %>="sql">Definition</>
@@ -137,9 +137,9 @@ Partial Public Class ServerQueries
             root = <<%= uname %> <%= ucols %>="fncns_columns">
                        <<%= urows %>>
                            <<%= ncolAttrname %>><%= String.Empty %></>
-                           <<%= ncolAttrname %>><%= buc("fncns_columns", "Name", r) %></>
-                           <<%= ncolAttrname %>><%= buc("fncns_columns", "CreateDate", r) %></>
-                           <<%= ncolAttrname %>><%= buc("fncns_columns", "ModifyDate", r) %></>
+                           <<%= ncolAttrname %>><%= FunctionsColumnHeader("fncns_columns", "Name", r) %></>
+                           <<%= ncolAttrname %>><%= FunctionsColumnHeader("fncns_columns", "CreateDate", r) %></>
+                           <<%= ncolAttrname %>><%= FunctionsColumnHeader("fncns_columns", "ModifyDate", r) %></>
                        </>
                        <%= From column In queriesout
                            Select <<%= urows %>>
@@ -244,10 +244,10 @@ Partial Public Class ServerQueries
             root = <<%= uname %> <%= ucols %>="sp_fncns">
                        <<%= urows %>>
                            <<%= ncolAttrname %>><%= String.Empty %></>
-                           <<%= ncolAttrname %>><%= buc("sp_fncns", "Name", r) %></>
-                           <<%= ncolAttrname %>><%= buc("sp_fncns", "schema", r) %></>
-                           <<%= ncolAttrname %>><%= buc("sp_fncns", "Description", r) %></>
-                           <<%= ncolAttrname %>><%= buc("sp_fncns", "ReturnType", r) %></>
+                           <<%= ncolAttrname %>><%= FunctionsColumnHeader("sp_fncns", "Name", r) %></>
+                           <<%= ncolAttrname %>><%= FunctionsColumnHeader("sp_fncns", "schema", r) %></>
+                           <<%= ncolAttrname %>><%= FunctionsColumnHeader("sp_fncns", "Description", r) %></>
+                           <<%= ncolAttrname %>><%= FunctionsColumnHeader("sp_fncns", "ReturnType", r) %></>
                        </>
                        <%= From query In queriesout
                            Select <<%= urows %>>

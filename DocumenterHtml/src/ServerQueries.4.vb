@@ -14,7 +14,7 @@ Partial Public Class ServerQueries
     ''' file name and the returned path all use them. This function never throws: failures end
     ''' in one of the two Catch branches.
     ''' </summary>
-    Private Function bud(ByVal login As KeyValuePair(Of Integer, SqlDocQueries.ResultSet), ByVal queryList As SqlDocQueries.QueryList) As String
+    Private Function WriteLoginPage(ByVal login As KeyValuePair(Of Integer, SqlDocQueries.ResultSet), ByVal queryList As SqlDocQueries.QueryList) As String
 
         ' el holds the built page and, on failure, is reused for the error page.
         Dim el As XElement
@@ -1273,11 +1273,11 @@ Partial Public Class ServerQueries
                                  <%= From res In logindetails Where ResultSetColumn.GetValue(ProcessColumn("name", res)) = ResultSetColumn.GetValue(ProcessColumn("name", login)) Select <tr><td colspan="2"><%= ResultSetColumn.GetValue(ProcessColumn("default_database_name", res)) %></td></tr> %>
                              </table>
                              <h2>Server Roles</h2>
-                             <%= bvt(serverroleresults, ResultSetColumn.GetValue(ProcessColumn("key", login))) %>
+                             <%= LoginServerRolesTable(serverroleresults, ResultSetColumn.GetValue(ProcessColumn("key", login))) %>
                              <h2>Credentials</h2>
-                             <%= bvu(credentialresults, ResultSetColumn.GetValue(ProcessColumn("name", login))) %>
+                             <%= LoginCredentialsTable(credentialresults, ResultSetColumn.GetValue(ProcessColumn("name", login))) %>
                              <h2>Database Mappings</h2>
-                             <%= bwc(mappingresults, login) %>
+                             <%= LoginDatabaseMappingsTable(mappingresults, login) %>
                              <h2>Server Permissions</h2>
                              <%= DocumenterHelper.ReturnLoginServerPermissions(auditfailincount, resultsbynum) %>
                              <%= DocumenterHelper.ReturnSql(loginfoauditlevel) %>
@@ -1291,7 +1291,7 @@ Partial Public Class ServerQueries
             DocumenterHelper.PathConcat(String.Empty, el, _Documenter.StoreDirectory.FullName, "StoreErrors" & ResultSetColumn.GetValue(ProcessColumn("key", login)) & ".htm", True)
             ' The returned path starts with "..\" and mirrors the name just written, so
             ' callers get a link relative to a folder beside the store directory.
-            bud = "..\" & "StoreErrors" & ResultSetColumn.GetValue(ProcessColumn("key", login)) & ".htm"
+            WriteLoginPage = "..\" & "StoreErrors" & ResultSetColumn.GetValue(ProcessColumn("key", login)) & ".htm"
         Catch ex As Exception
             ' The flag is only ever set here, never cleared. One failed login leaves it True
             ' for the rest of the run.
@@ -1309,11 +1309,11 @@ Partial Public Class ServerQueries
                 DocumenterHelper.PathConcat(_Documenter.DbName, el, _Documenter.StoreDirectory.FullName, "StoreErrors" & ResultSetColumn.GetValue(ProcessColumn("key", login)).ToString & ".htm", False)
                 ' The path has the same shape as on success, so callers cannot tell from the
                 ' return value alone that the page is an error page.
-                bud = "..\" & "StoreErrors" & ResultSetColumn.GetValue(ProcessColumn("key", login)).ToString & ".htm"
+                WriteLoginPage = "..\" & "StoreErrors" & ResultSetColumn.GetValue(ProcessColumn("key", login)).ToString & ".htm"
             Catch ex1 As Exception
                 ' This is the last resort when even the error page cannot be written. Nothing
                 ' is rethrown, so the caller always receives a string.
-                bud = DocumenterHelper.ReturnMainErrorPage(2)
+                WriteLoginPage = DocumenterHelper.ReturnMainErrorPage(2)
             End Try
         End Try
     End Function

@@ -6,7 +6,7 @@ Imports ErrorLibrary
 Partial Public Class ServerQueries
 
 #Region " Functions"
-    Private Function buf(ByVal a As KeyValuePair(Of Integer, ResultSet), ByVal r As QueryList) As String
+    Private Function WriteAgentJobPage(ByVal a As KeyValuePair(Of Integer, ResultSet), ByVal r As QueryList) As String
 
         Try
             ' Both queries run again on every call. Their rows are filtered below by comparing

@@ -9,9 +9,9 @@ Imports SqlDocQueries
 Public Class Services
 
 #Region "Constructor"
-    Dim chh As DocumenterHtml = Nothing
+    Dim ServicesDocumenter As DocumenterHtml = Nothing
     Sub New(ByRef doc As DocumenterHtml)
-        chh = doc
+        ServicesDocumenter = doc
     End Sub
 #End Region
 
@@ -25,12 +25,12 @@ Public Class Services
             Dim src = If(rs.Value Is Nothing, Nothing, rs.Value.GetColumnByName(column))
             If src Is Nothing Then
                 DocumenterHtml.HasErrors = True
-                ErrorLogger.Log(New DocumenterException("ProcessColumn", String.Format("Couldn't find column {0} in query {1} for database {2} and SQL Server version {3}", column, rsName, chh.DbName, chh.ServerVersion), Nothing))
+                ErrorLogger.Log(New DocumenterException("ProcessColumn", String.Format("Couldn't find column {0} in query {1} for database {2} and SQL Server version {3}", column, rsName, ServicesDocumenter.DbName, ServicesDocumenter.ServerVersion), Nothing))
             End If
             Return src
         Catch ex As Exception
             DocumenterHtml.HasErrors = True
-            ErrorLogger.Log(New DocumenterException("ProcessColumn", String.Format("Couldn't find column {0} in query {1} for database {2} and SQL Server version {3}", column, rsName, chh.DbName, chh.ServerVersion), ex))
+            ErrorLogger.Log(New DocumenterException("ProcessColumn", String.Format("Couldn't find column {0} in query {1} for database {2} and SQL Server version {3}", column, rsName, ServicesDocumenter.DbName, ServicesDocumenter.ServerVersion), ex))
         End Try
         Return Nothing
     End Function
@@ -54,7 +54,7 @@ Public Class Services
             Return rs
         Catch ex As Exception
             DocumenterHtml.HasErrors = True
-            ErrorLogger.Log(New DocumenterException("ProcessQuery", String.Format("Error processing query {0} for SQL Server version {1}", query, chh.ServerVersion), ex))
+            ErrorLogger.Log(New DocumenterException("ProcessQuery", String.Format("Error processing query {0} for SQL Server version {1}", query, ServicesDocumenter.ServerVersion), ex))
         End Try
         Return Nothing
     End Function
@@ -69,7 +69,7 @@ Public Class Services
             Return t
         Catch ex As Exception
             DocumenterHtml.HasErrors = True
-            ErrorLogger.Log(New DocumenterException("ProcessHeader", String.Format("Couldn't find column {0} in query {1} for database {2} and SQL Server version {3}", queryName, columnName, chh.DbName, chh.ServerVersion), ex))
+            ErrorLogger.Log(New DocumenterException("ProcessHeader", String.Format("Couldn't find column {0} in query {1} for database {2} and SQL Server version {3}", queryName, columnName, ServicesDocumenter.DbName, ServicesDocumenter.ServerVersion), ex))
         End Try
         Return Nothing
     End Function
@@ -78,17 +78,17 @@ Public Class Services
 #Region "General List"
     Public Function General() As String
         Try
-            Dim queries As SqlDocQueries.QueryList = chh.QueriesProxy.GetQueries(DocumentedTypes.Services)
+            Dim queries As SqlDocQueries.QueryList = ServicesDocumenter.QueriesProxy.GetQueries(DocumentedTypes.Services)
             ' No query list means no list page is written, and Nothing is returned instead of a
             ' path.
             If queries Is Nothing Then
                 Return Nothing
             End If
-            Dim prc = chh.QueriesProxy.GetSelectedObjectIds("[Services]")
+            Dim prc = ServicesDocumenter.QueriesProxy.GetSelectedObjectIds("[Services]")
             ' The join keeps only query rows whose ServiceId is among the selected object ids, and
             ' returns the query row itself. Rows stay in query order, and an id selected twice
             ' yields the row twice.
-            Dim tbl = Me.ProcessQuery("Services_Documentation", queries, QueryType.SimpleQuery, chh.DbName).Join(prc, Function(a) Me.ProcessColumn("ServiceId", a).GetValue, Function(b) b, Function(b, x) b)
+            Dim tbl = Me.ProcessQuery("Services_Documentation", queries, QueryType.SimpleQuery, ServicesDocumenter.DbName).Join(prc, Function(a) Me.ProcessColumn("ServiceId", a).GetValue, Function(b) b, Function(b, x) b)
             Dim l As XElement = Nothing
             ' With no matching rows the same Services.html is still written, with a reindex hint
             ' in place of the table. Links to it stay valid either way.
@@ -113,7 +113,7 @@ Public Class Services
                                     Select <tr>
                                                <td><img src="Images/Service16.png" alt="Service"/></td>
                                                <td><a href=<%= Me.Details(x, queries) %>><%= Me.ProcessColumn("Name", x).GetValue %></a></td>
-                                               <td><%= DocumenterHelper.LinkByOwner(Me.ProcessColumn("OwnerId", x).GetValue, Me.ProcessColumn("OwnerType", x).GetValue, Me.ProcessColumn("OwnerName", x).GetValue, chh.QueriesProxy, 1) %></td>
+                                               <td><%= DocumenterHelper.LinkByOwner(Me.ProcessColumn("OwnerId", x).GetValue, Me.ProcessColumn("OwnerType", x).GetValue, Me.ProcessColumn("OwnerName", x).GetValue, ServicesDocumenter.QueriesProxy, 1) %></td>
                                                <td><%= Me.ProcessColumn("Description", x).GetValue %></td>
                                                <td><%= Me.ProcessColumn("QueueName", x).GetValue %></td>
                                            </tr> %>
@@ -122,7 +122,7 @@ Public Class Services
                     </html>
                 ' PathConcat writes the page under the store directory, and its result is what
                 ' General returns.
-                Return DocumenterHelper.PathConcat(chh.DbName, l, chh.StoreDirectory.FullName, "Services.html", False)
+                Return DocumenterHelper.PathConcat(ServicesDocumenter.DbName, l, ServicesDocumenter.StoreDirectory.FullName, "Services.html", False)
             Else
                 l = <html>
                         <head>
@@ -135,14 +135,14 @@ Public Class Services
                             <%= "No data returned, objects may not be indexed please run a full reindex on the database," %>
                         </body>
                     </html>
-                Return DocumenterHelper.PathConcat(chh.DbName, l, chh.StoreDirectory.FullName, "Services.html", False)
+                Return DocumenterHelper.PathConcat(ServicesDocumenter.DbName, l, ServicesDocumenter.StoreDirectory.FullName, "Services.html", False)
             End If
         Catch ex As Exception
             DocumenterHtml.HasErrors = True
             ErrorLogger.Log(New ErrorLibrary.SqlDocException("Services", "Error processing queries", ex))
             ' Even on failure a page named Services.html is written, so links from other pages
             ' still resolve.
-            Return DocumenterHelper.PathConcat(chh.DbName, DocumenterHelper.ReturnErrorPage("Services"), chh.StoreDirectory.FullName, "Services.html", False)
+            Return DocumenterHelper.PathConcat(ServicesDocumenter.DbName, DocumenterHelper.ReturnErrorPage("Services"), ServicesDocumenter.StoreDirectory.FullName, "Services.html", False)
         End Try
     End Function
 #End Region
@@ -158,7 +158,7 @@ Public Class Services
 
         Try
             Dim serviceRow As KeyValuePair(Of Int32, ResultSet) = row
-            Dim permissions As Dictionary(Of Int32, ResultSet) = Me.ProcessQuery("GetServicePermissions", Queries, QueryType.SimpleQuery, chh.DbName)
+            Dim permissions As Dictionary(Of Int32, ResultSet) = Me.ProcessQuery("GetServicePermissions", Queries, QueryType.SimpleQuery, ServicesDocumenter.DbName)
             ' Distinct compares these String arrays by reference, so duplicate
             ' principal/permission/state triples pass through it. The loop below removes them by
             ' content.
@@ -188,7 +188,7 @@ Public Class Services
             Dim hdrs As List(Of String) = New List(Of String) From {"Column", "Description", "Constraint name", "Constraint Type", "Constraint description"}
             ' Keeps only reference rows for this service. ToList runs the query once before the
             ' page is built.
-            Dim q As List(Of KeyValuePair(Of Integer, ResultSet)) = (From x In Me.ProcessQuery("Services_ObjectReferences", Queries, QueryType.SimpleQuery, chh.DbName)
+            Dim q As List(Of KeyValuePair(Of Integer, ResultSet)) = (From x In Me.ProcessQuery("Services_ObjectReferences", Queries, QueryType.SimpleQuery, ServicesDocumenter.DbName)
                                                                      Where ResultSetColumn.Equals(Me.ProcessColumn("ServiceId", serviceRow), Me.ProcessColumn("ServiceId", x))
                                                                      Select x).ToList
             l = <html>
@@ -215,21 +215,21 @@ Public Class Services
                             </tr>
                             <tr>
                                 <td><%= Me.ProcessColumn("OwnerName", row).GetHeader %></td>
-                                <td><%= DocumenterHelper.LinkByOwner(Me.ProcessColumn("OwnerId", row).GetValue, Me.ProcessColumn("OwnerType", row).GetValue, Me.ProcessColumn("OwnerName", row).GetValue, chh.QueriesProxy, 2) %></td>
+                                <td><%= DocumenterHelper.LinkByOwner(Me.ProcessColumn("OwnerId", row).GetValue, Me.ProcessColumn("OwnerType", row).GetValue, Me.ProcessColumn("OwnerName", row).GetValue, ServicesDocumenter.QueriesProxy, 2) %></td>
                             </tr>
                             <tr>
                                 <td><%= Me.ProcessColumn("QueueName", row).GetHeader %></td>
-                                <td><%= DocumenterHelper.LinkByObjectIdAndTypeWithoutSchema(Me.ProcessColumn("QueueId", row).GetValue, "Queue", Me.ProcessColumn("QueueName", row).GetValue, chh.QueriesProxy, DocumenterHtml.HasErrors, "Services", "There was an error generating the link to the queue of this service.", 2) %></td>
+                                <td><%= DocumenterHelper.LinkByObjectIdAndTypeWithoutSchema(Me.ProcessColumn("QueueId", row).GetValue, "Queue", Me.ProcessColumn("QueueName", row).GetValue, ServicesDocumenter.QueriesProxy, DocumenterHtml.HasErrors, "Services", "There was an error generating the link to the queue of this service.", 2) %></td>
                             </tr>
                             <tr>
                                 <td><%= Me.ProcessColumn("QueueSchemaName", row).GetHeader %></td>
-                                <td><%= DocumenterHelper.LinkBySchema(Me.ProcessColumn("QueueSchemaId", row).GetValue, Me.ProcessColumn("QueueSchemaName", row).GetValue, chh.QueriesProxy, 2) %></td>
+                                <td><%= DocumenterHelper.LinkBySchema(Me.ProcessColumn("QueueSchemaId", row).GetValue, Me.ProcessColumn("QueueSchemaName", row).GetValue, ServicesDocumenter.QueriesProxy, 2) %></td>
                             </tr>
                         </table>
                         <h2>Extended properties</h2>
                         <%= DocumenterHelper.ReturnExtendedProperty(Me.ProcessColumn("ExtendedProperties", row).GetValue, Me.ProcessColumn("Description", row).GetValue) %>
                         <h2>Permissions</h2>
-                        <%= DocumenterHelper.ReturnObjectLevelPermissions(columns, row, permissions, hdrs, chh.QueriesProxy, DocumenterHtml.HasErrors, "Service", chh.DbName, chh.ServerVersion, "ServiceId") %>
+                        <%= DocumenterHelper.ReturnObjectLevelPermissions(columns, row, permissions, hdrs, ServicesDocumenter.QueriesProxy, DocumenterHtml.HasErrors, "Service", ServicesDocumenter.DbName, ServicesDocumenter.ServerVersion, "ServiceId") %>
                         <h2>References</h2>
                         <%= Me.ReturnReferenceList(q) %>
                         <%= DocumenterHelper.ReturnSql(Me.ProcessColumn("Script", row).GetValue) %>
@@ -240,7 +240,7 @@ Public Class Services
             ' The disk path uses a backslash, but the returned href uses a forward slash for the
             ' browser. ServiceId 65536 is written to Services\Service_65536.html and linked as
             ' Services/Service_65536.html.
-            DocumenterHelper.PathConcat(chh.DbName, l, chh.StoreDirectory.FullName, "Services\Service_" & Me.ProcessColumn("ServiceId", row).GetValue & ".html", False)
+            DocumenterHelper.PathConcat(ServicesDocumenter.DbName, l, ServicesDocumenter.StoreDirectory.FullName, "Services\Service_" & Me.ProcessColumn("ServiceId", row).GetValue & ".html", False)
             Return "Services/Service_" & Me.ProcessColumn("ServiceId", row).GetValue & ".html"
         Catch ex As Exception
             DocumenterHtml.HasErrors = True
@@ -249,7 +249,7 @@ Public Class Services
             ' resolves. If the ServiceId itself can't be read, the inner catch returns the main
             ' error page link instead.
             Try
-                DocumenterHelper.PathConcat(chh.DbName, DocumenterHelper.ReturnErrorPage("Details"), chh.StoreDirectory.FullName, "Services\Service_" & Me.ProcessColumn("ServiceId", row).GetValue.ToString & ".html", False)
+                DocumenterHelper.PathConcat(ServicesDocumenter.DbName, DocumenterHelper.ReturnErrorPage("Details"), ServicesDocumenter.StoreDirectory.FullName, "Services\Service_" & Me.ProcessColumn("ServiceId", row).GetValue.ToString & ".html", False)
                 Return "Services/Service_" & Me.ProcessColumn("ServiceId", row).GetValue.ToString & ".html"
             Catch exx As Exception
                 Return DocumenterHelper.ReturnMainErrorPage(2)
@@ -275,7 +275,7 @@ Public Class Services
         ' has no handler of its own, so any exception here is caught by Details.
         For Each x In list
             template &= "<tr>"
-            template &= "<td>" & DocumenterHelper.LinkByObjectIdAndTypeWithoutSchema(ProcessColumn("ReferencingId", x).GetValue, "Service", ProcessColumn("ReferencingName", x).GetValue, chh.QueriesProxy, DocumenterHtml.HasErrors, "Services", "There was an error generating the list of functions referenced by this function.", 2).ToString & "</td>"
+            template &= "<td>" & DocumenterHelper.LinkByObjectIdAndTypeWithoutSchema(ProcessColumn("ReferencingId", x).GetValue, "Service", ProcessColumn("ReferencingName", x).GetValue, ServicesDocumenter.QueriesProxy, DocumenterHtml.HasErrors, "Services", "There was an error generating the list of functions referenced by this function.", 2).ToString & "</td>"
             template &= "</tr>"
         Next
         template &= "</table>"

@@ -11,13 +11,13 @@ Imports System.Globalization
 ''' </summary>
 Public Class SymmetricKeys
 
-Private cif As DocumenterHtml = Nothing
+Private SymmetricKeysDocumenter As DocumenterHtml = Nothing
 ''' <summary>
 ''' Every method dereferences the stored documenter, so it must not be Nothing.
 ''' </summary>
 Public Sub New(ByRef doc As DocumenterHtml)
 
-    cif = doc
+    SymmetricKeysDocumenter = doc
 End Sub
 
 
@@ -37,14 +37,14 @@ Public Function ProcessColumn(ByRef column As String, ByRef rs As KeyValuePair(O
             ' the whole run as failed.
             DocumenterHtml.HasErrors = True
             Dim errorMessage As String = "The column name you specified, {0}, was not found in the set, {1}. Database: {2}. Version: {3}"
-            Dim [error] As String = String.Format(errorMessage, column, qName, cif.DbName, cif.ServerVersion)
+            Dim [error] As String = String.Format(errorMessage, column, qName, SymmetricKeysDocumenter.DbName, SymmetricKeysDocumenter.ServerVersion)
             ErrorLogger.log(New DocumenterException("", [error], Nothing))
         End If
         Return ReturnColumn
     Catch ex As Exception
         DocumenterHtml.HasErrors = True
         Dim errorMessage As String = "The column name you specified, {0}, was not found in the set, {1}. Database: {2}. Version: {3}"
-        ErrorLogger.Log(New DocumenterException("", String.Format(errorMessage, column, qName, cif.DbName, cif.ServerVersion), ex))
+        ErrorLogger.Log(New DocumenterException("", String.Format(errorMessage, column, qName, SymmetricKeysDocumenter.DbName, SymmetricKeysDocumenter.ServerVersion), ex))
     End Try
 
     Return Nothing
@@ -71,7 +71,7 @@ Public Function ProcessQuery(ByRef query As String, ByRef queries As QueryList, 
         Return r
     Catch ex As Exception
         DocumenterHtml.HasErrors = True
-        ErrorLogger.Log(New DocumenterException("", String.Format("There was an error processing query ""{0}"". Version: {1}", query, cif.ServerVersion), ex))
+        ErrorLogger.Log(New DocumenterException("", String.Format("There was an error processing query ""{0}"". Version: {1}", query, SymmetricKeysDocumenter.ServerVersion), ex))
     End Try
 
     Return Nothing
@@ -89,7 +89,7 @@ Private Function GetHeaderForColumn(ByRef query As String, ByRef column As Strin
         Return header
     Catch ex As Exception
         DocumenterHtml.HasErrors = True
-        ErrorLogger.Log(New DocumenterException("", String.Format("There was an error processing query ""{0}"", column {1}. Database: {2}. Version: {3}", query, column, cif.DbName, cif.ServerVersion), ex))
+        ErrorLogger.Log(New DocumenterException("", String.Format("There was an error processing query ""{0}"", column {1}. Database: {2}. Version: {3}", query, column, SymmetricKeysDocumenter.DbName, SymmetricKeysDocumenter.ServerVersion), ex))
     End Try
 
     Return Nothing
@@ -101,7 +101,7 @@ End Function
 ''' Picks the page builder by server version and passes back its result, a page path or Nothing.
 ''' </summary>
 Public Function General() As String
-    Select Case cif.FormattedServerVersion
+    Select Case SymmetricKeysDocumenter.FormattedServerVersion
         Case Is >= SqlServerVersion.SqlServer2005
             Return processSQL2005()
         Case SqlServerVersion.SqlServer2000
@@ -176,15 +176,15 @@ Private Function processSQL2005() As String
         Dim qu As QueryList
         ' Nothing here means no query set for symmetric keys. The method then returns Nothing
         ' without writing any page or flagging an error.
-        qu = cif.QueriesProxy.GetQueries(ObjectSelectorcomponent.DocumentedTypes.SymmetricKey)
+        qu = SymmetricKeysDocumenter.QueriesProxy.GetQueries(ObjectSelectorcomponent.DocumentedTypes.SymmetricKey)
         If qu Is Nothing Then
             Return Nothing
         End If
 
         ' Only keys whose "name" value appears in this list are documented.
-        Dim SymmetricKeyTable As List(Of String) = cif.QueriesProxy.GetSelectedObjectIds("[Symmetric Keys]")
+        Dim SymmetricKeyTable As List(Of String) = SymmetricKeysDocumenter.QueriesProxy.GetSelectedObjectIds("[Symmetric Keys]")
 
-        Dim sql2005 As IEnumerable(Of KeyValuePair(Of Integer, ResultSet)) = ProcessQuery("SymmetricKey_Documentation", qu, QueryType.SimpleQuery, cif.DbName)
+        Dim sql2005 As IEnumerable(Of KeyValuePair(Of Integer, ResultSet)) = ProcessQuery("SymmetricKey_Documentation", qu, QueryType.SimpleQuery, SymmetricKeysDocumenter.DbName)
 
         ' Inner join on the "name" column. Rows whose name is not selected are dropped, and a name
         ' listed twice in the selection yields its row twice. If ProcessQuery returned Nothing,
@@ -206,7 +206,7 @@ Private Function processSQL2005() As String
 
             ' When no keys match, a placeholder page is still written under the same file name, so
             ' links to the list page always resolve.
-            Return DocumenterHelper.PathConcat(cif.DbName, SymmetricKeyPath, cif.StoreDirectory.FullName, "SymmetricKeyKeys", False)
+            Return DocumenterHelper.PathConcat(SymmetricKeysDocumenter.DbName, SymmetricKeyPath, SymmetricKeysDocumenter.StoreDirectory.FullName, "SymmetricKeyKeys", False)
         Else
 
             ' Deferred: nothing here runs until the Doc element below consumes k. For each row,
@@ -231,7 +231,7 @@ Private Function processSQL2005() As String
                           DocumenterHelper.LinkByOwner(ResultSetColumn.GetValue(ProcessColumn("", sdk)),
                                                        ResultSetColumn.GetValue(ProcessColumn("", sdk)),
                                                        ResultSetColumn.GetValue(ProcessColumn("key_length", sdk)),
-                                                       cif.QueriesProxy, 1)),
+                                                       SymmetricKeysDocumenter.QueriesProxy, 1)),
                       New XElement(ExtendedProperties, ResultSetColumn.GetValue(ProcessColumn("provider_name", sdk))),
                       New XElement(ExtendedProperties,
                           CultureInfo.InvariantCulture.TextInfo.ToTitleCase(ResultSetColumn.GetValue(ProcessColumn("algorithm_desc", sdk)).ToLower()))
@@ -260,7 +260,7 @@ Private Function processSQL2005() As String
 
             ' The list page is always written under "SymmetricKeyKeys", and the value PathConcat
             ' returns is passed back through General.
-            Dim objectName As String = DocumenterHelper.PathConcat(cif.DbName, Doc, cif.StoreDirectory.FullName,
+            Dim objectName As String = DocumenterHelper.PathConcat(SymmetricKeysDocumenter.DbName, Doc, SymmetricKeysDocumenter.StoreDirectory.FullName,
                                                 "SymmetricKeyKeys", False)
 
             Return objectName
@@ -272,7 +272,7 @@ Private Function processSQL2005() As String
         DocumenterHtml.HasErrors = True
         ErrorLogger.Log(New SqlDocException("", "Version: ", ex))
 
-        Dim objectName As String = DocumenterHelper.PathConcat(cif.DbName, DocumenterHelper.ReturnErrorPage("SymmetricKeyFullList.xsl"), cif.StoreDirectory.FullName, "SymmetricKeyKeys", False)
+        Dim objectName As String = DocumenterHelper.PathConcat(SymmetricKeysDocumenter.DbName, DocumenterHelper.ReturnErrorPage("SymmetricKeyFullList.xsl"), SymmetricKeysDocumenter.StoreDirectory.FullName, "SymmetricKeyKeys", False)
 
         Return objectName
     End Try
@@ -341,7 +341,7 @@ End Function
         Try
             ' Holds permission rows for the whole database; the rows for this key are picked out
             ' next. A Nothing result makes Where throw, and the key then gets the error page.
-            Dim permissionsResult As Dictionary(Of Integer, ResultSet) = ProcessQuery("", qu, QueryType.SimpleQuery, cif.DbName)
+            Dim permissionsResult As Dictionary(Of Integer, ResultSet) = ProcessQuery("", qu, QueryType.SimpleQuery, SymmetricKeysDocumenter.DbName)
 
             ' Keeps the permission rows whose key column equals this key's name, sorts them and
             ' reduces each to three values. Distinct compares arrays by reference, and every array
@@ -410,7 +410,7 @@ End Function
                                 DocumenterHelper.LinkByOwner(ResultSetColumn.GetValue(ProcessColumn("", ssb)),
                                                              ResultSetColumn.GetValue(ProcessColumn("", ssb)),
                                                              ResultSetColumn.GetValue(ProcessColumn("key_length", ssb)),
-                                                             cif.QueriesProxy, 2))),
+                                                             SymmetricKeysDocumenter.QueriesProxy, 2))),
                         New XElement(viewColumnHeader,
                             New XElement(ExtendedProperties, ResultSetColumn.GetHeader(ProcessColumn("provider_name", ssb))),
                             New XElement(ExtendedProperties, ResultSetColumn.GetValue(ProcessColumn("provider_name", ssb)))),
@@ -432,15 +432,15 @@ End Function
                     New XElement(ouSection, ""),
                     DocumenterHelper.ReturnExtendedProperty(ResultSetColumn.GetValue(ProcessColumn("", ssb)), ResultSetColumn.GetValue(ProcessColumn("", ssb))),
                     New XElement(ouSection, ""),
-                    DocumenterHelper.ReturnObjectLevelPermissions(permissions, ssb, permissionsResult, permissionColumns, cif.QueriesProxy,
-                                                                  DocumenterHtml.HasErrors, "", cif.DbName, cif.ServerVersion, "name"),
+                    DocumenterHelper.ReturnObjectLevelPermissions(permissions, ssb, permissionsResult, permissionColumns, SymmetricKeysDocumenter.QueriesProxy,
+                                                                  DocumenterHtml.HasErrors, "", SymmetricKeysDocumenter.DbName, SymmetricKeysDocumenter.ServerVersion, "name"),
                     New XElement(ouFooter, New XAttribute(ouFooterLink, ""), ""),
                     New XElement(ExtendedUnitValue, New XAttribute(TableColumnContent, ""), "")))
 
             ' The return value of PathConcat is ignored. The link returned below is built from the
             ' same expression as this file name, and the two must stay in step or the list link
             ' misses the file.
-            DocumenterHelper.PathConcat(cif.DbName, Doc, cif.StoreDirectory.FullName,
+            DocumenterHelper.PathConcat(SymmetricKeysDocumenter.DbName, Doc, SymmetricKeysDocumenter.StoreDirectory.FullName,
                                         "" & ResultSetColumn.GetValue(ProcessColumn("name", ssb)).ToString() & "", False)
 
             Return "" & ResultSetColumn.GetValue(ProcessColumn("name", ssb)).ToString() & ""
@@ -455,7 +455,7 @@ End Function
             ' error page link, so the exception never reaches the list builder that is enumerating
             ' the rows.
             Try
-                DocumenterHelper.PathConcat(cif.DbName, DocumenterHelper.ReturnErrorPage("SymmetricKeyFullList.xsl"), cif.StoreDirectory.FullName,
+                DocumenterHelper.PathConcat(SymmetricKeysDocumenter.DbName, DocumenterHelper.ReturnErrorPage("SymmetricKeyFullList.xsl"), SymmetricKeysDocumenter.StoreDirectory.FullName,
                                             "" & ResultSetColumn.GetValue(ProcessColumn("name", ssb)).ToString() & "", False)
 
                 Return "" & ResultSetColumn.GetValue(ProcessColumn("name", ssb)).ToString() & ""
@@ -523,16 +523,16 @@ End Function
         Try
 
             Dim qu As QueryList
-            qu = cif.QueriesProxy.GetQueries(ObjectSelectorcomponent.DocumentedTypes.SymmetricKey)
+            qu = SymmetricKeysDocumenter.QueriesProxy.GetQueries(ObjectSelectorcomponent.DocumentedTypes.SymmetricKey)
             If qu Is Nothing Then
                 Return Nothing
             End If
 
-            Dim SymmetricKeyTable As List(Of String) = cif.QueriesProxy.GetSelectedObjectIds("[Symmetric Keys]")
+            Dim SymmetricKeyTable As List(Of String) = SymmetricKeysDocumenter.QueriesProxy.GetSelectedObjectIds("[Symmetric Keys]")
 
             ' Reads the same query as processSQL2005, so both versions work on the same rows and
             ' columns.
-            Dim sql2000 As IEnumerable(Of KeyValuePair(Of Integer, ResultSet)) = ProcessQuery("SymmetricKey_Documentation", qu, QueryType.SimpleQuery, cif.DbName)
+            Dim sql2000 As IEnumerable(Of KeyValuePair(Of Integer, ResultSet)) = ProcessQuery("SymmetricKey_Documentation", qu, QueryType.SimpleQuery, SymmetricKeysDocumenter.DbName)
 
             sql2000 = sql2000.Join(SymmetricKeyTable, Function(d) ResultSetColumn.GetValue(ProcessColumn("name", d)),
                                    Function(str) str, Function(d, str) d).AsEnumerable()
@@ -547,7 +547,7 @@ End Function
                         New XElement(databaseColumnContent, ""),
                         "No SymmetricKey Keys Exist."))
 
-                Return DocumenterHelper.PathConcat(cif.DbName, SymmetricKeyTablePath, cif.StoreDirectory.FullName, "SymmetricKeyKeys", False)
+                Return DocumenterHelper.PathConcat(SymmetricKeysDocumenter.DbName, SymmetricKeyTablePath, SymmetricKeysDocumenter.StoreDirectory.FullName, "SymmetricKeyKeys", False)
             Else
 
                 ' Deferred like the 2005 list. Enumeration inside Doc below writes each detail
@@ -567,7 +567,7 @@ End Function
                               DocumenterHelper.LinkByOwner(ResultSetColumn.GetValue(ProcessColumn("", sdk)),
                                                            ResultSetColumn.GetValue(ProcessColumn("", sdk)),
                                                            ResultSetColumn.GetValue(ProcessColumn("key_length", sdk)),
-                                                           cif.QueriesProxy, 1)),
+                                                           SymmetricKeysDocumenter.QueriesProxy, 1)),
                           New XElement(ExtendedProperties, ResultSetColumn.GetValue(ProcessColumn("provider_name", sdk))),
                           New XElement(ExtendedProperties,
                               CultureInfo.InvariantCulture.TextInfo.ToTitleCase(ResultSetColumn.GetValue(ProcessColumn("algorithm_desc", sdk)).ToLower()))
@@ -590,7 +590,7 @@ End Function
                                 New XElement(viewColumnContent, GetHeaderForColumn("SymmetricKey_Documentation", "algorithm_desc", qu))),
                             SymmetricKey)))
 
-                Dim objectName As String = DocumenterHelper.PathConcat(cif.DbName, Doc, cif.StoreDirectory.FullName,
+                Dim objectName As String = DocumenterHelper.PathConcat(SymmetricKeysDocumenter.DbName, Doc, SymmetricKeysDocumenter.StoreDirectory.FullName,
                                                 "SymmetricKeyKeys", False)
 
                 Return objectName
@@ -599,7 +599,7 @@ End Function
             DocumenterHtml.HasErrors = True
             ErrorLogger.Log(New SqlDocException("", "Version: ", ex))
 
-            Dim objectName As String = DocumenterHelper.PathConcat(cif.DbName, DocumenterHelper.ReturnErrorPage("SymmetricKeyFullList.xsl"), cif.StoreDirectory.FullName, "SymmetricKeyKeys", False)
+            Dim objectName As String = DocumenterHelper.PathConcat(SymmetricKeysDocumenter.DbName, DocumenterHelper.ReturnErrorPage("SymmetricKeyFullList.xsl"), SymmetricKeysDocumenter.StoreDirectory.FullName, "SymmetricKeyKeys", False)
 
             Return objectName
         End Try
@@ -664,7 +664,7 @@ End Function
         ouFooterLink = ns.GetName("")
 
         Try
-            Dim permissionsResult As Dictionary(Of Integer, ResultSet) = ProcessQuery("", qu, QueryType.SimpleQuery, cif.DbName)
+            Dim permissionsResult As Dictionary(Of Integer, ResultSet) = ProcessQuery("", qu, QueryType.SimpleQuery, SymmetricKeysDocumenter.DbName)
 
             ' As in the 2005 version, Distinct leaves rows with the same contents in place, and
             ' the loop that follows removes them.
@@ -723,7 +723,7 @@ End Function
                                 DocumenterHelper.LinkByOwner(ResultSetColumn.GetValue(ProcessColumn("", ssb)),
                                                              ResultSetColumn.GetValue(ProcessColumn("", ssb)),
                                                              ResultSetColumn.GetValue(ProcessColumn("key_length", ssb)),
-                                                             cif.QueriesProxy, 2))),
+                                                             SymmetricKeysDocumenter.QueriesProxy, 2))),
                         New XElement(viewColumnHeader,
                             New XElement(ExtendedProperties, ResultSetColumn.GetHeader(ProcessColumn("provider_name", ssb))),
                             New XElement(ExtendedProperties, ResultSetColumn.GetValue(ProcessColumn("provider_name", ssb)))),
@@ -745,12 +745,12 @@ End Function
                     New XElement(ouSection, ""),
                     DocumenterHelper.ReturnExtendedProperty(ResultSetColumn.GetValue(ProcessColumn("", ssb)), ResultSetColumn.GetValue(ProcessColumn("", ssb))),
                     New XElement(ouSection, ""),
-                    DocumenterHelper.ReturnObjectLevelPermissions(permissions, ssb, permissionsResult, permissionColumns, cif.QueriesProxy,
-                                                                  DocumenterHtml.HasErrors, "", cif.DbName, cif.ServerVersion, "name"),
+                    DocumenterHelper.ReturnObjectLevelPermissions(permissions, ssb, permissionsResult, permissionColumns, SymmetricKeysDocumenter.QueriesProxy,
+                                                                  DocumenterHtml.HasErrors, "", SymmetricKeysDocumenter.DbName, SymmetricKeysDocumenter.ServerVersion, "name"),
                     New XElement(ouFooter, New XAttribute(ouFooterLink, ""), ""),
                     New XElement(ExtendedUnitValue, New XAttribute(TableColumnContent, ""), "")))
 
-            DocumenterHelper.PathConcat(cif.DbName, Doc, cif.StoreDirectory.FullName,
+            DocumenterHelper.PathConcat(SymmetricKeysDocumenter.DbName, Doc, SymmetricKeysDocumenter.StoreDirectory.FullName,
                                         "" & ResultSetColumn.GetValue(ProcessColumn("name", ssb)).ToString() & "", False)
 
             Return "" & ResultSetColumn.GetValue(ProcessColumn("name", ssb)).ToString() & ""
@@ -760,7 +760,7 @@ End Function
             ErrorLogger.Log(New SqlDocException("", "Version: ", ex))
 
             Try
-                DocumenterHelper.PathConcat(cif.DbName, DocumenterHelper.ReturnErrorPage("SymmetricKeyFullList.xsl"), cif.StoreDirectory.FullName,
+                DocumenterHelper.PathConcat(SymmetricKeysDocumenter.DbName, DocumenterHelper.ReturnErrorPage("SymmetricKeyFullList.xsl"), SymmetricKeysDocumenter.StoreDirectory.FullName,
                                             "" & ResultSetColumn.GetValue(ProcessColumn("name", ssb)).ToString() & "", False)
 
                 Return "" & ResultSetColumn.GetValue(ProcessColumn("name", ssb)).ToString() & ""

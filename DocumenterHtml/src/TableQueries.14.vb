@@ -66,7 +66,7 @@ Partial Public Class TableQueries
             Dim IndexCol = DocumenterHelper.LinkToColumn(ResultSetColumn.GetValue(ProcessColumn(n.nk(-421634344), qr, n.nk(-421614692))), _
                                         ResultSetColumn.GetValue(ProcessColumn(n.nk(-421627206), qr, n.nk(-421614692))), _
                                         ResultSetColumn.GetValue(ProcessColumn(n.nk(-421627126), qr, n.nk(-421614692))), _
-                                        n.nk(-421627139), ckt.QueriesProxy, False, 2)
+                                        n.nk(-421627139), TableQueriesDocumenter.QueriesProxy, False, 2)
             Dim IndexColumn As New XElement(n.nk(-421642214), IndexCol)
             Dim NameCol As New XElement(n.nk(-421642214), _
                                         ResultSetColumn.GetValue(ProcessColumn(n.nk(-421610696), qr, n.nk(-421614692))))
@@ -150,7 +150,7 @@ Partial Public Class TableQueries
             Dim TypeCol = DocumenterHelper.LinkToColumn(ResultSetColumn.GetValue(ProcessColumn(n.nk(-421634344), qr, n.nk(-421614718))), _
                                         ResultSetColumn.GetValue(ProcessColumn(n.nk(-421627206), qr, n.nk(-421614718))), _
                                         ResultSetColumn.GetValue(ProcessColumn(n.nk(-421627126), qr, n.nk(-421614718))), _
-                                        n.nk(-421627139), ckt.QueriesProxy, False, 2) 'Link to Column
+                                        n.nk(-421627139), TableQueriesDocumenter.QueriesProxy, False, 2) 'Link to Column
             Dim PosColumn As New XElement(n.nk(-421642214), _
                                         ResultSetColumn.GetValue(ProcessColumn(n.nk(-421641816), qr, n.nk(-421614718))))
             Dim NameColumn As New XElement(n.nk(-421642214), _

@@ -7,7 +7,7 @@ Partial Public Class TableQueries
     ''' Builds the table of foreign keys that point to this table, one row per entry in source. An
     ''' empty source yields only a note element, not a table.
     ''' </summary>
-    Private Function clr(source As IEnumerable(Of KeyValuePair(Of Integer, ResultSet)), queries As QueryList) As XElement
+    Private Function ForeignKeysToTable(source As IEnumerable(Of KeyValuePair(Of Integer, ResultSet)), queries As QueryList) As XElement
         Dim ns As XNamespace = XNamespace.Get(String.Empty)
         Dim messageName = ns.GetName("a")
         ' Materialized once so that the Count check and the loop read the same entries without
@@ -24,12 +24,12 @@ Partial Public Class TableQueries
         Dim headerRow As New XElement("tr")
         ' These six headers are added in the same order as the six cells of each row below.
         ' Reordering one list without the other misaligns the columns.
-        Dim fromColumnHeader As XElement = New XElement("th", Me.cku("Name", "From Column", queries))
-        Dim nameHeader As XElement = New XElement("th", Me.cku("Name", "Name", queries))
-        Dim parentTableHeader As XElement = New XElement("th", Me.cku("Name", "Parent Table", queries))
-        Dim parentColumnsHeader As XElement = New XElement("th", Me.cku("Name", "Parent Columns", queries))
-        Dim parentSchemaHeader As XElement = New XElement("th", Me.cku("Name", "Parent Schema", queries))
-        Dim definitionHeader As XElement = New XElement("th", Me.cku("Name", "Definition", queries))
+        Dim fromColumnHeader As XElement = New XElement("th", Me.TablesColumnHeader("Name", "From Column", queries))
+        Dim nameHeader As XElement = New XElement("th", Me.TablesColumnHeader("Name", "Name", queries))
+        Dim parentTableHeader As XElement = New XElement("th", Me.TablesColumnHeader("Name", "Parent Table", queries))
+        Dim parentColumnsHeader As XElement = New XElement("th", Me.TablesColumnHeader("Name", "Parent Columns", queries))
+        Dim parentSchemaHeader As XElement = New XElement("th", Me.TablesColumnHeader("Name", "Parent Schema", queries))
+        Dim definitionHeader As XElement = New XElement("th", Me.TablesColumnHeader("Name", "Definition", queries))
         headerRow.Add(fromColumnHeader)
         headerRow.Add(nameHeader)
         headerRow.Add(parentTableHeader)
@@ -43,7 +43,7 @@ Partial Public Class TableQueries
             Dim schemaName As String = ResultSetColumn.GetValue(Me.ProcessColumn("From Schema", rs, "Name"))
             Dim tableName As String = ResultSetColumn.GetValue(Me.ProcessColumn("Name", rs, "Name"))
             Dim columnName As String = ResultSetColumn.GetValue(Me.ProcessColumn("Name", rs, "Name"))
-            Dim columnLink As XElement = DocumenterHelper.LinkToColumn(schemaName, tableName, columnName, "Tables", ckt.QueriesProxy)
+            Dim columnLink As XElement = DocumenterHelper.LinkToColumn(schemaName, tableName, columnName, "Tables", TableQueriesDocumenter.QueriesProxy)
             Dim fromColumnCell As XElement = New XElement("td", ResultSetColumn.GetValue(Me.ProcessColumn("From Column", rs, "Name")))
             Dim linkCell As XElement = New XElement("td", columnLink)
             Dim parentTableCell As XElement = New XElement("td", ResultSetColumn.GetValue(Me.ProcessColumn("Parent Table", rs, "Name")))
@@ -63,10 +63,10 @@ Partial Public Class TableQueries
         Return table
     End Function
     ''' <summary>
-    ''' Builds the table of foreign keys leaving this table. Here parent is used only when clt
+    ''' Builds the table of foreign keys leaving this table. Here parent is used only when WriteTableEntryPage
     ''' builds the anchor id.
     ''' </summary>
-    Private Function cls(source As IEnumerable(Of KeyValuePair(Of Integer, ResultSet)), queries As QueryList, parent As KeyValuePair(Of Integer, ResultSet)) As XElement
+    Private Function ForeignKeysFromTable(source As IEnumerable(Of KeyValuePair(Of Integer, ResultSet)), queries As QueryList, parent As KeyValuePair(Of Integer, ResultSet)) As XElement
         Dim ns As XNamespace = XNamespace.Get(String.Empty)
         Dim messageName = ns.GetName("a")
         Dim resultSets = source.ToList
@@ -78,10 +78,10 @@ Partial Public Class TableQueries
         Dim table As New XElement("thead")
         Dim headerRow As New XElement("tr")
         ' The four headers match the four cells added per row, so keep both orders in step.
-        Dim fromColumnHeader As XElement = New XElement("th", Me.cku("Name", "From Column", queries))
-        Dim fromTableHeader As XElement = New XElement("th", Me.cku("Name", "From Table", queries))
-        Dim fromSchemaHeader As XElement = New XElement("th", Me.cku("Name", "From Schema", queries))
-        Dim nameHeader As XElement = New XElement("th", Me.cku("Name", "Name", queries))
+        Dim fromColumnHeader As XElement = New XElement("th", Me.TablesColumnHeader("Name", "From Column", queries))
+        Dim fromTableHeader As XElement = New XElement("th", Me.TablesColumnHeader("Name", "From Table", queries))
+        Dim fromSchemaHeader As XElement = New XElement("th", Me.TablesColumnHeader("Name", "From Schema", queries))
+        Dim nameHeader As XElement = New XElement("th", Me.TablesColumnHeader("Name", "Name", queries))
         headerRow.Add(fromColumnHeader)
         headerRow.Add(fromTableHeader)
         headerRow.Add(fromSchemaHeader)
@@ -90,9 +90,9 @@ Partial Public Class TableQueries
         For Each rs In resultSets
 
             Dim row As New XElement("tr")
-            ' The id from clt, built from this entry and parent, makes this cell addressable as an
+            ' The id from WriteTableEntryPage, built from this entry and parent, makes this cell addressable as an
             ' HTML fragment target.
-            Dim anchor As XElement = New XElement("td", New XAttribute("id", Me.clt(rs, queries, parent)), ResultSetColumn.GetValue(Me.ProcessColumn("From Column", rs, "Name")))
+            Dim anchor As XElement = New XElement("td", New XAttribute("id", Me.WriteTableEntryPage(rs, queries, parent)), ResultSetColumn.GetValue(Me.ProcessColumn("From Column", rs, "Name")))
             Dim fromColumnCell As XElement = New XElement("td", anchor)
             Dim fromTableCell As XElement = New XElement("td", ResultSetColumn.GetValue(Me.ProcessColumn("From Table", rs, "Name")))
             Dim fromSchemaCell As XElement = New XElement("td", ResultSetColumn.GetValue(Me.ProcessColumn("From Schema", rs, "Name")))

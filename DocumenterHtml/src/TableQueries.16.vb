@@ -4,7 +4,7 @@ Partial Public Class TableQueries
     ''' Builds and saves the documentation page for tableEntry, linking back to parentEntry.
     ''' Returns the page's relative link, or an error-page link if building or saving fails.
     ''' </summary>
-    Private Function clt(ByVal tableEntry As KeyValuePair(Of Integer, SqlDocQueries.ResultSet), ByVal queryList As SqlDocQueries.QueryList, ByVal parentEntry As KeyValuePair(Of Integer, SqlDocQueries.ResultSet)) As String
+    Private Function WriteTableEntryPage(ByVal tableEntry As KeyValuePair(Of Integer, SqlDocQueries.ResultSet), ByVal queryList As SqlDocQueries.QueryList, ByVal parentEntry As KeyValuePair(Of Integer, SqlDocQueries.ResultSet)) As String
         Dim pageLink As String
         Dim document As XElement
         Dim matchingResults As IEnumerable(Of KeyValuePair(Of Integer, SqlDocQueries.ResultSet))
@@ -43,7 +43,7 @@ Partial Public Class TableQueries
         Try
             ' The catalog query runs before anything is built. If it fails, no partial page is
             ' saved; the error page takes its place.
-            results = Me.ProcessQuery(n.nk(-421614098), queryList, QueryType.Standard, Me.ckt.DbName, Nothing)
+            results = Me.ProcessQuery(n.nk(-421614098), queryList, QueryType.Standard, Me.TableQueriesDocumenter.DbName, Nothing)
             ' Results is a Dictionary, so keys are unique and this yields at most one entry.
             ' The query is deferred: it is only evaluated when clu enumerates it below.
             matchingResults = From t In results Where t.Key = 8 Select t
@@ -128,7 +128,7 @@ Partial Public Class TableQueries
             ' The link cell combines two tableEntry values: the value shown in the third
             ' property row, and the value of this row's own column. It is not this row's value
             ' alone.
-            cell.Add(DocumenterHelper.LinkByObjectIdAndTypeWithoutSchema(SqlDocQueries.ResultSetColumn.GetValue(Me.ProcessColumn(n.nk(-421614864), tableEntry, n.nk(-421652552)), New DocumenterTypes.DocumentationType() {}), n.nk(-421627139), SqlDocQueries.ResultSetColumn.GetValue(Me.ProcessColumn(n.nk(-421609677), tableEntry, n.nk(-421652552)), New DocumenterTypes.DocumentationType() {}), Me.ckt.QueriesProxy, DocumenterHtml.HasErrors, n.nk(-421614006), n.nk(-421609822), 3))
+            cell.Add(DocumenterHelper.LinkByObjectIdAndTypeWithoutSchema(SqlDocQueries.ResultSetColumn.GetValue(Me.ProcessColumn(n.nk(-421614864), tableEntry, n.nk(-421652552)), New DocumenterTypes.DocumentationType() {}), n.nk(-421627139), SqlDocQueries.ResultSetColumn.GetValue(Me.ProcessColumn(n.nk(-421609677), tableEntry, n.nk(-421652552)), New DocumenterTypes.DocumentationType() {}), Me.TableQueriesDocumenter.QueriesProxy, DocumenterHtml.HasErrors, n.nk(-421614006), n.nk(-421609822), 3))
             row.Add(cell)
             node.Add(row)
 
@@ -225,7 +225,7 @@ Partial Public Class TableQueries
             ' The file name comes from one tableEntry column plus the shared suffix. The link
             ' returned below uses a different prefix for the same name, so change both
             ' together.
-            DocumenterHelper.PathConcat(Me.ckt.DbName, document, Me.ckt.StoreDirectory.FullName, n.nk(-421609980) & SqlDocQueries.ResultSetColumn.GetValue(Me.ProcessColumn(n.nk(-421652851), tableEntry, n.nk(-421652552)), New DocumenterTypes.DocumentationType() {}) & n.nk(-421639756), False)
+            DocumenterHelper.PathConcat(Me.TableQueriesDocumenter.DbName, document, Me.TableQueriesDocumenter.StoreDirectory.FullName, n.nk(-421609980) & SqlDocQueries.ResultSetColumn.GetValue(Me.ProcessColumn(n.nk(-421652851), tableEntry, n.nk(-421652552)), New DocumenterTypes.DocumentationType() {}) & n.nk(-421639756), False)
             pageLink = n.nk(-421576225) & SqlDocQueries.ResultSetColumn.GetValue(Me.ProcessColumn(n.nk(-421652851), tableEntry, n.nk(-421652552)), New DocumenterTypes.DocumentationType() {}) & n.nk(-421639756)
         Catch ex As Exception
             ' The shared error flag is set before logging, so it stays set even if the logger
@@ -238,7 +238,7 @@ Partial Public Class TableQueries
                 ' links to this object from other pages still resolve. If the first failure
                 ' came from this same column lookup, it can throw again here, which the inner
                 ' Catch handles.
-                DocumenterHelper.PathConcat(Me.ckt.DbName, DocumenterHelper.ReturnErrorPage(n.nk(-421576255)), Me.ckt.StoreDirectory.FullName, n.nk(-421609980) & SqlDocQueries.ResultSetColumn.GetValue(Me.ProcessColumn(n.nk(-421652851), tableEntry, n.nk(-421652552)), New DocumenterTypes.DocumentationType() {}) & n.nk(-421639756), False)
+                DocumenterHelper.PathConcat(Me.TableQueriesDocumenter.DbName, DocumenterHelper.ReturnErrorPage(n.nk(-421576255)), Me.TableQueriesDocumenter.StoreDirectory.FullName, n.nk(-421609980) & SqlDocQueries.ResultSetColumn.GetValue(Me.ProcessColumn(n.nk(-421652851), tableEntry, n.nk(-421652552)), New DocumenterTypes.DocumentationType() {}) & n.nk(-421639756), False)
                 pageLink = n.nk(-421576216) & SqlDocQueries.ResultSetColumn.GetValue(Me.ProcessColumn(n.nk(-421652851), tableEntry, n.nk(-421652552)), New DocumenterTypes.DocumentationType() {}) & n.nk(-421639756)
             Catch ex2 As Exception
                 ' Last fallback when even the error page cannot be saved or named; pageLink is

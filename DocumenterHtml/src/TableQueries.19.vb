@@ -35,7 +35,7 @@ Partial Public Class TableQueries
             Dim ConstraintName = ResultSetColumn.GetValue(ProcessColumn("Object Name", x, "Table Constraints"))
             Dim ConstraintID = ResultSetColumn.GetValue(ProcessColumn("Constraint Definition", x, "Table Constraints"))
 
-            Dim link = DocumenterHelper.LinkToColumn(SchemaName, ConstraintName, ConstraintID, "Constraint", ckt.QueriesProxy, False, 3)
+            Dim link = DocumenterHelper.LinkToColumn(SchemaName, ConstraintName, ConstraintID, "Constraint", TableQueriesDocumenter.QueriesProxy, False, 3)
             Dim x1 As New XElement("tr")
             Dim x2 As New XElement("td", link)
             x1.Add(x2)
@@ -79,7 +79,7 @@ Partial Public Class TableQueries
             Dim ConstraintName = ResultSetColumn.GetValue(ProcessColumn("Constraint Name", x, "Constraint Details"))
             Dim ConstraintID = ResultSetColumn.GetValue(ProcessColumn("Constraint ID", x, "Constraint Details"))
             ' The linked name fills the last cell, which sits under the "Constraint ID" header.
-            Dim ConstraintName1 = DocumenterHelper.LinkByObjectIdAndTypeWithoutSchema(ConstraintName, "Constraint", ConstraintID, ckt.QueriesProxy, DocumenterHtml.HasErrors, "Constraint", "The constraint link could not be built.")
+            Dim ConstraintName1 = DocumenterHelper.LinkByObjectIdAndTypeWithoutSchema(ConstraintName, "Constraint", ConstraintID, TableQueriesDocumenter.QueriesProxy, DocumenterHtml.HasErrors, "Constraint", "The constraint link could not be built.")
             Dim x1 As New XElement("tr")
             Dim ConstraintDef = ResultSetColumn.GetValue(ProcessColumn("Constraint Definition", x, "Constraint Details"))
             Dim Field = ResultSetColumn.GetValue(ProcessColumn("Field Name", x, "Constraint Details"))

@@ -37,7 +37,7 @@ Partial Public Class TableQueries
                 ProcessQuery(QueryName.SequenceDefinition, _
                                          r, _
                                          QueryType.Content, _
-                                         ckt.DbName, _
+                                         TableQueriesDocumenter.DbName, _
                                          Nothing)
 
             ' Drops the header row so that only data rows become detail rows. The query is
@@ -165,7 +165,7 @@ Partial Public Class TableQueries
             ' The file name pairs Id with Owner, so sequences that share an Id under different
             ' owners get different files. For Id 7 and owner dbo the file is Sequence_7_dbo.html.
             ' Keep it in step with the link built below, since the two are composed separately.
-            DocumenterHelper.PathConcat(ckt.DbName, doc, ckt.StoreDirectory.FullName, _
+            DocumenterHelper.PathConcat(TableQueriesDocumenter.DbName, doc, TableQueriesDocumenter.StoreDirectory.FullName, _
                                         "Sequence_" & _
                                         ProcessColumn("Id", c, "Sequence").GetValue() & _
                                         "_" & _
@@ -189,7 +189,7 @@ Partial Public Class TableQueries
             ' This is a second Try because the error page name reads Id and Owner from c again. If
             ' reading c was what failed the first time, it can fail here too.
             Try
-                DocumenterHelper.PathConcat(ckt.DbName, DocumenterHelper.ReturnErrorPage("Sequence"), ckt.StoreDirectory.FullName, _
+                DocumenterHelper.PathConcat(TableQueriesDocumenter.DbName, DocumenterHelper.ReturnErrorPage("Sequence"), TableQueriesDocumenter.StoreDirectory.FullName, _
                                             "SequenceError_" & _
                                             ProcessColumn("Id", c, "Sequence").GetValue() & _
                                             "_" & _

@@ -15,7 +15,7 @@ Partial Public Class TableQueries
     ''' <param name="data">Column data</param>
     ''' <param name="link">link for table</param>
     ''' <returns>Link to the column page</returns>
-    Private Function clc( _
+    Private Function WriteColumnPage( _
     ByRef data As KeyValuePair(Of Integer, ResultSet), _
     ByRef link As KeyValuePair(Of Integer, ResultSet)) As String
         ' Every failure in building or saving is caught below. The method does not rethrow; it

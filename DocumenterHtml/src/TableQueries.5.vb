@@ -3,9 +3,9 @@ Imports DocumenterTypes
 
 Partial Public Class TableQueries
 
-    Private ckt As DocumenterHtml
+    Private TableQueriesDocumenter As DocumenterHtml
 
-    Private Function cld(ByVal queries As SqlDocQueries.QueryList, ByVal resultSets As Dictionary(Of Integer, SqlDocQueries.ResultSet), currentTable As KeyValuePair(Of Integer, SqlDocQueries.ResultSet)) As List(Of XElement)
+    Private Function BuildTableHelpSections(ByVal queries As SqlDocQueries.QueryList, ByVal resultSets As Dictionary(Of Integer, SqlDocQueries.ResultSet), currentTable As KeyValuePair(Of Integer, SqlDocQueries.ResultSet)) As List(Of XElement)
         ' When statistics documentation is off this returns Nothing rather than an empty list, so
         ' callers must check for Nothing before using the result.
         If TestSwiches.DocumenterSwitches.DocumentStatistics = False Then
@@ -22,10 +22,10 @@ Partial Public Class TableQueries
                 ' table "Orders" give "dbo.Orders".
                 Dim fullTableName As String = String.Join("", ProcessColumn("TABLE_SCHEMA", tableRow, "p_sp_help").GetValue() & "." & ProcessColumn("TABLE_NAME", tableRow, "p_sp_help").GetValue())
                 ' All three help queries run once for each matching row, against the database
-                ' named in ckt.
-                Dim columnRows As Dictionary(Of Integer, SqlDocQueries.ResultSet) = ProcessQuery("p_sp_help", queries, QueryType.p_sp_help, ckt.DbName, fullTableName)
-                Dim constraintRows As Dictionary(Of Integer, SqlDocQueries.ResultSet) = ProcessQuery("p_sp_helpconstraint", queries, QueryType.p_sp_help, ckt.DbName, fullTableName)
-                Dim indexRows As Dictionary(Of Integer, SqlDocQueries.ResultSet) = ProcessQuery("p_sp_helpindex", queries, QueryType.p_sp_help, ckt.DbName, fullTableName)
+                ' named in TableQueriesDocumenter.
+                Dim columnRows As Dictionary(Of Integer, SqlDocQueries.ResultSet) = ProcessQuery("p_sp_help", queries, QueryType.p_sp_help, TableQueriesDocumenter.DbName, fullTableName)
+                Dim constraintRows As Dictionary(Of Integer, SqlDocQueries.ResultSet) = ProcessQuery("p_sp_helpconstraint", queries, QueryType.p_sp_help, TableQueriesDocumenter.DbName, fullTableName)
+                Dim indexRows As Dictionary(Of Integer, SqlDocQueries.ResultSet) = ProcessQuery("p_sp_helpindex", queries, QueryType.p_sp_help, TableQueriesDocumenter.DbName, fullTableName)
 
                 ' Each section title is added even when its list turns out empty, and a notice
                 ' then follows in place of the table.
@@ -38,14 +38,14 @@ Partial Public Class TableQueries
                     Dim columnsTable As New XElement("chtmlbdgp")
                     ' The header cells must stay in the same order as the data cells built in the
                     ' loop below, or the values end up under the wrong headings.
-                    Dim columnNameHeader As New XElement("chtmlbdgt", cku("p_sp_help", "Column_name", queries))
-                    Dim typeHeader As New XElement("chtmlbdgt", cku("p_sp_help", "Type", queries))
-                    Dim computedHeader As New XElement("chtmlbdgt", cku("p_sp_help", "Computed", queries))
-                    Dim lengthHeader As New XElement("chtmlbdgt", cku("p_sp_help", "Length", queries))
-                    Dim precHeader As New XElement("chtmlbdgt", cku("p_sp_help", "Prec", queries))
-                    Dim scaleHeader As New XElement("chtmlbdgt", cku("p_sp_help", "Scale", queries))
-                    Dim nullableHeader As New XElement("chtmlbdgt", cku("p_sp_help", "Nullable", queries))
-                    Dim trimHeader As New XElement("chtmlbdgt", cku("p_sp_help", "TrimTrailingBlanks", queries))
+                    Dim columnNameHeader As New XElement("chtmlbdgt", TablesColumnHeader("p_sp_help", "Column_name", queries))
+                    Dim typeHeader As New XElement("chtmlbdgt", TablesColumnHeader("p_sp_help", "Type", queries))
+                    Dim computedHeader As New XElement("chtmlbdgt", TablesColumnHeader("p_sp_help", "Computed", queries))
+                    Dim lengthHeader As New XElement("chtmlbdgt", TablesColumnHeader("p_sp_help", "Length", queries))
+                    Dim precHeader As New XElement("chtmlbdgt", TablesColumnHeader("p_sp_help", "Prec", queries))
+                    Dim scaleHeader As New XElement("chtmlbdgt", TablesColumnHeader("p_sp_help", "Scale", queries))
+                    Dim nullableHeader As New XElement("chtmlbdgt", TablesColumnHeader("p_sp_help", "Nullable", queries))
+                    Dim trimHeader As New XElement("chtmlbdgt", TablesColumnHeader("p_sp_help", "TrimTrailingBlanks", queries))
                     Dim headerRow As New XElement("chtmlbdgo")
                     headerRow.Add(columnNameHeader, typeHeader, computedHeader, lengthHeader, precHeader, scaleHeader, nullableHeader, trimHeader)
                     columnsTable.Add(headerRow)
@@ -82,9 +82,9 @@ Partial Public Class TableQueries
                     Dim constraintsTable As New XElement("chtmlbdgp")
                     ' The header order here must match the cell order in the constraint loop
                     ' below.
-                    Dim keysHeader As New XElement("chtmlbdgt", cku("p_sp_helpconstraint", "Constraint_keys", queries))
-                    Dim constraintTypeHeader As New XElement("chtmlbdgt", cku("p_sp_helpconstraint", "Constraint_Type", queries))
-                    Dim constraintNameHeader As New XElement("chtmlbdgt", cku("p_sp_helpconstraint", "Constraint_Name", queries))
+                    Dim keysHeader As New XElement("chtmlbdgt", TablesColumnHeader("p_sp_helpconstraint", "Constraint_keys", queries))
+                    Dim constraintTypeHeader As New XElement("chtmlbdgt", TablesColumnHeader("p_sp_helpconstraint", "Constraint_Type", queries))
+                    Dim constraintNameHeader As New XElement("chtmlbdgt", TablesColumnHeader("p_sp_helpconstraint", "Constraint_Name", queries))
                     Dim constraintHeaderRow As New XElement("chtmlbdgo")
                     ' headerRow has no parent yet, so Add attaches this same object. The header
                     ' cells added on the next line still appear in the table.
@@ -113,11 +113,11 @@ Partial Public Class TableQueries
                     Dim indexesTable As New XElement("chtmlbdgp")
                     ' The five index headers must stay in step with the five cells built in the
                     ' loop below.
-                    Dim indexNameHeader As New XElement("chtmlbdgt", cku("p_sp_helpindex", "index_name", queries))
-                    Dim indexDescriptionHeader As New XElement("chtmlbdgt", cku("p_sp_helpindex", "index_description", queries))
-                    Dim indexKeysHeader As New XElement("chtmlbdgt", cku("p_sp_helpindex", "index_keys", queries))
-                    Dim indexColumn4Header As New XElement("chtmlbdgt", cku("p_sp_helpindex", "index_column_4", queries))
-                    Dim indexColumn5Header As New XElement("chtmlbdgt", cku("p_sp_helpindex", "index_column_5", queries))
+                    Dim indexNameHeader As New XElement("chtmlbdgt", TablesColumnHeader("p_sp_helpindex", "index_name", queries))
+                    Dim indexDescriptionHeader As New XElement("chtmlbdgt", TablesColumnHeader("p_sp_helpindex", "index_description", queries))
+                    Dim indexKeysHeader As New XElement("chtmlbdgt", TablesColumnHeader("p_sp_helpindex", "index_keys", queries))
+                    Dim indexColumn4Header As New XElement("chtmlbdgt", TablesColumnHeader("p_sp_helpindex", "index_column_4", queries))
+                    Dim indexColumn5Header As New XElement("chtmlbdgt", TablesColumnHeader("p_sp_helpindex", "index_column_5", queries))
                     Dim indexHeaderRow As New XElement("chtmlbdgo")
                     ' As with the constraints table, the header row is attached before it is
                     ' filled. This works because LINQ to XML attaches an element that has no

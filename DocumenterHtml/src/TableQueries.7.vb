@@ -24,11 +24,11 @@ Partial Public Class TableQueries
         Dim headerRow As New XElement(n.nk(-421642136))
         ' Header and data cells go in the same five-column order. Reorder both together or the
         ' columns misalign.
-        Dim header1 As New XElement(n.nk(-421642141), cku(n.nk(-421614692), n.nk(-421627126), queries))
-        Dim header2 As New XElement(n.nk(-421642141), cku(n.nk(-421614692), n.nk(-421610696), queries))
-        Dim header3 As New XElement(n.nk(-421642141), cku(n.nk(-421614692), n.nk(-421610709), queries))
-        Dim header4 As New XElement(n.nk(-421642141), cku(n.nk(-421614692), n.nk(-421610799), queries))
-        Dim header5 As New XElement(n.nk(-421642141), cku(n.nk(-421614692), n.nk(-421633323), queries))
+        Dim header1 As New XElement(n.nk(-421642141), TablesColumnHeader(n.nk(-421614692), n.nk(-421627126), queries))
+        Dim header2 As New XElement(n.nk(-421642141), TablesColumnHeader(n.nk(-421614692), n.nk(-421610696), queries))
+        Dim header3 As New XElement(n.nk(-421642141), TablesColumnHeader(n.nk(-421614692), n.nk(-421610709), queries))
+        Dim header4 As New XElement(n.nk(-421642141), TablesColumnHeader(n.nk(-421614692), n.nk(-421610799), queries))
+        Dim header5 As New XElement(n.nk(-421642141), TablesColumnHeader(n.nk(-421614692), n.nk(-421633323), queries))
         headerRow.Add(header1)
         headerRow.Add(header2)
         headerRow.Add(header3)
@@ -38,7 +38,7 @@ Partial Public Class TableQueries
 
 
         ' Every column in a row is read under the same column-set key that labels the headers
-        ' through cku.
+        ' through TablesColumnHeader.
         For Each m In rowList
             Dim tableRow As New XElement(n.nk(-421642136))
             Dim linkValue1 As String = SqlDocQueries.ResultSetColumn.GetValue(ProcessColumn _
@@ -53,10 +53,10 @@ Partial Public Class TableQueries
                                     (ProcessColumn(n.nk(-421627126), m, n.nk(-421614692)))
             Dim linkType As String = n.nk(-421627139)
             ' The three values merge into one link cell, and the header for that cell uses the
-            ' same key as linkValue3. ckt must be assigned before this runs, since a Nothing ckt
+            ' same key as linkValue3. TableQueriesDocumenter must be assigned before this runs, since a Nothing TableQueriesDocumenter
             ' throws here on the first row.
             Dim link As XElement = _
-                DocumenterHelper.LinkToColumn(linkValue1, linkValue2, linkValue3, linkType, ckt.QueriesProxy, False, 2)
+                DocumenterHelper.LinkToColumn(linkValue1, linkValue2, linkValue3, linkType, TableQueriesDocumenter.QueriesProxy, False, 2)
             Dim linkCell As New XElement(n.nk(-421642214), link)
             Dim cell2 As New XElement(n.nk(-421642214), SqlDocQueries.ResultSetColumn.GetValue _
                                     (ProcessColumn(n.nk(-421610696), m, n.nk(-421614692))))
@@ -79,7 +79,7 @@ Partial Public Class TableQueries
 
     ''' <summary>
     ''' Four-column version of clf, with its own column-set key and empty message. source is used
-    ''' only by clh to build each row's anchor.
+    ''' only by RowLinkTarget to build each row's anchor.
     ''' </summary>
     Private Function clg(ByVal rows As System.Collections.Generic.IEnumerable(Of System.Collections.Generic.KeyValuePair(Of Integer, SqlDocQueries.ResultSet)), _
                          ByVal queries As SqlDocQueries.QueryList, _
@@ -94,11 +94,11 @@ Partial Public Class TableQueries
         End If
         Dim table As New XElement(n.nk(-421642115))
         Dim headerRow As New XElement(n.nk(-421642136))
-        ' Only this header is fixed text; the other three are looked up through cku.
+        ' Only this header is fixed text; the other three are looked up through TablesColumnHeader.
         Dim header1 As New XElement(n.nk(-421642141), n.nk(-421640430))
-        Dim header2 As New XElement(n.nk(-421642141), cku(n.nk(-421652574), n.nk(-421652879), queries))
-        Dim header3 As New XElement(n.nk(-421642141), cku(n.nk(-421652574), n.nk(-421644873), queries))
-        Dim header4 As New XElement(n.nk(-421642141), cku(n.nk(-421652574), n.nk(-421610851), queries))
+        Dim header2 As New XElement(n.nk(-421642141), TablesColumnHeader(n.nk(-421652574), n.nk(-421652879), queries))
+        Dim header3 As New XElement(n.nk(-421642141), TablesColumnHeader(n.nk(-421652574), n.nk(-421644873), queries))
+        Dim header4 As New XElement(n.nk(-421642141), TablesColumnHeader(n.nk(-421652574), n.nk(-421610851), queries))
         headerRow.Add(header1)
         headerRow.Add(header2)
         headerRow.Add(header3)
@@ -106,11 +106,11 @@ Partial Public Class TableQueries
         table.Add(headerRow)
         For Each m In rowList
             Dim tableRow As New XElement(n.nk(-421642136))
-            ' The attribute value is computed per row by clh from that row, queries and source.
+            ' The attribute value is computed per row by RowLinkTarget from that row, queries and source.
             ' The anchor text is the same on every row.
             Dim anchor As New XElement(n.nk(-421642189), _
 {New XAttribute(n.nk(-421642057), _
-                                            clh(m, queries, source)), n.nk(-421610827)})
+                                            RowLinkTarget(m, queries, source)), n.nk(-421610827)})
             Dim anchorCell As New XElement(n.nk(-421642214), anchor)
             Dim valueCell As New XElement(n.nk(-421642214), SqlDocQueries.ResultSetColumn.GetValue _
                                     (ProcessColumn(n.nk(-421652879), m, n.nk(-421652574))))

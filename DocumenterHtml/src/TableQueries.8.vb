@@ -53,7 +53,7 @@ Partial Public Class TableQueries
         Try
             ' Any failure in the query lands in the Catch, which writes an error page to the same
             ' table path.
-            rs = ProcessQuery("sqlGetReferencedBy_User", config, QueryType.Filtered, ckt.DbName, Nothing)
+            rs = ProcessQuery("sqlGetReferencedBy_User", config, QueryType.Filtered, TableQueriesDocumenter.DbName, Nothing)
             ' Drops entries whose ResultSet is Nothing. The Select passes items through unchanged.
             ' The query is deferred, so it is evaluated only when ReferencedBySecondRow enumerates
             ' it, still inside this Try.
@@ -132,7 +132,7 @@ Partial Public Class TableQueries
             ' and the Catch supplies the return value. If the two column values are A and B, the
             ' file goes to StoreDirectory\Tables\AB\ReferencedBy\ReferencedBy.xml. The last
             ' argument is False in both this call and the error-page call.
-            DocumenterHelper.PathConcat(ckt.DbName, reportinfo, ckt.StoreDirectory.FullName, "\Tables\" & _
+            DocumenterHelper.PathConcat(TableQueriesDocumenter.DbName, reportinfo, TableQueriesDocumenter.StoreDirectory.FullName, "\Tables\" & _
                               SqlDocQueries.ResultSetColumn.GetValue(ProcessColumn("", result, ""), New DocumenterTypes.DocumentationType() {}) & "" & _
                               SqlDocQueries.ResultSetColumn.GetValue(ProcessColumn("", result, ""), New DocumenterTypes.DocumentationType() {}) & "\ReferencedBy\ReferencedBy.xml", False)
 
@@ -144,14 +144,14 @@ Partial Public Class TableQueries
                  SqlDocQueries.ResultSetColumn.GetValue(ProcessColumn("", result, ""), New DocumenterTypes.DocumentationType() {}) & "\ReferencedBy\ReferencedBy.xml"
 
         Catch ex As Exception
-            ' Set through the class name, not through ckt, so the flag is shared rather than tied
+            ' Set through the class name, not through TableQueriesDocumenter, so the flag is shared rather than tied
             ' to this instance.
             DocumenterHtml.HasErrors = True
             ErrorLogger.Log(New SqlDocException("An error occured when returning data", "ReferencedByElements", ex))
             ' A nested Try, because building the error-page path repeats the same ProcessColumn
             ' and GetValue calls that may have caused the first failure.
             Try
-                DocumenterHelper.PathConcat(ckt.DbName, DocumenterHelper.ReturnErrorPage("ReferencedByElements"), ckt.StoreDirectory.FullName, "\Tables\" & _
+                DocumenterHelper.PathConcat(TableQueriesDocumenter.DbName, DocumenterHelper.ReturnErrorPage("ReferencedByElements"), TableQueriesDocumenter.StoreDirectory.FullName, "\Tables\" & _
                            SqlDocQueries.ResultSetColumn.GetValue(ProcessColumn("", result, ""), New DocumenterTypes.DocumentationType() {}) & "" & _
                            SqlDocQueries.ResultSetColumn.GetValue(ProcessColumn("", result, ""), New DocumenterTypes.DocumentationType() {}) & "\ReferencedBy\ReferencedBy.xml", False)
 

@@ -20,15 +20,15 @@ Partial Public Class TableQueries
 
         Dim result As XElement
         Try
-            Dim tableRowCountQuery = ckt.QueriesProxy.GetQueries(DocumentedTypes.TableRowCount)
+            Dim tableRowCountQuery = TableQueriesDocumenter.QueriesProxy.GetQueries(DocumentedTypes.TableRowCount)
             ' With no row-count query, no page is written and Nothing is returned.
             If tableRowCountQuery Is Nothing Then Return Nothing
 
 
-            Dim objectIds = ckt.QueriesProxy.GetSelectedObjectIds("Table")
+            Dim objectIds = TableQueriesDocumenter.QueriesProxy.GetSelectedObjectIds("Table")
 
 
-            Dim rowCntResults = ProcessQuery("Table", tableRowCountQuery, QueryType.ResultSet, ckt.DbName, Nothing)
+            Dim rowCntResults = ProcessQuery("Table", tableRowCountQuery, QueryType.ResultSet, TableQueriesDocumenter.DbName, Nothing)
             ' Inner join on the key text keeps only results for selected tables and follows the
             ' order of rowCntResults. An object id listed twice yields its row twice.
             Dim sortedResults = From resultPair In rowCntResults
@@ -48,7 +48,7 @@ Partial Public Class TableQueries
                     <ItemRoot><Row><Value><%= id_resSet.Value.FlattenRowData(Nothing) %></Value></Row></ItemRoot>)
                 Next
 
-                Return DocumenterHelper.PathConcat(ckt.DbName, result, ckt.StoreDirectory.FullName, "_RowCount", False)
+                Return DocumenterHelper.PathConcat(TableQueriesDocumenter.DbName, result, TableQueriesDocumenter.StoreDirectory.FullName, "_RowCount", False)
 
 
             End If
@@ -59,13 +59,13 @@ Partial Public Class TableQueries
 
             result.Add(<ItemRoot></ItemRoot>)
 
-            Return DocumenterHelper.PathConcat(ckt.DbName, result, ckt.StoreDirectory.FullName, "_RowCount", False)
+            Return DocumenterHelper.PathConcat(TableQueriesDocumenter.DbName, result, TableQueriesDocumenter.StoreDirectory.FullName, "_RowCount", False)
         Catch ex As Exception
             DocumenterHtml.HasErrors = True
             ErrorLogger.Log(New SqlDocException("There was an error while processing row count.", "", ex))
 
             ' The error page uses the same "_RowCount" name, so a page exists even on failure.
-            Return DocumenterHelper.PathConcat(ckt.DbName, DocumenterHelper.ReturnErrorPage("Row Count"), ckt.StoreDirectory.FullName, "_RowCount", False)
+            Return DocumenterHelper.PathConcat(TableQueriesDocumenter.DbName, DocumenterHelper.ReturnErrorPage("Row Count"), TableQueriesDocumenter.StoreDirectory.FullName, "_RowCount", False)
         End Try
     End Function
 

@@ -20,7 +20,7 @@ Partial Public Class TableQueries
 
 	Public Sub New(ByRef doc As DocumenterHtml)
 		documenter = doc
-		ckt = doc
+		TableQueriesDocumenter = doc
 		_documenter = doc
 	End Sub
 

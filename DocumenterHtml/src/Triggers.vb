@@ -14,10 +14,10 @@ Public Class Triggers
     ''' This is the shared documenter that supplies DbName, ServerVersion, QueriesProxy and
     ''' StoreDirectory to every method here.
     ''' </summary>
-    Private crc As DocumenterHtml
+    Private TriggersDocumenter As DocumenterHtml
 
     Public Sub New(ByRef doc As DocumenterHtml)
-        crc = doc
+        TriggersDocumenter = doc
     End Sub
 
     ''' <summary>
@@ -40,14 +40,14 @@ Public Class Triggers
                 DocumenterHtml.HasErrors = True
                 Log(
                     New DocumenterException("UDQHRC02",
-                                            String.Format(My.Resources._UDQHRC02, column, queryname, crc.DbName, crc.ServerVersion), Nothing))
+                                            String.Format(My.Resources._UDQHRC02, column, queryname, TriggersDocumenter.DbName, TriggersDocumenter.ServerVersion), Nothing))
             End If
             Return rsc
         Catch ex As Exception
             DocumenterHtml.HasErrors = True
             Log(
                 New DocumenterException("UDQHRC02",
-                                        String.Format(My.Resources._UDQHRC02, column, queryname, crc.DbName, crc.ServerVersion), ex))
+                                        String.Format(My.Resources._UDQHRC02, column, queryname, TriggersDocumenter.DbName, TriggersDocumenter.ServerVersion), ex))
         End Try
         Return Nothing
     End Function
@@ -86,7 +86,7 @@ Public Class Triggers
             DocumenterHtml.HasErrors = True
             Log(
                 New DocumenterException("UDQHRC01",
-                                        String.Format(My.Resources._UDQHRC01_A, query, crc.ServerVersion), ex))
+                                        String.Format(My.Resources._UDQHRC01_A, query, TriggersDocumenter.ServerVersion), ex))
         End Try
         Return Nothing
     End Function
@@ -106,7 +106,7 @@ Public Class Triggers
             DocumenterHtml.HasErrors = True
             Log(
                 New DocumenterException("UDQHRC02",
-                                        String.Format(My.Resources._UDQHRC02_B, q, s, crc.DbName, crc.ServerVersion), ex))
+                                        String.Format(My.Resources._UDQHRC02_B, q, s, TriggersDocumenter.DbName, TriggersDocumenter.ServerVersion), ex))
         End Try
         Return Nothing
     End Function
@@ -118,14 +118,14 @@ Public Class Triggers
     Public Function General() As String
         Dim relativeFileLocation As String
         Try
-            Dim queries As QueryList = crc.QueriesProxy.GetQueries(ObjectSelectorComponent.DocumentedTypes.Triggers)
+            Dim queries As QueryList = TriggersDocumenter.QueriesProxy.GetQueries(ObjectSelectorComponent.DocumentedTypes.Triggers)
 
             ' When there are no trigger queries, no list page is written and Nothing is
             ' returned to the caller.
             If queries Is Nothing Then
                 Return Nothing
             Else
-                Dim triggerIds As List(Of String) = crc.QueriesProxy.GetSelectedObjectIds("[Triggers]")
+                Dim triggerIds As List(Of String) = TriggersDocumenter.QueriesProxy.GetSelectedObjectIds("[Triggers]")
                 ' The inner join keeps only rows whose id column matches a selected id. A
                 ' duplicate id in triggerIds yields the same trigger row twice in the list. If
                 ' ProcessQuery returns Nothing, the query over a null source throws, and the
@@ -134,7 +134,7 @@ Public Class Triggers
                         From row In
                         ProcessQuery(My.Resources.LookupSchema,
                                      queries, QueryType.SimpleQuery,
-                                     crc.DbName,
+                                     TriggersDocumenter.DbName,
                                      Nothing)
                         Join ids In triggerIds On
                             ResultSetColumn.GetValue(ProcessColumn(My.Resources.LookupColumnId, row)) Equals ids _
@@ -171,7 +171,7 @@ Public Class Triggers
                                                 Select <GridRow>
                                                            <GridColumn><Icon Path="icon.list" Label="icon.label"/></GridColumn>
                                                            <GridColumn><Link Target=<%= Details(row) %>><%= ResultSetColumn.GetValue(ProcessColumn(My.Resources.LookupName, row)) %></Link></GridColumn>
-                                                           <GridColumn><%= DocumenterHelper.LinkBySchema(ResultSetColumn.GetValue(ProcessColumn(My.Resources.LookupOwnerId, row)), ResultSetColumn.GetValue(ProcessColumn(My.Resources.LookupOwner, row)), crc.QueriesProxy, 1) %></GridColumn>
+                                                           <GridColumn><%= DocumenterHelper.LinkBySchema(ResultSetColumn.GetValue(ProcessColumn(My.Resources.LookupOwnerId, row)), ResultSetColumn.GetValue(ProcessColumn(My.Resources.LookupOwner, row)), TriggersDocumenter.QueriesProxy, 1) %></GridColumn>
                                                            <GridColumn><%= ResultSetColumn.GetValue(ProcessColumn(My.Resources.LookupType, row)) %></GridColumn>
                                                            <GridColumn><%= DocumenterHelper.ReturnTrueFalseImage(ResultSetColumn.GetValue(ProcessColumn(My.Resources.LookupExpand, row)), 2) %></GridColumn>
                                                            <GridColumn><%= DocumenterHelper.ReturnTrueFalseImage(ResultSetColumn.GetValue(ProcessColumn(My.Resources.LookupKeepAlive, row)), 2) %></GridColumn>
@@ -182,7 +182,7 @@ Public Class Triggers
                                         </Grid>
                                     </PageBody>
                                 </Page>
-                    relativeFileLocation = DocumenterHelper.PathConcat(crc.DbName, x, crc.StoreDirectory.FullName,
+                    relativeFileLocation = DocumenterHelper.PathConcat(TriggersDocumenter.DbName, x, TriggersDocumenter.StoreDirectory.FullName,
                                                                        My.Resources.LookupInnerTriggerList, False)
                 Else
                     ' Even with no selected triggers, a page is written to the same list file
@@ -195,7 +195,7 @@ Public Class Triggers
                                     </PageHeader>
                                     <PageBody><Heading>Type Name</Heading>There are no programmable objects to list in this server version.</PageBody>
                                 </Page>
-                    relativeFileLocation = DocumenterHelper.PathConcat(crc.DbName, x, crc.StoreDirectory.FullName,
+                    relativeFileLocation = DocumenterHelper.PathConcat(TriggersDocumenter.DbName, x, TriggersDocumenter.StoreDirectory.FullName,
                                                                        My.Resources.LookupInnerTriggerList, False)
                 End If
 
@@ -209,7 +209,7 @@ Public Class Triggers
             ' The error page is saved under the same list file name as a normal list, so the
             ' returned location is still valid after a failure.
             Dim x = DocumenterHelper.ReturnErrorPage(My.Resources._UDQHTR01_B)
-            relativeFileLocation = DocumenterHelper.PathConcat(crc.DbName, x, crc.StoreDirectory.FullName,
+            relativeFileLocation = DocumenterHelper.PathConcat(TriggersDocumenter.DbName, x, TriggersDocumenter.StoreDirectory.FullName,
                                                                My.Resources.LookupInnerTriggerList, False)
         End Try
         Return relativeFileLocation
@@ -222,7 +222,7 @@ Public Class Triggers
     Public Function Details(ByRef row As KeyValuePair(Of Integer, ResultSet)) As String
         Dim tvid As String = String.Empty
         Try
-            Dim queries As QueryList = crc.QueriesProxy.GetQueries(ObjectSelectorComponent.DocumentedTypes.Triggers)
+            Dim queries As QueryList = TriggersDocumenter.QueriesProxy.GetQueries(ObjectSelectorComponent.DocumentedTypes.Triggers)
             Dim objectId As String = ResultSetColumn.GetValue(ProcessColumn(My.Resources.LookupColumnId, row))
             ' New String(4) gives indexes 0 through 4, which is five slots for the three parts
             ' and two separators.
@@ -247,9 +247,9 @@ Public Class Triggers
             ' built from Nothing.
             If TestSwiches.ExecutorSwitches.DocumentDependencies Then
                 triggerCodeEx = ProcessQuery(My.Resources.TriggerCode, queries, QueryType.ComplexQuery,
-                                 crc.DbName, tvid)
+                                 TriggersDocumenter.DbName, tvid)
                 triggerDepEx = ProcessQuery(My.Resources.TriggerDependencies, queries, QueryType.ComplexQuery,
-                                 crc.DbName, tvid)
+                                 TriggersDocumenter.DbName, tvid)
             End If
 
             Dim x = <Page>
@@ -281,15 +281,15 @@ Public Class Triggers
                                     </GridRow>
                                     <GridRow>
                                         <GridColumn><%= ResultSetColumn.GetHeader(ProcessColumn(My.Resources.LookupParentId, row)) %></GridColumn>
-                                        <GridColumn><%= DocumenterHelper.LinkByOwner(ResultSetColumn.GetValue(ProcessColumn(My.Resources.LookupParentName, row)), ResultSetColumn.GetValue(ProcessColumn(My.Resources.LookupParentOwner, row)), ResultSetColumn.GetValue(ProcessColumn(My.Resources.LookupParentId, row)), crc.QueriesProxy, 2) %></GridColumn>
+                                        <GridColumn><%= DocumenterHelper.LinkByOwner(ResultSetColumn.GetValue(ProcessColumn(My.Resources.LookupParentName, row)), ResultSetColumn.GetValue(ProcessColumn(My.Resources.LookupParentOwner, row)), ResultSetColumn.GetValue(ProcessColumn(My.Resources.LookupParentId, row)), TriggersDocumenter.QueriesProxy, 2) %></GridColumn>
                                     </GridRow>
                                     <GridRow>
                                         <GridColumn><%= ResultSetColumn.GetHeader(ProcessColumn(My.Resources.LookupOwner, row)) %></GridColumn>
-                                        <GridColumn><%= DocumenterHelper.LinkBySchema(ResultSetColumn.GetValue(ProcessColumn(My.Resources.LookupOwnerId, row)), ResultSetColumn.GetValue(ProcessColumn(My.Resources.LookupOwner, row)), crc.QueriesProxy, 2) %></GridColumn>
+                                        <GridColumn><%= DocumenterHelper.LinkBySchema(ResultSetColumn.GetValue(ProcessColumn(My.Resources.LookupOwnerId, row)), ResultSetColumn.GetValue(ProcessColumn(My.Resources.LookupOwner, row)), TriggersDocumenter.QueriesProxy, 2) %></GridColumn>
                                     </GridRow>
                                     <GridRow>
                                         <GridColumn><%= ResultSetColumn.GetHeader(ProcessColumn(My.Resources.LookupType, row)) %></GridColumn>
-                                        <GridColumn><%= DocumenterHelper.LinkByObjectIdAndTypeWithoutSchema(ResultSetColumn.GetValue(ProcessColumn(My.Resources.LookupTargetName, row)), ResultSetColumn.GetValue(ProcessColumn(My.Resources.LookupTargetType, row)), ResultSetColumn.GetValue(ProcessColumn(My.Resources.LookupObjectId, row)), crc.QueriesProxy, DocumenterHtml.HasErrors, My.Resources.LinkTargetQuery, My.Resources.LinkTargetColumn, 2) %></GridColumn>
+                                        <GridColumn><%= DocumenterHelper.LinkByObjectIdAndTypeWithoutSchema(ResultSetColumn.GetValue(ProcessColumn(My.Resources.LookupTargetName, row)), ResultSetColumn.GetValue(ProcessColumn(My.Resources.LookupTargetType, row)), ResultSetColumn.GetValue(ProcessColumn(My.Resources.LookupObjectId, row)), TriggersDocumenter.QueriesProxy, DocumenterHtml.HasErrors, My.Resources.LinkTargetQuery, My.Resources.LinkTargetColumn, 2) %></GridColumn>
                                     </GridRow>
                                     <GridRow>
                                         <GridColumn><%= ResultSetColumn.GetHeader(ProcessColumn(My.Resources.LookupDetail01, row)) %></GridColumn>
@@ -337,9 +337,9 @@ Public Class Triggers
                                 <%= CreateDataSourceLocksInterior(row) %>
                                 <%= CreateOLEDBLocksInterior(row) %>
                                 <Section>DEPENDENCIES OF <%= ResultSetColumn.GetValue(ProcessColumn(My.Resources.LookupName, row)) %> :</Section>
-                                <%= DocumenterHelper.BuildATree(triggerDepEx, objectId, queries, crc, "TRIGGER DEPENDENCIES") %>
+                                <%= DocumenterHelper.BuildATree(triggerDepEx, objectId, queries, TriggersDocumenter, "TRIGGER DEPENDENCIES") %>
                                 <Section>CODE OF <%= ResultSetColumn.GetValue(ProcessColumn(My.Resources.LookupName, row)) %> :</Section>
-                                <%= DocumenterHelper.BuildATree(triggerCodeEx, objectId, queries, crc, "TRIGGER CODE") %>
+                                <%= DocumenterHelper.BuildATree(triggerCodeEx, objectId, queries, TriggersDocumenter, "TRIGGER CODE") %>
                                 <%= DocumenterHelper.ReturnSql(ResultSetColumn.GetValue(ProcessColumn(My.Resources.LookupDefinition, row))) %>
                                 <Block Style="source">END</Block>
                                 <Link Target="index.target">Type Name</Link>
@@ -347,7 +347,7 @@ Public Class Triggers
                         </Page>
             ' The returned file location is discarded here. The caller gets the reference
             ' built on the next line.
-            DocumenterHelper.PathConcat(crc.DbName, x, crc.StoreDirectory.FullName,
+            DocumenterHelper.PathConcat(TriggersDocumenter.DbName, x, TriggersDocumenter.StoreDirectory.FullName,
                                         String.Concat(My.Resources._docs_syntaxobject_syntaxobject,
                                                       My.Resources._content_rst_file_extension,
                                                       ResultSetColumn.GetValue(Me.ProcessColumn(My.Resources.LookupColumnId, row)).ToString(),
@@ -368,7 +368,7 @@ Public Class Triggers
             ' main error page result is returned instead.
             Try
                 Dim x = DocumenterHelper.ReturnErrorPage(My.Resources._UDQHTD01_B)
-                DocumenterHelper.PathConcat(crc.DbName, x, crc.StoreDirectory.FullName,
+                DocumenterHelper.PathConcat(TriggersDocumenter.DbName, x, TriggersDocumenter.StoreDirectory.FullName,
                                             String.Concat(My.Resources._docs_syntaxobject_syntaxobject,
                                                           My.Resources._content_rst_file_extension,
                                                           ResultSetColumn.GetValue(Me.ProcessColumn(My.Resources.LookupColumnId, row)).ToString(), My.Resources._xml_file_extension), False)

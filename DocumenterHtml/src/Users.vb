@@ -6,10 +6,10 @@ Imports System.Xml.Linq
 ''' </summary>
 Public Class Users
 
-	Private crs As DocumenterHtml = Nothing
+	Private UsersDocumenter As DocumenterHtml = Nothing
 
 	Sub New(ByRef doc As DocumenterHtml)
-		crs = doc
+		UsersDocumenter = doc
 	End Sub
 
 	''' <summary>
@@ -32,13 +32,13 @@ Public Class Users
 				' HasErrors is read and set through the type, so one failure marks the whole
 				' run as having errors.
 				DocumenterHtml.HasErrors = True
-				Dim msg As New DocumenterException(n.nk(-421575164), String.Format(n.nk(-421639974), column, queryName, crs.DbName, crs.ServerVersion), Nothing)
+				Dim msg As New DocumenterException(n.nk(-421575164), String.Format(n.nk(-421639974), column, queryName, UsersDocumenter.DbName, UsersDocumenter.ServerVersion), Nothing)
 				ErrorLibrary.ErrorLogger.Log(msg)
 			End If
 			Return CType(c, SqlDocQueries.ResultSetColumn)
 		Catch ex As Exception
 			DocumenterHtml.HasErrors = True
-			ErrorLibrary.ErrorLogger.Log(New DocumenterException(n.nk(-421575164), String.Format(n.nk(-421640058), column, queryName, crs.DbName, crs.ServerVersion), ex))
+			ErrorLibrary.ErrorLogger.Log(New DocumenterException(n.nk(-421575164), String.Format(n.nk(-421640058), column, queryName, UsersDocumenter.DbName, UsersDocumenter.ServerVersion), ex))
 			Return Nothing
 		End Try
 
@@ -63,7 +63,7 @@ Public Class Users
 			Return r
 		Catch ex As Exception
 			DocumenterHtml.HasErrors = True
-			ErrorLibrary.ErrorLogger.Log(New DocumenterException(n.nk(-421574177), String.Format(n.nk(-421637930), query, crs.ServerVersion), ex))
+			ErrorLibrary.ErrorLogger.Log(New DocumenterException(n.nk(-421574177), String.Format(n.nk(-421637930), query, UsersDocumenter.ServerVersion), ex))
 			Return Nothing
 		End Try
 
@@ -83,7 +83,7 @@ Public Class Users
 			Return name
 		Catch ex As Exception
 			DocumenterHtml.HasErrors = True
-			ErrorLibrary.ErrorLogger.Log(New DocumenterException(n.nk(-421574153), String.Format(n.nk(-421639241), query, colName, crs.DbName, crs.ServerVersion), ex))
+			ErrorLibrary.ErrorLogger.Log(New DocumenterException(n.nk(-421574153), String.Format(n.nk(-421639241), query, colName, UsersDocumenter.DbName, UsersDocumenter.ServerVersion), ex))
 			Return Nothing
 		End Try
 
@@ -123,23 +123,23 @@ Public Class Users
 
 		Try
 			' get all users
-			Dim queries As SqlDocQueries.QueryList = crs.QueriesProxy.GetQueries(CType(37, ObjectSelectorComponent.DocumentedTypes))
+			Dim queries As SqlDocQueries.QueryList = UsersDocumenter.QueriesProxy.GetQueries(CType(37, ObjectSelectorComponent.DocumentedTypes))
 			' Returns without writing a page and without setting HasErrors.
 			If queries Is Nothing Then
 				Return Nothing
 			End If
 
-			Dim idList1 As List(Of String) = crs.QueriesProxy.GetSelectedObjectIds(n.nk(-421657710))
-			Dim idList2 As List(Of String) = crs.QueriesProxy.GetSelectedObjectIds(n.nk(-421657611))
-			Dim idList3 As List(Of String) = crs.QueriesProxy.GetSelectedObjectIds(n.nk(-421657658))
-			Dim idList4 As List(Of String) = crs.QueriesProxy.GetSelectedObjectIds(n.nk(-421657624))
-			Dim idList5 As List(Of String) = crs.QueriesProxy.GetSelectedObjectIds(n.nk(-421657697))
+			Dim idList1 As List(Of String) = UsersDocumenter.QueriesProxy.GetSelectedObjectIds(n.nk(-421657710))
+			Dim idList2 As List(Of String) = UsersDocumenter.QueriesProxy.GetSelectedObjectIds(n.nk(-421657611))
+			Dim idList3 As List(Of String) = UsersDocumenter.QueriesProxy.GetSelectedObjectIds(n.nk(-421657658))
+			Dim idList4 As List(Of String) = UsersDocumenter.QueriesProxy.GetSelectedObjectIds(n.nk(-421657624))
+			Dim idList5 As List(Of String) = UsersDocumenter.QueriesProxy.GetSelectedObjectIds(n.nk(-421657697))
 			' Union removes duplicates, so a user selected under more than one of the five
 			' keys still gets one row and one detail page.
 			Dim us As IEnumerable(Of String) = idList1.Union(idList2).Union(idList3).Union(idList4).Union(idList5)
 
 			' apply filter to users
-			Dim fillist As IEnumerable(Of KeyValuePair(Of Integer, SqlDocQueries.ResultSet)) = ProcessQuery(n.nk(-421650044), queries, QueryType.SimpleQuery, crs.DbName)
+			Dim fillist As IEnumerable(Of KeyValuePair(Of Integer, SqlDocQueries.ResultSet)) = ProcessQuery(n.nk(-421650044), queries, QueryType.SimpleQuery, UsersDocumenter.DbName)
 			' Keeps only rows whose id column matches one of the selected ids; rows with no
 			' match drop out. The result is deferred, so Count() below and the Select that
 			' builds the rows each run the join again.
@@ -197,7 +197,7 @@ Public Class Users
 							userRows)))
 				' Both branches write to the same file name, so links back to the index work
 				' whether or not any user was selected.
-				Return DocumenterHelper.PathConcat(crs.DbName, doc, crs.StoreDirectory.FullName, n.nk(-421574282), False)
+				Return DocumenterHelper.PathConcat(UsersDocumenter.DbName, doc, UsersDocumenter.StoreDirectory.FullName, n.nk(-421574282), False)
 			Else
 				' With no matching users the page keeps its head and heading but shows a
 				' message instead of the table.
@@ -209,14 +209,14 @@ Public Class Users
 					New XElement(bodyName,
 						New XElement(headingName, n.nk(-421574258)),
 						n.nk(-421574375)))
-				Return DocumenterHelper.PathConcat(crs.DbName, doc, crs.StoreDirectory.FullName, n.nk(-421574282), False)
+				Return DocumenterHelper.PathConcat(UsersDocumenter.DbName, doc, UsersDocumenter.StoreDirectory.FullName, n.nk(-421574282), False)
 			End If
 		Catch ex As Exception
 			DocumenterHtml.HasErrors = True
 			ErrorLibrary.ErrorLogger.Log(New ErrorLibrary.SqlDocException(n.nk(-421574450), n.nk(-421574412), ex))
 			' On any failure an error page is written at the index file name, so links to the
 			' index still resolve.
-			Return DocumenterHelper.PathConcat(crs.DbName, DocumenterHelper.ReturnErrorPage(n.nk(-421649999)), crs.StoreDirectory.FullName, n.nk(-421574282), False)
+			Return DocumenterHelper.PathConcat(UsersDocumenter.DbName, DocumenterHelper.ReturnErrorPage(n.nk(-421649999)), UsersDocumenter.StoreDirectory.FullName, n.nk(-421574282), False)
 		End Try
 
 	End Function
@@ -259,17 +259,17 @@ Public Class Users
 			Dim userRow As KeyValuePair(Of Integer, SqlDocQueries.ResultSet) = row
 
 			' populate
-			Dim permissions As Dictionary(Of Integer, SqlDocQueries.ResultSet) = ProcessQuery(n.nk(-421574524), Queries, QueryType.SimpleQuery, crs.DbName)
+			Dim permissions As Dictionary(Of Integer, SqlDocQueries.ResultSet) = ProcessQuery(n.nk(-421574524), Queries, QueryType.SimpleQuery, UsersDocumenter.DbName)
 			' Permissions are matched on the id column of both rows. Role membership below
 			' matches the user's id against a different column of the principal permission
 			' rows.
 			Dim userPermissions As IEnumerable(Of KeyValuePair(Of Integer, SqlDocQueries.ResultSet)) = From p In permissions Where SqlDocQueries.ResultSetColumn.Equals(ProcessColumn(n.nk(-421641891), userRow), ProcessColumn(n.nk(-421641891), p)) Select p
-			Dim PrincPermissions As Dictionary(Of Integer, SqlDocQueries.ResultSet) = ProcessQuery(n.nk(-421574494), Queries, QueryType.SimpleQuery, crs.DbName)
+			Dim PrincPermissions As Dictionary(Of Integer, SqlDocQueries.ResultSet) = ProcessQuery(n.nk(-421574494), Queries, QueryType.SimpleQuery, UsersDocumenter.DbName)
 			Dim dbPermissions As IEnumerable(Of KeyValuePair(Of Integer, SqlDocQueries.ResultSet)) = From p In PrincPermissions Where SqlDocQueries.ResultSetColumn.Equals(ProcessColumn(n.nk(-421641891), userRow), ProcessColumn(n.nk(-421642021), p)) Select p
-			Dim principalPermissions As Dictionary(Of Integer, SqlDocQueries.ResultSet) = ProcessQuery(n.nk(-421574535), Queries, QueryType.SimpleQuery, crs.DbName)
+			Dim principalPermissions As Dictionary(Of Integer, SqlDocQueries.ResultSet) = ProcessQuery(n.nk(-421574535), Queries, QueryType.SimpleQuery, UsersDocumenter.DbName)
 			' The two views below keep only rows whose grantee column equals this user's id.
 			' Distinct then drops duplicate rows using the equality of the row types.
-			Dim colPermissions As Dictionary(Of Integer, SqlDocQueries.ResultSet) = ProcessQuery(n.nk(-421574640), Queries, QueryType.SimpleQuery, crs.DbName)
+			Dim colPermissions As Dictionary(Of Integer, SqlDocQueries.ResultSet) = ProcessQuery(n.nk(-421574640), Queries, QueryType.SimpleQuery, UsersDocumenter.DbName)
 
 			' get permissions
 			Dim PrincipalPermissionView As IQueryable(Of PrincipalPermissionRow) = (From p In principalPermissions
@@ -303,7 +303,7 @@ Public Class Users
 																									  .SchemaName = SqlDocQueries.ResultSetColumn.GetValue(ProcessColumn(n.nk(-421630789), p)),
 																									  .State = SqlDocQueries.ResultSetColumn.GetValue(ProcessColumn(n.nk(-421654140), p))}).Distinct.AsQueryable
 			' get roles
-			Dim RoleMembers As Dictionary(Of Integer, SqlDocQueries.ResultSet) = ProcessQuery(n.nk(-421574613), Queries, QueryType.SimpleQuery, crs.DbName)
+			Dim RoleMembers As Dictionary(Of Integer, SqlDocQueries.ResultSet) = ProcessQuery(n.nk(-421574613), Queries, QueryType.SimpleQuery, UsersDocumenter.DbName)
 			' Built-in roles match the user's id against a member column rather than the id
 			' column, so rows list the roles this user belongs to.
 			Dim roles As IEnumerable(Of KeyValuePair(Of Integer, SqlDocQueries.ResultSet)) = From p In RoleMembers Where SqlDocQueries.ResultSetColumn.Equals(ProcessColumn(n.nk(-421641891), userRow), ProcessColumn(n.nk(-421603795), p)) Select p
@@ -354,9 +354,9 @@ Public Class Users
 					New XElement(sectionName, n.nk(-421600579)),
 					PopulateSQLPermissions(Queries, userPermissions),
 					New XElement(sectionName, n.nk(-421603571)),
-					DocumenterHelper.ReturnPermissionsForPrincipal(PrincipalPermissionView, crs.QueriesProxy, DocumenterHtml.HasErrors, n.nk(-421573743), n.nk(-421603636), crs.DbName, crs.ServerVersion),
+					DocumenterHelper.ReturnPermissionsForPrincipal(PrincipalPermissionView, UsersDocumenter.QueriesProxy, DocumenterHtml.HasErrors, n.nk(-421573743), n.nk(-421603636), UsersDocumenter.DbName, UsersDocumenter.ServerVersion),
 					New XElement(sectionName, n.nk(-421603608)),
-					DocumenterHelper.ReturnColumnLevelPermissionsForPrincipal(PrincipalColumnPermissionsView, crs.QueriesProxy, DocumenterHtml.HasErrors, n.nk(-421573712), n.nk(-421603680), crs.DbName, crs.ServerVersion, n.nk(-421634344)),
+					DocumenterHelper.ReturnColumnLevelPermissionsForPrincipal(PrincipalColumnPermissionsView, UsersDocumenter.QueriesProxy, DocumenterHtml.HasErrors, n.nk(-421573712), n.nk(-421603680), UsersDocumenter.DbName, UsersDocumenter.ServerVersion, n.nk(-421634344)),
 					New XElement(sectionName, n.nk(-421657121)),
 					PopulateBuiltInPermissions(Queries, roles),
 					DocumenterHelper.ReturnSql(SqlDocQueries.ResultSetColumn.GetValue(ProcessColumn(n.nk(-421639716), row))),
@@ -364,7 +364,7 @@ Public Class Users
 					New XElement(anchorName, New XAttribute(hrefName, n.nk(-421639697)), n.nk(-421574258))))
 			' The page is only written after the whole tree is built, so a failure in any
 			' section leaves no partial page; the Catch writes an error page instead.
-			DocumenterHelper.PathConcat(crs.DbName, doc, crs.StoreDirectory.FullName, n.nk(-421657545) & SqlDocQueries.ResultSetColumn.GetValue(ProcessColumn(n.nk(-421641891), row)).ToString & n.nk(-421639756), False)
+			DocumenterHelper.PathConcat(UsersDocumenter.DbName, doc, UsersDocumenter.StoreDirectory.FullName, n.nk(-421657545) & SqlDocQueries.ResultSetColumn.GetValue(ProcessColumn(n.nk(-421641891), row)).ToString & n.nk(-421639756), False)
 			' The returned link must name the same page written above: both are built from the
 			' user's id column and end with the same suffix. A user with id 7 gives a file
 			' name and a link that both end in "7" followed by that suffix.
@@ -375,7 +375,7 @@ Public Class Users
 			' This retry reads the same id column. If that lookup caused the first failure it
 			' fails again, and the caller gets the main error page result instead of a link.
 			Try
-				DocumenterHelper.PathConcat(crs.DbName, DocumenterHelper.ReturnErrorPage(n.nk(-421573861)), crs.StoreDirectory.FullName, n.nk(-421657545) & SqlDocQueries.ResultSetColumn.GetValue(ProcessColumn(n.nk(-421641891), row)).ToString & n.nk(-421639756), False)
+				DocumenterHelper.PathConcat(UsersDocumenter.DbName, DocumenterHelper.ReturnErrorPage(n.nk(-421573861)), UsersDocumenter.StoreDirectory.FullName, n.nk(-421657545) & SqlDocQueries.ResultSetColumn.GetValue(ProcessColumn(n.nk(-421641891), row)).ToString & n.nk(-421639756), False)
 				Return n.nk(-421639768) & SqlDocQueries.ResultSetColumn.GetValue(ProcessColumn(n.nk(-421641891), row)).ToString & n.nk(-421639756)
 			Catch ex2 As Exception
 				Return DocumenterHelper.ReturnMainErrorPage(2)
@@ -447,8 +447,8 @@ Public Class Users
 			For Each permission As KeyValuePair(Of Integer, SqlDocQueries.ResultSet) In permissions
 				Dim row As New XElement(n.nk(-421642136))
 				Dim rowCell1 As New XElement(n.nk(-421642214), SqlDocQueries.ResultSetColumn.GetValue(ProcessColumn(n.nk(-421633483), permission)))
-				Dim rowCell2 As New XElement(n.nk(-421642214), DocumenterHelper.LinkBySchema(SqlDocQueries.ResultSetColumn.GetValue(ProcessColumn(n.nk(-421630837), permission)), SqlDocQueries.ResultSetColumn.GetValue(ProcessColumn(n.nk(-421630789), permission)), crs.QueriesProxy, 2))
-				Dim rowCell3 As New XElement(n.nk(-421642214), DocumenterHelper.LinkByObjectIdAndTypeWithoutSchema(SqlDocQueries.ResultSetColumn.GetValue(ProcessColumn(n.nk(-421634344), permission)), SqlDocQueries.ResultSetColumn.GetValue(ProcessColumn(n.nk(-421642072), permission)), SqlDocQueries.ResultSetColumn.GetValue(ProcessColumn(n.nk(-421641816), permission)), crs.QueriesProxy, DocumenterHtml.HasErrors, n.nk(-421573884), n.nk(-421573853), 2))
+				Dim rowCell2 As New XElement(n.nk(-421642214), DocumenterHelper.LinkBySchema(SqlDocQueries.ResultSetColumn.GetValue(ProcessColumn(n.nk(-421630837), permission)), SqlDocQueries.ResultSetColumn.GetValue(ProcessColumn(n.nk(-421630789), permission)), UsersDocumenter.QueriesProxy, 2))
+				Dim rowCell3 As New XElement(n.nk(-421642214), DocumenterHelper.LinkByObjectIdAndTypeWithoutSchema(SqlDocQueries.ResultSetColumn.GetValue(ProcessColumn(n.nk(-421634344), permission)), SqlDocQueries.ResultSetColumn.GetValue(ProcessColumn(n.nk(-421642072), permission)), SqlDocQueries.ResultSetColumn.GetValue(ProcessColumn(n.nk(-421641816), permission)), UsersDocumenter.QueriesProxy, DocumenterHtml.HasErrors, n.nk(-421573884), n.nk(-421573853), 2))
 				row.Add(rowCell1)
 				row.Add(rowCell2)
 				row.Add(rowCell3)
@@ -477,7 +477,7 @@ Public Class Users
 		doc.Add(thead)
 		' This is looked up once per user page. When it is Nothing, roles are shown as plain
 		' text instead of links.
-		Dim roles As SqlDocQueries.QueryList = crs.QueriesProxy.GetQueries(CType(28, ObjectSelectorComponent.DocumentedTypes))
+		Dim roles As SqlDocQueries.QueryList = UsersDocumenter.QueriesProxy.GetQueries(CType(28, ObjectSelectorComponent.DocumentedTypes))
 		For Each permission As KeyValuePair(Of Integer, SqlDocQueries.ResultSet) In permissionQuery
 			Dim row As New XElement(n.nk(-421642136))
 			If Not roles Is Nothing Then

@@ -10,7 +10,7 @@ Partial Public Class Views
     ''' fields are read from a; only the source code box reads from r. On any failure it still
     ''' returns a link: either to an error page saved at the same path, or to the main error page.
     ''' </summary>
-    Private Function ctq(ByRef a As KeyValuePair(Of Int32, ResultSet), ByRef r As KeyValuePair(Of Int32, ResultSet)) As String
+    Private Function WriteViewPage(ByRef a As KeyValuePair(Of Int32, ResultSet), ByRef r As KeyValuePair(Of Int32, ResultSet)) As String
 
         ' There is no initial value. Every path below assigns res before it is returned, unless
         ' the error logging itself throws.
@@ -211,7 +211,7 @@ Partial Public Class Views
             ' "/Views/" followed by column "v" as the folder and column "n" as the file name. For
             ' example, "v" = "X" and "n" = "Y" gives "/Views/X/Y.xml". The success link below must
             ' stay in step with this path.
-            DocumenterHelper.PathConcat(ctd.DbName, ViewPage, ctd.StoreDirectory.FullName, "/Views/" + ResultSetColumn.GetValue(ProcessColumn("v", a)) + "/" + ResultSetColumn.GetValue(ProcessColumn("n", a)) + ".xml", False)
+            DocumenterHelper.PathConcat(ViewsDocumenter.DbName, ViewPage, ViewsDocumenter.StoreDirectory.FullName, "/Views/" + ResultSetColumn.GetValue(ProcessColumn("v", a)) + "/" + ResultSetColumn.GetValue(ProcessColumn("n", a)) + ".xml", False)
 
 
             'Result
@@ -233,7 +233,7 @@ Partial Public Class Views
                 ' The error page is written to exactly the path the real page would have used. Any
                 ' link already pointing at this view therefore still resolves, to the error page
                 ' instead.
-                DocumenterHelper.PathConcat(ctd.DbName, DocumenterHelper.ReturnErrorPage("View"), ctd.StoreDirectory.FullName, "/Views/" + ResultSetColumn.GetValue(ProcessColumn("v", a)) + "/" + ResultSetColumn.GetValue(ProcessColumn("n", a)) + ".xml", False)
+                DocumenterHelper.PathConcat(ViewsDocumenter.DbName, DocumenterHelper.ReturnErrorPage("View"), ViewsDocumenter.StoreDirectory.FullName, "/Views/" + ResultSetColumn.GetValue(ProcessColumn("v", a)) + "/" + ResultSetColumn.GetValue(ProcessColumn("n", a)) + ".xml", False)
 
 
                 'Result

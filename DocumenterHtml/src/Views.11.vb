@@ -30,9 +30,9 @@ Partial Public Class Views
 				
 				' All three queries run for each match before any output is built. Their results
 				' must not be Nothing, because Count is read on each.
-				Dim temps As Dictionary(Of Integer, ResultSet) = ProcessQuery("tempdbspace", c, QueryType._single, ctd.DbName, DBName)
-				Dim logs As Dictionary(Of Integer, ResultSet) = ProcessQuery("transactionlogspace", c, QueryType._single, ctd.DbName, DBName)
-				Dim datas As Dictionary(Of Integer, ResultSet) = ProcessQuery("dataspacerowcalcglobal", c, QueryType._single, ctd.DbName, DBName)
+				Dim temps As Dictionary(Of Integer, ResultSet) = ProcessQuery("tempdbspace", c, QueryType._single, ViewsDocumenter.DbName, DBName)
+				Dim logs As Dictionary(Of Integer, ResultSet) = ProcessQuery("transactionlogspace", c, QueryType._single, ViewsDocumenter.DbName, DBName)
+				Dim datas As Dictionary(Of Integer, ResultSet) = ProcessQuery("dataspacerowcalcglobal", c, QueryType._single, ViewsDocumenter.DbName, DBName)
 
 				Dim dataHeader As New XElement("h4", "Data Space")
 				

@@ -42,7 +42,7 @@ Partial Public Class Views
         Try
             ' Fetches the view columns of the whole database in one query. The rows for this view
             ' are picked out in memory below.
-            Dim ViewColumns = Me.ProcessQuery(n.nk(-421572128), queryList, QueryType.Standard, ctd.DbName, Nothing)
+            Dim ViewColumns = Me.ProcessQuery(n.nk(-421572128), queryList, QueryType.Standard, ViewsDocumenter.DbName, Nothing)
 
             ' Deferred query: it runs only when the column table is built inside the page
             ' constructor, so its exceptions fall into the same Catch. It keeps rows whose key
@@ -142,7 +142,7 @@ Partial Public Class Views
             ' The file name and the returned link below share the key value, the second column
             ' value and the suffix. Keep them in step, or the returned link points to no file.
             ' Saving happens before the return, so a failed save is still caught.
-            DocumenterHelper.PathConcat(ctd.DbName, Page, ctd.StoreDirectory.FullName, n.nk(-421572214) & ResultSetColumn.GetValue(ProcessColumn(n.nk(-421634344), viewItem)) & n.nk(-421627354) & ResultSetColumn.GetValue(ProcessColumn(n.nk(-421653494), viewItem)) & n.nk(-421639756), False)
+            DocumenterHelper.PathConcat(ViewsDocumenter.DbName, Page, ViewsDocumenter.StoreDirectory.FullName, n.nk(-421572214) & ResultSetColumn.GetValue(ProcessColumn(n.nk(-421634344), viewItem)) & n.nk(-421627354) & ResultSetColumn.GetValue(ProcessColumn(n.nk(-421653494), viewItem)) & n.nk(-421639756), False)
 
             ' The link has its own prefix, separate from the file name prefix above.
             Return n.nk(-421610521) & ResultSetColumn.GetValue(ProcessColumn(n.nk(-421634344), viewItem)) & n.nk(-421627354) & ResultSetColumn.GetValue(ProcessColumn(n.nk(-421653494), viewItem)) & n.nk(-421639756)
@@ -156,7 +156,7 @@ Partial Public Class Views
             ' The error page overwrites the file name the normal page would have used, so links to
             ' this view still resolve.
             Try
-                DocumenterHelper.PathConcat(ctd.DbName, DocumenterHelper.ReturnErrorPage(n.nk(-421572927)), ctd.StoreDirectory.FullName, n.nk(-421572214) & ResultSetColumn.GetValue(ProcessColumn(n.nk(-421634344), viewItem)) & n.nk(-421627354) & ResultSetColumn.GetValue(ProcessColumn(n.nk(-421653494), viewItem)) & n.nk(-421639756), False)
+                DocumenterHelper.PathConcat(ViewsDocumenter.DbName, DocumenterHelper.ReturnErrorPage(n.nk(-421572927)), ViewsDocumenter.StoreDirectory.FullName, n.nk(-421572214) & ResultSetColumn.GetValue(ProcessColumn(n.nk(-421634344), viewItem)) & n.nk(-421627354) & ResultSetColumn.GetValue(ProcessColumn(n.nk(-421653494), viewItem)) & n.nk(-421639756), False)
 
                 ' The prefix differs from the one in the normal return, so callers can tell an
                 ' error link apart.

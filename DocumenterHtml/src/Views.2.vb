@@ -22,7 +22,7 @@ Partial Public Class Views
     ''' step fails, an error page is saved under the same name. If that save also fails, the main
     ''' error page result is returned.
     ''' </summary>
-    Private Function ctg(ByRef a As KeyValuePair(Of Integer, ResultSet), ByRef r As QueryList) As String
+    Private Function WriteViewDetailsPage(ByRef a As KeyValuePair(Of Integer, ResultSet), ByRef r As QueryList) As String
         Dim sa As String
         Dim qt As String
         ' rs and uses stay Nothing when DocumentDependencies is off. They are then passed as
@@ -40,7 +40,7 @@ Partial Public Class Views
             Dim owner As String = ResultSetColumn _
                                       .GetValue(ProcessColumn(n.nk(-421634344), a))
             ' tddr is only handed to cti.
-            tddr = ProcessQuery(n.nk(-421653373), r, QueryType.MULTI, ctd.DbName)
+            tddr = ProcessQuery(n.nk(-421653373), r, QueryType.MULTI, ViewsDocumenter.DbName)
             ' The two column values of the row, joined, form the extra argument that both
             ' dependency queries receive.
             qt = _
@@ -48,12 +48,12 @@ Partial Public Class Views
                 ResultSetColumn.GetValue(ProcessColumn(n.nk(-421630789), a))
             ' The switch is read on each call. When it is off, neither dependency query runs.
             If TestSwiches.ExecutorSwitches.DocumentDependencies Then
-                rs = ProcessQuery(n.nk(-421573473), r, QueryType.DEPENDENCY, ctd.DbName, qt)
-                uses = ProcessQuery(n.nk(-421573442), r, QueryType.DEPENDENCY, ctd.DbName, qt)
+                rs = ProcessQuery(n.nk(-421573473), r, QueryType.DEPENDENCY, ViewsDocumenter.DbName, qt)
+                uses = ProcessQuery(n.nk(-421573442), r, QueryType.DEPENDENCY, ViewsDocumenter.DbName, qt)
             End If
             ' objPerms is used twice: filtered into ciq here, and passed whole to
             ' ReturnObjectLevelPermissions further down.
-            Dim objPerms As Dictionary(Of Integer, ResultSet) = ProcessQuery(n.nk(-421573543), r, QueryType.MULTI, ctd.DbName)
+            Dim objPerms As Dictionary(Of Integer, ResultSet) = ProcessQuery(n.nk(-421573543), r, QueryType.MULTI, ViewsDocumenter.DbName)
             ' Distinct compares String() arrays by reference, so it drops no rows here. Two rows
             ' with the same DEPENDENT_NAME survive as separate arrays, and the loop below removes
             ' the repeats by content.
@@ -104,7 +104,7 @@ Partial Public Class Views
             comparisonList.Add(n.nk(-421641689))
             ' This query runs whatever the switch settings are. Its rows are filtered to the
             ' current schema value before use.
-            pd = ProcessQuery(n.nk(-421573520), r, QueryType.MULTI, ctd.DbName)
+            pd = ProcessQuery(n.nk(-421573520), r, QueryType.MULTI, ViewsDocumenter.DbName)
             ' This query is deferred. AsQueryable over an in-memory sequence does not run it, so
             ' the filter, sort and projection execute when ReturnColumnLevelPermissionsForObject
             ' enumerates it. That is still inside this Try, so a failure there also leads to the
@@ -135,11 +135,11 @@ Partial Public Class Views
                                                                   CStr(pdd.Value.GetColumnByName(Colname.COLUMNNAME).Value)
                                                           }).Distinct().AsQueryable
             ' uspriv is only handed to cth.
-            Dim uspriv As Dictionary(Of Integer, ResultSet) = ProcessQuery(n.nk(-421653351), r, QueryType.MULTI, ctd.DbName)
-            ' tdds stays Nothing when DocumentStatistics is off and is handed to ctk as Nothing.
+            Dim uspriv As Dictionary(Of Integer, ResultSet) = ProcessQuery(n.nk(-421653351), r, QueryType.MULTI, ViewsDocumenter.DbName)
+            ' tdds stays Nothing when DocumentStatistics is off and is handed to ViewStatisticsElement as Nothing.
             Dim tdds As Dictionary(Of Integer, ResultSet) = Nothing
             If TestSwiches.ExecutorSwitches.DocumentStatistics Then
-                tdds = ProcessQuery(n.nk(-421573621), r, QueryType.MULTI, ctd.DbName)
+                tdds = ProcessQuery(n.nk(-421573621), r, QueryType.MULTI, ViewsDocumenter.DbName)
             End If
             ' The head section is fixed apart from the values below. It does not depend on the
             ' row.
@@ -206,7 +206,7 @@ Partial Public Class Views
                                                             DocumenterHelper.LinkBySchema(
                                                                 ResultSetColumn.GetValue(ProcessColumn(n.nk(-421630837), a)),
                                                                 ResultSetColumn.GetValue(ProcessColumn(n.nk(-421630789), a)),
-                                                                ctd.QueriesProxy, 2))),
+                                                                ViewsDocumenter.QueriesProxy, 2))),
                                   New XElement(n.nk(-421642136),
                                                New XElement(n.nk(-421642214),
                                                             ResultSetColumn.GetHeader(ProcessColumn(n.nk(-421641867), a))),
@@ -215,7 +215,7 @@ Partial Public Class Views
                                                                 ResultSetColumn.GetValue(ProcessColumn(n.nk(-421641891), a)),
                                                                 ResultSetColumn.GetValue(ProcessColumn(n.nk(-421641906), a)),
                                                                 ResultSetColumn.GetValue(ProcessColumn(n.nk(-421641867), a)),
-                                                                ctd.QueriesProxy, 2))),
+                                                                ViewsDocumenter.QueriesProxy, 2))),
                                   New XElement(n.nk(-421642136),
                                                New XElement(n.nk(-421642214),
                                                             ResultSetColumn.GetHeader(ProcessColumn(n.nk(-421644400), a))),
@@ -323,32 +323,32 @@ Partial Public Class Views
             body.Add(New XElement(n.nk(-421641540), n.nk(-421603571)))
             ' This receives the de-duplicated listOfLists, the unfiltered objPerms and the shared
             ' error flag.
-            body.Add(DocumenterHelper.ReturnObjectLevelPermissions(listOfLists, a, objPerms, comparisonList, ctd.QueriesProxy, _
+            body.Add(DocumenterHelper.ReturnObjectLevelPermissions(listOfLists, a, objPerms, comparisonList, ViewsDocumenter.QueriesProxy, _
                                                                    DocumenterHtml.HasErrors, n.nk(-421572689), _
-                                                                   ctd.DbName, _
-                                                                   ctd.ServerVersion, n.nk(-421634344)))
+                                                                   ViewsDocumenter.DbName, _
+                                                                   ViewsDocumenter.ServerVersion, n.nk(-421634344)))
             body.Add(New XElement(n.nk(-421641540), n.nk(-421603608)))
             ' The filtered and sorted column permission rows are enumerated here for the first
             ' time.
             body.Add(DocumenterHelper.ReturnColumnLevelPermissionsForObject(
                          askommel,
-                         ctd.QueriesProxy, DocumenterHtml.HasErrors,
-                         n.nk(-421572737), n.nk(-421613025), ctd.DbName, ctd.ServerVersion,
+                         ViewsDocumenter.QueriesProxy, DocumenterHtml.HasErrors,
+                         n.nk(-421572737), n.nk(-421613025), ViewsDocumenter.DbName, ViewsDocumenter.ServerVersion,
                          n.nk(-421634344)))
-            ' ctk receives objectRow, the copy of a, together with tdds, which may be Nothing.
-            body.Add(ctk(r, tdds, objectRow))
+            ' ViewStatisticsElement receives objectRow, the copy of a, together with tdds, which may be Nothing.
+            body.Add(ViewStatisticsElement(r, tdds, objectRow))
             body.Add(New XElement(n.nk(-421641540),
                                   n.nk(-421640624),
                                   ResultSetColumn.GetValue(ProcessColumn(n.nk(-421641816), a)),
                                   n.nk(-421640591)))
             ' The first tree is built from uses and the second from rs. Both are Nothing when
             ' dependencies are switched off.
-            body.Add(DocumenterHelper.BuildATree(uses, owner, r, ctd, n.nk(-421640599)))
+            body.Add(DocumenterHelper.BuildATree(uses, owner, r, ViewsDocumenter, n.nk(-421640599)))
             body.Add(New XElement(n.nk(-421641540),
                                   n.nk(-421640677),
                                   ResultSetColumn.GetValue(ProcessColumn(n.nk(-421641816), a)),
                                   n.nk(-421640702)))
-            body.Add(DocumenterHelper.BuildATree(rs, owner, r, ctd, n.nk(-421640654)))
+            body.Add(DocumenterHelper.BuildATree(rs, owner, r, ViewsDocumenter, n.nk(-421640654)))
             ' The source text comes from a single column of the row.
             body.Add(DocumenterHelper.ReturnSql(ResultSetColumn.GetValue(ProcessColumn(n.nk(-421639716), a))))
             body.Add(
@@ -360,7 +360,7 @@ Partial Public Class Views
             ' Nothing is written to disk for this view before this call. A failure anywhere above
             ' therefore leaves no normal page from this call, only the error page written in the
             ' handler.
-            DocumenterHelper.PathConcat(ctd.DbName, root, ctd.StoreDirectory.FullName, _
+            DocumenterHelper.PathConcat(ViewsDocumenter.DbName, root, ViewsDocumenter.StoreDirectory.FullName, _
                            n.nk(-421572851) & _
                            a.Value.GetColumnByName(n.nk(-421634344)).Value.ToString() & n.nk(-421639756), False)
             ' sa is set only after PathConcat returns, so a failed save goes to the handler
@@ -380,7 +380,7 @@ Partial Public Class Views
                 ' The error page is saved under the same prefix, key column value and suffix as
                 ' the normal page. The reference returned below therefore has the same form on
                 ' both paths.
-                DocumenterHelper.PathConcat(ctd.DbName, DocumenterHelper.ReturnErrorPage(n.nk(-421572927)), ctd.StoreDirectory.FullName, _
+                DocumenterHelper.PathConcat(ViewsDocumenter.DbName, DocumenterHelper.ReturnErrorPage(n.nk(-421572927)), ViewsDocumenter.StoreDirectory.FullName, _
                       n.nk(-421572851) & ResultSetColumn.GetValue(ProcessColumn(n.nk(-421634344), a)).ToString() & n.nk(-421639756), False)
                 sa = n.nk(-421639768) & ResultSetColumn.GetValue(ProcessColumn(n.nk(-421634344), a)).ToString() & n.nk(-421639756)
             Catch ex2 As Exception

@@ -16,7 +16,7 @@ Partial Public Class Views
     ''' StoreDirectory. columnItem supplies every field on the page and also the file name. viewItem
     ''' supplies only the link back to the parent view.
     ''' </summary>
-    Private Function ctj(ByRef columnItem As KeyValuePair(Of Integer, SqlDocQueries.ResultSet), _
+    Private Function WriteViewColumnPage(ByRef columnItem As KeyValuePair(Of Integer, SqlDocQueries.ResultSet), _
                  ByRef viewItem As KeyValuePair(Of Integer, SqlDocQueries.ResultSet)) As String
 
         ' This is only assigned inside the Try. The catch paths never read it.
@@ -132,7 +132,7 @@ Partial Public Class Views
             ' sits two levels below the store root, which is what the "../../style.css",
             ' "../../images/" and "../../index.html" links in the markup rely on. Keep the two in
             ' step if this path changes.
-            DocumenterHelper.PathConcat(ctd.DbName, page, ctd.StoreDirectory.FullName, String.Concat("/dataStructures/", SqlDocQueries.ResultSetColumn.GetValue(ProcessColumn("View_Name", columnItem)), "/", SqlDocQueries.ResultSetColumn.GetValue(ProcessColumn("Id", columnItem)), ".html"), False)
+            DocumenterHelper.PathConcat(ViewsDocumenter.DbName, page, ViewsDocumenter.StoreDirectory.FullName, String.Concat("/dataStructures/", SqlDocQueries.ResultSetColumn.GetValue(ProcessColumn("View_Name", columnItem)), "/", SqlDocQueries.ResultSetColumn.GetValue(ProcessColumn("Id", columnItem)), ".html"), False)
 
             ' This string must match the path written just above, because callers get the location
             ' of the saved file from this return value.
@@ -149,7 +149,7 @@ Partial Public Class Views
             ' those reads fail again here and control falls through to the inner catch.
             Try
 
-                DocumenterHelper.PathConcat(ctd.DbName, DocumenterHelper.ReturnErrorPage("Failed to process a view item"), ctd.StoreDirectory.FullName, String.Concat("/dataStructures/", SqlDocQueries.ResultSetColumn.GetValue(ProcessColumn("View_Name", columnItem)), "/", SqlDocQueries.ResultSetColumn.GetValue(ProcessColumn("Id", columnItem)), ".html"), False)
+                DocumenterHelper.PathConcat(ViewsDocumenter.DbName, DocumenterHelper.ReturnErrorPage("Failed to process a view item"), ViewsDocumenter.StoreDirectory.FullName, String.Concat("/dataStructures/", SqlDocQueries.ResultSetColumn.GetValue(ProcessColumn("View_Name", columnItem)), "/", SqlDocQueries.ResultSetColumn.GetValue(ProcessColumn("Id", columnItem)), ".html"), False)
                 Return String.Concat("/dataStructures/", SqlDocQueries.ResultSetColumn.GetValue(ProcessColumn("View_Name", columnItem)), "/", SqlDocQueries.ResultSetColumn.GetValue(ProcessColumn("Id", columnItem)), ".html")
 
             Catch ex2 As Exception

@@ -37,11 +37,11 @@ Partial Public Class Views
                 statement = ProcessColumn("Owner", Item).GetValue & "." & ProcessColumn("ObjectName", Item).GetValue
 
                 ' Query the database
-                Dim databaseStats As Generic.Dictionary(Of Integer, SqlDocQueries.ResultSet) = ProcessQuery("DatabaseStatistics", queries, QueryType.DatabaseStatistics, ctd.DbName, statement)
+                Dim databaseStats As Generic.Dictionary(Of Integer, SqlDocQueries.ResultSet) = ProcessQuery("DatabaseStatistics", queries, QueryType.DatabaseStatistics, ViewsDocumenter.DbName, statement)
                 ' Each query takes the same database name and the same Owner.ObjectName condition;
                 ' only the query name differs.
-                Dim indexStats As Generic.Dictionary(Of Integer, SqlDocQueries.ResultSet) = ProcessQuery("IndexStatistic", queries, QueryType.DatabaseStatistics, ctd.DbName, statement)
-                Dim tableStats As Generic.Dictionary(Of Integer, SqlDocQueries.ResultSet) = ProcessQuery("TableStatistic", queries, QueryType.DatabaseStatistics, ctd.DbName, statement)
+                Dim indexStats As Generic.Dictionary(Of Integer, SqlDocQueries.ResultSet) = ProcessQuery("IndexStatistic", queries, QueryType.DatabaseStatistics, ViewsDocumenter.DbName, statement)
+                Dim tableStats As Generic.Dictionary(Of Integer, SqlDocQueries.ResultSet) = ProcessQuery("TableStatistic", queries, QueryType.DatabaseStatistics, ViewsDocumenter.DbName, statement)
 
                 '<h3>Statistics</h3>
                 Dim element As New XElement("h3", "Statistics")
@@ -57,14 +57,14 @@ Partial Public Class Views
 
                     ' Create the header row.
                     Dim begin As New XElement("tr",
-                        New XElement("th", cte("DatabaseStatistics", "ColumnId", queries)),
-                        New XElement("th", cte("DatabaseStatistics", "Rows", queries)),
-                        New XElement("th", cte("DatabaseStatistics", "DataPages", queries)),
-                        New XElement("th", cte("DatabaseStatistics", "RowsPerPages", queries)),
-                        New XElement("th", cte("DatabaseStatistics", "DataSize", queries)),
-                        New XElement("th", cte("DatabaseStatistics", "IndexSize", queries)),
-                        New XElement("th", cte("DatabaseStatistics", "CreateDate", queries)),
-                        New XElement("th", cte("DatabaseStatistics", "Statistics", queries))
+                        New XElement("th", ViewsColumnHeader("DatabaseStatistics", "ColumnId", queries)),
+                        New XElement("th", ViewsColumnHeader("DatabaseStatistics", "Rows", queries)),
+                        New XElement("th", ViewsColumnHeader("DatabaseStatistics", "DataPages", queries)),
+                        New XElement("th", ViewsColumnHeader("DatabaseStatistics", "RowsPerPages", queries)),
+                        New XElement("th", ViewsColumnHeader("DatabaseStatistics", "DataSize", queries)),
+                        New XElement("th", ViewsColumnHeader("DatabaseStatistics", "IndexSize", queries)),
+                        New XElement("th", ViewsColumnHeader("DatabaseStatistics", "CreateDate", queries)),
+                        New XElement("th", ViewsColumnHeader("DatabaseStatistics", "Statistics", queries))
                     )
                     tble.Add(begin)
 
@@ -104,9 +104,9 @@ Partial Public Class Views
 
                     ' Create the header row.
                     Dim begin As New XElement("tr",
-                        New XElement("th", cte("IndexStatistic", "IndexName", queries)),
-                        New XElement("th", cte("IndexStatistic", "NumberOfValues", queries)),
-                        New XElement("th", cte("IndexStatistic", "Density", queries))
+                        New XElement("th", ViewsColumnHeader("IndexStatistic", "IndexName", queries)),
+                        New XElement("th", ViewsColumnHeader("IndexStatistic", "NumberOfValues", queries)),
+                        New XElement("th", ViewsColumnHeader("IndexStatistic", "Density", queries))
                     )
                     tble.Add(begin)
 
@@ -139,11 +139,11 @@ Partial Public Class Views
 
                     ' Create the header row.
                     Dim begin As New XElement("tr",
-                        New XElement("th", cte("TableStatistic", "ColumnId", queries)),
-                        New XElement("th", cte("TableStatistic", "ColumnName", queries)),
-                        New XElement("th", cte("TableStatistic", "LastUpdated", queries)),
-                        New XElement("th", cte("TableStatistic", "RowModified", queries)),
-                        New XElement("th", cte("TableStatistic", "RowCount", queries))
+                        New XElement("th", ViewsColumnHeader("TableStatistic", "ColumnId", queries)),
+                        New XElement("th", ViewsColumnHeader("TableStatistic", "ColumnName", queries)),
+                        New XElement("th", ViewsColumnHeader("TableStatistic", "LastUpdated", queries)),
+                        New XElement("th", ViewsColumnHeader("TableStatistic", "RowModified", queries)),
+                        New XElement("th", ViewsColumnHeader("TableStatistic", "RowCount", queries))
                     )
                     tble.Add(begin)
 

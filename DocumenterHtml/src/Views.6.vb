@@ -7,7 +7,7 @@ Partial Public Class Views
 
 	''' <summary>
 	''' Builds the documentation page for the single object in rs and writes it to
-	''' ctd.StoreDirectory. It returns the file name it wrote. If building fails, it writes an error
+	''' ViewsDocumenter.StoreDirectory. It returns the file name it wrote. If building fails, it writes an error
 	''' page under that same name and still returns the name. If the name cannot be built or written
 	''' either, it returns ReturnMainErrorPage(3) instead.
 	''' </summary>
@@ -44,8 +44,8 @@ Partial Public Class Views
 		Dim eLinkName As XName = ns.GetName("")
 		Dim eSeparatorName As XName = ns.GetName("")
 		Try
-			' Notes are queried once per page against ctd.DbName and filtered in memory below.
-			Dim notes As Dictionary(Of Integer, ResultSet) = ProcessQuery("", cols, QueryType.SummaryOnly, ctd.DbName, Nothing)
+			' Notes are queried once per page against ViewsDocumenter.DbName and filtered in memory below.
+			Dim notes As Dictionary(Of Integer, ResultSet) = ProcessQuery("", cols, QueryType.SummaryOnly, ViewsDocumenter.DbName, Nothing)
 			' This LINQ query is deferred, so it first runs when the notes table is filled. Any
 			' failure there, such as a result set with no Rs entries, is raised there and handled
 			' by the outer Catch.
@@ -301,7 +301,7 @@ Partial Public Class Views
 
 			' The file name here is built by the same expression as retval on the next line. This
 			' keeps the returned name equal to the file that was written.
-			DocumenterHelper.PathConcat(ctd.DbName, element, ctd.StoreDirectory.FullName, "" & ResultSetColumn.GetValue(ProcessColumn("", rs)) & "" & ResultSetColumn.GetValue(ProcessColumn("", rs)) & "", False)
+			DocumenterHelper.PathConcat(ViewsDocumenter.DbName, element, ViewsDocumenter.StoreDirectory.FullName, "" & ResultSetColumn.GetValue(ProcessColumn("", rs)) & "" & ResultSetColumn.GetValue(ProcessColumn("", rs)) & "", False)
 			retval = "" & ResultSetColumn.GetValue(ProcessColumn("", rs)) & "" & ResultSetColumn.GetValue(ProcessColumn("", rs)) & ""
 		Catch ex As Exception
 			' Sets the shared error flag so the run is marked as failed, even though a page name
@@ -313,7 +313,7 @@ Partial Public Class Views
 			Try
 				' The error page is saved under the name the normal page would have had, so links
 				' to that name still resolve.
-				DocumenterHelper.PathConcat(ctd.DbName, DocumenterHelper.ReturnErrorPage(""), ctd.StoreDirectory.FullName, "" & ResultSetColumn.GetValue(ProcessColumn("", rs)) & "" & ResultSetColumn.GetValue(ProcessColumn("", rs)) & "", False)
+				DocumenterHelper.PathConcat(ViewsDocumenter.DbName, DocumenterHelper.ReturnErrorPage(""), ViewsDocumenter.StoreDirectory.FullName, "" & ResultSetColumn.GetValue(ProcessColumn("", rs)) & "" & ResultSetColumn.GetValue(ProcessColumn("", rs)) & "", False)
 				retval = "" & ResultSetColumn.GetValue(ProcessColumn("", rs)) & "" & ResultSetColumn.GetValue(ProcessColumn("", rs)) & ""
 			Catch ex1 As Exception
 				retval = DocumenterHelper.ReturnMainErrorPage(3)

@@ -9,7 +9,7 @@ Partial Public Class Views
     ''' "store\content\story.html". Returns Nothing, not an empty-content page, when the views
     ''' query list is Nothing, so callers must handle Nothing.
     ''' </summary>
-    Private Function ctm() As String
+    Private Function WriteViewsStoryPage() As String
         Dim views As QueryList
         Dim selectedIds As List(Of String)
         Dim results As IEnumerable(Of KeyValuePair(Of Integer, ResultSet))
@@ -42,14 +42,14 @@ Partial Public Class Views
         ' Everything from the query calls to the page build is inside this Try, so any failure
         ' ends in the error page rather than propagating.
         Try
-            views = ctd.QueriesProxy.GetQueries(DocumentedTypes.Views)
+            views = ViewsDocumenter.QueriesProxy.GetQueries(DocumentedTypes.Views)
             If views Is Nothing Then
                 ' Stops before any selection lookup or query run when no view queries are
                 ' defined.
                 Return Nothing
             End If
-            selectedIds = ctd.QueriesProxy.GetSelectedObjectIds("views")
-            results = ProcessQuery("views-definition", views, QueryType.Simple, ctd.DbName, Nothing)
+            selectedIds = ViewsDocumenter.QueriesProxy.GetSelectedObjectIds("views")
+            results = ProcessQuery("views-definition", views, QueryType.Simple, ViewsDocumenter.DbName, Nothing)
             ' This inner join keeps only result sets whose integer key, converted to a string,
             ' exactly equals a selected id. For example, key 42 matches "42" but not "042".
             ' Result order is kept. A duplicate selected id yields the same view twice. The
@@ -61,7 +61,7 @@ Partial Public Class Views
                 ' "views-definition". It is followed by one text block per selected view. The
                 ' XElement constructor enumerates the Select immediately, so every view is
                 ' transformed while the tree is built, before PathConcat runs.
-                Return DocumenterHelper.PathConcat(ctd.DbName, New XElement(nameStory,
+                Return DocumenterHelper.PathConcat(ViewsDocumenter.DbName, New XElement(nameStory,
                                                                              New XElement(nameHd,
                                                                                           New XElement(nameImg,
                                                                                                        New XAttribute(nameSrc, "story/ico_mini_view.gif"),
@@ -87,25 +87,25 @@ Partial Public Class Views
                                                                                                                                  String.Empty
                                                                                                                                 ),
                                                                                                                     New XElement(namePar,
-                                                                                                                                 cte("views-definition", "views : Definition", views)
+                                                                                                                                 ViewsColumnHeader("views-definition", "views : Definition", views)
                                                                                                                                 ),
                                                                                                                     New XElement(namePar,
-                                                                                                                                 cte("views-definition", "views : Dependecies", views)
+                                                                                                                                 ViewsColumnHeader("views-definition", "views : Dependecies", views)
                                                                                                                                 ),
                                                                                                                     New XElement(namePar,
-                                                                                                                                 cte("views-definition", "views : Referenced By Procedures", views)
+                                                                                                                                 ViewsColumnHeader("views-definition", "views : Referenced By Procedures", views)
                                                                                                                                 ),
                                                                                                                     New XElement(namePar,
-                                                                                                                                 cte("views-definition", "views : Referenced By View", views)
+                                                                                                                                 ViewsColumnHeader("views-definition", "views : Referenced By View", views)
                                                                                                                                 ),
                                                                                                                     New XElement(namePar,
-                                                                                                                                 cte("views-definition", "views : Views vs Tables", views)
+                                                                                                                                 ViewsColumnHeader("views-definition", "views : Views vs Tables", views)
                                                                                                                                 ),
                                                                                                                     New XElement(namePar,
-                                                                                                                                 cte("views-definition", "views : Extended properties", views)
+                                                                                                                                 ViewsColumnHeader("views-definition", "views : Extended properties", views)
                                                                                                                                 ),
                                                                                                                     New XElement(namePar,
-                                                                                                                                 cte("views-definition", "views : More", views)
+                                                                                                                                 ViewsColumnHeader("views-definition", "views : More", views)
                                                                                                                                 )
                                                                                                                    ),
                                                                                                        results.Select(New Func(Of KeyValuePair(Of Integer, ResultSet), XElement)(
@@ -127,11 +127,11 @@ Partial Public Class Views
                                                                                                                      )
                                                                                                       )
                                                                                          )
-                                                                            ), ctd.StoreDirectory.FullName, "store\content\story.html", False)
+                                                                            ), ViewsDocumenter.StoreDirectory.FullName, "store\content\story.html", False)
             Else
                 ' This branch uses the same header as the populated page, but the views div
                 ' holds only the text, with no section links and no per-view blocks.
-                Return DocumenterHelper.PathConcat(ctd.DbName, New XElement(nameStory,
+                Return DocumenterHelper.PathConcat(ViewsDocumenter.DbName, New XElement(nameStory,
                                                                              New XElement(nameHd,
                                                                                           New XElement(nameImg,
                                                                                                        New XAttribute(nameSrc, "story/ico_mini_view.gif"),
@@ -152,7 +152,7 @@ Partial Public Class Views
                                                                                                       ),
                                                                                           "empty content"
                                                                                          )
-                                                                            ), ctd.StoreDirectory.FullName, "store\content\story.html", False)
+                                                                            ), ViewsDocumenter.StoreDirectory.FullName, "store\content\story.html", False)
             End If
         Catch ex As Exception
             ' Sets the shared flag so the whole run can report that errors occurred, even
@@ -163,7 +163,7 @@ Partial Public Class Views
             ErrorLogger.Log(New SqlDocException("content.views", "content.views", ex))
             ' The error page goes through the same PathConcat call and target as the normal
             ' page, so callers get the same kind of return value on failure.
-            Return DocumenterHelper.PathConcat(ctd.DbName, DocumenterHelper.ReturnErrorPage("empty content"), ctd.StoreDirectory.FullName, "store\content\story.html", False)
+            Return DocumenterHelper.PathConcat(ViewsDocumenter.DbName, DocumenterHelper.ReturnErrorPage("empty content"), ViewsDocumenter.StoreDirectory.FullName, "store\content\story.html", False)
         End Try
     End Function
 End Class

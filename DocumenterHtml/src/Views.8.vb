@@ -6,12 +6,12 @@ Partial Public Class Views
 
 
     ''' <summary>
-    ''' Builds the XML page for one table row and writes it under ctd.StoreDirectory. It returns the
+    ''' Builds the XML page for one table row and writes it under ViewsDocumenter.StoreDirectory. It returns the
     ''' page's path relative to that directory. When building fails, an error page is written to the
     ''' same relative path, and that path is still returned. If writing the error page fails as
     ''' well, the main error page's path is returned instead. This function does not throw.
     ''' </summary>
-    Private Function ctn(ByRef tableRow As KeyValuePair(Of Integer, ResultSet), _
+    Private Function WriteTablePage(ByRef tableRow As KeyValuePair(Of Integer, ResultSet), _
     ByRef queryList As QueryList) As String
         Dim rv As String
         Dim ObjectName, ObjectFullName As String
@@ -27,7 +27,7 @@ Partial Public Class Views
              tableRow))
 
             Dim AdditionalInfo As Dictionary(Of Integer, ResultSet) = ProcessQuery( _
-             "TableAdditionalInfo", queryList, 0, ctd.DbName)
+             "TableAdditionalInfo", queryList, 0, ViewsDocumenter.DbName)
 
             Dim rsDependencyParents, rsDependencyChildren As Dictionary(Of Integer, ResultSet)
 
@@ -36,7 +36,7 @@ Partial Public Class Views
             ' compares references, not contents, so equal rows can survive it; the loop below
             ' removes them.
             Dim OrderedColumnPermissions As List(Of String()) = ProcessQuery("TableLevelColumnPermissions", _
-                                                       queryList, QueryType.TableQuery_Normal, ctd.DbName, _
+                                                       queryList, QueryType.TableQuery_Normal, ViewsDocumenter.DbName, _
                                                        ObjectFullName).OrderBy(Function(mp) mp.Value.ColumnsRow.Item("Order")).Select(Function(k) k.Value.Values.ElementAt(1)).Distinct.ToList
 
 
@@ -79,7 +79,7 @@ Partial Public Class Views
             ' by comparing GrantedOn with ObjectFullName, so a name formatted differently from
             ' FullTableName matches nothing.
             Dim ColumnLevelPermissions As Dictionary(Of Integer, ResultSet) = ProcessQuery("TableLevelColumnPermissions", _
-                                                       queryList, 0, ctd.DbName)
+                                                       queryList, 0, ViewsDocumenter.DbName)
 
             ' Sorted by grantee name, then column, then permission, which gives the listing a
             ' stable order. Each row is cast to ObjectColumnPermissionRow, so every ColumnsRow in
@@ -93,7 +93,7 @@ Partial Public Class Views
                                Function(K) CType(K.Value.ColumnsRow, _
                                       ObjectColumnPermissionRow)).ToList.AsQueryable
             Dim ColumnLevelExtendedProperties As Dictionary(Of Integer, ResultSet) = ProcessQuery("ColumnLevelExtendedProperties", _
-             queryList, 0, ctd.DbName, ObjectFullName)
+             queryList, 0, ViewsDocumenter.DbName, ObjectFullName)
 
             Dim tableElement As XElement = New XElement("Table")
             Dim overviewElement As XElement = New XElement("Overview")
@@ -101,32 +101,32 @@ Partial Public Class Views
             ' holds each database's pages.
             overviewElement.Add(New XElement("MenuItem", _
             New XAttribute("Text", "Click to Return to Home Page"), _
-            New XAttribute("Link", ctd.DbName & "/home.html")))
+            New XAttribute("Link", ViewsDocumenter.DbName & "/home.html")))
 
 
             overviewElement.Add(New XElement("MenuItem", _
                        New XAttribute("Text", "Click to Go to Database Level Page"), _
-                       New XAttribute("Link", ctd.DbName & "/database.html"), _
+                       New XAttribute("Link", ViewsDocumenter.DbName & "/database.html"), _
                        New XAttribute("View", "Click To View Object List")))
 
             overviewElement.Add(New XElement("MenuItem", _
                        New XAttribute("Text", "Table Full Name Part Links:")))
             overviewElement.Add(New XElement("MenuItem", _
              New XAttribute("Text", "Database: "), _
-             New XAttribute("Link", ctd.DbName & "/database.html"), _
+             New XAttribute("Link", ViewsDocumenter.DbName & "/database.html"), _
              New XAttribute("View", "Click To Go To Database Level Page")))
             ' The schema folder name "Schema(<name>)" must match the folder used for the output
             ' path at the end of this function, or the link will not resolve.
             overviewElement.Add(New XElement("MenuItem", _
              New XAttribute("Text", "Schema: "), _
-             New XAttribute("Link", ctd.DbName & "/Schema(" & _
+             New XAttribute("Link", ViewsDocumenter.DbName & "/Schema(" & _
              ResultSetColumn.GetValue(ProcessColumn("SchemaName", tableRow)) _
              & ")/Schema.html"), _
              New XAttribute("View", "Click To Go To Schema View")))
 
             overviewElement.Add(New XElement("MenuItem", _
              New XAttribute("Text", "Link To Index Page"), _
-             New XAttribute("Link", ctd.DbName & "/home.html#_IndexPage")))
+             New XAttribute("Link", ViewsDocumenter.DbName & "/home.html#_IndexPage")))
 
             Dim statisticsElement As XElement = New XElement("Statistics", _
 New XElement("Detail", New XAttribute("Text", "Type"), _
@@ -150,18 +150,18 @@ New XAttribute("Value", "")))
 
 
                 rsDependencyParents = ProcessQuery(
-                             "TableDependencyParents", queryList, 1, ctd.DbName, _
+                             "TableDependencyParents", queryList, 1, ViewsDocumenter.DbName, _
                                 ObjectFullName)
                 rsDependencyChildren = ProcessQuery( _
-                        "TableDependencyChildren", queryList, 1, ctd.DbName, _
+                        "TableDependencyChildren", queryList, 1, ViewsDocumenter.DbName, _
                       ObjectFullName)
             End If
 
-            ' Stays Nothing unless statistics are switched on. ctr receives it either way.
+            ' Stays Nothing unless statistics are switched on. TableStatisticsElement receives it either way.
             Dim rsStatistics As Dictionary(Of Integer, ResultSet) = Nothing
 
             If TestSwiches.ExecutorSwitches.DocumentStatistics = True Then
-                rsStatistics = ProcessQuery("TableStatistics", queryList, 0, ctd.DbName)
+                rsStatistics = ProcessQuery("TableStatistics", queryList, 0, ViewsDocumenter.DbName)
             End If
 
             Dim columnDataElement As XElement = New XElement("TableColumnData")
@@ -326,7 +326,7 @@ New XAttribute("Value", "")))
                              "SchemaName", tableRow)), _
                              ResultSetColumn.GetValue(ProcessColumn( _
                              "DbName", tableRow)), _
-                             ctd.QueriesProxy, 2)))
+                             ViewsDocumenter.QueriesProxy, 2)))
 
 
 
@@ -343,7 +343,7 @@ New XAttribute("Value", "")))
                              ResultSetColumn.GetValue(ProcessColumn( _
                              "DbName", tableRow)), _
                              ResultSetColumn.GetValue(ProcessColumn( _
-                             "ServerName", tableRow)), ctd.QueriesProxy, 2)))
+                             "ServerName", tableRow)), ViewsDocumenter.QueriesProxy, 2)))
 
             columnDataElement.Add(New XElement("Table", _
                ResultSetColumn.GetHeader(ProcessColumn( _
@@ -450,31 +450,31 @@ New XAttribute("Value", "")))
 
 
             ' Additional column information built from the TableAdditionalInfo results.
-            tableElement.Add(ctp(AdditionalInfo, queryList, tableRow))
+            tableElement.Add(TableAdditionalInfoElement(AdditionalInfo, queryList, tableRow))
 
 
             ' XElement.Add with a String adds text content, so these markup-looking strings are
             ' stored as text in the element, not as child elements.
             tableElement.Add("<Legend Text=' ColumnLevelPermission(s) ' />")
-            tableElement.Add(cto(queryList, ColumnLevelPermissions, tableRow))
+            tableElement.Add(TableColumnPermissionsElement(queryList, ColumnLevelPermissions, tableRow))
 
 
             tableElement.Add("<Legend Text=' TableCheckConstraint(s) ' />")
             tableElement.Add(DocumenterHelper.ReturnObjectLevelPermissions(objectpermissions, _
                                                                  tableRow, ColumnLevelExtendedProperties, objectLevelPermissionTypes, _
-                                                                 ctd.QueriesProxy, DocumenterHtml.HasErrors, _
-                "ContainerDetailMainContentInside", ctd.DbName, ctd.ServerVersion, _
+                                                                 ViewsDocumenter.QueriesProxy, DocumenterHtml.HasErrors, _
+                "ContainerDetailMainContentInside", ViewsDocumenter.DbName, ViewsDocumenter.ServerVersion, _
                 ResultSetColumn.GetValue(ProcessColumn("ObjectName", tableRow))))
 
 
             tableElement.Add("<Legend Text=' TableLevelExtendedProperty(ies) ' />")
             tableElement.Add(DocumenterHelper.ReturnColumnLevelPermissionsForObject(ColumnLevelPermissionsAsQueryable, _
-                                                                          ctd.QueriesProxy, _
+                                                                          ViewsDocumenter.QueriesProxy, _
                                                                           DocumenterHtml.HasErrors, "ColumnLevelPermissions", "Column", _
-                                                                          ctd.DbName, ctd.ServerVersion, ResultSetColumn.GetValue(ProcessColumn("ObjectName", tableRow))))
+                                                                          ViewsDocumenter.DbName, ViewsDocumenter.ServerVersion, ResultSetColumn.GetValue(ProcessColumn("ObjectName", tableRow))))
 
 
-            tableElement.Add(ctr(queryList, _
+            tableElement.Add(TableStatisticsElement(queryList, _
             rsStatistics, tableRow))
             tableElement.Add("<Legend Text=' TableCharacteristic(s) ' />")
             ' The object name is placed inside single quotes with no escaping.
@@ -483,7 +483,7 @@ New XAttribute("Value", "")))
             ' Tree of objects from the TableDependencyChildren query, rooted at ObjectName.
             tableElement.Add(DocumenterHelper.BuildATree(rsDependencyChildren, _
                         ObjectName, _
-                        queryList, ctd, "ContainerDetailLeftContent"))
+                        queryList, ViewsDocumenter, "ContainerDetailLeftContent"))
 
 
             tableElement.Add("<TableDependencyToColumns Table='" & _
@@ -491,7 +491,7 @@ New XAttribute("Value", "")))
             ' Tree of objects from the TableDependencyParents query.
             tableElement.Add(DocumenterHelper.BuildATree(rsDependencyParents, _
              ObjectName, _
-             queryList, ctd, "ContainerDetailLeftContent"))
+             queryList, ViewsDocumenter, "ContainerDetailLeftContent"))
 
             tableElement.Add(DocumenterHelper.ReturnSql(ResultSetColumn.GetValue(ProcessColumn("CreateTSql", tableRow))))
 
@@ -499,18 +499,18 @@ New XAttribute("Value", "")))
             ' separator, so any separator must already be part of that value.
             tableElement.Add(New XElement("SourcePointer", _
             New XAttribute("Text", "View Creation Script"), _
-            New XAttribute("URI", "file:///" & ctd.DbName & ResultSetColumn.GetValue(ProcessColumn( _
+            New XAttribute("URI", "file:///" & ViewsDocumenter.DbName & ResultSetColumn.GetValue(ProcessColumn( _
             "CreateTSqlSourcePointer", tableRow)))))
             tableElement.Add(New XElement("SourcePointer", _
           New XAttribute("Text", "Item Summary Page"), _
-          New XAttribute("URI", "file:///" & ctd.DbName & ResultSetColumn.GetValue(ProcessColumn( _
+          New XAttribute("URI", "file:///" & ViewsDocumenter.DbName & ResultSetColumn.GetValue(ProcessColumn( _
           "FullName", tableRow)) & ".html")))
 
 
             ' Writes the finished page. Example: schema "dbo" and table "Orders" give
             ' "\Schema(dbo)\Orders.xml" under StoreDirectory. The returned path is built the same
             ' way below, and the two must stay identical.
-            DocumenterHelper.PathConcat(ctd.DbName, tableElement, ctd.StoreDirectory.FullName, _
+            DocumenterHelper.PathConcat(ViewsDocumenter.DbName, tableElement, ViewsDocumenter.StoreDirectory.FullName, _
                 "\Schema(" & tableRow.Value.GetColumnByName("SchemaName").Value.ToString & ")\" & "" & ResultSetColumn.GetValue(ProcessColumn("ObjectName", tableRow)).ToString & ".xml", False)
             rv = "\Schema(" & tableRow.Value.GetColumnByName("SchemaName").Value.ToString & ")\" & "" & ResultSetColumn.GetValue(ProcessColumn("ObjectName", _
                tableRow)).ToString & ".xml"
@@ -528,7 +528,7 @@ New XAttribute("Value", "")))
             Try
                 ' Writes the error page in place of the table page, so the returned path points to
                 ' a file written by this call.
-                DocumenterHelper.PathConcat(ctd.DbName, DocumenterHelper.ReturnErrorPage("Table View"), ctd.StoreDirectory.FullName, "\Schema(" & ResultSetColumn.GetValue(ProcessColumn("SchemaName", _
+                DocumenterHelper.PathConcat(ViewsDocumenter.DbName, DocumenterHelper.ReturnErrorPage("Table View"), ViewsDocumenter.StoreDirectory.FullName, "\Schema(" & ResultSetColumn.GetValue(ProcessColumn("SchemaName", _
                    tableRow)).ToString & ")\" & _
                     ResultSetColumn.GetValue(ProcessColumn("ObjectName", tableRow)).ToString & ".xml", False)
                 rv = "\Schema(" & ResultSetColumn.GetValue(ProcessColumn( _

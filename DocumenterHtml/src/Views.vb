@@ -20,9 +20,9 @@ Partial Public Class Views
     ''' Every method here reads the database name, server version, queries and output folder
     ''' from this instance, so it must be set through the constructor before any of them run.
     ''' </summary>
-    Private ctd As DocumenterHtml = Nothing
+    Private ViewsDocumenter As DocumenterHtml = Nothing
     Public Sub New(ByRef doc As DocumenterHtml)
-        ctd = doc
+        ViewsDocumenter = doc
     End Sub
 
 #Region " Processing Queries "
@@ -45,7 +45,7 @@ Partial Public Class Views
                 ErrorLogger.Log(New DocumenterException("00033",
                  String.Format("The {0} column was not found in the {1} " &
                  "result set in the {2} database on the {3} instance.",
-                               column, queryName, ctd.DbName, ctd.ServerVersion), Nothing))
+                               column, queryName, ViewsDocumenter.DbName, ViewsDocumenter.ServerVersion), Nothing))
             End If
             Return CType(c, ResultSetColumn)
         Catch ex As Exception
@@ -53,7 +53,7 @@ Partial Public Class Views
             ErrorLogger.Log(New DocumenterException("00033",
                 String.Format("The {0} column was not defined in the {1} " &
                     "result set in the {2} database on the {3} instance.",
-                              column, queryName, ctd.DbName, ctd.ServerVersion), ex))
+                              column, queryName, ViewsDocumenter.DbName, ViewsDocumenter.ServerVersion), ex))
             ' Callers place this result straight into a table cell, and LINQ to XML ignores
             ' Nothing content, so a failed column gives an empty cell.
             Return Nothing
@@ -93,7 +93,7 @@ Partial Public Class Views
             DocumenterHtml.HasErrors = True
             ErrorLogger.Log(New DocumenterException("00033",
                 String.Format("The {0} query was not defined in the queries.xml " &
-                    "file on the {1} instance.", query, ctd.ServerVersion), ex))
+                    "file on the {1} instance.", query, ViewsDocumenter.ServerVersion), ex))
             ' Callers get Nothing here as well as when the result set is empty, so they must
             ' check before enumerating.
             Return Nothing
@@ -117,7 +117,7 @@ Partial Public Class Views
             ErrorLogger.Log(New DocumenterException("00033",
              String.Format("The {0} column was not defined in the {1} " &
              "result set in the {2} database on the {3} instance.",
-                           Name, Column, ctd.DbName, ctd.ServerVersion), ex))
+                           Name, Column, ViewsDocumenter.DbName, ViewsDocumenter.ServerVersion), ex))
             Return Nothing
         End Try
     End Function
@@ -133,7 +133,7 @@ Partial Public Class Views
         '  style - just create a new function named General, add prefix 
         '  of that version number, set the new FormattedServerVerion option 
         '  in the DocumenterHtml class, and add a margin to SqlTools.FindVersion.
-        Select Case ctd.FormattedServerVersion
+        Select Case ViewsDocumenter.FormattedServerVersion
             Case Is >= SqlTools.SqlServerVersion.v2005
                 Return General2000()
             Case SqlTools.SqlServerVersion.v2000
@@ -147,7 +147,7 @@ Partial Public Class Views
         Try
             ' If the queries cannot be loaded, this returns Nothing without setting HasErrors
             ' or logging, unlike the other failure paths.
-            Dim maxGeneralQueries = ctd.QueriesProxy.GetQueries(DocumentedTypes.All_Queries)
+            Dim maxGeneralQueries = ViewsDocumenter.QueriesProxy.GetQueries(DocumentedTypes.All_Queries)
             '//: General.Setup.Error
             '/*: A fatal error two files were not found and the program
             '// cannot continue.
@@ -158,12 +158,12 @@ Partial Public Class Views
             End If
 
             '//: ServerLogin
-            Dim objectQueryKeys = ctd.QueriesProxy.GetSelectedObjectIds("ObjectQueryNames")
+            Dim objectQueryKeys = ViewsDocumenter.QueriesProxy.GetSelectedObjectIds("ObjectQueryNames")
             ' The key argument is only used for complex queries, so Nothing is passed here.
             Dim log = ProcessQuery("ServerLogin",
                                maxGeneralQueries,
                                QueryType.SimpleQuery,
-                               ctd.DbName,
+                               ViewsDocumenter.DbName,
                                Nothing)
 
             ' Only result sets whose query name matches a selected object id are kept, in the
@@ -214,7 +214,7 @@ Partial Public Class Views
                                 New XElement("td", ProcessColumn("Column5", login)),
                                 New XElement("td", ProcessColumn("Column6", login)),
                                 New XElement("td", ProcessColumn("Column7", login))))))
-                Return DocumenterHelper.PathConcat(ctd.DbName, xDoc, ctd.StoreDirectory.FullName, "General", False)
+                Return DocumenterHelper.PathConcat(ViewsDocumenter.DbName, xDoc, ViewsDocumenter.StoreDirectory.FullName, "General", False)
             End If
 
             ' Reached when no result set matched a selected id, so the page states that no
@@ -232,7 +232,7 @@ Partial Public Class Views
                 New XElement("body",
                     New XElement("h1", "Server Logins"),
                     "No server logins were found."))
-            Return DocumenterHelper.PathConcat(ctd.DbName, xDoc, ctd.StoreDirectory.FullName, "General", False)
+            Return DocumenterHelper.PathConcat(ViewsDocumenter.DbName, xDoc, ViewsDocumenter.StoreDirectory.FullName, "General", False)
             ' set Global HasError variable to True
         Catch ex As Exception
             ' HasErrors is shared across the class and is set on every failure path here, but
@@ -245,9 +245,9 @@ Partial Public Class Views
 
             '/*: Return an error page stating that the page was
             'not created.
-            Return DocumenterHelper.PathConcat(ctd.DbName,
+            Return DocumenterHelper.PathConcat(ViewsDocumenter.DbName,
                               DocumenterHelper.ReturnErrorPage("00006"),
-                              ctd.StoreDirectory.FullName,
+                              ViewsDocumenter.StoreDirectory.FullName,
                               "General",
                               False)
         End Try

@@ -13,13 +13,13 @@ Imports TestSwiches
 ''' </summary>
 Public Class XmlCollections
 
-    Dim cwt As DocumenterHtml = Nothing
+    Dim XmlCollectionsDocumenter As DocumenterHtml = Nothing
     ''' <summary>
     ''' Error messages and output paths read DbName, ServerVersion, QueriesProxy or StoreDirectory
     ''' from doc, so it must not be Nothing.
     ''' </summary>
     Public Sub New(ByRef doc As DocumenterHtml)
-        cwt = doc
+        XmlCollectionsDocumenter = doc
     End Sub
 
     ''' <summary>
@@ -39,14 +39,14 @@ Public Class XmlCollections
             End If
             If rsc Is Nothing Then
                 DocumenterHtml.HasErrors = True
-                ErrorLogger.Log(New DocumenterException(StandardMessages.ColumnNotFound, $"Column {column} NOT Found for Query {queryName} Database - {cwt.DbName} Server Version - {cwt.ServerVersion}. Contact Support.", Nothing))
+                ErrorLogger.Log(New DocumenterException(StandardMessages.ColumnNotFound, $"Column {column} NOT Found for Query {queryName} Database - {XmlCollectionsDocumenter.DbName} Server Version - {XmlCollectionsDocumenter.ServerVersion}. Contact Support.", Nothing))
             End If
             ' The cast throws if the column object is not a ResultSetColumn. That lands in the
             ' Catch, and Nothing is returned.
             Return CType(rsc, ResultSetColumn)
         Catch ex As Exception
             DocumenterHtml.HasErrors = True
-            ErrorLogger.Log(New DocumenterException(StandardMessages.ColumnNotFound, $"Column {column} NOT Found for Query {queryName} Database - {cwt.DbName} Server Version - {cwt.ServerVersion}. Contact Support.", ex))
+            ErrorLogger.Log(New DocumenterException(StandardMessages.ColumnNotFound, $"Column {column} NOT Found for Query {queryName} Database - {XmlCollectionsDocumenter.DbName} Server Version - {XmlCollectionsDocumenter.ServerVersion}. Contact Support.", ex))
         End Try
         Return Nothing
     End Function
@@ -77,7 +77,7 @@ Public Class XmlCollections
             Return returnval
         Catch ex As Exception
             DocumenterHtml.HasErrors = True
-            ErrorLogger.Log(New DocumenterException(StandardMessages.QueryNameNotFound, $"Query {query}  Server Version - {cwt.ServerVersion}  Contact Support.", ex))
+            ErrorLogger.Log(New DocumenterException(StandardMessages.QueryNameNotFound, $"Query {query}  Server Version - {XmlCollectionsDocumenter.ServerVersion}  Contact Support.", ex))
         End Try
         Return Nothing
     End Function
@@ -92,7 +92,7 @@ Public Class XmlCollections
             Return queries.QueryDictionary(queryName).QueryDetails.ResultSet.GetColumnByName(columnName).Header
         Catch ex As Exception
             DocumenterHtml.HasErrors = True
-            ErrorLogger.Log(New DocumenterException(StandardMessages.ColumnHeaderNotFound, $"Column {columnName} for Query {queryName}  Database - {cwt.DbName} Server Version - {cwt.ServerVersion}  Contact Support.", ex))
+            ErrorLogger.Log(New DocumenterException(StandardMessages.ColumnHeaderNotFound, $"Column {columnName} for Query {queryName}  Database - {XmlCollectionsDocumenter.DbName} Server Version - {XmlCollectionsDocumenter.ServerVersion}  Contact Support.", ex))
         End Try
         Return Nothing
     End Function
@@ -129,13 +129,13 @@ Public Class XmlCollections
         Try
             ' Without a query list, no page is written and HasErrors is not set. The caller gets
             ' Nothing.
-            Dim queries As QueryList = cwt.QueriesProxy.GetQueries(ObjectSelectorComponent.DocumentedTypes.SchemaName)
+            Dim queries As QueryList = XmlCollectionsDocumenter.QueriesProxy.GetQueries(ObjectSelectorComponent.DocumentedTypes.SchemaName)
             If queries Is Nothing Then
                 Return Nothing
             End If
 
-            Dim objectIDs As List(Of String) = cwt.QueriesProxy.GetSelectedObjectIds(StandardStrings.SelectedObjectList)
-            Dim results As IEnumerable(Of KeyValuePair(Of Integer, ResultSet)) = ProcessQuery(StandardStrings.ObjectList, queries, QueryType.SimpleQuery, cwt.DbName, Nothing)
+            Dim objectIDs As List(Of String) = XmlCollectionsDocumenter.QueriesProxy.GetSelectedObjectIds(StandardStrings.SelectedObjectList)
+            Dim results As IEnumerable(Of KeyValuePair(Of Integer, ResultSet)) = ProcessQuery(StandardStrings.ObjectList, queries, QueryType.SimpleQuery, XmlCollectionsDocumenter.DbName, Nothing)
             ' The Join is deferred, so it runs again each time results is enumerated: once for
             ' Count and once when the rows are built. Each run calls ProcessColumn again, so a
             ' missing ObjectID column is logged once per run. Rows whose ObjectID is not in
@@ -151,7 +151,7 @@ Public Class XmlCollections
             ' even when its page failed, so each anchor always gets an href.
             If results.Count > 0 Then
                 'Loop Through and Build the Results Table
-                returnval = DocumenterHelper.PathConcat(cwt.DbName,
+                returnval = DocumenterHelper.PathConcat(XmlCollectionsDocumenter.DbName,
                     New XElement(html,
                         New XElement(head,
                             New XElement(meta,
@@ -187,12 +187,12 @@ Public Class XmlCollections
                                                    New XElement(td,
                                                                 DocumenterHelper.LinkBySchema(ResultSetColumn.GetValue(ProcessColumn(StandardStrings.SchemaID, result)),
                                                                                               ResultSetColumn.GetValue(ProcessColumn(StandardStrings.SchemaName, result)),
-                                                                                              cwt.QueriesProxy,
+                                                                                              XmlCollectionsDocumenter.QueriesProxy,
                                                                                               1)),
                                                    New XElement(td, ResultSetColumn.GetValue(ProcessColumn(StandardStrings.ObjectType, result))),
                                                    New XElement(td, ResultSetColumn.GetValue(ProcessColumn(StandardStrings.CreateDate, result))),
                                                    New XElement(td, ResultSetColumn.GetValue(ProcessColumn(StandardStrings.LastModifiedDate, result)))))))),
-                    cwt.StoreDirectory.FullName,
+                    XmlCollectionsDocumenter.StoreDirectory.FullName,
                     StandardStrings.GeneralFileName,
                     False)
                 Return returnval
@@ -200,7 +200,7 @@ Public Class XmlCollections
 
             ' Reached when no selected ID matched a result row. The page shows the
             ' NoObjectsSelected text instead of a table.
-            returnval = DocumenterHelper.PathConcat(cwt.DbName,
+            returnval = DocumenterHelper.PathConcat(XmlCollectionsDocumenter.DbName,
                 New XElement(html,
                     New XElement(head,
                         New XElement(meta,
@@ -214,7 +214,7 @@ Public Class XmlCollections
                     New XElement(body,
                         New XElement(h1, StandardStrings.HomeTitle),
                         StandardStrings.NoObjectsSelected)),
-                cwt.StoreDirectory.FullName,
+                XmlCollectionsDocumenter.StoreDirectory.FullName,
                 StandardStrings.GeneralFileName,
                 False)
         Catch ex As Exception
@@ -222,7 +222,7 @@ Public Class XmlCollections
             ' any Try, so an exception from it reaches the caller.
             DocumenterHtml.HasErrors = True
             ErrorLogger.Log(New ErrorLibrary.SqlDocException(StandardStrings.GeneralErrorSource, StandardStrings.GeneralErrorMessage, ex))
-            returnval = DocumenterHelper.PathConcat(cwt.DbName, DocumenterHelper.ReturnErrorPage(StandardStrings.GeneralErrorTitle), cwt.StoreDirectory.FullName, StandardStrings.GeneralFileName, False)
+            returnval = DocumenterHelper.PathConcat(XmlCollectionsDocumenter.DbName, DocumenterHelper.ReturnErrorPage(StandardStrings.GeneralErrorTitle), XmlCollectionsDocumenter.StoreDirectory.FullName, StandardStrings.GeneralFileName, False)
         End Try
 
         Return returnval
@@ -277,13 +277,13 @@ Public Class XmlCollections
             ' Each of these result sets holds rows for many objects, and only rows with this
             ' object's ObjectID are kept. The full set is scanned again for every selected object.
             ' If a result is Nothing, the filter throws and the Catch writes the error page.
-            Dim columns As Dictionary(Of Integer, ResultSet) = ProcessQuery(StandardStrings.Columns, Queries, QueryType.SimpleQuery, cwt.DbName, Nothing)
+            Dim columns As Dictionary(Of Integer, ResultSet) = ProcessQuery(StandardStrings.Columns, Queries, QueryType.SimpleQuery, XmlCollectionsDocumenter.DbName, Nothing)
             Dim column_Rows As List(Of KeyValuePair(Of Integer, ResultSet)) = (From key_value_pair In columns Where ResultSetColumn.Equals(ProcessColumn(StandardStrings.ObjectID, currentRow), ProcessColumn(StandardStrings.ObjectID, key_value_pair)) Select key_value_pair).ToList()
-            Dim index_columnss As Dictionary(Of Integer, ResultSet) = ProcessQuery(StandardStrings.IndexColumns, Queries, QueryType.SimpleQuery, cwt.DbName, Nothing)
+            Dim index_columnss As Dictionary(Of Integer, ResultSet) = ProcessQuery(StandardStrings.IndexColumns, Queries, QueryType.SimpleQuery, XmlCollectionsDocumenter.DbName, Nothing)
             Dim index_columns As List(Of KeyValuePair(Of Integer, ResultSet)) = (From key_value_pair In index_columnss Where ResultSetColumn.Equals(ProcessColumn(StandardStrings.ObjectID, currentRow), ProcessColumn(StandardStrings.ObjectID, key_value_pair)) Select key_value_pair).ToList()
-            Dim represents_tableIndex As Dictionary(Of Integer, ResultSet) = ProcessQuery(StandardStrings.RepresentsTableIndex, Queries, QueryType.SimpleQuery, cwt.DbName, Nothing)
+            Dim represents_tableIndex As Dictionary(Of Integer, ResultSet) = ProcessQuery(StandardStrings.RepresentsTableIndex, Queries, QueryType.SimpleQuery, XmlCollectionsDocumenter.DbName, Nothing)
             Dim represents_table As List(Of KeyValuePair(Of Integer, ResultSet)) = (From key_value_pair In represents_tableIndex Where ResultSetColumn.Equals(ProcessColumn(StandardStrings.ObjectID, currentRow), ProcessColumn(StandardStrings.ObjectID, key_value_pair)) Select key_value_pair).ToList()
-            Dim permissions As Dictionary(Of Integer, ResultSet) = ProcessQuery(StandardStrings.Permissions, Queries, QueryType.SimpleQuery, cwt.DbName, Nothing)
+            Dim permissions As Dictionary(Of Integer, ResultSet) = ProcessQuery(StandardStrings.Permissions, Queries, QueryType.SimpleQuery, XmlCollectionsDocumenter.DbName, Nothing)
 
             ' Keeps permission rows whose PermissionObjectID equals this object's ObjectID, sorted
             ' by principal name. Each row is reduced to principal name, permission name and
@@ -339,15 +339,15 @@ Public Class XmlCollections
             ' Dependency results are read only when the switch is on. Otherwise both stay Nothing
             ' and are still passed to BuildATree below.
             If ExecutorSwitches.DocumentDependencies Then
-                top_level_dependents = ProcessQuery(StandardStrings.DependentObjects, Queries, QueryType.ComplexQuery, cwt.DbName, result)
-                top_level_superiors = ProcessQuery(StandardStrings.SuperiorObjects, Queries, QueryType.ComplexQuery, cwt.DbName, result)
+                top_level_dependents = ProcessQuery(StandardStrings.DependentObjects, Queries, QueryType.ComplexQuery, XmlCollectionsDocumenter.DbName, result)
+                top_level_superiors = ProcessQuery(StandardStrings.SuperiorObjects, Queries, QueryType.ComplexQuery, XmlCollectionsDocumenter.DbName, result)
             End If
 
             ' The path PathConcat returns is discarded, and the caller gets only the relative link
             ' built after this call. Any exception while evaluating this expression, including
             ' from the table builders' XElement.Parse, goes to the Catch before PathConcat is
             ' called. So a details page is written either whole or not at all.
-            DocumenterHelper.PathConcat(cwt.DbName,
+            DocumenterHelper.PathConcat(XmlCollectionsDocumenter.DbName,
                 New XElement(html,
                     New XElement(head,
                         New XElement(meta,
@@ -399,14 +399,14 @@ Public Class XmlCollections
                                                   New XElement(td, ResultSetColumn.GetHeader(ProcessColumn(StandardStrings.SchemaName, row))),
                                                   New XElement(td, DocumenterHelper.LinkBySchema(ResultSetColumn.GetValue(ProcessColumn(StandardStrings.SchemaID, row)),
                                                                                                  ResultSetColumn.GetValue(ProcessColumn(StandardStrings.SchemaName, row)),
-                                                                                                 cwt.QueriesProxy,
+                                                                                                 XmlCollectionsDocumenter.QueriesProxy,
                                                                                                  2))),
                                      New XElement(tr,
                                                   New XElement(td, ResultSetColumn.GetHeader(ProcessColumn(StandardStrings.Owner, row))),
                                                   New XElement(td, DocumenterHelper.LinkByOwner(ResultSetColumn.GetValue(ProcessColumn(StandardStrings.PrincipalID, row)),
                                                                                                 ResultSetColumn.GetValue(ProcessColumn(StandardStrings.PrincipalType, row)),
                                                                                                 ResultSetColumn.GetValue(ProcessColumn(StandardStrings.Owner, row)),
-                                                                                                cwt.QueriesProxy,
+                                                                                                XmlCollectionsDocumenter.QueriesProxy,
                                                                                                 2))),
                                      New XElement(tr,
                                                   New XElement(td, ResultSetColumn.GetHeader(ProcessColumn(StandardStrings.LastModifiedDate, row))),
@@ -434,22 +434,22 @@ Public Class XmlCollections
                                                                       row,
                                                                       permissions,
                                                                       permissionHeaders,
-                                                                      cwt.QueriesProxy,
+                                                                      XmlCollectionsDocumenter.QueriesProxy,
                                                                       DocumenterHtml.HasErrors,
                                                                       StandardStrings.PermissionsSource,
-                                                                      cwt.DbName,
-                                                                      cwt.ServerVersion,
+                                                                      XmlCollectionsDocumenter.DbName,
+                                                                      XmlCollectionsDocumenter.ServerVersion,
                                                                       StandardStrings.ObjectID),
                         New XElement(h2,
                                      StandardStrings.DependentsHeading,
                                      ResultSetColumn.GetValue(ProcessColumn(StandardStrings.Name, row)),
                                      StandardStrings.DependentsHeadingSuffix),
-                        DocumenterHelper.BuildATree(top_level_dependents, ObjectId, Queries, cwt, StandardStrings.DependentsTree),
+                        DocumenterHelper.BuildATree(top_level_dependents, ObjectId, Queries, XmlCollectionsDocumenter, StandardStrings.DependentsTree),
                         New XElement(h2,
                                      StandardStrings.SuperiorsHeading,
                                      ResultSetColumn.GetValue(ProcessColumn(StandardStrings.Name, row)),
                                      StandardStrings.SuperiorsHeadingSuffix),
-                        DocumenterHelper.BuildATree(top_level_superiors, ObjectId, Queries, cwt, StandardStrings.SuperiorsTree),
+                        DocumenterHelper.BuildATree(top_level_superiors, ObjectId, Queries, XmlCollectionsDocumenter, StandardStrings.SuperiorsTree),
                         DocumenterHelper.ReturnSql(ResultSetColumn.GetValue(ProcessColumn(StandardStrings.MainDefinition, row))),
                         New XElement(subTable,
                                      New XAttribute(displayStyle, "none"),
@@ -457,7 +457,7 @@ Public Class XmlCollections
                         New XElement(anchor,
                                      New XAttribute(href, StandardStrings.HomeLink),
                                      StandardStrings.HomeTitle))),
-                cwt.StoreDirectory.FullName,
+                XmlCollectionsDocumenter.StoreDirectory.FullName,
                 "Details_" & ResultSetColumn.GetValue(ProcessColumn(StandardStrings.ObjectID, row)).ToString() & ".html",
                 False)
 
@@ -472,9 +472,9 @@ Public Class XmlCollections
             DocumenterHtml.HasErrors = True
             ErrorLogger.Log(New ErrorLibrary.SqlDocException("Error in XmlCollections.Columns", "Error Creating Columns.  Contact Support.", ex))
             Try
-                DocumenterHelper.PathConcat(cwt.DbName,
+                DocumenterHelper.PathConcat(XmlCollectionsDocumenter.DbName,
                                             DocumenterHelper.ReturnErrorPage("Main Error on Column Details"),
-                                            cwt.StoreDirectory.FullName,
+                                            XmlCollectionsDocumenter.StoreDirectory.FullName,
                                             "Details_" & ResultSetColumn.GetValue(ProcessColumn(StandardStrings.ObjectID, row)).ToString() & ".html",
                                             False)
 
@@ -510,14 +510,14 @@ Public Class XmlCollections
                 xresult = xresult & "<td><pre>" & DocumenterHelper.LinkBySchema(
                     ResultSetColumn.GetValue(ProcessColumn(StandardStrings.SchemaID, item)),
                     ResultSetColumn.GetValue(ProcessColumn(StandardStrings.SchemaName, item)),
-                    cwt.QueriesProxy,
+                    XmlCollectionsDocumenter.QueriesProxy,
                     2).ToString() & "</pre></td>"
 
                 xresult = xresult & "<td><pre>" & DocumenterHelper.LinkByObjectIdAndTypeWithoutSchema(
                     ResultSetColumn.GetValue(ProcessColumn(StandardStrings.ParentObjectID, item)),
                     ResultSetColumn.GetValue(ProcessColumn(StandardStrings.ParentObjectType, item)),
                     ResultSetColumn.GetValue(ProcessColumn(StandardStrings.TableName, item)),
-                    cwt.QueriesProxy,
+                    XmlCollectionsDocumenter.QueriesProxy,
                     DocumenterHtml.HasErrors,
                     StandardStrings.TableType,
                     StandardStrings.ColumnsCaller,
@@ -528,7 +528,7 @@ Public Class XmlCollections
                     ResultSetColumn.GetValue(ProcessColumn(StandardStrings.ColumnID, item)),
                     ResultSetColumn.GetValue(ProcessColumn(StandardStrings.ColumnName, item)),
                     ResultSetColumn.GetValue(ProcessColumn(StandardStrings.ParentObjectType, item)),
-                    cwt.QueriesProxy,
+                    XmlCollectionsDocumenter.QueriesProxy,
                     False,
                     2).ToString() & "</pre></td>"
 

@@ -1,7 +1,7 @@
-' The documenter field of the DatabaseQueries parts that read it as abo (set in the constructor).
+' The documenter field of the DatabaseQueries parts that read it as DatabaseQueriesDocumenter (set in the constructor).
 Partial Public Class DatabaseQueries
 
-    Private abo As DocumenterHtml
+    Private DatabaseQueriesDocumenter As DocumenterHtml
 
     ' The column headers of the files page, read by GetHeader.
     Private Function ReturnsColumns(query As String, column As String, queries As SqlDocQueries.QueryList) As String

@@ -29,7 +29,7 @@ Partial Public Class DocumenterHtml
 
 
     ''' <summary>Column names of the database DDL trigger queries, as DatabaseDdlTriggers reads them.</summary>
-    Public ReadOnly Property pcc As New DdlTriggerColumns()
+    Public ReadOnly Property DdlTriggerColumnNames As New DdlTriggerColumns()
 
     Public NotInheritable Class DdlTriggerColumns
         Public ReadOnly CreateDate As String = "create_date"

@@ -64,7 +64,7 @@ Partial Public Class ServerQueries
         Return RowsElement("Logins", rows)
     End Function
 
-    Private Function bvw(rows As IEnumerable(Of KeyValuePair(Of Integer, ResultSet)), queries As QueryList) As XElement
+    Private Function AlertsTable(rows As IEnumerable(Of KeyValuePair(Of Integer, ResultSet)), queries As QueryList) As XElement
         Return RowsElement("Alerts", rows)
     End Function
 
@@ -100,30 +100,30 @@ Partial Public Class ServerQueries
         Return GetHeaderStringFromXML(query, column, queries)
     End Function
 
-    ' The functions pages (ServerQueries.22) name the header look-up buc and the header/value row bvm.
-    Private Function buc(query As String, column As String, queries As QueryList) As String
+    ' The functions pages (ServerQueries.22) name the header look-up FunctionsColumnHeader and the header/value row HeaderValueRow.
+    Private Function FunctionsColumnHeader(query As String, column As String, queries As QueryList) As String
         Return GetHeaderStringFromXML(query, column, queries)
     End Function
 
-    Private Function bvm(header As String, value As String) As XElement
+    Private Function HeaderValueRow(header As String, value As String) As XElement
         Return ReturnTableRow(header, value)
     End Function
 
     ' The row tables and value formatting of the login, linked server and result set pages
     ' (ServerQueries.4, .8, .9); values are shown as they are.
-    Private Function bvt(rows As IEnumerable(Of KeyValuePair(Of Integer, ResultSet)), loginKey As String) As XElement
+    Private Function LoginServerRolesTable(rows As IEnumerable(Of KeyValuePair(Of Integer, ResultSet)), loginKey As String) As XElement
         Return RowsElement("table", rows)
     End Function
 
-    Private Function bvu(rows As IEnumerable(Of KeyValuePair(Of Integer, ResultSet)), loginName As String) As XElement
+    Private Function LoginCredentialsTable(rows As IEnumerable(Of KeyValuePair(Of Integer, ResultSet)), loginName As String) As XElement
         Return RowsElement("table", rows)
     End Function
 
-    Private Function bwc(rows As IEnumerable(Of KeyValuePair(Of Integer, ResultSet)), login As KeyValuePair(Of Integer, ResultSet)) As XElement
+    Private Function LoginDatabaseMappingsTable(rows As IEnumerable(Of KeyValuePair(Of Integer, ResultSet)), login As KeyValuePair(Of Integer, ResultSet)) As XElement
         Return RowsElement("table", rows)
     End Function
 
-    Private Shared Function bvl(value As String) As String
+    Private Shared Function FormatLinkedServerValue(value As String) As String
         Return value
     End Function
 

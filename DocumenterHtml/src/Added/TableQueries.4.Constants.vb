@@ -67,7 +67,7 @@ Partial Public Class TableQueries
     Private Const MetaHttpEquivAttribute As String = "http-equiv"
     Private Const MetaHttpEquivValue As String = "Content-Type"
     Private Const MetaTag As String = "meta"
-    Private Const methodName As String = "TableQueries.clc"
+    Private Const methodName As String = "TableQueries.WriteColumnPage"
     Private Const ParagraphClassAttribute As String = "class"
     Private Const ParagraphTag As String = "p"
     Private Const PrimarySet As String = "Tables_Columns"

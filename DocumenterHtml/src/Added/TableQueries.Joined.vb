@@ -148,13 +148,13 @@ Partial Public Class TableQueries
     End Function
 
     ' The link target of one statistics row (TableQueries.7): the row's id.
-    Private Function clh(row As KeyValuePair(Of Integer, SqlDocQueries.ResultSet), queries As SqlDocQueries.QueryList, source As KeyValuePair(Of Integer, SqlDocQueries.ResultSet)) As String
+    Private Function RowLinkTarget(row As KeyValuePair(Of Integer, SqlDocQueries.ResultSet), queries As SqlDocQueries.QueryList, source As KeyValuePair(Of Integer, SqlDocQueries.ResultSet)) As String
         Return row.Value.ID
     End Function
 
     ' The column header look-up of the table parts, under its several names:
     ' ProcessColumn(query, column, queries).
-    Private Function cku(query As String, column As String, queries As SqlDocQueries.QueryList) As String
+    Private Function TablesColumnHeader(query As String, column As String, queries As SqlDocQueries.QueryList) As String
         Return ProcessColumn(query, column, queries)
     End Function
 

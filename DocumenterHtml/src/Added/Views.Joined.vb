@@ -7,7 +7,7 @@ Partial Public Class Views
     Private Const OBJECT_NAME As String = "object_name"
 
     ' The column header look-up of the view parts, under its several names: GetColumnAlias.
-    Private Function cte(query As String, column As String, queries As QueryList) As String
+    Private Function ViewsColumnHeader(query As String, column As String, queries As QueryList) As String
         Return GetColumnAlias(query, column, queries)
     End Function
 
@@ -20,7 +20,7 @@ Partial Public Class Views
     ''' ReferenceObject.
     ''' </summary>
     Public Function ProcessItem(view As ResultSet, queries As QueryList) As Dictionary(Of Integer, ResultSet)
-        Return ProcessQuery("Views_Columns", queries, QueryType.ComplexQuery, ctd.DbName, view.ReferenceObject)
+        Return ProcessQuery("Views_Columns", queries, QueryType.ComplexQuery, ViewsDocumenter.DbName, view.ReferenceObject)
     End Function
 
 End Class
