@@ -1,5 +1,5 @@
 ' The page element names, texts, file names, query keys and column names of the actions pages
-' (ServerQueries.21). Sql.aa, Sql.sb, Sql.p, the Css class names and the numbered attribute names
+' (ServerQueries.Actions). Sql.aa, Sql.sb, Sql.p, the Css class names and the numbered attribute names
 ' are opaque names of the code; they are given their own name as text.
 Partial Public Class ServerQueries
 

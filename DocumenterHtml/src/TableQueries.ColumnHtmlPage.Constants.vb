@@ -1,5 +1,5 @@
 ' Element and attribute names, texts, file name parts, query keys (ObjectSelectorStorage's) and
-' column names of the column page (TableQueries.4).
+' column names of the column page (TableQueries.ColumnHtmlPage).
 Partial Public Class TableQueries
 
     Private Const AnchorTag As String = "a"

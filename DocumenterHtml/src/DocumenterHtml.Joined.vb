@@ -142,7 +142,7 @@ Friend NotInheritable Class Strings
     Private Sub New()
     End Sub
 
-    ' DocumenterHtml.2: element names, alignment, sub heading; the query keys of its sections.
+    ' DocumenterHtml.DdlDetailSections: element names, alignment, sub heading; the query keys of its sections.
     Public Const rsob As String = "rsob"
     Public Const rssp As String = "rssp"
     Public Const left As String = "left"
@@ -153,7 +153,7 @@ Friend NotInheritable Class Strings
     Public Const Rule As String = "Rules_Documentation"
     Public Const XmlSchemaCollection As String = "XmlSchemaCollections_Documentation"
 
-    ' TableQueries.18: page element names and texts.
+    ' TableQueries.TableIndexesPage: page element names and texts.
     Public Const SECTION As String = "html"
     Public Const HEAD As String = "head"
     Public Const META As String = "meta"
@@ -200,7 +200,7 @@ Friend NotInheritable Class Strings
     Public Const INDEX_LINK As String = "../../Index.xml"
     Public Const INDEX_TEXT As String = "Index"
 
-    ' TableQueries.18: query keys and column names.
+    ' TableQueries.TableIndexesPage: query keys and column names.
     Public Const TABLE_NAME As String = "Tables_Documentation"
     Public Const DATABASE_NAME As String = "dbProperties_Tables"
     Public Const DATABASE_COLUMN As String = "name"

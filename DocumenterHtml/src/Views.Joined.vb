@@ -1,9 +1,9 @@
 Imports SqlDocQueries
 
-' The member of Views that the views section of DocumenterHtml.4 calls.
+' The member of Views that the views section of DocumenterHtml.CreateSections calls.
 Partial Public Class Views
 
-    ' The column the extended property notes of Views.6 are recognised by.
+    ' The column the extended property notes of Views.ExtendedPropertyPage are recognised by.
     Private Const OBJECT_NAME As String = "object_name"
 
     ' The column header look-up of the view parts, under its several names: GetColumnAlias.

@@ -1,5 +1,5 @@
 ' Element and attribute names, texts, file name parts, query keys (ObjectSelectorStorage's) and
-' column names of the agent job page (ServerQueries.7).
+' column names of the agent job page (ServerQueries.AgentJobDetails).
 Partial Public Class ServerQueries
 
     Private Const _Doc_Directory As String = "Jobs\"

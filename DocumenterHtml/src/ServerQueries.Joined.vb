@@ -16,7 +16,7 @@ Partial Public Class ServerQueries
     Private Const STR_LVL_ROLES As String = "The server role page could not be written."
     Private Const ERROR_LEVEL_3 As String = "Linked Servers"
 
-    ' The numbered string look-up of ServerQueries.15: a hidden string, given as the number itself
+    ' The numbered string look-up of ServerQueries.RestoreJobDetails: a hidden string, given as the number itself
     ' (GUIDE "Strings").
     Private Shared Function At(id As Integer) As String
         Return Natives.nk(id)
@@ -95,12 +95,12 @@ Partial Public Class ServerQueries
         Return ConvertToDate(endDate) & " " & ConvertToTime(endTime)
     End Function
 
-    ' The column header look-up of ServerQueries.19 and .23: GetHeaderStringFromXML.
+    ' The column header look-up of ServerQueries.ServerHtmlSections and ServerQueries.ServerDetails: GetHeaderStringFromXML.
     Private Function GetColumnHeader(query As String, column As String, queries As QueryList) As String
         Return GetHeaderStringFromXML(query, column, queries)
     End Function
 
-    ' The functions pages (ServerQueries.22) name the header look-up FunctionsColumnHeader and the header/value row HeaderValueRow.
+    ' The functions pages (ServerQueries.Functions) name the header look-up FunctionsColumnHeader and the header/value row HeaderValueRow.
     Private Function FunctionsColumnHeader(query As String, column As String, queries As QueryList) As String
         Return GetHeaderStringFromXML(query, column, queries)
     End Function
@@ -110,7 +110,7 @@ Partial Public Class ServerQueries
     End Function
 
     ' The row tables and value formatting of the login, linked server and result set pages
-    ' (ServerQueries.4, .8, .9); values are shown as they are.
+    ' (ServerQueries.LoginDetails, ServerQueries.ResultSetPage, ServerQueries.LinkedServerDetails); values are shown as they are.
     Private Function LoginServerRolesTable(rows As IEnumerable(Of KeyValuePair(Of Integer, ResultSet)), loginKey As String) As XElement
         Return RowsElement("table", rows)
     End Function
@@ -139,7 +139,7 @@ Partial Public Class ServerQueries
         Return New XElement("tr", New XElement("td", header), New XElement("td", value))
     End Function
 
-    ' The alert table's name and converted values (ServerQueries.18).
+    ' The alert table's name and converted values (ServerQueries.TablesAndConverters).
     Private Function GetAlertName(row As KeyValuePair(Of Integer, ResultSet), instance As String) As String
         Return ResultSetColumn.GetValue(ProcessColumn("Name", row))
     End Function

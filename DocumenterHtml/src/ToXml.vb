@@ -1,6 +1,6 @@
 Imports SqlDocQueries
 
-' ToXml: the row of a documented object as an element, for the sections of DocumenterHtml.3.
+' ToXml: the row of a documented object as an element, for the sections of DocumenterHtml.ObjectListSections.
 
 Partial Public Class FullText
 

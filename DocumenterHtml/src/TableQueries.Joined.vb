@@ -81,7 +81,7 @@ Partial Public Class TableQueries
         Public Const ColumnNotFound As String = "The header of query {0}, column {1} could not be read (database {2}, server version {3})."
     End Class
 
-    ' File name parts, query key and column name of the table page (TableQueries.18).
+    ' File name parts, query key and column name of the table page (TableQueries.TableIndexesPage).
     Private NotInheritable Class Symbols
         Public Const NULL_STRING As String = ""
         Public Const TABLES As String = "tables"
@@ -93,7 +93,7 @@ Partial Public Class TableQueries
         Public Const THIS_PROC As String = "TableQueries.PopulateIndexSection"
     End Class
 
-    ' Error texts of the table page (TableQueries.18).
+    ' Error texts of the table page (TableQueries.TableIndexesPage).
     Private NotInheritable Class Messages
         Public Const ERROR_POPULATE_INDEX_SECTION As String = "The table page could not be written."
         Public Const ERROR_PAGE_TEXT As String = "Table"
@@ -104,7 +104,7 @@ Partial Public Class TableQueries
         Return New XElement("table", rows.Select(Function(row) row.Value.TemplateXElement))
     End Function
 
-    ' The query key and header row index of the sequence page (TableQueries.20).
+    ' The query key and header row index of the sequence page (TableQueries.Sequences).
     Private NotInheritable Class QueryName
         Public Const SequenceDefinition As String = "SequenceDefinition"
     End Class
@@ -113,8 +113,8 @@ Partial Public Class TableQueries
         Public Const HeaderRow As Integer = 0
     End Class
 
-    ' The row sections of the column, reference and statistics pages (TableQueries.4, .8, .12,
-    ' .16): each shows the rows it is given.
+    ' The row sections of the column, reference and statistics pages (TableQueries.ColumnHtmlPage,
+    ' TableQueries.ReferencedBy, TableQueries.ColumnXmlPage, TableQueries.TableEntryPage): each shows the rows it is given.
     Private Function ReturnColumnUsage(column As KeyValuePair(Of Integer, SqlDocQueries.ResultSet)) As XElement
         Return column.Value.TemplateXElement
     End Function
@@ -147,7 +147,7 @@ Partial Public Class TableQueries
         Return New XElement("table", rows.Select(Function(row) row.Value.TemplateXElement))
     End Function
 
-    ' The link target of one statistics row (TableQueries.7): the row's id.
+    ' The link target of one statistics row (TableQueries.IndexAndComputedColumnTables): the row's id.
     Private Function RowLinkTarget(row As KeyValuePair(Of Integer, SqlDocQueries.ResultSet), queries As SqlDocQueries.QueryList, source As KeyValuePair(Of Integer, SqlDocQueries.ResultSet)) As String
         Return row.Value.ID
     End Function
@@ -174,13 +174,13 @@ Partial Public Class TableQueries
         Return ProcessColumn(query, column, queries)
     End Function
 
-    ' Element names of the index table (TableQueries.13).
+    ' Element names of the index table (TableQueries.Statistics).
     Private Shared ReadOnly _Table As XName = "table"
     Private Shared ReadOnly _Row As XName = "tr"
     Private Shared ReadOnly _Header As XName = "th"
     Private Shared ReadOnly _Cell As XName = "td"
 
-    ' The link targets of the uses, dependencies and references rows (TableQueries.3, .17):
+    ' The link targets of the uses, dependencies and references rows (TableQueries.UsesAndDependencies, TableQueries.RoutinesAndReferences):
     ' the tables page anchor of the row's id, as GetHref links a table.
     Private Function GetElementLink(record As KeyValuePair(Of Integer, SqlDocQueries.ResultSet), table As KeyValuePair(Of Integer, SqlDocQueries.ResultSet)) As String
         Return ChapterTitles.USER_VIEW_FUNCTIONS & "#" & record.Value.ID
@@ -196,7 +196,7 @@ Partial Public Class TableQueries
 
 
     ' Element names, query keys (ObjectSelectorStorage's) and column names of the foreign key and
-    ' referencing objects sections (TableQueries.11).
+    ' referencing objects sections (TableQueries.KeyAndReferenceTables).
     Private NotInheritable Class Name
         Public Const ColumnName As String = "column_name"
         Public Const Href As String = "href"
