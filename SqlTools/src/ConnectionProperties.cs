@@ -598,11 +598,11 @@ namespace SqlTools
             // is not blank. The password is written before the user ID.
             if (!string.IsNullOrWhiteSpace(_password) && !_integratedSecurity)
             {
-                _connectionString += string.Format("Password={0};", QuoteValue(_password));
+                _connectionString += KeyValue("Password", _password);
             }
             if (!string.IsNullOrWhiteSpace(_userId) && !_integratedSecurity)
             {
-                _connectionString += string.Format("User ID={0};", QuoteValue(_userId));
+                _connectionString += KeyValue("User ID", _userId);
             }
             if (!_enlistInternal)
             {
@@ -675,13 +675,11 @@ namespace SqlTools
             return _connectionString;
         }
 
-        private static string QuoteValue(string value)
+        private static string KeyValue(string keyword, string value)
         {
-            if (value.IndexOfAny(new[] { ';', '=', '\'', '"' }) < 0 && value.Trim() == value)
-            {
-                return value;
-            }
-            return "\"" + value.Replace("\"", "\"\"") + "\"";
+            System.Text.StringBuilder pair = new System.Text.StringBuilder();
+            System.Data.Common.DbConnectionStringBuilder.AppendKeyValuePair(pair, keyword, value);
+            return pair.Append(';').ToString();
         }
     }
 }
