@@ -10,7 +10,7 @@ Imports DocumenterTypes
 Public Class AzureTableXmlWriter
 
     Public Shared Sub WriteXml(database as string, path as string, tables as List(Of TableInfo))
-        Dim writer As New XmlTextWriter(path, System.Text.Encoding.UTF8)
+        Using writer As New XmlTextWriter(path, System.Text.Encoding.UTF8)
         writer.Formatting = Formatting.Indented
 
         writer.WriteStartDocument()
@@ -31,6 +31,7 @@ Public Class AzureTableXmlWriter
         Next
             writer.WriteEndElement()
             writer.Close()
+        End Using
         
     End Sub
 
