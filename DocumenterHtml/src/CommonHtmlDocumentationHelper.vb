@@ -102,7 +102,7 @@ Public Class CommonHtmlDocumentationHelper
         ' Halves the stored length, e.g. nvarchar with maxLength "200" gives nvarchar(100).
         ' Division is floating-point, so "101" gives 50.5. A non-numeric length returns an empty
         ' string for the whole type.
-        If (nativeDataType = "varchar" Or nativeDataType = "nvarchar") And maxLength <> "-1" Then
+        If (nativeDataType = "nchar" Or nativeDataType = "nvarchar") And maxLength <> "-1" Then
             Dim value As Int32
 
             If Int32.TryParse(maxLength, value) Then
@@ -114,7 +114,7 @@ Public Class CommonHtmlDocumentationHelper
         End If
 
         ' A length of -1 is shown as max, e.g. nvarchar(max).
-        If (nativeDataType = "char" Or nativeDataType = "nvarchar" Or nativeDataType = "text") And maxLength = "-1" Then
+        If (nativeDataType = "char" Or nativeDataType = "varchar" Or nativeDataType = "nvarchar" Or nativeDataType = "text") And maxLength = "-1" Then
             max = "max"
         End If
 
@@ -173,7 +173,7 @@ Public Class CommonHtmlDocumentationHelper
     ''' </summary>
     Public Shared Function EscapeXML(ByRef xml As String) As String
 
-        Return xml.Replace("<", "&lt;").Replace(ControlChars.Lf, "<br />").Replace("'", "&apos;").Replace(ControlChars.Tab, "<Span>&nbsp;&nbsp;&nbsp;&nbsp;&nbsp;</Span>").Replace(">", "&gt;")
+        Return xml.Replace("&", "&amp;").Replace("<", "&lt;").Replace(">", "&gt;").Replace(ControlChars.Lf, "<br />").Replace("'", "&apos;").Replace(ControlChars.Tab, "<Span>&nbsp;&nbsp;&nbsp;&nbsp;&nbsp;</Span>")
 
     End Function
 
