@@ -181,7 +181,7 @@ Partial Public Class DatabaseQueries
 
             'Schemas
             Dim xeSchemas As New XElement(xName_Schemas)
-            xeSchemas.Add((From rs3 In rslID
+            xeSchemas.Add((From rs3 In temp3
                         Let g = ResultSetColumn.GetValue(ProcessColumn("Name", rs3, True))
                         Select New XElement(xName_Schema, ResultSetColumn.GetValue(ProcessColumn("Name", rs3, True)))))
             xe_Database.Add(xeSchemas)
@@ -192,7 +192,7 @@ Partial Public Class DatabaseQueries
             xeProp = New XElement(xName_Backup)
             xeProp.Add(New XElement(xName_Property,
                                   New XElement(xName_Name, ResultSetColumn.GetValue(ProcessColumn("LastInCreDiff.LastBackup", rs1, True))),
-                                  New XElement(xName_Value, ResultSetColumn.GetValue(ProcessColumn("database.create_date", rs1, True)))
+                                  New XElement(xName_Value, ResultSetColumn.GetValue(ProcessColumn("LastInCreDiff.LastBackup", rs1, True)))
             ))
             xeProp.Add(New XElement(xName_Property,
                                   New XElement(xName_Name, ResultSetColumn.GetValue(ProcessColumn("LastInCreDiff.LastOtherDiff", rs1, True))),
