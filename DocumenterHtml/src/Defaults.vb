@@ -384,8 +384,8 @@ Public Class Defaults
 
     ''' <summary>
     ''' Writes one default's detail page into a folder named by its TR_NAME value and returns the
-    ''' link the index uses for it. It differs from ProcessDetailPage2000 only in the level passed
-    ''' to LinkBySchema (2 here, 3 there) and in calling BuildBoundColumnsTable2005.
+    ''' link the index uses for it. It differs from ProcessDetailPage2000 only in calling
+    ''' BuildBoundColumnsTable2005.
     ''' </summary>
     Private Function ProcessDetailPage2005(ByRef rs As KeyValuePair(Of Integer, ResultSet), _
                                 ByRef queries As QueryList) As String
@@ -760,7 +760,7 @@ Public Class Defaults
     End Function
 
     ''' <summary>
-    ''' The 2000 twin of ProcessDetailPage2005. It passes 3 rather than 2 to LinkBySchema and builds
+    ''' The 2000 twin of ProcessDetailPage2005. It builds
     ''' its bound-columns table with BuildBoundColumnsTable2000. Everything else must stay in step
     ''' with the 2005 copy.
     ''' </summary>
@@ -899,7 +899,7 @@ Public Class Defaults
                                 DocumenterHelper.LinkBySchema(ResultSetColumn.GetValue(ProcessColumn("00000000-0000-0000-0000-000421630837", rs)),
                                                               ResultSetColumn.GetValue(ProcessColumn("00000000-0000-0000-0000-000421630789", rs)),
                                                               documenter.QueriesProxy,
-                                                              3))),
+                                                              2))),
                         New XElement(XTrName,
                             New XElement(XTdName, ResultSetColumn.GetHeader(ProcessColumn("00000000-0000-0000-0000-000421641867", rs))),
                             New XElement(XTdName,
