@@ -443,7 +443,7 @@ Public Class DocumenterHelper
             Case "306199218"
                 Return "SQL_Jobs\"
             Case "306198842"
-                Return "Objects\Views\"
+                Return "Tables\Tables\"
             Case "306198428"
                 Return "Credentials\"
             Case "306199129"
@@ -1359,10 +1359,10 @@ Public Class DocumenterHelper
         Try
 
             Dim result_date As DateTime = DateTime.ParseExact(work_string, "HHmmss", myCultureInfo)
-            ' "hh" is the 12-hour clock and no AM/PM designator is written, so 143000 and 023000
-            ' both give "02:30:00". The fixed en-US culture keeps ':' as the separator on any
+            ' "HH" is the 24-hour clock, so 143000 gives "14:30:00" and 023000 gives "02:30:00".
+            ' The fixed en-US culture keeps ':' as the separator on any
             ' machine.
-            result = result_date.ToString("hh:mm:ss", New CultureInfo("en-US"))
+            result = result_date.ToString("HH:mm:ss", New CultureInfo("en-US"))
 
         Catch ex As Exception
 
@@ -1836,8 +1836,8 @@ Public Class DocumenterHelper
         Dim error_header As String = ErrorHeader
 
         ' VB does not allow ByRef parameters inside a query expression, so the query filters with
-        ' the local copies above. An error flag raised while filtering is set on has_errors only
-        ' and is not copied back to HasErrors, though the error is still logged.
+        ' the local copies above. An error flag raised while filtering is set on has_errors and
+        ' is copied back to HasErrors once the query has run, and the error is still logged.
         Dim matching_rows = From row In objectLevelPermissionsListRows
                             Where SqlDocQueries.ResultSetColumn.GetValue(ReturnPropertyValueOrSqlDocError("major_id", row, has_errors, database_name, server_name, error_header), New DocumentationType() {}) = objectId And
                                   SqlDocQueries.ResultSetColumn.GetValue(ReturnPropertyValueOrSqlDocError("principal_name", row, has_errors, database_name, server_name, error_header), New DocumentationType() {}) = principalName
@@ -1845,6 +1845,7 @@ Public Class DocumenterHelper
         ' The query is deferred. ToArray runs it once, so the permission loop below does not
         ' filter every row again for each permission.
         Dim rows As KeyValuePair(Of Integer, ResultSet)() = matching_rows.ToArray()
+        If has_errors Then HasErrors = True
 
         For Each permission As String In permissionColumns
 
