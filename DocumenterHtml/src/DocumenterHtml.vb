@@ -98,7 +98,7 @@ Partial Public Class DocumenterHtml
             ItemGroupEl.Add(
                 New XElement(IgElname,
                               New XAttribute(DirectoryAttrname, "Databases"),
-                              New XAttribute(RelativeAttrName, GetDbsList(dblist, serverName)),
+                              New XAttribute(RelativeAttrName, GetDbsList(dblist.ToList(), serverName)),
                               String.Empty
                                  )
             )
