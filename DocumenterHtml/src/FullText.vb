@@ -1067,14 +1067,13 @@ Public Class FullText
         If value Is Nothing OrElse value = String.Empty Then
             Return Nothing
         End If
-        ' The row is assembled as text and then parsed. Header and value are placed between
-        ' CellOpen and CellClose as they are, so text that is not well-formed markup makes
-        ' XElement.Parse throw. That exception reaches the catch of the page builder that called
-        ' this.
+        ' The row is assembled as text and then parsed. Header and value are escaped and placed
+        ' between CellOpen and CellClose. If XElement.Parse still throws, that exception reaches
+        ' the catch of the page builder that called this.
         Dim html As String = String.Empty
         html &= RowOpen
-        html = html & CellOpen & header & CellClose
-        html = html & CellOpen & value & CellClose
+        html = html & CellOpen & System.Security.SecurityElement.Escape(header) & CellClose
+        html = html & CellOpen & System.Security.SecurityElement.Escape(value) & CellClose
         html &= RowClose
         Return XElement.Parse(html)
     End Function
@@ -1090,8 +1089,8 @@ Public Class FullText
         End If
         ' Built as one string and parsed at the end. The header has eight cells: the three shared
         ' headers, then IndexesHeader1 to 5. Each result row must add eight cells in the same
-        ' order. Any cell text that breaks the markup makes the final Parse throw for the whole
-        ' table.
+        ' order. Plain text cells are escaped. Any other cell markup that is not well-formed makes
+        ' the final Parse throw for the whole table.
         Dim html As String = String.Empty
         html &= TableOpen
         html &= RowOpen
@@ -1114,12 +1113,12 @@ Public Class FullText
                                                                         ResultSetColumn.GetValue(ProcessColumn(ObjectTypeColumn, result)), _
                                                                         _doc.QueriesProxy, DocumenterHtml.HasErrors, ErrorPlaceholder, _
                                                                         LinkErrorText, 2).ToString() & CellClose
-            html = html & CellOpen & ResultSetColumn.GetValue(ProcessColumn(ObjectNameColumn, result)) & CellClose
+            html = html & CellOpen & System.Security.SecurityElement.Escape(ResultSetColumn.GetValue(ProcessColumn(ObjectNameColumn, result))) & CellClose
             html = html & CellOpen & ReturnTrueFalseImage(ResultSetColumn.GetValue(ProcessColumn(IndexColumn2, result)), 3).ToString() & CellClose
-            html = html & CellOpen & ResultSetColumn.GetValue(ProcessColumn(IndexColumn3, result)) & CellClose
+            html = html & CellOpen & System.Security.SecurityElement.Escape(ResultSetColumn.GetValue(ProcessColumn(IndexColumn3, result))) & CellClose
             html = html & CellOpen & ReturnTrueFalseImage(ResultSetColumn.GetValue(ProcessColumn(IndexColumn4, result)), 3).ToString() & CellClose
-            html = html & CellOpen & ResultSetColumn.GetValue(ProcessColumn(IndexColumn5, result)) & CellClose
-            html = html & CellOpen & ResultSetColumn.GetValue(ProcessColumn(Description, result)) & CellClose
+            html = html & CellOpen & System.Security.SecurityElement.Escape(ResultSetColumn.GetValue(ProcessColumn(IndexColumn5, result))) & CellClose
+            html = html & CellOpen & System.Security.SecurityElement.Escape(ResultSetColumn.GetValue(ProcessColumn(Description, result))) & CellClose
             html &= RowClose
         Next
         html &= TableClose
@@ -1157,14 +1156,14 @@ Public Class FullText
                                                                         ResultSetColumn.GetValue(ProcessColumn(ObjectTypeColumn, result)), _
                                                                         _doc.QueriesProxy, DocumenterHtml.HasErrors, ErrorPlaceholder, _
                                                                         LinkErrorText, 2).ToString() & CellClose
-            html = html & CellOpen & ResultSetColumn.GetValue(ProcessColumn(ObjectNameColumn, result)) & CellClose
+            html = html & CellOpen & System.Security.SecurityElement.Escape(ResultSetColumn.GetValue(ProcessColumn(ObjectNameColumn, result))) & CellClose
             html = html & CellOpen & LinkToColumn(ResultSetColumn.GetValue(ProcessColumn(ObjectDbColumn, result)), _
                                                   ResultSetColumn.GetValue(ProcessColumn(ColumnIdColumn, result)), _
                                                   ResultSetColumn.GetValue(ProcessColumn(ColumnNameColumn, result)), _
                                                   ResultSetColumn.GetValue(ProcessColumn(ObjectIdColumn, result)), _
                                                   _doc.QueriesProxy, False, 2).ToString() & CellClose
-            html = html & CellOpen & ResultSetColumn.GetValue(ProcessColumn(ColumnsColumn1, result)) & CellClose
-            html = html & CellOpen & ResultSetColumn.GetValue(ProcessColumn(EntryValue, result)) & CellClose
+            html = html & CellOpen & System.Security.SecurityElement.Escape(ResultSetColumn.GetValue(ProcessColumn(ColumnsColumn1, result))) & CellClose
+            html = html & CellOpen & System.Security.SecurityElement.Escape(ResultSetColumn.GetValue(ProcessColumn(EntryValue, result))) & CellClose
             html &= RowClose
         Next
         html &= TableClose
