@@ -72,7 +72,7 @@ Public Class Synonyms
             Return header
         Catch ex As Exception
             DocumenterHtml.HasErrors = True
-            ErrorLibrary.ErrorLogger.Log(New DocumenterException(My.Resources.Resource.InvalidQueryResult, String.Format(My.Resources.Resource.CannotProcessColumnFromQuery, query, column, m_owner.DbName, m_owner.ServerVersion), ex))
+            ErrorLibrary.ErrorLogger.Log(New DocumenterException(My.Resources.Resource.InvalidQueryResult, String.Format(My.Resources.Resource.CannotProcessColumnFromQuery, column, query, m_owner.DbName, m_owner.ServerVersion), ex))
         End Try
 
         Return Nothing
@@ -268,7 +268,7 @@ Public Class Synonyms
                                 </tr>
                                 <tr>
                                     <td><%= SqlDocQueries.ResultSetColumn.GetHeader(ProcessColumn("product_version", rs)) %></td>
-                                    <td><%= DocumenterHelper.ReturnTrueFalseImage(SqlDocQueries.ResultSetColumn.GetValue(ProcessColumn("product_version", rs)), 3) %></td>
+                                    <td><%= SqlDocQueries.ResultSetColumn.GetValue(ProcessColumn("product_version", rs)) %></td>
                                 </tr>
                                 <tr>
                                     <td><%= SqlDocQueries.ResultSetColumn.GetHeader(ProcessColumn("modify_date", rs)) %></td>
