@@ -136,8 +136,8 @@ Public Class PartitionFunctions
         For Each res In rss
             html += "<TableRow EnableViewState=""false"" runat=""server"">"
             ' Each range value row shows only the FUNCTION_NAME and TYPE columns.
-            html += "<TableCell EnableViewState=""false"" runat=""server"" CssClass=""ex"">" + ResultSetColumn.GetValue(ProcessColumn(FUNCTION_NAME, res)) + "</TableCell>"
-            html += "<TableCell EnableViewState=""false"" runat=""server"" CssClass=""ex"">" + ResultSetColumn.GetValue(ProcessColumn(TYPE, res)) + "</TableCell>"
+            html += "<TableCell EnableViewState=""false"" runat=""server"" CssClass=""ex"">" + System.Security.SecurityElement.Escape(ResultSetColumn.GetValue(ProcessColumn(FUNCTION_NAME, res))) + "</TableCell>"
+            html += "<TableCell EnableViewState=""false"" runat=""server"" CssClass=""ex"">" + System.Security.SecurityElement.Escape(ResultSetColumn.GetValue(ProcessColumn(TYPE, res))) + "</TableCell>"
             html += "</TableRow>"
         Next
         html += "</Table.Rows>"
