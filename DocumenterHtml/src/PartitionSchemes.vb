@@ -623,9 +623,9 @@ Public Class PartitionSchemes
             For Each File As KeyValuePair(Of Integer, ResultSet) In dependents
                 XmlCodeResponse &= n.nk(-421637103)
 
-                XmlCodeResponse &= n.nk(-421637084) & ProcessColumn(n.nk(-421607048), File).GetValue() & n.nk(-421636135)
-                XmlCodeResponse &= n.nk(-421637084) & ProcessColumn(n.nk(-421631893), File).GetValue() & n.nk(-421636135)
-                XmlCodeResponse &= n.nk(-421637084) & ProcessColumn(n.nk(-421607065), File).GetValue() & n.nk(-421636135)
+                XmlCodeResponse &= n.nk(-421637084) & System.Security.SecurityElement.Escape(Convert.ToString(ProcessColumn(n.nk(-421607048), File).GetValue())) & n.nk(-421636135)
+                XmlCodeResponse &= n.nk(-421637084) & System.Security.SecurityElement.Escape(Convert.ToString(ProcessColumn(n.nk(-421631893), File).GetValue())) & n.nk(-421636135)
+                XmlCodeResponse &= n.nk(-421637084) & System.Security.SecurityElement.Escape(Convert.ToString(ProcessColumn(n.nk(-421607065), File).GetValue())) & n.nk(-421636135)
 
                 XmlCodeResponse &= n.nk(-421637072)
             Next
