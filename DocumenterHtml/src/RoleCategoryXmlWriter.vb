@@ -10,7 +10,7 @@ Public Class RoleCategoryXmlWriter
    ''' throws.
    ''' </summary>
    Public Shared Sub WriteXml(database As String,path as string, roleCategories as List(Of String), roleUsers As List(Of KeyValuePair(Of String, String)))
-        Dim writer As New XmlTextWriter(path, System.Text.Encoding.UTF8)
+        Using writer As New XmlTextWriter(path, System.Text.Encoding.UTF8)
         writer.Formatting = Formatting.Indented
 
         writer.WriteStartDocument()
@@ -56,5 +56,6 @@ Public Class RoleCategoryXmlWriter
         ' then RoleMembers.
         writer.WriteEndElement()
         writer.Close()
+        End Using
     End Sub
 End Class
