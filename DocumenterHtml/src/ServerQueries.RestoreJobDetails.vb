@@ -54,9 +54,9 @@ Partial Public Class ServerQueries
             If AgentJobQueryList IsNot Nothing Then AlertsResultSet = ProcessQuery(At(-421649776), AgentJobQueryList, QueryType.Standard, At(-421657358), Nothing)
 
             ' AndAlso keeps the job_name lookup to result sets whose procedure name matches. Only
-            ' the first row's job_name is compared against this job's procedure name.
+            ' the first row's job_name is compared against this job's name.
             Dim JobResults As List(Of KeyValuePair(Of Integer, ResultSet)) = (From kvp As KeyValuePair(Of Integer, ResultSet) In AlertsResultSet
-                                                                              Where kvp.Value.ProcedureName = At(-421648640) AndAlso kvp.Value.Rows.Value(0).Values("job_name").GetValue = ProcessJobResults.Value.ProcedureName
+                                                                              Where kvp.Value.ProcedureName = At(-421648640) AndAlso kvp.Value.Rows.Value(0).Values("job_name").GetValue = ProcessColumn(At(-421641816), ProcessJobResults).Value
                                                                               Select kvp).ToList
 
 #Region "BuildXMLFile"
