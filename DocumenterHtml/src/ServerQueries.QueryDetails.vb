@@ -98,7 +98,7 @@ Partial Public Class ServerQueries
             ' page.
             Try
                 Dim errorPage As XElement = DocumenterHelper.ReturnErrorPage("Unable to document this query.")
-                DocumenterHelper.PathConcat(_Documenter.DbName, errorPage, _Documenter.StoreDirectory.FullName, "Pages\" & SqlDocQueries.ResultSetColumn.GetValue(ProcessColumn(My.Resources._SQLHierarchy, rsPair)) & "_" & SqlDocQueries.ResultSetColumn.GetValue(ProcessColumn(My.Resources._ClassName, rsPair)) & ".html", False)
+                DocumenterHelper.PathConcat(String.Empty, errorPage, _Documenter.StoreDirectory.FullName, "Pages\Error_" & SqlDocQueries.ResultSetColumn.GetValue(ProcessColumn(My.Resources._SQLHierarchy, rsPair)) & "_" & SqlDocQueries.ResultSetColumn.GetValue(ProcessColumn(My.Resources._ClassName, rsPair)) & ".html", False)
                 Return "Pages/Error_" & SqlDocQueries.ResultSetColumn.GetValue(ProcessColumn(My.Resources._SQLHierarchy, rsPair)) & "_" & SqlDocQueries.ResultSetColumn.GetValue(ProcessColumn(My.Resources._ClassName, rsPair)) & ".html"
             Catch innerEx As Exception
                 ' This is the last fallback, so the caller still receives a page path when even
