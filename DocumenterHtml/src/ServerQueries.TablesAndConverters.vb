@@ -78,11 +78,11 @@ Partial Public Class ServerQueries
 
 		' Codes other than "0" to "4" fall through and return an empty string.
 		Select Case status
-			Case "2"
-				result = "Succeeded"
-			Case "4"
-				result = "Retrying"
 			Case "1"
+				result = "Succeeded"
+			Case "2"
+				result = "Retrying"
+			Case "4"
 				result = "In Progress"
 			Case "0"
 				result = "Failed"
@@ -140,9 +140,9 @@ Partial Public Class ServerQueries
 	Public Shared Function ConvertLinkedServerRemoteCollation(ByVal useRemote As String, ByVal collationName As String) As String
 		Dim result As String = String.Empty
 
-		' The useRemote test runs first, so "0" yields "Use Remote" even when a collation name is
+		' The useRemote test runs first, so "1" yields "Use Remote" even when a collation name is
 		' set.
-		If useRemote = "0" Then
+		If useRemote = "1" Then
 			result = "Use Remote"
 		ElseIf collationName = String.Empty Then
 			result = "Use Local Settings"
@@ -209,7 +209,7 @@ Partial Public Class ServerQueries
 				If ProcessServerXML = True AndAlso membersServerObject IsNot Nothing Then
 					Dim filterServerPermission = membersServerObject.Where(Function(permission) (SqlDocQueries.ResultSetColumn.GetValue(ProcessColumn("MemberName", permission)) = memberName))
 					Dim db As String = String.Empty
-					If membersServerObject IsNot Nothing Then
+					If filterServerPermission.Any() Then
 						db = SqlDocQueries.ResultSetColumn.GetValue(ProcessColumn("DatabaseName", filterServerPermission.First()))
 					End If
 
