@@ -55,6 +55,8 @@ Partial Public Class ServerQueries
           ' Serializing the anchor through XElement escapes its text and href, so the markup can
           ' be concatenated into html and parsed again at the end.
           linkObject = out.ToString
+        Else
+          linkObject = System.Security.SecurityElement.Escape(linkObject)
         End If
 
         html &= "<tr>"
@@ -62,21 +64,21 @@ Partial Public Class ServerQueries
         ' A positive id count adds the name and id before the database, for example name "Srv1",
         ' parentId "3" and parentDatabase "Main" give "Srv1 (3) Main".
         If count > 0 Then
-          html = html & "<td style='text-align:center; vertical-align:middle;' >" & name & " (" & ResultSetColumn.GetValue(ProcessColumn("parentId", result)) & ") " & ResultSetColumn.GetValue(ProcessColumn("parentDatabase", result)) & "</td>"
+          html = html & "<td style='text-align:center; vertical-align:middle;' >" & System.Security.SecurityElement.Escape(name) & " (" & System.Security.SecurityElement.Escape(ResultSetColumn.GetValue(ProcessColumn("parentId", result))) & ") " & System.Security.SecurityElement.Escape(ResultSetColumn.GetValue(ProcessColumn("parentDatabase", result))) & "</td>"
         Else
-          html = html & "<td style='text-align:center; vertical-align:middle;' >" & ResultSetColumn.GetValue(ProcessColumn("parentDatabase", result)) & "</td>"
+          html = html & "<td style='text-align:center; vertical-align:middle;' >" & System.Security.SecurityElement.Escape(ResultSetColumn.GetValue(ProcessColumn("parentDatabase", result))) & "</td>"
         End If
         ' Underscores in the type become spaces, for example "LINKED_SERVER" is shown as "LINKED
         ' SERVER".
-        html = html & "<td style='text-align:center; vertical-align:middle;' >" & ResultSetColumn.GetValue(ProcessColumn("parentType", result)).Replace("_", " ") & "</td>"
+        html = html & "<td style='text-align:center; vertical-align:middle;' >" & System.Security.SecurityElement.Escape(ResultSetColumn.GetValue(ProcessColumn("parentType", result)).Replace("_", " ")) & "</td>"
         html &= "</tr>"
       Next
 
       html &= "</table>"
     End If
     ' html must hold exactly one well-formed root element here, either the table or the no-parents
-    ' div, or XElement.Parse throws. Column values concatenated as raw text must therefore not
-    ' carry markup characters such as "<" or "&".
+    ' div, or XElement.Parse throws. Column values are therefore escaped before they are
+    ' concatenated, so markup characters such as "<" or "&" do not break the parse.
     Dim doc = XElement.Parse(html)
 
     Return doc
@@ -399,7 +401,7 @@ Partial Public Class ServerQueries
                                 ' that order.
                                 Dim mailAccountName1 = ResultSetColumn.GetValue(ProcessColumn("name", result))
                                 Dim mailServerName1 = ResultSetColumn.GetValue(ProcessColumn("mailserver_name", result))
-                                Dim mailServerType1 = ResultSetColumn.GetValue(ProcessColumn("mailServerType", result))
+                                Dim mailServerType1 = ResultSetColumn.GetValue(ProcessColumn("mailserver_type", result))
 
                                 Dim row = New XElement(divName)
                                 Dim mailAccountName2 = New XElement(divName)
