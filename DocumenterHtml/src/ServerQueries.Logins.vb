@@ -91,7 +91,7 @@ Partial Public Class ServerQueries
             DocumenterHtml.HasErrors = True
             ErrorLibrary.ErrorLogger.Log(New ErrorLibrary.SqlDocException("ServerQueries", "Logins", ex))
             errorPageObj = DocumenterHelper.ReturnErrorPage(" logins")
-            Return DocumenterHelper.PathConcat(_Documenter.DbName, errorPageObj, _Documenter.StoreDirectory.FullName, "Logins.xml", True)
+            Return DocumenterHelper.PathConcat(String.Empty, errorPageObj, _Documenter.StoreDirectory.FullName, "Logins.xml", True)
 
         End Try
 
