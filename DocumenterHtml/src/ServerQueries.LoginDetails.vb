@@ -494,6 +494,7 @@ Partial Public Class ServerQueries
                 Next
             End If
 
+            customresults = (From res In permissionresults Where ResultSetColumn.GetValue(ProcessColumn("grantee", res)) = ResultSetColumn.GetValue(ProcessColumn("name", login)) AndAlso ResultSetColumn.GetValue(ProcessColumn("permission_name", res)) = "ALTER ANY SERVER AUDIT" Select res).ToList
             query = "ALTER ANY SERVER AUDIT"
             alterserverauditdict = New Dictionary(Of Integer, Dictionary(Of String, String))
             If customresults.Count = 0 Then
