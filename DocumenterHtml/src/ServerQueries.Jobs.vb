@@ -260,7 +260,7 @@ Partial Public Class ServerQueries
         End If
 
         If Not returnString = String.Empty Then
-            returnString = returnString.Substring(0, returnString.Length - 1)
+            returnString = returnString.Substring(0, returnString.Length - 2)
         End If
 
         Return returnString
@@ -339,25 +339,25 @@ Partial Public Class ServerQueries
 
         Integer.TryParse(from, wantedvalue)
 
-        ' Zero is checked separately because no mask test below can match 0.
+        ' Zero is checked separately because no unit test below matches 0.
         If wantedvalue = 0 Then
             returnString = returnString & "On the specified date at 12:00 AM" & ", "
         End If
 
-        If (wantedvalue And 1) = 1 Then
+        If wantedvalue = 1 Then
             returnString = returnString & "Minutes" & ", "
         End If
 
-        If (wantedvalue And 2) = 2 Then
+        If wantedvalue = 2 Then
             returnString = returnString & "Hours" & ", "
         End If
 
-        If (wantedvalue And 3) = 3 Then
+        If wantedvalue = 3 Then
             returnString = returnString & "Seconds" & ", "
         End If
 
         If Not returnString = String.Empty Then
-            returnString = returnString.Substring(0, returnString.Length - 1)
+            returnString = returnString.Substring(0, returnString.Length - 2)
         End If
 
         Return returnString
@@ -378,20 +378,20 @@ Partial Public Class ServerQueries
             returnString = returnString & "Every day at 12:00 AM" & ", "
         End If
 
-        If (wantedvalue And 1) = 1 Then
+        If wantedvalue = 1 Then
             returnString = returnString & "Minutes" & ", "
         End If
 
-        If (wantedvalue And 2) = 2 Then
+        If wantedvalue = 2 Then
             returnString = returnString & "Hours" & ", "
         End If
 
-        If (wantedvalue And 3) = 3 Then
+        If wantedvalue = 3 Then
             returnString = returnString & "Seconds" & ", "
         End If
 
         If Not returnString = String.Empty Then
-            returnString = returnString.Substring(0, returnString.Length - 1)
+            returnString = returnString.Substring(0, returnString.Length - 2)
         End If
 
         Return returnString
@@ -412,20 +412,20 @@ Partial Public Class ServerQueries
             returnString = returnString & "On the selected week days at 12:00 AM" & ", "
         End If
 
-        If (wantedvalue And 1) = 1 Then
+        If wantedvalue = 1 Then
             returnString = returnString & "Minutes" & ", "
         End If
 
-        If (wantedvalue And 2) = 2 Then
+        If wantedvalue = 2 Then
             returnString = returnString & "Hours" & ", "
         End If
 
-        If (wantedvalue And 3) = 3 Then
+        If wantedvalue = 3 Then
             returnString = returnString & "Seconds" & ", "
         End If
 
         If Not returnString = String.Empty Then
-            returnString = returnString.Substring(0, returnString.Length - 1)
+            returnString = returnString.Substring(0, returnString.Length - 2)
         End If
 
         Return returnString
@@ -446,20 +446,20 @@ Partial Public Class ServerQueries
             returnString = returnString & "On the selected day of the month at 12:00 AM" & ", "
         End If
 
-        If (wantedvalue And 1) = 1 Then
+        If wantedvalue = 1 Then
             returnString = returnString & "Minutes" & ", "
         End If
 
-        If (wantedvalue And 2) = 2 Then
+        If wantedvalue = 2 Then
             returnString = returnString & "Hours" & ", "
         End If
 
-        If (wantedvalue And 3) = 3 Then
+        If wantedvalue = 3 Then
             returnString = returnString & "Seconds" & ", "
         End If
 
         If Not returnString = String.Empty Then
-            returnString = returnString.Substring(0, returnString.Length - 1)
+            returnString = returnString.Substring(0, returnString.Length - 2)
         End If
 
         Return returnString
@@ -481,20 +481,20 @@ Partial Public Class ServerQueries
             returnString = returnString & "On the selected week day of the month at 12:00 AM" & ", "
         End If
 
-        If (wantedvalue And 1) = 1 Then
+        If wantedvalue = 1 Then
             returnString = returnString & "Minutes" & ", "
         End If
 
-        If (wantedvalue And 2) = 2 Then
+        If wantedvalue = 2 Then
             returnString = returnString & "Hours" & ", "
         End If
 
-        If (wantedvalue And 3) = 3 Then
+        If wantedvalue = 3 Then
             returnString = returnString & "Seconds" & ", "
         End If
 
         If Not returnString = String.Empty Then
-            returnString = returnString.Substring(0, returnString.Length - 1)
+            returnString = returnString.Substring(0, returnString.Length - 2)
         End If
 
         Return returnString
