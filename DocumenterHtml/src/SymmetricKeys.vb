@@ -234,7 +234,7 @@ Private Function processSQL2005() As String
                                                        SymmetricKeysDocumenter.QueriesProxy, 1)),
                       New XElement(ExtendedProperties, ResultSetColumn.GetValue(ProcessColumn("provider_name", sdk))),
                       New XElement(ExtendedProperties,
-                          CultureInfo.InvariantCulture.TextInfo.ToTitleCase(ResultSetColumn.GetValue(ProcessColumn("algorithm_desc", sdk)).ToLower()))
+                          CultureInfo.InvariantCulture.TextInfo.ToTitleCase(ResultSetColumn.GetValue(ProcessColumn("algorithm_desc", sdk)).ToLower(CultureInfo.InvariantCulture)))
                       )
 
             ' Enumerating k inside this constructor writes every detail page, so all detail pages
