@@ -95,7 +95,7 @@ Partial Public Class TableQueries
             ' text.
             Dim x4 As New XElement("td", DocumenterHelper.ReturnTrueFalseImage(IsDisabled, 3))
             Dim x5 As New XElement("td", DocumenterHelper.ReturnTrueFalseImage(IsSchemaBound, 3))
-            Dim x6 As New XElement("td", DocumenterHelper.ReturnTrueFalseImage(ConstraintType, 3))
+            Dim x6 As New XElement("td", ConstraintType)
             Dim x7 As New XElement("td", OnUpdate)
             Dim x8 As New XElement("td", OnDelete)
             Dim x9 As New XElement("td", DocumenterHelper.ReturnTrueFalseImage(IsReplicated, 3))
