@@ -131,9 +131,8 @@ Partial Public Class TableQueries
             ' The extended property is read from the table row itself, not from the info
             ' query.
             Dim ExtendedProperty As String = ResultSetColumn.GetValue(ProcessColumn("ObjectExtendedProperty_Value", a, ""))
-            ' The trim is skipped for Nothing and for empty values; a Nothing value reaches
-            ' the Equals call in the page header, where the exception is caught by the Catch
-            ' below like any other failure.
+            ' The trim is skipped for Nothing and for empty values; the page header treats a
+            ' Nothing value the same as an empty one.
             If Not String.IsNullOrEmpty(ExtendedProperty) Then
                 ExtendedProperty = ExtendedProperty.Trim
             End If
@@ -182,7 +181,7 @@ Partial Public Class TableQueries
                             New XElement("", DocumenterHelper.LinkBySchema(ResultSetColumn.GetValue(ProcessColumn("", a, "")), ResultSetColumn.GetValue(ProcessColumn("", a, "")), Documenter.QueriesProxy, 2))),
                         New XElement("",
                             New XElement("", ResultSetColumn.GetHeader(ProcessColumn("", a, ""))),
-                            New XElement("", IIf(ExtendedProperty.Equals(""), DocumenterHelper.LinkByObjectIdAndTypeWithoutSchema(ResultSetColumn.GetValue(ProcessColumn("", a, "")), "", ResultSetColumn.GetValue(ProcessColumn("", a, "")), Documenter.QueriesProxy, DocumenterHtml.HasErrors, "", "", 2), ResultSetColumn.GetValue(ProcessColumn("", a, ""))))),
+                            New XElement("", IIf(String.IsNullOrEmpty(ExtendedProperty), DocumenterHelper.LinkByObjectIdAndTypeWithoutSchema(ResultSetColumn.GetValue(ProcessColumn("", a, "")), "", ResultSetColumn.GetValue(ProcessColumn("", a, "")), Documenter.QueriesProxy, DocumenterHtml.HasErrors, "", "", 2), ResultSetColumn.GetValue(ProcessColumn("", a, ""))))),
                         New XElement("",
                             New XElement("", ResultSetColumn.GetHeader(ProcessColumn("", QueryInfo, ""))),
                             New XElement("", ResultSetColumn.GetValue(ProcessColumn("", QueryInfo, "")))),
