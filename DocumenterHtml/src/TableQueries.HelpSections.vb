@@ -14,10 +14,10 @@ Partial Public Class TableQueries
 
         Dim elements As New List(Of XElement)
         For Each tableRow As KeyValuePair(Of Integer, SqlDocQueries.ResultSet) In resultSets
-            ' Rows are matched on TABLE_NAME only and the schema is not compared, so a same-named
-            ' table in another schema also matches and adds its own full set of sections.
+            ' Rows are matched on TABLE_NAME and TABLE_SCHEMA, so a same-named table in another
+            ' schema does not match.
             Dim tableNameColumn As SqlDocQueries.ResultSetColumn = ProcessColumn("TABLE_NAME", currentTable, "p_sp_help")
-            If tableNameColumn.Equals(ProcessColumn("TABLE_NAME", tableRow, "p_sp_help")) Then
+            If tableNameColumn.Equals(ProcessColumn("TABLE_NAME", tableRow, "p_sp_help")) AndAlso ProcessColumn("TABLE_SCHEMA", currentTable, "p_sp_help").GetValue() = ProcessColumn("TABLE_SCHEMA", tableRow, "p_sp_help").GetValue() Then
                 ' The help queries get the schema-qualified name, for example schema "dbo" and
                 ' table "Orders" give "dbo.Orders".
                 Dim fullTableName As String = String.Join("", ProcessColumn("TABLE_SCHEMA", tableRow, "p_sp_help").GetValue() & "." & ProcessColumn("TABLE_NAME", tableRow, "p_sp_help").GetValue())
