@@ -122,7 +122,7 @@ Partial Public Class Views
                                     SqlDocQueries.ResultSetColumn.GetValue(ProcessColumn("AdditionalInformation", columnItem)), _
                                     SqlDocQueries.ResultSetColumn.GetValue(ProcessColumn("AllScripts", columnItem))) %>
                             <div id="apple_codebox">Definition</div>
-                            <a href=<%= "../" & SqlDocQueries.ResultSetColumn.GetValue(ProcessColumn("View_Name", viewItem)) & ".html" %>>View: <%= SqlDocQueries.ResultSetColumn.GetValue(ProcessColumn("Name", viewItem)) %></a>
+                            <a href=<%= "../" & SqlDocQueries.ResultSetColumn.GetValue(ProcessColumn("Name", viewItem)) & ".html" %>>View: <%= SqlDocQueries.ResultSetColumn.GetValue(ProcessColumn("Name", viewItem)) %></a>
                             <br/>
                             <a href="../../index.html">Back to index</a>
                         </body>
