@@ -73,7 +73,7 @@ Partial Public Class Views
                                                                                                        New XAttribute(nameTitle, "back to index")
                                                                                                       ),
                                                                                           New XElement(nameCaption,
-                                                                                                       "empty content"
+                                                                                                       "views"
                                                                                                       )
                                                                                          ),
                                                                              New XElement(nameDiv,
