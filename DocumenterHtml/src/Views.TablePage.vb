@@ -423,24 +423,27 @@ New XAttribute("Value", "")))
               "DateCreated", tableRow)) _
                          ))
             columnDataElement.Add(New XElement("Table", _
-              DocumenterHelper.ReturnTrueFalseImage(ResultSetColumn.GetValue(ProcessColumn( _
-              "DateCreated", tableRow)), ResultSet.TrueFalseEnum.YesNo)))
+              ResultSetColumn.GetValue(ProcessColumn( _
+              "DateCreated", tableRow)) _
+            ))
 
             columnDataElement.Add(New XElement("Table", _
               ResultSetColumn.GetHeader(ProcessColumn( _
               "DateModified", tableRow)) _
                          ))
             columnDataElement.Add(New XElement("Table", _
-              DocumenterHelper.ReturnTrueFalseImage(ResultSetColumn.GetValue(ProcessColumn( _
-              "DateModified", tableRow)), ResultSet.TrueFalseEnum.YesNo)))
+              ResultSetColumn.GetValue(ProcessColumn( _
+              "DateModified", tableRow)) _
+            ))
 
             columnDataElement.Add(New XElement("Table", _
               ResultSetColumn.GetHeader(ProcessColumn( _
               "TypeDesc", tableRow)) _
                          ))
             columnDataElement.Add(New XElement("Table", _
-              DocumenterHelper.ReturnTrueFalseImage(ResultSetColumn.GetValue(ProcessColumn( _
-              "TypeDesc", tableRow)), ResultSet.TrueFalseEnum.YesNo)))
+              ResultSetColumn.GetValue(ProcessColumn( _
+              "TypeDesc", tableRow)) _
+            ))
 
 
             ' The order of these Add calls is the order of sections in the output XML.
