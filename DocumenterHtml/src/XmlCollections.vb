@@ -564,9 +564,9 @@ Public Class XmlCollections
             For Each item In indexRows
                 xresult = xresult & "<tr>"
                 xresult = xresult & "<td><pre>" & ConvertToTitleCase(ResultSetColumn.GetValue(ProcessColumn(StandardStrings.IndexType, item))) & "</pre></td>"
-                xresult = xresult & "<td><pre>" & ResultSetColumn.GetValue(ProcessColumn(StandardStrings.SchemaName, item)) & "</pre></td>"
-                xresult = xresult & "<td><pre>" & ResultSetColumn.GetValue(ProcessColumn(StandardStrings.TableName, item)) & "</pre></td>"
-                xresult = xresult & "<td><pre>" & ResultSetColumn.GetValue(ProcessColumn(StandardStrings.Name, item)) & "</pre></td>"
+                xresult = xresult & "<td><pre>" & System.Security.SecurityElement.Escape(ResultSetColumn.GetValue(ProcessColumn(StandardStrings.SchemaName, item))) & "</pre></td>"
+                xresult = xresult & "<td><pre>" & System.Security.SecurityElement.Escape(ResultSetColumn.GetValue(ProcessColumn(StandardStrings.TableName, item))) & "</pre></td>"
+                xresult = xresult & "<td><pre>" & System.Security.SecurityElement.Escape(ResultSetColumn.GetValue(ProcessColumn(StandardStrings.Name, item))) & "</pre></td>"
                 xresult = xresult & "<td><pre>" & DocumenterHelper.ReturnTrueFalseImage(ResultSetColumn.GetValue(ProcessColumn("IsDescendingKey", item)), 3).ToString() & "</pre></td>"
                 xresult = xresult & "</tr>"
             Next
@@ -595,8 +595,8 @@ Public Class XmlCollections
 
             For Each item In representsRows
                 xresult = xresult & "<tr>"
-                xresult = xresult & "<td><pre>" & ResultSetColumn.GetValue(ProcessColumn(StandardStrings.RepresentsType, item)) & "</pre></td>"
-                xresult = xresult & "<td><pre>" & ResultSetColumn.GetValue(ProcessColumn(StandardStrings.Name, item)) & "</pre></td>"
+                xresult = xresult & "<td><pre>" & System.Security.SecurityElement.Escape(ResultSetColumn.GetValue(ProcessColumn(StandardStrings.RepresentsType, item))) & "</pre></td>"
+                xresult = xresult & "<td><pre>" & System.Security.SecurityElement.Escape(ResultSetColumn.GetValue(ProcessColumn(StandardStrings.Name, item))) & "</pre></td>"
                 xresult = xresult & "</tr>"
             Next
 
