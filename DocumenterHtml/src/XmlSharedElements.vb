@@ -24,6 +24,6 @@ Public Module XmlSharedElements
     Public ReadOnly FalseImageLevel3 As XElement = New XElement(XmlXNames.Img, New XAttribute("src", "../../../images/redx.gif"), New XAttribute("alt", "false"), New XAttribute("class", "column-image-CL"))
     Public ReadOnly FalseImageLevel4 As XElement = New XElement(XmlXNames.Img, New XAttribute("src", "../../../../images/redx.gif"), New XAttribute("alt", "false"), New XAttribute("class", "column-image-CL"))
 
-    Public ReadOnly AssemblyImageLevel3 As XElement = New XElement(XmlXNames.Img, New XAttribute("src", "../../images/D2ToXml/assembly-16x16-18bit.png"), New XAttribute("alt", "Assembly"))
-    Public ReadOnly ColumnImageLevel3 As XElement = New XElement(XmlXNames.Img, New XAttribute("src", "../../images/D2ToXml/column-16x16-18bit.png"), New XAttribute("alt", "Column"))
+    Public ReadOnly AssemblyImageLevel3 As XElement = New XElement(XmlXNames.Img, New XAttribute("src", "../../../images/D2ToXml/assembly-16x16-18bit.png"), New XAttribute("alt", "Assembly"))
+    Public ReadOnly ColumnImageLevel3 As XElement = New XElement(XmlXNames.Img, New XAttribute("src", "../../../images/D2ToXml/column-16x16-18bit.png"), New XAttribute("alt", "Column"))
 End Module
