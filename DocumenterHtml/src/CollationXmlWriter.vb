@@ -10,7 +10,7 @@ Imports DocumenterTypes
 Public Class CollationXmlWriter
 
     Public Shared Sub WriteXml(path as string, collations as List(Of Azure.Collation))
-        Dim writer As New XmlTextWriter(path, System.Text.Encoding.UTF8)
+        Using writer As New XmlTextWriter(path, System.Text.Encoding.UTF8)
         writer.Formatting = Formatting.Indented
 
         writer.WriteStartDocument()
@@ -30,6 +30,7 @@ Public Class CollationXmlWriter
         Next
             writer.WriteEndElement()
             writer.Close()
+        End Using
         
     End Sub
 

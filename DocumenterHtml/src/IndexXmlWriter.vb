@@ -10,7 +10,7 @@ Imports DocumenterTypes
 Public Class IndexXmlWriter
 
     Public Shared Sub WriteXml(path as string, indexes as List(Of IndexInfo))
-        Dim writer As New XmlTextWriter(path, System.Text.Encoding.UTF8)
+        Using writer As New XmlTextWriter(path, System.Text.Encoding.UTF8)
         writer.Formatting = Formatting.Indented
 
         writer.WriteStartDocument()
@@ -39,6 +39,7 @@ Public Class IndexXmlWriter
         Next
             writer.WriteEndElement()
             writer.Close()
+        End Using
         
     End Sub
 

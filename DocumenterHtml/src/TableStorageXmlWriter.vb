@@ -10,7 +10,7 @@ Public Class TableStorageXmlWriter
     ''' that iterate the children must skip it.
     ''' </summary>
     Public Shared Sub WriteXml(database as string, path as string, tableStorage as List(Of TableStorageInfo))
-        Dim writer As New XmlTextWriter(path, System.Text.Encoding.UTF8)
+        Using writer As New XmlTextWriter(path, System.Text.Encoding.UTF8)
         writer.Formatting = Formatting.Indented
 
         writer.WriteStartDocument()
@@ -42,6 +42,7 @@ Public Class TableStorageXmlWriter
         Next
             writer.WriteEndElement()
             writer.Close()
+        End Using
         
     End Sub
 
