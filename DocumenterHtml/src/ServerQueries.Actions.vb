@@ -196,7 +196,7 @@ Partial Public Class ServerQueries
             ' On failure the error page goes to the same file name as the contents page, so that
             ' path always ends up with a page. An exception thrown here is not caught and reaches
             ' the caller.
-            Return PathConcat(_Documenter.DbName, ReturnErrorPage(Resources.Sql.aa), _
+            Return PathConcat(String.Empty, ReturnErrorPage(Resources.Sql.aa), _
                                _Documenter.StoreDirectory.FullName, Resources.Docs.Action, True)
         End Try
     End Function

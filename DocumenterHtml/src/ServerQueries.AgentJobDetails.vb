@@ -79,7 +79,7 @@ Partial Public Class ServerQueries
             ' Writing the error page can fail as well, and so can the job name lookup that failed
             ' before. The inner catch then returns the link to the main error page instead.
             Try
-                DocumenterHelper.PathConcat(_Documenter.DbName, DocumenterHelper.ReturnErrorPage(_Msg_2), _Documenter.StoreDirectory.FullName,
+                DocumenterHelper.PathConcat(String.Empty, DocumenterHelper.ReturnErrorPage(_Msg_2), _Documenter.StoreDirectory.FullName,
                         String.Concat(_Doc_Directory, ResultSetColumn.GetValue(ProcessColumn(agent_jobs_name, a)).ToString, _Extension_), False)
                 Return String.Concat(_Doc_Link_, ResultSetColumn.GetValue(ProcessColumn(agent_jobs_name, a)).ToString, _Extension_)
             Catch inner_ex As Exception

@@ -199,8 +199,8 @@ Partial Public Class ServerQueries
       Try
         Dim errorPage As XElement = DocumenterHelper.ReturnErrorPage("ErrorPage")
         ' Reuses the success-path file name, so a link built from Column02 points at the error
-        ' page instead. Unlike the success path, it passes _Documenter.DbName and False.
-        DocumenterHelper.PathConcat(_Documenter.DbName, errorPage, _Documenter.StoreDirectory.FullName, "PathPrefix" & ResultSetColumn.GetValue(ProcessColumn("Column02", queryResult)).ToString & "Extension", False)
+        ' page instead. Unlike the success path, it passes False.
+        DocumenterHelper.PathConcat(String.Empty, errorPage, _Documenter.StoreDirectory.FullName, "PathPrefix" & ResultSetColumn.GetValue(ProcessColumn("Column02", queryResult)).ToString & "Extension", False)
         Return "LinkPrefix" & ResultSetColumn.GetValue(ProcessColumn("Column02", queryResult)).ToString & "Extension"
       Catch eb As Exception
         ' Last fallback. The inner exception is not logged, and the caller gets whatever

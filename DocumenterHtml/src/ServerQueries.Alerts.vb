@@ -65,7 +65,7 @@ Partial Public Class ServerQueries
                          n.nk(-421598153), _
                          n.nk(-421593323), ex))
          ' The error page is written under the same name argument as the success path.
-         Return DocumenterHelper.PathConcat(_Documenter.DbName, DocumenterHelper.ReturnErrorPage(n.nk(-421597292)), _Documenter.StoreDirectory.FullName, n.nk(-421593227), True)
+         Return DocumenterHelper.PathConcat(String.Empty, DocumenterHelper.ReturnErrorPage(n.nk(-421597292)), _Documenter.StoreDirectory.FullName, n.nk(-421593227), True)
       End Try
 
    End Function

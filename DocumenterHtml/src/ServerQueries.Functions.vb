@@ -100,7 +100,7 @@ Partial Public Class ServerQueries
             ' first failure, this throws too, and the page falls back to ReturnMainErrorPage(2).
             Try
                 'Failed but place holder page for menu
-                DocumenterHelper.PathConcat(_Documenter.DbName, DocumenterHelper.ReturnErrorPage("Function page"), _Documenter.StoreDirectory.FullName, "Programmability\" & ResultSetColumn.GetValue(ProcessColumn("ObjectId", queryout)).ToString() & "_fn", False)
+                DocumenterHelper.PathConcat(String.Empty, DocumenterHelper.ReturnErrorPage("Function page"), _Documenter.StoreDirectory.FullName, "Programmability\" & ResultSetColumn.GetValue(ProcessColumn("ObjectId", queryout)).ToString() & "_fn", False)
                 ret = "Programmability/" & ResultSetColumn.GetValue(ProcessColumn("ObjectId", queryout)).ToString() & "_fn"
             Catch ex2 As Exception
                 'Big fail
@@ -213,7 +213,7 @@ Partial Public Class ServerQueries
             ErrorLogger.Log(New ErrorLibrary.SqlDocException("ServerQueries", "fncs", ex))
             ' The error page goes to the same "Programmability" path as the real list, so links to
             ' the list still resolve.
-            Return DocumenterHelper.PathConcat(_Documenter.DbName, DocumenterHelper.ReturnErrorPage("Functions page"), _Documenter.StoreDirectory.FullName, "Programmability", True)
+            Return DocumenterHelper.PathConcat(String.Empty, DocumenterHelper.ReturnErrorPage("Functions page"), _Documenter.StoreDirectory.FullName, "Programmability", True)
         End Try
     End Function
 

@@ -67,7 +67,7 @@ Partial Public Class ServerQueries
         Catch ex As Exception
             DocumenterHtml.HasErrors = True
             ErrorLogger.Log(New SqlDocException(n.nk(-421598153), n.nk(-421624185), ex))
-            Return DocumenterHelper.PathConcat(_Documenter.DbName, DocumenterHelper.ReturnErrorPage(n.nk(-421597292)), _Documenter.StoreDirectory.FullName, n.nk(-421624095), True)
+            Return DocumenterHelper.PathConcat(String.Empty, DocumenterHelper.ReturnErrorPage(n.nk(-421597292)), _Documenter.StoreDirectory.FullName, n.nk(-421624095), True)
         End Try
     End Function
 

@@ -112,7 +112,7 @@ Partial Public Class ServerQueries
                 ' which may be what failed in the first place.
                 Try
                     Dim errorPage As XElement = DocumenterHelper.ReturnErrorPage("Table-details")
-                    DocumenterHelper.PathConcat(_Documenter.DbName, errorPage, _Documenter.StoreDirectory.FullName, "Schedule_" & GetValue(ProcessColumn("Job Id", row)) & "_" & GetValue(ProcessColumn("Id", row)) & ".html", False)
+                    DocumenterHelper.PathConcat(String.Empty, errorPage, _Documenter.StoreDirectory.FullName, "Schedule_" & GetValue(ProcessColumn("Job Id", row)) & "_" & GetValue(ProcessColumn("Id", row)) & ".html", False)
                     Return "Errors/Schedule_" & GetValue(ProcessColumn("Job Id", row)) & "_" & GetValue(ProcessColumn("Id", row)) & ".html"
                 Catch eb As Exception
                     Return DocumenterHelper.ReturnMainErrorPage(2)

@@ -137,7 +137,7 @@ Partial Public Class ServerQueries
                 ' The error page is saved under the same file name as the normal page, so the link
                 ' returned below still resolves. This re-reads the name column; if that column
                 ' caused the first exception, this throws again and the inner catch handles it.
-                DocumenterHelper.PathConcat(_Documenter.DbName, DocumenterHelper.ReturnErrorPage(n.nk(-421593179)), _Documenter.StoreDirectory.FullName, n.nk(-421651881) & SqlDocQueries.ResultSetColumn.GetValue(ProcessColumn(n.nk(-421651801), linkedServer)).ToString() & n.nk(-421639756), False)
+                DocumenterHelper.PathConcat(String.Empty, DocumenterHelper.ReturnErrorPage(n.nk(-421593179)), _Documenter.StoreDirectory.FullName, n.nk(-421651881) & SqlDocQueries.ResultSetColumn.GetValue(ProcessColumn(n.nk(-421651801), linkedServer)).ToString() & n.nk(-421639756), False)
                 Return n.nk(-421593137) & SqlDocQueries.ResultSetColumn.GetValue(ProcessColumn(n.nk(-421651801), linkedServer)).ToString() & n.nk(-421639756)
             Catch innerEx As Exception
                 ' This is the last fallback when even the name cannot be read or the error page

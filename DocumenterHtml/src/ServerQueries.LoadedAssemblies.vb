@@ -154,7 +154,7 @@ Partial Public Class ServerQueries
             ' The error page is written under the same file name as the index, so existing links
             ' to the index still resolve.
             returnValue = _
-                            DocumenterHelper.PathConcat(_Documenter.DbName,
+                            DocumenterHelper.PathConcat(String.Empty,
                                                         DocumenterHelper.ReturnErrorPage(n.nk(-421597292)),
                                                         _Documenter.StoreDirectory.FullName,
                                                         n.nk(-421618197), True)
@@ -286,7 +286,7 @@ Partial Public Class ServerQueries
                 ' This writes an error page in place of the detail page, under the same name, so
                 ' the index link still points at a file. The last argument here is False, while
                 ' the normal write passes True.
-                DocumenterHelper.PathConcat(_Documenter.DbName, _
+                DocumenterHelper.PathConcat(String.Empty, _
                                             DocumenterHelper.ReturnErrorPage(n.nk(-421649882)), _Documenter.StoreDirectory.FullName,
                                             n.nk(-421651821) & SqlDocQueries.ResultSetColumn.GetValue(Me.ProcessColumn(n.nk(-421651737), docGroup)).ToString & n.nk(-421639756), False)
 
@@ -430,7 +430,7 @@ Partial Public Class ServerQueries
             ' The error page takes the index's file name, so links to it still resolve, and
             ' HasErrors is set as in PortData.
             returnString = _
-            DocumenterHelper.PathConcat(_Documenter.DbName, _
+            DocumenterHelper.PathConcat(String.Empty, _
                                         DocumenterHelper.ReturnErrorPage(n.nk(-421597292)), _Documenter.StoreDirectory.FullName, n.nk(-421618566), True)
         End Try
 

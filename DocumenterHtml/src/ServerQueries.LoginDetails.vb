@@ -1304,10 +1304,9 @@ Partial Public Class ServerQueries
                 ' The error page is written under the same "StoreErrors" & key & ".htm" name
                 ' as a good page, so any link already pointing at this login still resolves.
                 el = DocumenterHelper.ReturnErrorPage("Default")
-                ' This writes with DbName and False, where the normal path uses String.Empty
-                ' and True. If reading the key caused the first failure, this line throws
+                ' This writes with False, where the normal path uses True. If reading the key caused the first failure, this line throws
                 ' again and control passes to the inner Catch.
-                DocumenterHelper.PathConcat(_Documenter.DbName, el, _Documenter.StoreDirectory.FullName, "StoreErrors" & ResultSetColumn.GetValue(ProcessColumn("key", login)).ToString & ".htm", False)
+                DocumenterHelper.PathConcat(String.Empty, el, _Documenter.StoreDirectory.FullName, "StoreErrors" & ResultSetColumn.GetValue(ProcessColumn("key", login)).ToString & ".htm", False)
                 ' The path has the same shape as on success, so callers cannot tell from the
                 ' return value alone that the page is an error page.
                 WriteLoginPage = "..\" & "StoreErrors" & ResultSetColumn.GetValue(ProcessColumn("key", login)).ToString & ".htm"

@@ -369,10 +369,9 @@ Partial Public Class ServerQueries
             ' the cause of the failure, reading it again throws here, and the inner Catch
             ' falls back to the general error page.
             Try
-                ' This call passes the database name and False, where the normal path passes
-                ' an empty string and True. The file name is built the same way, so the error
+                ' This call passes False, where the normal path passes True. The file name is built the same way, so the error
                 ' page takes the place of the normal page.
-                DocumenterHelper.PathConcat(_Documenter.DbName, DocumenterHelper.ReturnErrorPage(n.nk(-421624116)), _Documenter.StoreDirectory.FullName, n.nk(-421651865) & ResultSetColumn.GetValue(ProcessColumn(n.nk(-421642127), resultSetEntry)).ToString & n.nk(-421639756), False)
+                DocumenterHelper.PathConcat(String.Empty, DocumenterHelper.ReturnErrorPage(n.nk(-421624116)), _Documenter.StoreDirectory.FullName, n.nk(-421651865) & ResultSetColumn.GetValue(ProcessColumn(n.nk(-421642127), resultSetEntry)).ToString & n.nk(-421639756), False)
                 Return n.nk(-421623958) & ResultSetColumn.GetValue(ProcessColumn(n.nk(-421642127), resultSetEntry)).ToString & n.nk(-421639756)
             Catch ex2 As Exception
                 Return DocumenterHelper.ReturnMainErrorPage(2)

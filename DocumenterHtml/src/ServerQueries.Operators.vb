@@ -81,7 +81,7 @@ Partial Public Class ServerQueries
 			Dim errorPage As XElement = DocumenterHelper.ReturnErrorPage("Unable to retrieve operators")
 			' The error page goes to the same Operators.html file, so the file exists whether
 			' or not the build succeeded.
-			Return DocumenterHelper.PathConcat(_Documenter.DbName, errorPage, _Documenter.StoreDirectory.FullName, "Operators.html", True)
+			Return DocumenterHelper.PathConcat(String.Empty, errorPage, _Documenter.StoreDirectory.FullName, "Operators.html", True)
 		End Try
 	End Function
 

@@ -54,7 +54,7 @@ Partial Public Class ServerQueries
             ' same file the normal page would have used.
             DocumenterHtml.HasErrors = True
             ErrorLogger.Log(New SqlDocException("ServerQueries", "Parameters", ex))
-            Return PathConcat(_Documenter.DbName,
+            Return PathConcat(String.Empty,
                               ReturnErrorPage("mnu_server"),
                               _Documenter.StoreDirectory.FullName, "public/parameters.xhtml", True)
         End Try
@@ -102,7 +102,7 @@ Partial Public Class ServerQueries
         Catch ex As Exception
             DocumenterHtml.HasErrors = True
             ErrorLogger.Log(New SqlDocException("ServerQueries", "BackupDevices", ex))
-            Return PathConcat(_Documenter.DbName,
+            Return PathConcat(String.Empty,
                               ReturnErrorPage("mnu_server"),
                        _Documenter.StoreDirectory.FullName, "public/backupdevices.xhtml", True)
         End Try
@@ -149,7 +149,7 @@ Partial Public Class ServerQueries
         Catch ex As Exception
             DocumenterHtml.HasErrors = True
             ErrorLogger.Log(New SqlDocException("ServerQueries", "ServerRoles", ex))
-            Return PathConcat(_Documenter.DbName,
+            Return PathConcat(String.Empty,
                               ReturnErrorPage("mnu_server"),
                        _Documenter.StoreDirectory.FullName, "public/serverroles.xhtml", True)
         End Try

@@ -170,7 +170,7 @@ Partial Public Class ServerQueries
             Try
                 ' This reads the same column again. If that column caused the first failure, this
                 ' throws too and falls through to the main error page.
-                PathConcat(_Documenter.DbName, ReturnErrorPage(At(-421623746)), _Documenter.StoreDirectory.FullName, At(-421651523) & ProcessColumn(At(-421651463), ProcessJobResults).Value.ToString & At(-421639756), False)
+                PathConcat(String.Empty, ReturnErrorPage(At(-421623746)), _Documenter.StoreDirectory.FullName, At(-421651523) & ProcessColumn(At(-421651463), ProcessJobResults).Value.ToString & At(-421639756), False)
                 Return At(-421623739) & ProcessColumn(At(-421651463), ProcessJobResults).Value.ToString & At(-421639756)
             Catch ex2 As Exception
                 ' The last fallback when neither the job page nor its error page could be written.

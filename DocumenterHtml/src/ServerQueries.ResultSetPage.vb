@@ -447,16 +447,14 @@ Partial Public Class ServerQueries
             DocumenterHtml.HasErrors = True
             ErrorLibrary.ErrorLogger.Log(New ErrorLibrary.SqlDocException("", "", ex))
             Try
-                ' Reading the database name, building the error page and saving it all sit in the
-                ' inner Try. A failure in any of them ends in the inner catch rather than
-                ' escaping.
-                Dim dbName As String = _Documenter.DbName
+                ' Building the error page and saving it both sit in the inner Try. A failure in
+                ' either ends in the inner catch rather than escaping.
                 Dim errorPage As XElement = DocumenterHelper.ReturnErrorPage("")
                 Dim fullName2 As String = _Documenter.StoreDirectory.FullName
                 ' The error page is saved in the same store directory and under the same
-                ' column-derived name as the normal page. It passes the database name and False
-                ' where the normal save passes True.
-                DocumenterHelper.PathConcat(dbName, errorPage, fullName2, "" + SqlDocQueries.ResultSetColumn.GetValue(Me.ProcessColumn("", resultSet)).ToString() + "", False)
+                ' column-derived name as the normal page. It passes False where the normal save
+                ' passes True.
+                DocumenterHelper.PathConcat(String.Empty, errorPage, fullName2, "" + SqlDocQueries.ResultSetColumn.GetValue(Me.ProcessColumn("", resultSet)).ToString() + "", False)
                 ' The returned name matches the name used for the error page save just above, so
                 ' the caller links to the page that was written.
                 Return "" + SqlDocQueries.ResultSetColumn.GetValue(Me.ProcessColumn("", resultSet)).ToString() + ""

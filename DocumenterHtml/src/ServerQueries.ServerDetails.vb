@@ -149,7 +149,7 @@ Partial Public Class ServerQueries
       ' The error page name also reads serverRow, so it can fail for the same reason as the main
       ' page. This inner Try catches that case.
       Try
-        DocumenterHelper.PathConcat(_Documenter.DbName, DocumenterHelper.ReturnErrorPage(""), _Documenter.StoreDirectory.FullName, "" & ResultSetColumn.GetValue(ProcessColumn("", serverRow)).ToString() & "", False)
+        DocumenterHelper.PathConcat(String.Empty, DocumenterHelper.ReturnErrorPage(""), _Documenter.StoreDirectory.FullName, "" & ResultSetColumn.GetValue(ProcessColumn("", serverRow)).ToString() & "", False)
 
         result = "" & ResultSetColumn.GetValue(ProcessColumn("", serverRow)).ToString() & ""
 

@@ -309,7 +309,7 @@ Partial Public Class ServerQueries
             ErrorLogger.Log(New SqlDocException(n.nk(-421598153), n.nk(-421597227), ex))
             ' Saved under the same name key as the normal page, so the error page takes its place
             ' in the output.
-            Return PathConcat(_Documenter.DbName, DocumenterHelper.ReturnErrorPage(n.nk(-421597292)), _Documenter.StoreDirectory.FullName, n.nk(-421598188), True)
+            Return PathConcat(String.Empty, DocumenterHelper.ReturnErrorPage(n.nk(-421597292)), _Documenter.StoreDirectory.FullName, n.nk(-421598188), True)
         End Try
     End Function
 

@@ -77,7 +77,7 @@ Partial Public Class ServerQueries
             ' resolve. If principal_id cannot be read, this fails too and the main error page is
             ' returned instead.
             Try
-                DocumenterHelper.PathConcat(_Documenter.DbName, DocumenterHelper.ReturnErrorPage("Server role documentation could not be created."), _Documenter.StoreDirectory.FullName, "\LevelsBase\Roles\" & ResultSetColumn.GetValue(ProcessColumn("principal_id", rsKVP)).ToString & ".xml", False)
+                DocumenterHelper.PathConcat(String.Empty, DocumenterHelper.ReturnErrorPage("Server role documentation could not be created."), _Documenter.StoreDirectory.FullName, "\LevelsBase\Roles\" & ResultSetColumn.GetValue(ProcessColumn("principal_id", rsKVP)).ToString & ".xml", False)
                 res = "\Roles\" & ResultSetColumn.GetValue(ProcessColumn("principal_id", rsKVP)).ToString & ".xml"
             Catch innerEx As Exception
                 Dim errLoc As Integer = 2
@@ -132,7 +132,7 @@ Partial Public Class ServerQueries
             ErrorLogger.Log(New SqlDocException(FAILURE_CREATING, STR_LVL_LNKD_SERVERS, ex))
             ' This has no inner handler, so a failure while writing the error page leaves this
             ' method as an exception.
-            res = DocumenterHelper.PathConcat(_Documenter.DbName, DocumenterHelper.ReturnErrorPage(ERROR_LEVEL_3), _Documenter.StoreDirectory.FullName, "LevelsBase\LinkedServers.xml", True)
+            res = DocumenterHelper.PathConcat(String.Empty, DocumenterHelper.ReturnErrorPage(ERROR_LEVEL_3), _Documenter.StoreDirectory.FullName, "LevelsBase\LinkedServers.xml", True)
         End Try
 
 
