@@ -228,7 +228,7 @@ Public Class Roles
                                           ' ROLE" becomes "database role" and then "Database
                                           ' Role". The invariant culture keeps the capitalising
                                           ' step independent of the machine's locale.
-                                          ResultCell.Add(CultureInfo.InvariantCulture.TextInfo.ToTitleCase(ResultSetColumn.GetValue(ProcessColumn(ColumnNames.Type, Result)).ToLower()))
+                                          ResultCell.Add(CultureInfo.InvariantCulture.TextInfo.ToTitleCase(ResultSetColumn.GetValue(ProcessColumn(ColumnNames.Type, Result)).ToLower(CultureInfo.InvariantCulture)))
                                           ResultRow.Add(ResultCell)
 
                                           ResultCell = New XElement(ObjectDiv)

@@ -570,7 +570,7 @@ End Function
                                                            SymmetricKeysDocumenter.QueriesProxy, 1)),
                           New XElement(ExtendedProperties, ResultSetColumn.GetValue(ProcessColumn("provider_name", sdk))),
                           New XElement(ExtendedProperties,
-                              CultureInfo.InvariantCulture.TextInfo.ToTitleCase(ResultSetColumn.GetValue(ProcessColumn("algorithm_desc", sdk)).ToLower()))
+                              CultureInfo.InvariantCulture.TextInfo.ToTitleCase(ResultSetColumn.GetValue(ProcessColumn("algorithm_desc", sdk)).ToLower(CultureInfo.InvariantCulture)))
                           )
 
                 Dim Doc As New XElement(ouComment,
