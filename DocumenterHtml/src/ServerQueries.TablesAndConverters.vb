@@ -25,7 +25,7 @@ Partial Public Class ServerQueries
 		For Each row As KeyValuePair(Of Integer, ResultSet) In alertsResult
 			result &= "    <TriggerQuery>"
 			result &= "         <Value><Link name=""" & GetAlertName(row, instance) & """ type=""Alert"">" & SqlDocQueries.ResultSetColumn.GetValue(ProcessColumn("LastResponseTime", row)) & "</Link></Value>"
-			result &= "         <Value>" & SqlDocQueries.ResultSetColumn.GetValue(ProcessColumn("Name", row)) & "</Value>"
+			result &= "         <Value>" & System.Security.SecurityElement.Escape(SqlDocQueries.ResultSetColumn.GetValue(ProcessColumn("Name", row))) & "</Value>"
 			result &= "         <Value>" & SqlDocQueries.ResultSetColumn.GetValue(ProcessColumn("LastOccurrence", row)) & "</Value>"
 			result &= "         <Value>" & SqlDocQueries.ResultSetColumn.GetValue(ProcessColumn("HighestSeverity", row)) & "</Value>"
 			result &= "         <Value>" & SqlDocQueries.ResultSetColumn.GetValue(ProcessColumn("NotificationSendErrors", row)) & "</Value>"
@@ -33,8 +33,8 @@ Partial Public Class ServerQueries
 			result &= "         <Value>" & SqlDocQueries.ResultSetColumn.GetValue(ProcessColumn("LastErrorID", row)) & "</Value>"
 			result &= "         <Value>" & SqlDocQueries.ResultSetColumn.GetValue(ProcessColumn("OccurrenceCount", row)) & "</Value>"
 			result &= "         <Value>" & SqlDocQueries.ResultSetColumn.GetValue(ProcessColumn("CountResetTime", row)) & "</Value>"
-			result &= "         <Value>" & SqlDocQueries.ResultSetColumn.GetValue(ProcessColumn("PerfSource", row)) & "</Value>"
-			result &= "         <Value>" & SqlDocQueries.ResultSetColumn.GetValue(ProcessColumn("ErrorContains", row)) & "</Value>"
+			result &= "         <Value>" & System.Security.SecurityElement.Escape(SqlDocQueries.ResultSetColumn.GetValue(ProcessColumn("PerfSource", row))) & "</Value>"
+			result &= "         <Value>" & System.Security.SecurityElement.Escape(SqlDocQueries.ResultSetColumn.GetValue(ProcessColumn("ErrorContains", row))) & "</Value>"
 			result &= "         <Value>" & SqlDocQueries.ResultSetColumn.GetValue(ProcessColumn("IsDisabled", row)) & "</Value>"
 			result &= "         <Value>" & SqlDocQueries.ResultSetColumn.GetValue(ProcessColumn("HasNotification", row)) & "</Value>"
 			result &= "         <Value>" & SqlDocQueries.ResultSetColumn.GetValue(ProcessColumn("IncludeEventDescription", row)) & "</Value>"
@@ -117,9 +117,9 @@ Partial Public Class ServerQueries
 				' Alert names become links only when table-level queries are selected. The target
 				' is "Alert-" plus the alert ID, so ID 7 gives "Alert-7".
 				If _Documenter.QueriesProxy.GetQueries(DocumentedTypes.TableOnly) IsNot Nothing Then
-					result &= "         <Value><Link name=""Alert-" & SqlDocQueries.ResultSetColumn.GetValue(ProcessColumn("AlertID", row)) & """>" & SqlDocQueries.ResultSetColumn.GetValue(ProcessColumn("Name", row)) & "</Link></Value>"
+					result &= "         <Value><Link name=""Alert-" & SqlDocQueries.ResultSetColumn.GetValue(ProcessColumn("AlertID", row)) & """>" & System.Security.SecurityElement.Escape(SqlDocQueries.ResultSetColumn.GetValue(ProcessColumn("Name", row))) & "</Link></Value>"
 				Else
-					result &= "         <Value>" & SqlDocQueries.ResultSetColumn.GetValue(ProcessColumn("Name", row)) & "</Value>"
+					result &= "         <Value>" & System.Security.SecurityElement.Escape(SqlDocQueries.ResultSetColumn.GetValue(ProcessColumn("Name", row))) & "</Value>"
 
 				End If
 				' The image shows True only for NotifyType "4". Every other code, including
@@ -217,14 +217,14 @@ Partial Public Class ServerQueries
 					' A login links to its database only when a database name was found and the
 					' object selector reports a nonzero count for it.
 					If db = String.Empty OrElse dbObjectID = 0 Then
-						result &= "         <Value>" & SqlDocQueries.ResultSetColumn.GetValue(ProcessColumn("LoginName", row)) & "</Value>"
+						result &= "         <Value>" & System.Security.SecurityElement.Escape(SqlDocQueries.ResultSetColumn.GetValue(ProcessColumn("LoginName", row))) & "</Value>"
 					Else
-						result &= "         <Value><Link instance=""" & db & """>" & SqlDocQueries.ResultSetColumn.GetValue(ProcessColumn("LoginName", row)) & "</Link></Value>"
+						result &= "         <Value><Link instance=""" & db & """>" & System.Security.SecurityElement.Escape(SqlDocQueries.ResultSetColumn.GetValue(ProcessColumn("LoginName", row))) & "</Link></Value>"
 					End If
 				Else
-					result &= "         <Value>" & SqlDocQueries.ResultSetColumn.GetValue(ProcessColumn("LoginName", row)) & "</Value>"
+					result &= "         <Value>" & System.Security.SecurityElement.Escape(SqlDocQueries.ResultSetColumn.GetValue(ProcessColumn("LoginName", row))) & "</Value>"
 				End If
-				result &= "         <Value>" & SqlDocQueries.ResultSetColumn.GetValue(ProcessColumn("UserName", row)) & "</Value>"
+				result &= "         <Value>" & System.Security.SecurityElement.Escape(SqlDocQueries.ResultSetColumn.GetValue(ProcessColumn("UserName", row))) & "</Value>"
 				result &= "     </TriggerQuery>"
 			Next
 
@@ -259,11 +259,11 @@ Partial Public Class ServerQueries
 				' the selected server logins.
 				objectCount = _Documenter.QueriesProxy.ObjectSelector.GetObjectIdCount(String.Empty, DocumentedTypes.ServerLogins, SqlDocQueries.ResultSetColumn.GetValue(ProcessColumn("MappedLogin", credentialMappingRow)))
 				If objectCount > 0 Then
-					result &= "         <Value><Link login=""" & SqlDocQueries.ResultSetColumn.GetValue(ProcessColumn("MappedLogin", credentialMappingRow)) & """>" & SqlDocQueries.ResultSetColumn.GetValue(ProcessColumn("Name", credentialMappingRow)) & "</Link></Value>"
+					result &= "         <Value><Link login=""" & System.Security.SecurityElement.Escape(SqlDocQueries.ResultSetColumn.GetValue(ProcessColumn("MappedLogin", credentialMappingRow))) & """>" & System.Security.SecurityElement.Escape(SqlDocQueries.ResultSetColumn.GetValue(ProcessColumn("Name", credentialMappingRow))) & "</Link></Value>"
 				Else
-					result &= "         <Value>" & SqlDocQueries.ResultSetColumn.GetValue(ProcessColumn("Name", credentialMappingRow)) & "</Value>"
+					result &= "         <Value>" & System.Security.SecurityElement.Escape(SqlDocQueries.ResultSetColumn.GetValue(ProcessColumn("Name", credentialMappingRow))) & "</Value>"
 				End If
-				result &= "         <Value>" & SqlDocQueries.ResultSetColumn.GetValue(ProcessColumn("Identity", credentialMappingRow)) & "</Value>"
+				result &= "         <Value>" & System.Security.SecurityElement.Escape(SqlDocQueries.ResultSetColumn.GetValue(ProcessColumn("Identity", credentialMappingRow))) & "</Value>"
 				result &= "     </TriggerQuery>"
 			Next
 			result &= "</DatabaseTriggers>"
