@@ -23,7 +23,7 @@ Public Class DocumentTests
                          "FullTextCatalogs_Indexes", "FullTextCatalogs_DependentObjects", "FullTextCatalogs_Permissions"}
             list.QueryDictionary.Add(key, NewQuery(key, {}, {}))
         Next
-        list.QueryDictionary(CatalogKey) = NewQuery(CatalogKey, {"table", "full_text_catalog", "object_report_text", "object_report_size"}, catalogRows)
+        list.QueryDictionary(CatalogKey) = NewQuery(CatalogKey, {"table", "full_text_catalog", "object_report_text", "object_report_size", "description"}, catalogRows)
         Return list
     End Function
 
@@ -64,9 +64,9 @@ Public Class DocumentTests
     End Function
 
     <Fact>
-    Public Sub DocumentWritesTheIndexAndTheSectionPageOfTheSelectedCatalogOnly()
+    Public Sub DocumentWritesTheIndexAndTheSectionAndDetailPagesOfTheSelectedCatalogOnly()
         SelectCatalogs("5")
-        Dim queries = CatalogQueries({New String() {"5", "SalesCatalog", "1", "0"}, New String() {"6", "UnselectedCatalog", "0", "1"}})
+        Dim queries = CatalogQueries({New String() {"5", "SalesCatalog", "1", "0", "Orders & customers"}, New String() {"6", "UnselectedCatalog", "0", "1", ""}})
         Dim folder = NewFolder()
 
         Assert.True(Document(folder, queries))
@@ -79,12 +79,13 @@ Public Class DocumentTests
         Assert.Contains("SalesCatalog", page)
         Assert.DoesNotContain("UnselectedCatalog", page)
         Assert.Contains("Header of full_text_catalog", page)
+        Assert.Contains("<td>Orders &amp; customers</td>", File.ReadAllText(Path.Combine(folder.FullName, Db, "FullTextCatalog_5.html")))
     End Sub
 
     <Fact>
     Public Sub AResultLackingAColumnTheWriterReadsSetsHasErrorsAndThePagesAreStillWritten()
         SelectCatalogs("5")
-        Dim queries = CatalogQueries({New String() {"5", "SalesCatalog", "1", "0"}})
+        Dim queries = CatalogQueries({New String() {"5", "SalesCatalog", "1", "0", ""}})
         queries.QueryDictionary(CatalogKey).QueryAs(Of SimpleResultQuery)().Results(Db)(0).ResultSetColumns.RemoveAll(Function(c) c.Name = "object_report_size")
         Dim folder = NewFolder()
 
