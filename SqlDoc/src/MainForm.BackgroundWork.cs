@@ -113,7 +113,7 @@ public sealed partial class MainForm
                 string serverVersion = SqlHelper.GetServerVersionFull();
                 QueryList queryList = Queries;
                 if (queryList != null)
-                    htmlDocumenter.Document(outputDirectoryInfo, (IEnumerable<string>) documentedObjects,
+                    htmlDocumenter.Document(outputDirectoryInfo, documentedObjects,
                                             serverVersion, ref queryList, serverName, true);
                 e.Result = outputDirectoryInfo.FullName;
                 break;
@@ -133,7 +133,7 @@ public sealed partial class MainForm
                 serverVersion = SqlHelper.GetServerVersionFull();
                 queryList = Queries;
                 if (queryList != null)
-                    chmDocumenter.Document(tempDirectoryInfo, (IEnumerable<string>) documentedObjects,
+                    chmDocumenter.Document(tempDirectoryInfo, documentedObjects,
                                            serverVersion, ref queryList, serverName, true);
                 if (!outputDirectoryInfo.Exists)
                     outputDirectoryInfo.Create();
@@ -157,7 +157,7 @@ public sealed partial class MainForm
                 serverVersion = SqlHelper.GetServerVersionFull();
                 queryList = Queries;
                 if (queryList != null)
-                    docxDocumenter.Document(tempDirectoryInfo, (IEnumerable<string>)documentedObjects,
+                    docxDocumenter.Document(tempDirectoryInfo, documentedObjects,
                                             serverVersion, ref queryList, serverName, false);
                 if (!outputDirectoryInfo.Exists)
                     outputDirectoryInfo.Create();
