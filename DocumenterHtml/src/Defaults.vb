@@ -760,9 +760,8 @@ Public Class Defaults
     End Function
 
     ''' <summary>
-    ''' The 2000 twin of ProcessDetailPage2005. It builds
-    ''' its bound-columns table with BuildBoundColumnsTable2000. Everything else must stay in step
-    ''' with the 2005 copy.
+    ''' The 2000 twin of ProcessDetailPage2005. It builds its bound-columns table with
+    ''' BuildBoundColumnsTable2000. Everything else must stay in step with the 2005 copy.
     ''' </summary>
     Private Function ProcessDetailPage2000( _
                                           ByRef rs As KeyValuePair(Of Integer, ResultSet), _

@@ -1360,8 +1360,7 @@ Public Class DocumenterHelper
 
             Dim result_date As DateTime = DateTime.ParseExact(work_string, "HHmmss", myCultureInfo)
             ' "HH" is the 24-hour clock, so 143000 gives "14:30:00" and 023000 gives "02:30:00".
-            ' The fixed en-US culture keeps ':' as the separator on any
-            ' machine.
+            ' The fixed en-US culture keeps ':' as the separator on any machine.
             result = result_date.ToString("HH:mm:ss", New CultureInfo("en-US"))
 
         Catch ex As Exception
