@@ -5,6 +5,7 @@ using System.Linq;
 using System.Threading;
 using System.Windows.Forms;
 using ExtendedPropertiesEditor;
+using ExtendedPropertiesEditor.ServerNodes.Databases.Programmability;
 using ExtendedPropertiesEditor.ServerNodes.Databases.Tables;
 using SqlTools;
 using Xunit;
@@ -126,6 +127,20 @@ namespace SqlDoc.Tests
 
             Assert.Equal(expected, tables.Nodes.Cast<TreeNode>().Select(node => node.Text).OrderBy(name => name));
             Assert.All(tables.Nodes.Cast<TreeNode>(), node => Assert.IsType<TableNode>(node));
+        }
+
+        [Fact]
+        public void InlineFunctionStandsUnderTableValuedFunctionsAndNotUnderAggregates()
+        {
+            TreeNode databases = Child(tree.Nodes[0], node => node.Text == "Databases");
+            TreeNode programmability = Child(Child(databases, node => node.Text == TestServer.SampleDatabase), node => node.Text == "Programmability");
+            TreeNode functions = Child(programmability, node => node is FunctionsNode);
+            TreeNode aggregates = Child(functions, node => node.Text == "Aggregate Functions");
+            aggregates.Expand();
+            Child(Child(functions, node => node.Text == "Table-valued Functions"), node => node.Text == "dbo.fnCustomerOrders");
+            WaitFor(() => tree.Enabled);
+
+            Assert.Empty(aggregates.Nodes);
         }
 
         [Fact]

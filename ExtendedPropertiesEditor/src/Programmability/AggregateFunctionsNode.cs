@@ -7,8 +7,8 @@ using Microsoft.SqlServer.Management.Smo;
 namespace ExtendedPropertiesEditor.ServerNodes.Databases.Programmability
 {
     /// <summary>
-    /// Folder listing user-defined functions that are neither table-valued nor scalar, under the
-    /// heading "Aggregate Functions".
+    /// Folder listing the database's user-defined aggregates, under the heading "Aggregate
+    /// Functions".
     /// </summary>
     public class AggregateFunctionsNode : SmoTreeNode, IExpandable
     {
@@ -41,14 +41,12 @@ namespace ExtendedPropertiesEditor.ServerNodes.Databases.Programmability
 
                 ExtendedProperties.mainForm.Invoke(new MethodInvoker(() => ((EditorForm)ExtendedProperties.mainForm).DisableTree()));
 
-                // System functions are excluded; every type other than Table and Scalar passes the
-                // filter.
-                foreach (var function in database.UserDefinedFunctions.Cast<UserDefinedFunction>().Where(udf => !udf.IsSystemObject && udf.FunctionType != UserDefinedFunctionType.Table
-                                                                                                                                && udf.FunctionType != UserDefinedFunctionType.Scalar))
+                // The user-defined aggregates are their own collection, not a function type.
+                foreach (var function in database.UserDefinedAggregates.Cast<UserDefinedAggregate>())
                 {
-                    // Local copy so each Invoke adds the function from its own iteration.
+                    // Local copy so each Invoke adds the aggregate from its own iteration.
                     var currentFunction = function;
-                    ExtendedProperties.mainForm.Invoke(new MethodInvoker(() => Nodes.Add(new FunctionNode(currentFunction))));
+                    ExtendedProperties.mainForm.Invoke(new MethodInvoker(() => Nodes.Add(new SmoTreeNode(false, true, currentFunction.Urn, currentFunction.Schema + "." + currentFunction.Name))));
                 }
 
                 ExtendedProperties.mainForm.Invoke(new MethodInvoker(() => ((EditorForm)ExtendedProperties.mainForm).EnableTree()));

@@ -46,10 +46,10 @@ namespace ExtendedPropertiesEditor.ServerNodes.Databases.Programmability {
 			                                   	((EditorForm)ExtendedProperties.mainForm).DisableTree();
 			                                   }); 
 			// Enumerating the SMO collection may query the server, which is why this runs off the
-			// UI thread. Only the function type Table is kept here.
+			// UI thread. The function types Table and Inline are kept here.
 			try {
 			foreach (var a in database.UserDefinedFunctions.Cast<UserDefinedFunction>().Where(a => !a.IsSystemObject &&
-			                                                                                 a.FunctionType == UserDefinedFunctionType.Table)) {
+			                                                                                 (a.FunctionType == UserDefinedFunctionType.Table || a.FunctionType == UserDefinedFunctionType.Inline))) {
 				// One Invoke per item, so the tree fills in as items are enumerated.
 				ExtendedProperties.mainForm.Invoke((MethodInvoker)delegate {
 				                                   	Nodes.Add(new FunctionNode(a));
