@@ -144,26 +144,32 @@ namespace ScriptObject
                                 // instead of sending them to the server, so the credential is only
                                 // scripted here and never actually created.
                                 server.ConnectionContext.SqlExecutionModes = SqlExecutionModes.CaptureSql;
-                                credential.Create();
-                                scriptLines = new StringCollection();
-                                if (server.ConnectionContext.CapturedSql.Text.Count > 0)
+                                try
                                 {
-                                    // Only the last captured statement is kept; earlier captured
-                                    // text, including statements from earlier calls on the shared
-                                    // connection, is ignored.
-                                    scriptLines.Add(server.ConnectionContext.CapturedSql.Text[server.ConnectionContext.CapturedSql.Text.Count - 1]);
+                                    credential.Create();
+                                    scriptLines = new StringCollection();
+                                    if (server.ConnectionContext.CapturedSql.Text.Count > 0)
+                                    {
+                                        // Only the last captured statement is kept; earlier
+                                        // captured text, including statements from earlier calls on
+                                        // the shared connection, is ignored.
+                                        scriptLines.Add(server.ConnectionContext.CapturedSql.Text[server.ConnectionContext.CapturedSql.Text.Count - 1]);
+                                    }
+                                    else
+                                    {
+                                        // An empty line still counts as one entry, so the
+                                        // "unavailable" notice below is not substituted for a
+                                        // credential that captured nothing.
+                                        scriptLines.Add(string.Empty);
+                                    }
                                 }
-                                else
+                                finally
                                 {
-                                    // An empty line still counts as one entry, so the
-                                    // "unavailable" notice below is not substituted for a
-                                    // credential that captured nothing.
-                                    scriptLines.Add(string.Empty);
+                                    // The previous execution mode has to be restored, even when
+                                    // Create throws, before any other object is scripted through
+                                    // this shared connection.
+                                    server.ConnectionContext.SqlExecutionModes = newExecMode;
                                 }
-
-                                // The previous execution mode has to be restored before any other
-                                // object is scripted through this shared connection.
-                                server.ConnectionContext.SqlExecutionModes = newExecMode;
                                 // This flag makes the generic scripting step below leave the
                                 // captured credential lines alone.
                                 encryptedObj = true;
@@ -309,7 +315,7 @@ namespace ScriptObject
             }
 
             // Tabs become single spaces before the banner-comment replacements run.
-            sb.Replace("\t", " ").Replace("/****** ", "/****** ").Replace(" ******/", " ******/").Replace(" Script Date: ", " Script Date: ").Replace(" ******", " ******/").Replace("******/ ", "******/");
+            sb.Replace("\t", " ").Replace("/****** ", "/****** ").Replace(" ******/", " ******/").Replace(" Script Date: ", " Script Date: ").Replace(" ******\n", " ******/\n").Replace("******/ ", "******/");
 
             return sb.ToString();
         }

@@ -93,6 +93,7 @@ CREATE PROCEDURE dbo.GetCustomerOrders
     @CustomerID int,
     @Status char(1) = NULL
 AS
+/****** The customer's orders, oldest first ******/
 BEGIN
     SET NOCOUNT ON
     SELECT o.OrderID, o.OrderDate, o.Status, dbo.fnOrderTotal(o.OrderID) AS OrderTotal

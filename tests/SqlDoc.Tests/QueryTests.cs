@@ -58,6 +58,10 @@ namespace SqlDoc.Tests
 
             var rows = queries.QueryDictionary["Procedures"].QueryAs<SimpleResultQuery>().Results[TestServer.SampleDatabase].Values;
             Assert.All(rows, row => Assert.Contains("CREATE PROCEDURE", row.GetColumnByName("Script").Value.ToUpperInvariant()));
+            // A banner comment in the procedure's text keeps its single closing slash.
+            string script = rows.Single(row => row.GetColumnByName("name").Value == "GetCustomerOrders").GetColumnByName("Script").Value;
+            Assert.Contains("/****** The customer's orders, oldest first ******/", script);
+            Assert.DoesNotContain("******//", script);
         }
 
         [Fact]
