@@ -220,7 +220,7 @@ namespace SqlDocQueries.Query.Queries
                             switch (realDatabaseObjectType)
                             {
                                 case Messages.ReferenceUserTable:
-                                    objectType = SmoDatabaseObjectTypes.UserDefinedTableTypes;
+                                    objectType = SmoDatabaseObjectTypes.Table;
                                     // For user tables the index key name column, when present,
                                     // replaces the object id read from the type column, so it must
                                     // hold an integer for the int.Parse below.
