@@ -260,7 +260,7 @@ Public Class AsymmetricKeys
             ' file. The string returned here, not the PathConcat result, is what the list row
             ' uses as its link target.
             DocumenterHelper.PathConcat(AsymmetricKeysDocumenter.DbName, xml, AsymmetricKeysDocumenter.StoreDirectory.FullName, "Assembly_Modules_" & ResultSetColumn.GetValue(ProcessColumn("Asymmetric_Key_Id", input)).ToString & ".xml", False)
-            Return "Assembly_Modules" & ResultSetColumn.GetValue(ProcessColumn("Asymmetric_Key_Id", input)).ToString & ".xml"
+            Return "Assembly_Modules_" & ResultSetColumn.GetValue(ProcessColumn("Asymmetric_Key_Id", input)).ToString & ".xml"
         Catch ex As Exception
             DocumenterHtml.HasErrors = True
             ErrorLibrary.ErrorLogger.Log(New ErrorLibrary.SqlDocException("Documenter", "Unable to document the Asymmetric_key", ex))
@@ -270,7 +270,7 @@ Public Class AsymmetricKeys
             Try
                 DocumenterHelper.PathConcat(AsymmetricKeysDocumenter.DbName, DocumenterHelper.ReturnErrorPage("Asymmetric Keys"), _
                    AsymmetricKeysDocumenter.StoreDirectory.FullName, "Assembly_Modules_" & ResultSetColumn.GetValue(ProcessColumn("Asymmetric_Key_Id", input)).ToString & ".xml", False)
-                Return "Assembly_Modules" & ResultSetColumn.GetValue(ProcessColumn("Asymmetric_Key_Id", input)).ToString & ".xml"
+                Return "Assembly_Modules_" & ResultSetColumn.GetValue(ProcessColumn("Asymmetric_Key_Id", input)).ToString & ".xml"
             Catch ex2 As Exception
                 Return DocumenterHelper.ReturnMainErrorPage(2)
             End Try
@@ -506,7 +506,7 @@ Public Class AsymmetricKeys
             ' The page file name is built from Asymmetric_Key_Id. The string returned below,
             ' not the PathConcat result, is what the list row uses as its link target.
             DocumenterHelper.PathConcat(AsymmetricKeysDocumenter.DbName, xml, AsymmetricKeysDocumenter.StoreDirectory.FullName, "Assembly_Modules_" & ResultSetColumn.GetValue(ProcessColumn("Asymmetric_Key_Id", input)).ToString & ".xml", False)
-            Return "Assembly_Modules" & ResultSetColumn.GetValue(ProcessColumn("Asymmetric_Key_Id", input)).ToString & ".xml"
+            Return "Assembly_Modules_" & ResultSetColumn.GetValue(ProcessColumn("Asymmetric_Key_Id", input)).ToString & ".xml"
         Catch ex As Exception
             DocumenterHtml.HasErrors = True
             ErrorLibrary.ErrorLogger.Log(New ErrorLibrary.SqlDocException("Documenter", "Unable to document the Asymmetric_key", ex))
@@ -516,7 +516,7 @@ Public Class AsymmetricKeys
             Try
                 DocumenterHelper.PathConcat(AsymmetricKeysDocumenter.DbName, DocumenterHelper.ReturnErrorPage("Asymmetric Keys"), _
                    AsymmetricKeysDocumenter.StoreDirectory.FullName, "Assembly_Modules_" & ResultSetColumn.GetValue(ProcessColumn("Asymmetric_Key_Id", input)).ToString & ".xml", False)
-                Return "Assembly_Modules" & ResultSetColumn.GetValue(ProcessColumn("Asymmetric_Key_Id", input)).ToString & ".xml"
+                Return "Assembly_Modules_" & ResultSetColumn.GetValue(ProcessColumn("Asymmetric_Key_Id", input)).ToString & ".xml"
             Catch ex2 As Exception
                 Return DocumenterHelper.ReturnMainErrorPage(2)
             End Try

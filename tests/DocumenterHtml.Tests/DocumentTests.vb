@@ -44,10 +44,15 @@ Public Class DocumentTests
 
     ''' <summary>Ticks the given full-text catalog ids of the sample database.</summary>
     Private Shared Sub SelectCatalogs(ParamArray ids As String())
+        SelectObjects("[FullText Catalogs]", ids)
+    End Sub
+
+    ''' <summary>Ticks the given ids of one object type of the sample database.</summary>
+    Private Shared Sub SelectObjects(type As String, ParamArray ids As String())
         Dim projectFile As String = Path.GetTempFileName()
         Dim project As New XElement("Project", New XAttribute("Name", "SampleServer"),
                                     New XElement("Database", New XAttribute("Name", Db),
-                                                 New XElement("Type", New XAttribute("Name", "[FullText Catalogs]"),
+                                                 New XElement("Type", New XAttribute("Name", type),
                                                               ids.Select(Function(id) New XElement("ObjectId", id)))))
         project.Save(projectFile)
         ObjectSelectorStorage.Instance.LoadProjectConsole(projectFile)
@@ -94,6 +99,22 @@ Public Class DocumentTests
         Assert.True(Global.DocumenterHtml.DocumenterHtml.HasErrors)
         Assert.True(File.Exists(Path.Combine(folder.FullName, "Index.xml")))
         Assert.Contains("SalesCatalog", File.ReadAllText(Path.Combine(folder.FullName, Db, "FullTextCatalogs.html")))
+    End Sub
+
+    <Fact>
+    Public Sub AsymmetricKeyListLinksToTheDetailPageItWrites()
+        SelectObjects("[Asymmetric Keys]", "5")
+        Dim queries As New QueryList()
+        queries.QueryDictionary.Add("AsymmetricKeys_Documentation", NewQuery("AsymmetricKeys_Documentation", {"Asymmetric_Key_Id", "Name", "Owner", "Algorithm", "Key_Length"}, {New String() {"5", "SalesKey", "dbo", "RSA_2048", "2048"}}))
+        queries.QueryDictionary.Add("AsymmetricKeys_DependentObjects", NewQuery("AsymmetricKeys_DependentObjects", {}, {}))
+        Dim folder = NewFolder()
+
+        Document(folder, queries)
+
+        Dim list = XElement.Load(Path.Combine(folder.FullName, Db, "Asymmetric_Keys_Asymmetric_Keys_Query.xml"))
+        Dim link = list.Descendants("link").Single()
+        Assert.Equal("SalesKey", link.Value)
+        Assert.True(File.Exists(Path.Combine(folder.FullName, Db, link.Attribute("external_anchor").Value)))
     End Sub
 
 End Class
