@@ -1,3 +1,4 @@
+using System;
 using System.Xml;
 using DocumentFormat.OpenXml.Packaging;
 using A = DocumentFormat.OpenXml.Drawing;
@@ -10,15 +11,14 @@ namespace DocumenterDocx
     public sealed partial class DocumentTag
     {
       /// <summary>
-      /// RoundtripKind keeps the zone in the text: a trailing Z gives a UTC value, an offset gives
-      /// local time, and no zone gives Unspecified.
+      /// The package is stamped as created and modified at the time it is written, in UTC.
       /// </summary>
       private void ApplyPackageProperties(OpenXmlPackage p) {
         // Update introspected property values in part
         p.PackageProperties.Creator = "class-createdby";
         p.PackageProperties.Revision = "class-lastmodified-by";
-        p.PackageProperties.Created = XmlConvert.ToDateTime("class-created-time", XmlDateTimeSerializationMode.RoundtripKind);
-        p.PackageProperties.Modified = XmlConvert.ToDateTime("class-lastmod-time", XmlDateTimeSerializationMode.RoundtripKind);
+        p.PackageProperties.Created = DateTime.UtcNow;
+        p.PackageProperties.Modified = DateTime.UtcNow;
         p.PackageProperties.LastModifiedBy = "class-createdby";
       }
 
