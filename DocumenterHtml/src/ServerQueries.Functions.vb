@@ -186,13 +186,13 @@ Partial Public Class ServerQueries
             If queries Is Nothing Then
                 Return Nothing
             End If
-            ' Selection is matched against each row's Name value, not its ObjectId. Rows whose
-            ' Name is not in the list are dropped, and a name listed twice yields two rows.
+            ' Selection is matched against each row's ObjectId value. Rows whose ObjectId is not
+            ' in the list are dropped, and an id listed twice yields two rows.
             Dim selectedfiles As List(Of String) = _Documenter.QueriesProxy.GetSelectedObjectIds("Functions")
             queryout = ProcessQuery("sp_fncns", queries, QueryType.NormalDocumentation, "fncns", Nothing)
 
             'Filter out selected results
-            queryout = (From query In queryout Join selected In selectedfiles On CType(query.Value.GetColumnByName("Name").Value, String) Equals selected Select query).AsEnumerable
+            queryout = (From query In queryout Join selected In selectedfiles On CType(query.Value.GetColumnByName("ObjectId").Value, String) Equals selected Select query).AsEnumerable
 
             ' Only the selected functions reach the summary table. When none match, the table is
             ' replaced by a NoFunctions element.
