@@ -41,7 +41,7 @@ Partial Public Class TableQueries
 
             Dim row As New XElement("tr")
             Dim schemaName As String = ResultSetColumn.GetValue(Me.ProcessColumn("From Schema", rs, "Name"))
-            Dim tableName As String = ResultSetColumn.GetValue(Me.ProcessColumn("Name", rs, "Name"))
+            Dim tableName As String = ResultSetColumn.GetValue(Me.ProcessColumn("From Table", rs, "Name"))
             Dim columnName As String = ResultSetColumn.GetValue(Me.ProcessColumn("Name", rs, "Name"))
             Dim columnLink As XElement = DocumenterHelper.LinkToColumn(schemaName, tableName, columnName, "Tables", TableQueriesDocumenter.QueriesProxy)
             Dim fromColumnCell As XElement = New XElement("td", ResultSetColumn.GetValue(Me.ProcessColumn("From Column", rs, "Name")))
@@ -93,7 +93,7 @@ Partial Public Class TableQueries
             ' The id from WriteTableEntryPage, built from this entry and parent, makes this cell addressable as an
             ' HTML fragment target.
             Dim anchor As XElement = New XElement("td", New XAttribute("id", Me.WriteTableEntryPage(rs, queries, parent)), ResultSetColumn.GetValue(Me.ProcessColumn("From Column", rs, "Name")))
-            Dim fromColumnCell As XElement = New XElement("td", anchor)
+            Dim fromColumnCell As XElement = anchor
             Dim fromTableCell As XElement = New XElement("td", ResultSetColumn.GetValue(Me.ProcessColumn("From Table", rs, "Name")))
             Dim fromSchemaCell As XElement = New XElement("td", ResultSetColumn.GetValue(Me.ProcessColumn("From Schema", rs, "Name")))
             Dim nameCell As XElement = New XElement("td", ResultSetColumn.GetValue(Me.ProcessColumn("Name", rs, "Name")))
