@@ -36,7 +36,7 @@ Partial Public Class TableQueries
         Dim xelObjectName As XName = ns.GetName("ObjectName")
         Dim xelTableColumns As XName = ns.GetName("Columns")
         Dim xelColumnInfos As XName = ns.GetName("Column")
-        Dim xelColumnInfo As XName = ns.GetName("CoLumnInfo")
+        Dim xelColumnInfo As XName = ns.GetName("ColumnInfo")
         Dim attColumnValue As XName = ns.GetName("value")
         Dim attColumnText As XName = ns.GetName("text")
         Dim xelColumnName As XName = ns.GetName("ColumnName")
