@@ -161,27 +161,28 @@ Partial Public Class TableQueries
                         <FrmLnk Lnk="Tables.xml">Go To Tables</FrmLnk>
                     </Rs>
                 </File>
-            ' The leading backslash joins the name to the store directory. The name has only the
-            ' object type and column name, so an object type "T" and a column "Price" give
-            ' "File-T-Price.xml". Two columns with the same object type and name produce the same
-            ' file name, even in different tables.
-            DocumenterHelper.PathConcat(documenter.DbName, f, documenter.StoreDirectory.FullName, "\File-" & ResultSetColumn.GetValue(ProcessColumn("Object Type", col, "4")) & "-" & ResultSetColumn.GetValue(ProcessColumn("Column Name", col, "4")) & ".xml", False)
+            ' The leading backslash joins the name to the store directory. The name has the
+            ' table id, the object type and the column name, so table 12, object type "T" and
+            ' column "Price" give "File-12-T-Price.xml". Same-named columns of different tables
+            ' get different files.
+            DocumenterHelper.PathConcat(documenter.DbName, f, documenter.StoreDirectory.FullName, "\File-" & ResultSetColumn.GetValue(ProcessColumn("Table Id", row, "2")) & "-" & ResultSetColumn.GetValue(ProcessColumn("Object Type", col, "4")) & "-" & ResultSetColumn.GetValue(ProcessColumn("Column Name", col, "4")) & ".xml", False)
             ' This must match the name saved above without the backslash, because callers use it
             ' as a relative link. The error path below builds the same name, so all three places
             ' must change together.
-            Return "File-" & ResultSetColumn.GetValue(ProcessColumn("Object Type", col, "4")) & "-" & ResultSetColumn.GetValue(ProcessColumn("Column Name", col, "4")) & ".xml"
+            Return "File-" & ResultSetColumn.GetValue(ProcessColumn("Table Id", row, "2")) & "-" & ResultSetColumn.GetValue(ProcessColumn("Object Type", col, "4")) & "-" & ResultSetColumn.GetValue(ProcessColumn("Column Name", col, "4")) & ".xml"
         Catch ex As Exception
             ' Set before logging, so the run is marked as failed even if logging throws.
             DocumenterHtml.HasErrors = True
             ErrorLogger.Log(New SqlDocException("Error in TableQueries when creating a column page.", "Check exception details for more information.", ex))
             ' The error page is saved under the same name the normal path would use, so links to
-            ' this column still resolve. Reading Object Type or Column Name again can throw once
-            ' more if they caused the first failure, and the inner Catch handles that case.
+            ' this column still resolve. Reading Table Id, Object Type or Column Name again can
+            ' throw once more if they caused the first failure, and the inner Catch handles that
+            ' case.
             Try
                 'Create a new file for this column and populate its properties.
-                DocumenterHelper.PathConcat(documenter.DbName, DocumenterHelper.ReturnErrorPage("Column"), documenter.StoreDirectory.FullName, "\File-" & ResultSetColumn.GetValue(ProcessColumn("Object Type", col, "4")) & "-" & ResultSetColumn.GetValue(ProcessColumn("Column Name", col, "4")) & ".xml", False)
+                DocumenterHelper.PathConcat(documenter.DbName, DocumenterHelper.ReturnErrorPage("Column"), documenter.StoreDirectory.FullName, "\File-" & ResultSetColumn.GetValue(ProcessColumn("Table Id", row, "2")) & "-" & ResultSetColumn.GetValue(ProcessColumn("Object Type", col, "4")) & "-" & ResultSetColumn.GetValue(ProcessColumn("Column Name", col, "4")) & ".xml", False)
                 'Return its path to the main page to be used as a link.
-                Return "File-" & ResultSetColumn.GetValue(ProcessColumn("Object Type", col, "4")) & "-" & ResultSetColumn.GetValue(ProcessColumn("Column Name", col, "4")) & ".xml"
+                Return "File-" & ResultSetColumn.GetValue(ProcessColumn("Table Id", row, "2")) & "-" & ResultSetColumn.GetValue(ProcessColumn("Object Type", col, "4")) & "-" & ResultSetColumn.GetValue(ProcessColumn("Column Name", col, "4")) & ".xml"
             Catch ex2 As Exception
                 ' Used only when the error page itself cannot be written. The caller then gets
                 ' this value in place of a column file name.
