@@ -52,7 +52,7 @@ Partial Public Class ServerQueries
 		alertsRoot &= "         <LastOccurrence>Alert</LastOccurrence>"
 		alertsRoot &= "         <HighestSeverity>Alert</HighestSeverity>"
 		alertsRoot &= "         <NotificationSendErrors>Alert</NotificationSendErrors>"
-		alertsRoot &= "         <LastError>Alert</LastError>"
+		alertsRoot &= "         <NotifyType>Alert</NotifyType>"
 		alertsRoot &= "         <LastErrorID>Alert</LastErrorID>"
 		alertsRoot &= "         <OccurrenceCount>Alert</OccurrenceCount>"
 		alertsRoot &= "         <CountResetTime>Alert</CountResetTime>"
