@@ -42,11 +42,11 @@ namespace ExtendedPropertiesEditor.ServerNodes.Databases.Programmability
                 ExtendedProperties.mainForm.Invoke(new MethodInvoker(() => ((EditorForm)ExtendedProperties.mainForm).DisableTree()));
 
                 // The user-defined aggregates are their own collection, not a function type.
-                foreach (var function in database.UserDefinedAggregates.Cast<UserDefinedAggregate>())
+                foreach (var aggregate in database.UserDefinedAggregates.Cast<UserDefinedAggregate>())
                 {
                     // Local copy so each Invoke adds the aggregate from its own iteration.
-                    var currentFunction = function;
-                    ExtendedProperties.mainForm.Invoke(new MethodInvoker(() => Nodes.Add(new SmoTreeNode(false, true, currentFunction.Urn, currentFunction.Schema + "." + currentFunction.Name))));
+                    var currentAggregate = aggregate;
+                    ExtendedProperties.mainForm.Invoke(new MethodInvoker(() => Nodes.Add(new SmoTreeNode(false, true, currentAggregate.Urn, currentAggregate.Schema + "." + currentAggregate.Name))));
                 }
 
                 ExtendedProperties.mainForm.Invoke(new MethodInvoker(() => ((EditorForm)ExtendedProperties.mainForm).EnableTree()));
