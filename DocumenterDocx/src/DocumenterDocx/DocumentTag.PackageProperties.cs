@@ -1,5 +1,4 @@
 using System;
-using System.Xml;
 using DocumentFormat.OpenXml.Packaging;
 using A = DocumentFormat.OpenXml.Drawing;
 using DW = DocumentFormat.OpenXml.Drawing.Wordprocessing;
@@ -17,8 +16,9 @@ namespace DocumenterDocx
         // Update introspected property values in part
         p.PackageProperties.Creator = "class-createdby";
         p.PackageProperties.Revision = "class-lastmodified-by";
-        p.PackageProperties.Created = DateTime.UtcNow;
-        p.PackageProperties.Modified = DateTime.UtcNow;
+        DateTime written = DateTime.UtcNow;
+        p.PackageProperties.Created = written;
+        p.PackageProperties.Modified = written;
         p.PackageProperties.LastModifiedBy = "class-createdby";
       }
 
